@@ -1,0 +1,66 @@
+Imports System.Web
+Imports admin_fun
+
+Partial Public Class gathersoft
+'========================================
+'采集临时库
+'========================================
+Sub TempVideoImport()
+Dim Rs As Object,ArrResult() As String,ArrSpID() As String,UrlParam As String,typename As String
+Dim rCount As String,pCount As String,fields As String,Cmd As String,SpID As String,recnumTemp As Integer
+Dim sType As String
+Rs=Collect.ConnectTempDataBase()
+ArrSpID=Split("ss",",")
+ArrResult=Split("ss",",")
+UrlParam=""
+
+Dim type1 As String:type1=Template.Arr(1)
+
+sType=Fun.Str2Num(Fun.getForm("type","post"))
+rCount=Fun.Str2Num(Fun.getForm("rCount","post"))
+pCount=Fun.Str2Num(Fun.getForm("pCount","post"))
+typename=Fun.getForm("typename","post")
+fields=","&Fun.replaceStr(Fun.getForm("fields","post")," ","")&","
+Dim pre_id As Integer
+if type1<>"" then
+  pre_id=Fun.Str2Num(Template.Arr(2))
+  pre_id=IIf(pre_id<1,1,pre_id)
+  if type1<>"ALL" then Collect.Push(ArrResult,"{pre}inbase=0")
+
+  if not(Fun.isNul(typename)) then Collect.Push(ArrResult,"{pre}typename='" & Replace(typename,"'","''") & "'")
+  Cmd=Join(ArrResult," AND ")
+  Cmd=IIf(Cmd<>"" ," WHERE "  , "") & Cmd
+  Rs=Rs.db("SELECT {pre}id FROM {pre}tempVideo"&Cmd,"records1")
+  Rs.pageSize=250
+  rCount=IIf(rCount>0,rCount, Rs.recordcount)
+  pCount=IIf(pCount>0,pCount, Rs.pagecount)
+  If Not Rs.EOF Then
+    Rs.absolutepage=pre_id
+    for recnumTemp=1 to Rs.pageSize
+      if Rs.EOF then exit for
+      Collect.Push(ArrSpID,CLng(Rs("{pre}id")))
+      Rs.movenext()
+    next
+  End if
+  Rs.Close() : Rs=Nothing
+  If UBound(ArrSpID)<>-1 then
+    Fun.echo("正在导入数据,当前是第<font color='red'>"&pre_id &"</font>页,共<font color='red'>"&pCount &"</font>页,共<font color='red'>"&rCount &"</font>部数据<hr />")
+    ImportTempVideo(ArrSpID,sType,fields)
+    Fun.echo("<br>暂停3秒后继续导入<script language=""javascript"">setTimeout(function (){location.href='?action="&Template.Arr(0)&" & sMode="& type1 &" & type="& sType &" & typename="& HttpContext.Current.Server.UrlEncode(typename) &" & page="&(pre_id+1)&" & pcount="&pCount &" & rcount="&rCount &"';},3000);</script>")
+else
+    Fun.echo("导入完成")
+end if
+Else
+  SpID=Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+  if Fun.isNul(SpID) then
+    Fun.alertMsg("请选择数据",UrlParam)
+    Fun.die("")
+  end if
+  ImportTempVideo(Split(SpID,","),sType,fields)
+  admin.InsertLog(1,"采集→新闻临时库→导入" & (UBound(Split(SpID,",") ,1)+1) & "个选中数据（新闻ID为："& SpID & "）")
+  Fun.alertMsg("",UrlParam)
+end if
+end Sub
+
+
+End Class

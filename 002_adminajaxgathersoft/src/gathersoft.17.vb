@@ -1,0 +1,61 @@
+Partial Public Class gathersoft
+	Sub TK1Success(ByVal txt As String, ByVal url As String)
+		Dim i, MaxNUM As Integer
+		Dim fromURL(), toURL() As String
+		Dim listHtml, itemCount As String
+		Dim lists() As String
+		Dim Ai As String
+		listHtml=Collect.Collect.StrSliceB(txt,gES("listA"),gES("listB"))
+		lists=Collect.StrSplits(listHtml,gES("mlinkA"),gES("mlinkB"))
+		
+		If gES("isspecial")=True Then lists=Collect.SpecialLinks(lists,gES("mlinkRF"),gES("mlinkRR"))
+		
+		' Links become absolute and unique first, because the mappings below key on these final
+		' URLs, paired by position.
+		lists=Collect.paseAbsURI(lists,url)
+		lists=Collect.array_unique(lists)
+		Ai=UBound(lists)
+		If gES("picmode")=1 And gES.Exists("picA")<>"" Then
+			fromURL=Collect.CreateMappingFile(GP.ID)
+			toURL=Collect.ProImage(listHtml)
+			toURL=Collect.paseAbsURI(toURL,url)
+			MaxNUM=UBound(toURL)
+			' Clamp to the smaller upper bound so both arrays stay in range; e.g. 5 images for 3
+			' links maps indexes 0 to 2.
+			MaxNUM=IIf(MaxNUM<Ai,MaxNUM,Ai)
+			
+			For i=0 To MaxNUM
+				fromURL(lists(i))=toURL(i)
+			Next
+			fromURL=Nothing
+		End If
+				
+		If gES("keysmode")=1 And gES.Exists("keysA")<>"" Then
+			fromURL=Collect.CreateMappingFile(GP.ID)
+			toURL=Collect.StrSplits(listHtml,gES("keysA"),gES("keysB"))
+			MaxNUM=UBound(toURL)
+			MaxNUM=IIf(MaxNUM<Ai,MaxNUM,Ai)
+				
+			For i=0 To MaxNUM		
+				fromURL("keys_"&lists(i))=toURL(i)
+			Next
+			fromURL=Nothing	
+		End If
+		
+		itemCount=Ai +1
+		GP.itemsize=itemCount
+		
+		Fun.echo("<pre>")
+		Fun.echo("添加待采集文章："&"("&itemCount &"篇)"&vbCrLf)
+		Fun.echo(System.Web.HttpUtility.HtmlEncode(Join(lists,vbCrLf)))
+		Fun.echo("</pre>")
+		
+		' Reversing after the echo changes only the queue order, not the listing shown.
+		If gES("reverse")=True Then
+			lists=Collect.array_reverse(lists)		
+		End If
+	
+		TK2.add(lists)		
+	End Sub
+	 
+End Class

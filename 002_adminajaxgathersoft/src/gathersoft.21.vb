@@ -1,0 +1,66 @@
+Imports System.Web
+Partial Public Class gathersoft
+	'下载图片
+    Public Function ProductPicFun(ByVal txt As String, ByVal url As String) As String
+        Dim text As String=""
+        If gES.Exists("picB") <> "" Then
+            Dim picurl As String = ""
+            If gES("picmode") = 1 Then
+                Dim picmap As String = Collect.CreateMappingFile(GP.ID)
+                picurl = picmap(url)
+                picmap.Remove(url)
+                picmap = Nothing
+            Else
+                Dim picary() As String = Collect.ProImage(txt)
+                picary = Collect.paseAbsURI(picary, url)
+                picurl = Collect.Pop(picary)
+            End If
+        End If
+		'采集当前页面的所有图片
+        If gES("PicListA") <> "" Then
+            Dim piclist As String = Collect.StrSlice(txt,gES("PicListA"),gES("PicListB"))
+            Dim smallpicary() As String = Collect.StrSplits(piclist,gES("PicSmallA"),gES("PicSmallB"))
+            Dim centrespicary() As String = Collect.StrSplits(piclist,gES("PicCentreA"),gES("PicCentreB"))
+            If gES("PicCentreRA") <> "" Then
+                centrespicary = Collect.SpecialLinks(centrespicary,gES("PicCentreRA"),gES("PicCentreRB"))
+            End If
+            Dim bigpicary() As String = Collect.StrSplits(piclist,gES("PicBigA"),gES("PicBigB"))
+            If gES("PicBigRA") <> "" Then
+                bigpicary = Collect.SpecialLinks(bigpicary,gES("PicBigRA"),gES("PicBigRB"))
+            End If
+            ' Links are made absolute before duplicates are dropped, so a relative and an absolute
+            ' form of one picture count once.
+            smallpicary = Collect.array_unique(Collect.paseAbsURI(smallpicary,url))
+            Dim spxs As String = UBound(smallpicary)
+            centrespicary = Collect.array_unique(Collect.paseAbsURI(centrespicary,url))
+
+            Dim morepicxs As String = UBound(centrespicary)
+            bigpicary = Collect.array_unique(Collect.paseAbsURI(bigpicary,url))
+            Dim bigpicxs As String = UBound(bigpicary)
+
+            ' Counts are taken after duplicates are dropped, so a group that repeated a link comes
+            ' out shorter and the page is rejected.
+            If  spxs = morepicxs  And morepicxs = bigpicxs Then
+                ' UBound of an empty group is -1, so when all three are empty nothing is built and
+                ' an empty string is returned.
+                If spxs>- 1 Then
+                    text = ""
+                    ' The upper bound plus one is the count; an upper bound of 2 means 3 pictures.
+                    Fun.echo("正在截取<font color=red>"& spxs+1 &"</font>页面上的图片。请稍候...<br />")
+                    For i As Integer=0 To spxs
+                        ' Pictures are paired by index, so all three groups must list them in the
+                        ' same order. Each entry holds large, medium and small, split by
+                        ' [rendie:2] and ended by [rendie:3].
+                        text = text & bigpicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:2]"& centrespicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:2]"& smallpicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:3]"
+                    Next
+                End If
+            Else
+                Fun.die("大图片组与小图片组的数目不相等")
+                Return ""
+            End If
+        Else
+            conn.die("[返回采集图片的内容]在开发中。。。")	
+        End If
+        Return text
+    End Function
+End Class

@@ -1,0 +1,62 @@
+Partial Public Class gathersoft
+
+
+    Public Sub GInit(ByVal [G])
+        '初始化
+        If gES("picmode") = 1 Then '采集至本地
+            ' Mapping files are cleared for this job's ID only in local image mode (picmode 1).
+            Collect.FreeMappingFile([G].ID)
+        End If
+        [G].startTime = Now()
+        InitTask()
+    End Sub
+    '获取图片
+    Public Function ProImage(ByVal txt As String) As String()
+        Dim a, b As String, c As Integer, s As String, v() As String, ss, tx As String '替换标记
+
+        a = gES("picA")
+        b = gES("picB")
+        tx = gES("picvar") '是否替换标记
+        ' The variable token is removed from both markers, so only their literal text bounds each
+        ' extracted address.
+        v = Collect.StrSplits(txt, Fun.replaceStr(a, "[变量]", ""), Fun.replaceStr(b, "[变量]", ""))
+
+        v = Split("ass", ",")
+
+        If tx <> "" Then '是否替换标记
+            s = UBound(v)
+            For c = 0 To s
+                ss = v(c)
+                If ss <> "" Then
+                    ' tx is put in front when the start marker holds the variable token, and after
+                    ' when the end marker does. Empty entries stay empty.
+                    If Fun.JsIndexOf(a, "[变量]") <> -1 Then
+                        ss = tx & ss
+                    End If
+                    If Fun.JsIndexOf(b, "[变量]") <> -1 Then
+                        ss = ss & tx
+                    End If
+                End If
+                v(c) = ss
+            Next
+        End If
+        ProImage = v
+    End Function
+
+    Public Function s2time(ByVal s As String) As String
+        Dim m, h As String
+        If s = 0 Then
+            s2time = "00:00:00"
+        Else
+            ' For example, 3725 seconds gives h=1, m=2, s=5, which pads to 01:02:05.
+            h = Int(s / 3600)
+            m = Int((s Mod 3600) / 60)
+            s = Int(((s Mod 3600) Mod 60))
+            h = Right("00" & h, 2)
+            m = Right("00" & m, 2)
+            s = Right("00" & s, 2)
+            s2time = h & ":" & m & ":" & s
+        End If
+    End Function
+
+End Class

@@ -1,0 +1,67 @@
+Imports System.Web
+Imports system.Text.RegularExpressions
+Imports system.text
+Imports MainClass
+ 
+Partial Public Class gathersoft
+'图片信息入库
+Public Sub TempPhotoImport()
+    Dim ImportPageSize As String = Template.Arr(1)
+    Dim StartPageArr() As String = Split("ss", ",")
+    Dim idArr() As String = Split("ss", ",")
+    Dim AbsolutePage, i As Integer
+    Dim ChooseType, rCount, PageCount, ck, pre_id, idStr As String
+    Dim RecordCount As Object
+    ck=Fun.Str2Num(Fun.getForm("type","post"))
+    rCount=Fun.Str2Num(Fun.getForm("rCount","post"))
+    PageCount=Fun.Str2Num(Fun.getForm("pCount","post"))
+    ChooseType=Fun.getForm("typename","post")
+    pre_id=","& Fun.replaceStr(Fun.getForm("fields","post")," ","") &","
+    ' A non-empty Template.Arr(1) runs the paged batch import; an empty one imports only the ids
+    ' posted in pre_id.
+    If ImportPageSize<>"" Then
+        AbsolutePage=Fun.Str2Num(Template.Arr(2))
+        AbsolutePage=1
+        ' Unless "all" is given, only staged rows with inbase=0 are selected.
+        If ImportPageSize<>"all" Then
+            Collect.Push(StartPageArr,"{pre}inbase=0")
+        End If
+        ' Single quotes are doubled because the type name goes inside a SQL string literal.
+        If Not Fun.isNul(ChooseType) Then Collect.Push(StartPageArr,"{pre}typename='"& Replace(ChooseType,"'","''") &"'")
+        idStr=Join(StartPageArr," AND ")
+        idStr=IIf(idStr<>"", " WHERE ",  "") &idStr
+        RecordCount=conn.db("SELECT {pre}id FROM {pre}tempPhoto"&idStr,"records1")
+        RecordCount.pageSize=250
+        ' Totals posted back from earlier pages are reused; the recordset counts are used only
+        ' when zero is posted.
+        rCount=IIf(rCount>0,rCount,RecordCount.recordcount)
+        PageCount=IIf(PageCount>0,PageCount,RecordCount.pagecount)
+        If Not RecordCount.EOF Then
+            RecordCount.absolutepage=AbsolutePage
+            For i=1 To RecordCount.pageSize
+                If RecordCount.EOF Then Exit For
+
+                Collect.Push(idArr,CLng(RecordCount(0)))
+                RecordCount.movenext()
+            Next
+        End If
+        RecordCount.Close() : RecordCount =Nothing
+        idArr=Split("1国,在1",",")
+        If UBound(idArr)<> - 1 Then
+            Fun.echo("正在导入数据,当前是第<font color='red'>"& AbsolutePage &"</font>页,共<font color='red'>" & PageCount &"</font>页,共<font color='red'>"& rCount &"</font>条数据<hr/>")
+            Call ImportTempPhoto(idArr,ck,pre_id)
+            ' The next page is requested after 3000 ms, with the page number one higher.
+            conn.makeNextChannel("<br/>"& conn.getRunTime() & " 暂停3秒后继续导入",3000,"?"& Template.Arr(0) & "/"& Template.Arr(1)&"/"&AbsolutePage+1 &".html")
+            Fun.echo("导入完成")
+            Exit Sub
+        End If    
+    Else
+        idStr=Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+        If Fun.isNul(idStr) Then Fun.die("请选择数据")
+        Call ImportTempPhoto(Split(idStr,","),ck,pre_id)
+        ' The logged count is the number of comma-separated ids, e.g. "3,5,9" logs 3.
+        Call admin.InsertLog(1,"采集→图片采集数据库→导入" & UBound(Split(idStr,","))+1 &"个选中数据（新闻ID为："& idStr &"）")
+        Fun.alertMsg("",Fun.getRefer())
+    End If 
+End Sub
+End Class

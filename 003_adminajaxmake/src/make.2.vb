@@ -1,0 +1,130 @@
+Imports System.Web
+
+Partial Public Class make
+
+
+    Dim conn
+
+    '批量生成全部产品
+    Public Sub MakePhotoAllArticle()
+        Dim i As Integer
+        Dim ChannelID, Sql, ToF As String
+        Dim recordset1 As Object
+        Dim pagenum As String
+        '获取传递过来的page
+        HttpContext.Current.Response.CacheControl = "no-cache"
+        HttpContext.Current.Server.ScriptTimeout = 99999
+        ToF = false
+
+        ChannelID = Template.Arr(5)
+        Template.Arr(5) = ""
+
+        If Template.Arr(1) = "" Then
+            pagenum = 1
+        Else
+            pagenum = CLng(Template.Arr(1))
+        End If
+
+        Sql = "select {pre}id from {pre}photo where {pre}recycle=0"
+        If Not Fun.isNul(Template.Arr(2)) Then
+            If Not Fun.isNum(Template.Arr(2)) Then
+                Fun.die("请选择图片分类")
+            Else
+                Sql=Sql & " and {pre}type in("
+            End If
+        End If
+
+        recordset1 = conn.db(Sql,"records1")
+        recordset1.PageSize = 3
+        Fun.echo("<div class=""container"">正在生成页面,每页3条,当前是第<font color='red'>" & pagenum & "</font>页,共<font color='red'>" & recordset1.pagecount & "</font>页。<hr style=""border:1px solid #DEEFFA""/>")
+
+        If Not recordset1.EOF Then
+            recordset1.absolutepage = pagenum
+            For i = 0 To 2
+                Call PhotoArticle(recordset1(0))
+                recordset1.movenext()
+                If recordset1.EOF Then
+                    ToF = True
+                    Exit For
+                End If
+            Next
+
+        Else
+            ToF = True
+        End If
+        recordset1.Close()
+        recordset1 = Nothing
+
+        If ToF = True Then
+            Fun.echo("已完成")
+            If ChannelID = "site" Then
+                Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeProductIndex/////" & ChannelID & ".html")
+            End If
+        Else
+            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 100, "?MakePhotoAllArticle/" & CStr(pagenum + 1) & "/" & Template.Arr(2) & "///" & ChannelID & ".html")
+        End If
+    End Sub
+    '生成全部内容页
+    Public Sub MakeNewsDaysView()
+        HttpContext.Current.Response.CacheControl = "no-cache"
+        HttpContext.Current.Server.ScriptTimeout = 99999
+
+        Dim Day As String
+        Dim rs As Object
+        Dim Sql As String
+        Day = Template.Arr(1)
+
+        Sql = "SELECT {pre}id,{pre}des FROM {pre}news where {pre}recycle=0 AND datediff('d',{pre}datetime,"&Fun.getconfig("SqlNowString")&")<"&Day+1
+
+        rs = conn.db(Sql,"records1")
+        Do While Not rs.EOF
+            Call NewsArticle(rs(0),rs(1))
+            rs.movenext()
+        Loop
+        rs.Close()
+        rs = Nothing
+
+        Fun.echo(Day & "日内内容页，已全部生成")
+
+    End Sub
+    Public Sub NewsArticle(id As String, des As String)
+        Dim fn, istrue As String
+        fn = "/" & Template.sitePath & "news/article/" & id & ".html"
+        If Template.getAttr("MakeFileSet") = "1" Then
+            istrue = true
+        Else
+            If Fun.isExistFile(fn) Then
+                istrue = false
+            Else
+                istrue = true
+            End If
+        End If
+        If istrue = true Then
+            Dim Arr1Value, Arr2Value As String
+            Arr1Value = Template.Arr(1)
+            Arr2Value = Template.Arr(2)
+
+            Template.requestArrey("news/article/" & id & "/" & Template.Arr(2))
+            Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.NewsTemplatePath)
+            Template.createTextFile(Template.content,fn)
+            Fun.echo("已生成内容页：<a href=""" & fn & """ target=""_blank"">" & fn & "</a><br/>")
+
+            Dim imax As String
+            Dim i As Integer
+            imax = Ubound(Split(" " & des,"#p#"))
+            If imax > 0 Then
+                For i = 1 To imax
+                    Template.Arr(2) = i + 1
+                    Template.requestArrey("article/" & Template.Arr(1) & "/" &Template.Arr(2))
+                    fn = "/" & Template.sitePath & "news/article/" & id & "/" & Template.Arr(2) & ".html"
+                    Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.NewsTemplatePath)
+                    Template.createTextFile(Template.content,fn,"")
+                    Fun.echo("已生成内容页：<a href=""" & fn & """ target=""_blank"">" & fn & "</a><br/>")
+                Next
+            End If
+        Else
+            Fun.echo("跳过内容页：<a href=""" & fn & """ target=""_blank"">" & fn & "</a><br/>")
+        End If
+
+    End Sub
+End Class

@@ -1,0 +1,147 @@
+Imports MainClass
+Imports System.Web
+Imports System.Text.RegularExpressions
+Partial Public Class user
+    Dim Template = New MainClass.MainClass_Template
+    Dim Fun = New MainClass.MainClass_Fun
+    Dim conn = New MainClass.MainClass_DB
+    Dim MG = New MainClass_Global.MainClass_Global
+    Dim admin = New admin_fun.admin_Global
+    Dim cacheObj = New MainClass.MainClass_Cache
+
+    Public Sub init()
+        ' Rights are checked before any action is dispatched.
+        admin.checkPower()
+        ' An action name with no matching case does nothing.
+        Select Case Template.Arr(0).ToString
+        '管理员设置
+            Case "UserSave"
+                UserSave()
+            Case "RenewSave"
+                RenewSave()
+            Case "DoAddMore"
+                DoAddMore()
+            Case "UserCardDel"
+                UserCardDel()
+            '会员管理
+            Case "UnLock"
+                Unlocked()
+            Case "Lock"
+                locked()
+            Case "DelUser"
+                DelUser()
+            Case "TemplateUserAdd"
+                TemplateUserAdd()
+            Case "TemplateUserEdit"
+                TemplateUserEdit()
+            Case "TemplateUserHide"
+                TemplateUserHide()
+            Case "TemplateUserNoHide"
+                TemplateUserNoHide()
+            Case "TemplateUserMove"
+                TemplateUserMove()
+            Case "TemplateUserDelAll"
+                TemplateUserDelAll()
+            Case "UserGroupSave"
+                UserGroupSave()
+            Case "UserGroupDel"
+                UserGroupDel()
+            Case "SendMailSave"
+                SendMailSave()
+            Case "ClientDelAll"
+                ClientDelAll()
+            Case "SaveAddScore"
+                SaveAddScore()
+            Case "SaveAddMoney"
+                SaveAddMoney()
+            Case "ClientSave"
+                ClientSave()
+        End Select
+    End Sub
+
+
+    Sub ClientSave()
+        Dim ConStr As String
+        Dim AggStr, ContractArr(6) As String
+        ContractArr(0) = Fun.getForm("contact", "post")
+        ContractArr(1) = Fun.getForm("email", "post")
+        ContractArr(2) = Fun.getForm("Fixed", "post")
+        ContractArr(3) = Fun.getForm("mobile", "post")
+        ContractArr(4) = Fun.getForm("CompanyWeb", "post")
+        ContractArr(5) = Fun.getForm("fromurl", "post")
+        ContractArr(6) = Fun.getForm("address", "post")
+        For i As Integer = 0 To 6
+            ' Doubling each single quote keeps the value inside its quoted SQL literal; all seven
+            ' fields, indexes 0 to 6, pass through here.
+            ContractArr(i) = Replace(ContractArr(i), "'", "''")
+        Next
+
+        AggStr = Template.Arr(1)
+        ' Any value other than "add" or "edit" writes nothing.
+        Select Case AggStr
+            '添加
+            Case "add"
+                ConStr = "insert into {pre}Client({pre}contact,{pre}email,{pre}Fixed,{pre}mobile,{pre}CompanyWeb,{pre}fromurl,{pre}address) values ('" & ContractArr(0) & "','" & ContractArr(1) & "','" & ContractArr(2) & "','" & ContractArr(3) & "','" & ContractArr(4) & "','" & ContractArr(5) & "','" & ContractArr(6) & "')"
+                conn.db(ConStr, "execute")
+                ' The message names the company web field, index 4, not the contact.
+                Fun.alertMsg("恭喜," & ContractArr(4) & "客户添加成功!", Fun.getRefer)
+                '修改
+            Case "edit"
+                ConStr = "{pre}contact='" & ContractArr(0) & "',{pre}Email='" & ContractArr(1) & "',{pre}Fixed='" & ContractArr(2) & "',{pre}mobile='" & ContractArr(3) & "',{pre}CompanyWeb='" & ContractArr(4) & "',{pre}fromurl='" & ContractArr(5) & "',{pre}address='" & ContractArr(6) & "'"
+
+                ' The id keeps only its digits, so "12a" updates row 12.
+                conn.db(("update {pre}Client set " & ConStr) & " where {pre}id=" & Regex.Replace(CStr(Template.Arr(2) & ""), "[^0-9]", ""), "execute")
+                Fun.alertMsg("恭喜," & ContractArr(4) & "客户修改成功!", Fun.getRefer)
+        End Select
+
+    End Sub
+
+    Sub DelUser()
+        Dim ConStr, ID As String
+        ID = Template.Arr(1)
+        ' Only digits and commas remain; a comma selects the IN form, so "3,5x" deletes ids 3 and
+        ' 5.
+        ID = Regex.Replace(ID & "", "[^0-9,]", "")
+        If InStr(ID, ",") > 0 Then
+            ConStr = "delete from {pre}User where {pre}ID in (" & ID & ")"
+        Else
+            ConStr = "delete from {pre}User where {pre}ID=" & ID
+        End If
+        conn.db(ConStr, "execute")
+        ' An empty message just returns to the referring page.
+        Fun.alertMsg("", Fun.getRefer)
+    End Sub
+
+
+    Sub locked()
+        Dim ConStr, ID As String
+        ID = Template.Arr(1)
+        ' Spaces survive this filter and are removed only when building the list, so "3, 5"
+        ' becomes "3,5".
+        ID = Regex.Replace(ID & "", "[^0-9, ]", "")
+        If InStr(ID, ",") > 0 Then
+            ID = Replace(ID, " ", "")
+            ConStr = "Update {pre}User set {pre}locked=1 where {pre}ID in (" & ID & ")"
+        Else
+            ConStr = "Update {pre}User set {pre}locked=1 where {pre}ID=" & ID
+        End If
+        conn.db(ConStr, "execute")
+        Fun.alertMsg("", Fun.getRefer)
+    End Sub
+
+    Sub Unlocked()
+        Dim ConStr, ID As String
+        ID = Template.Arr(1)
+        ' Same filtering as locking; only the locked flag value differs.
+        ID = Regex.Replace(ID & "", "[^0-9, ]", "")
+        If InStr(ID, ",") > 0 Then
+            ID = Replace(ID, " ", "")
+            ConStr = "Update {pre}User set {pre}locked=0 where {pre}ID in (" & ID & ")"
+        Else
+            ConStr = "Update {pre}User set {pre}locked=0 where {pre}ID=" & ID
+        End If
+        conn.db(ConStr, "execute")
+        Fun.alertMsg("", Fun.getRefer)
+    End Sub
+
+End Class

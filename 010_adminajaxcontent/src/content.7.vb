@@ -1,0 +1,172 @@
+Imports System
+Imports System.Web
+Partial Class content
+
+    ''' <summary>
+    ''' Each img src in des is replaced and the result is written back to the article's des column.
+    ''' </summary>
+    Sub MakeDesPicWater(ByVal des As String, ByVal id As String, ByVal pre_type As String)
+        Dim again As Boolean = False
+
+        Dim i As Integer = 1
+        Dim sMatch, matches
+        Dim regEx As Object = New MainClass.MainClass_DB()
+        Dim pic_localath As String, pic_water_localath As String, pic_bak_localath As String
+        regEx.IgnoreCase = True
+        regEx.Global = True
+        regEx.Pattern = "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>"
+        matches = regEx.Execute(des)
+        If matches.Count > 0 Then
+            For Each sMatch In matches
+                pic_localath = sMatch.SubMatches(0)
+                ' For example, id 12 and i 2 give images/news/<pre_type>_water/12_2.png under the
+                ' default template.
+                pic_water_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_water/" & id & "_" & i & ".png"
+                pic_bak_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_bak/" & id & "_" & i & ".jpg"
+                If again = False Then
+                    pic_water_localath = ""
+                End If
+                ' Images are numbered from 1 within each article, so each image gets its own file
+                ' name.
+                i = i + 1
+                des = Fun.replaceStr(des, pic_localath, pic_water_localath)
+            Next
+        End If
+
+        matches = Nothing
+        regEx = Nothing
+        ' Doubling single quotes lets the body sit inside the quoted SQL literal.
+        des = Replace(des, "'", "''")
+        ' CLng makes the id numeric before it is put into the SQL.
+        conn.db("update {pre}news set {pre}des='" & des & "' where {pre}id=" & CLng(id), "execute")
+
+    End Sub
+
+    Sub ImportPhoto()
+        Dim complete As Boolean = False
+        Dim i As Integer
+        Dim pages As Integer
+        Dim rs
+        Dim sql As String = "select {pre}id,{pre}name,{pre}des,{pre}pic from {pre}news where {pre}recycle=0 order by {pre}addtime desc"
+        rs = conn.db(sql, "records1")
+        rs.pagesize = 1000
+        pages = Template.Arr(3)
+        ' With no page given, the run starts at page 1.
+        If Fun.isNul(pages) Then pages = 1 Else pages = CLng(pages)
+        If Not rs.eof Then
+            rs.absolutepage = pages
+            Fun.echo("<font color=red>每页1000条共" & rs.pagecount & "页,正在开始处理第" & pages & "数据的的图片</font><br>")
+            For i = 1 To 1000
+                Fun.echo("<font color=red>编号：" & i & " ，标题：" & rs(1) & "</font><br/>")
+                ImportPhotoPic(rs(0), rs(2), rs(3), Template.Arr(1), Template.Arr(2))
+
+                rs.movenext()
+                ' complete is set only when the records run out inside this page.
+                If rs.eof Then complete = True : Exit For
+            Next
+            rs.close()
+            rs = Nothing
+        End If
+        If complete = True Then
+            Fun.echo("恭喜，所有资源库图片已经导入成功。")
+        Else
+            ' After a 1000 ms pause this goes on to the next page at the same path with pages + 1.
+            conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>暂停1秒后继续导入", 1000, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & Template.Arr(2) & "/" & (pages + 1) & ".html")
+        End If
+
+    End Sub
+
+    Sub ImportPhotoPic(ByVal id As String, ByVal des As String, ByVal pic As String, ByVal x As String, ByVal y As String)
+        Dim i As Integer
+        Dim path1 As String
+        Dim pic_2 As String()
+        Dim des_2 As String
+        Dim picdir As String()
+        Dim pic_Pic As String
+        Dim picHtml As String = ""
+        path1 = regexFind(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>")
+        ' The stored path is relative to the default template's images folder.
+        path1 = Replace(path1, "/template/" & Template.defaultTemplate & "/images/", "")
+        pic_2 = Split(pic, "{taldebex:###}")
+        des_2 = UBound(pic_2)
+        ' x arrives 1-based and is turned into a 0-based group index.
+        x = CLng(x) - 1
+        If CLng(x) <= CLng(des_2) Then
+            picdir = Split(pic_2(x), "{taldebex:##}")
+            pic_Pic = UBound(picdir)
+            ' The pic value is split into groups by ###, items by ##, and each item ends with
+            ' {taldebex:#}x.
+            If CLng(y) <= pic_Pic Then
+                picdir(y) = path1 + "{taldebex:#}x"
+                pic_2(x) = Join(picdir, "{taldebex:##}")
+            Else
+                ' Empty items fill the gap, so with one item and y of 3 the path lands at index 3.
+                For i = pic_Pic + 2 To y
+                    picHtml = picHtml + "{taldebex:##}{taldebex:#}x"
+                Next
+                picHtml = picHtml + "{taldebex:##}" + path1 + "{taldebex:#}x"
+                pic_2(x) = pic_2(x) + picHtml
+            End If
+            pic = Join(pic_2, "{taldebex:###}")
+        Else
+            ' Empty groups and items pad the value before the path is appended.
+            For i = des_2 + 2 To x
+                pic = pic + "{taldebex:###}"
+            Next
+            picHtml = pic
+            For i = 2 To y
+                picHtml = picHtml + "{taldebex:##}{taldebex:#}x"
+            Next
+            pic = picHtml + "{taldebex:##}" + path1 + "{taldebex:#}x"
+        End If
+
+        conn.db("update {pre}news set {pre}pic='" + Replace(pic, "'", "''") + "' where {pre}id=" & CLng(id), "execute")
+    End Sub
+
+    Public Function regexFind(ByVal str As String, ByVal pattern As String) As String
+        Dim DataReturn As String = ""
+
+
+        Return DataReturn
+    End Function
+
+    'Des内容图片的下载
+
+    Sub NewsDesPicDown()
+        HttpContext.Current.Response.CacheControl = "no-cache"
+        '防止提前结束
+        HttpContext.Current.Server.ScriptTimeout = 99999
+        Dim receive As Boolean = False
+        Dim i As Integer
+        Dim pages As Integer
+        Dim rs
+        Dim sql As String = "select {pre}id,{pre}name,{pre}des from {pre}news where {pre}des like '%http://%' order by {pre}addtime desc"
+        rs = conn.db(sql, "records1")
+        rs.pagesize = 5
+        pages = Template.Arr(2)
+        If Fun.isNul(pages) Then pages = 1 Else pages = CLng(pages)
+        If Not rs.eof Then
+            ' The total page count is kept from the first call, so later pages show the same
+            ' total.
+            If HttpContext.Current.Session("下载图片总页") = "" Then HttpContext.Current.Session("下载图片总页") = rs.pagecount
+            rs.absolutepage = pages
+            Fun.echo("每页5条<font color=red>共" & HttpContext.Current.Session("下载图片总页") & "页,正在开始下载第" & pages & "页数据的的图片</font><br>")
+            For i = 1 To 5
+                Fun.echo("<font color=red>编号：" & i & " ，标题：" & rs(1) & "</font><br/>")
+                downSingleDesPic(rs(2), rs(0))
+                rs.movenext()
+                ' Reaching the end inside a page stops the chain of requests.
+                If rs.eof Then receive = False : Exit For
+                receive = True
+            Next
+        End If
+
+        rs.close()
+        rs = Nothing
+        If receive = True Then
+            conn.makeNextChannel("<br/>" & conn.getRunTime() & " 暂停1秒后继续下载", 1000, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (pages + 1) & ".html")
+        Else
+            Fun.echo("恭喜，所有资源库图片已经成功下载到本地")
+        End If
+    End Sub
+End Class

@@ -1,0 +1,75 @@
+Imports System.Text.RegularExpressions
+
+Partial Public Class content
+	'------------------------------------------------------------------
+	Sub PhotoRestore()
+		Dim voData,restoreId As String
+		If Template.Arr(1)="" Then
+			restoreId = Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+			voData = "数据→图片回收站→批量还原（图片ID为：" + restoreId + "）"
+		Else
+			restoreId = Template.Arr(1)
+			voData = "数据→图片回收站→还原（图片ID为：" + restoreId + "）"
+		End If
+		conn.db("UPDATE {pre}photo SET {pre}recycle=0 WHERE {pre}id in(" & Regex.Replace(restoreId & "", "[^0-9,]", "") & ")","execute")
+		admin.InsertLog(1,voData)
+		If Template.newsRunMode = "static" Then
+			Fun.echo("数据还原成功,准备重新生成....<form action=""admin_makehtml.asp?action=newsselected"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value="""& Template.Arr(1) &"""><input type=""hidden"" name=""REFERER"" value="""&Fun.getRefer()&"""></form><script type=""text/javascript"">document.getElementById('makehtml').submit()</script>")
+		Else
+			Fun.alertMsg("",Fun.getRefer())
+		End If
+	End Sub
+	'------------------------------------------------------------------
+	Sub TemplatePhotoMerge()
+		Dim leftType As String: leftType = Fun.getForm("leftSelect","post")
+		If Fun.isNul(leftType) then Fun.die("请选择分类")
+		Dim rightType As String: rightType = Fun.getForm("rightSelect","post")
+		If Fun.isNul(rightType) then Fun.die("请选择分类")
+		Dim typePath As String: typePath = getTypePath(leftType,"photo")
+		conn.db("update {pre}photo set {pre}type=" + Regex.Replace(rightType & "", "[^0-9]", "") + " where {pre}type=" + Regex.Replace(leftType & "", "[^0-9]", "") ,"execute")
+		admin.ClearCache("Array_PhotoType_Lists_All")
+		admin.InsertLog(1, "数据→图片分类→合并分类→确认合并（将分类ID为：[" + leftType + "]的数据合并到分类ID为：[" + rightType + "]的分类中）")
+		Fun.alertMsg("",Fun.getRefer())
+	End Sub
+	'------------------------------------------------------------------
+	Sub TemplatePhotoDel()
+		DeleteTypeDelall(Template.Arr(1))
+		admin.ClearCache("Array_PhotoType_Lists_All")
+		admin.InsertLog(1, "数据→图片分类→图片分类管理→删除（分类ID为：" & Template.Arr(1) & "）")
+		Fun.alertMsg("",Fun.getRefer())
+	End Sub
+	'------------------------------------------------------------------
+	Sub TemplatePhotoDelAll()
+		Dim id As String: id = Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+		DeleteTypeDelall(id)
+		admin.ClearCache("Array_PhotoType_Lists_All")
+		admin.InsertLog(1, "数据→图片分类→图片分类管理→批量删除（分类ID为：" + id + "）")
+		Fun.alertMsg("",Fun.getRefer())
+	End Sub
+	'------------------------------------------------------------------
+    Sub TemplatePhotoMove()
+		Dim pre_id,pre_type As String
+		pre_type = Fun.getForm("pre_upid_to","post")
+		pre_id = Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+		admin.UpdateTypeMove(pre_id,pre_type)
+		admin.ClearCache("Array_PhotoType_Lists_All")
+		admin.InsertLog(1, "数据→图片分类→图片分类管理→批量移动分类（将ID为：" + pre_id + "移动到ID为" + pre_type + "）")
+		Fun.alertMsg("已经成功移动分类！",Fun.getRefer)
+	End Sub
+	'------------------------------------------------------------------
+    Sub TemplatePhotoNoHide()
+		Dim voData,restoreId As String
+		If Template.Arr(1)="" Then
+			restoreId = Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
+			voData = "数据→图片分类→图片分类管理→批量取消隐藏（分类ID为：" + restoreId + "）"
+		Else
+            restoreId = Template.Arr(1)
+            voData = "数据→图片分类→图片分类管理→取消隐藏（分类ID为："& Template.Arr(1) &"）"
+		End If
+		admin.UpdateTypeHide(0,restoreId)
+		admin.ClearCache("Array_PhotoType_Lists_All")
+		admin.InsertLog(1,voData)
+		Fun.alertMsg("",Fun.getRefer())
+	End Sub
+	'------------------------------------------------------------------
+End Class

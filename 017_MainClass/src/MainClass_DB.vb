@@ -1,0 +1,68 @@
+Imports System.Data.OleDb
+Imports System.Web
+Imports System.Web.HttpContext
+
+Public Class MainClass_DB
+
+    Private isConnect As Boolean
+	Public vqueryCount As Int32
+	Private dbConn
+    Private Fun = New MainClass_Fun
+
+    Private Function getConnStr(ByVal type As String) As String
+		If type = "sql" Then
+            getConnStr = "Provider=Sqloledb;Data Source=" + Fun.getConfig("databaseserver") & ";Initial Catalog=" & Fun.getConfig("DatabaseName") & ";User ID=" & Fun.getConfig("databaseuser") & ";Password=" & Fun.getConfig("databasepwd") & ";"
+        ElseIf type = "acc" Then
+            getConnStr = "Provider=Microsoft.Jet.OLEdb.4.0;Data Source=" + System.Web.HttpContext.Current.Server.MapPath(Fun.getConfig("accessFilePath"))
+        ElseIf type = "excel" Then
+            getConnStr = "driver={microsoft excel driver (*.xls)};dbq=" + System.Web.HttpContext.Current.Server.MapPath(Fun.getConfig("accessFilePath"))
+        Else
+            ' An unrecognised databaseType gives an empty connection string, so Open fails and
+            ' connect reports it.
+            getConnStr = ""
+        End If
+    End Function
+
+    Public Sub connect()
+        If Not IsNothing(dbConn) Or isConnect = False Then
+            Try
+                dbConn = New OleDbConnection
+                dbConn.ConnectionString = getConnStr(Fun.getConfig("databaseType"))
+                dbConn.Open()
+                isConnect = True
+            Catch e As Exception
+                Fun.echo("建立数据连接失败<br/>")
+                isConnect = False
+            End Try
+        End If
+
+    End Sub
+
+	Public Function db(ByVal sqlStr As String, ByVal sqltype As String) As Object
+		If isConnect = False Then
+			connect()
+		End If
+
+		' Every "{pre}" in the statement becomes the TABLE_PRE setting, so "{pre}user" with prefix
+		' "site_" runs against "site_user".
+		sqlStr = Replace(sqlStr, "{pre}", Fun.getConfig("TABLE_PRE"))
+
+		Try
+			Dim cmd = New OleDbCommand(sqlStr, dbConn)
+			' "execute" returns the affected row count, "count" the first column of the first row,
+			' and any other type an open data reader.
+			If sqltype = "execute" Then
+				db = cmd.ExecuteNonQuery()
+			ElseIf sqltype = "count" Then
+				db = cmd.ExecuteScalar()
+			Else
+				db = cmd.ExecuteReader()
+			End If
+		Catch e As Exception
+			Fun.die("sql语句错错：" + sqlStr + "---" + sqltype + "<br/>")
+            ' On failure callers get an empty string instead of a count or reader.
+            db = ""
+		End Try
+	End Function
+
+End Class

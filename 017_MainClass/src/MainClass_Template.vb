@@ -1,0 +1,164 @@
+Partial Public Class MainClass_Template
+    Dim rArr() As String
+    Dim Fun, conn As Object
+    Public currentTypeId As String
+    Public Function NewsTemplatePath() As String
+        Dim rs As Object
+        Dim key, sql, templateFile, str As String
+        Dim templateArr As Array
+        str = ""
+        templateArr = str.Split(","c)
+        Select Case rArr(1)
+            Case "search"
+                key = Fun.replacestr(Fun.Unescape(rArr(1)), "*", "/")
+                key = Replace(key, "'", "''")
+                sql = "select top 1 {pre}id from {pre}news where {pre}recycle=0  and ({pre}name like '%" & key & "%' or {pre}keyword like '%" & key & "%')"
+                rs = conn.db(sql, "records1")
+                If rs.recordcount = 0 Then
+                    templateFile = "新闻/搜索错误404.html"
+                Else
+                    templateFile = "新闻/搜索.html"
+                End If
+                rs.Close
+                rs = Nothing
+                currentTypeId = IIf(Fun.isNul(rArr(3)), -444, rArr(3))
+            Case "list"
+                templateArr = getTemplateArray(CInt(Arr(2)))
+                templateFile = templateArr(1)
+                currentTypeId = templateArr(0)
+                If templateArr(1) = "" Then
+                    templateFile = "新闻/错误404.html"
+                End If
+            Case "article"
+                If Fun.isNum(rArr(2)) Then
+                    rs = conn.db("select top 1 {pre}type from {pre}news where {pre}recycle=0 and {pre}id=" & rArr(2), "count")
+                    If rs = 0 Then
+                        templateFile = "新闻/错误404.html"
+                    Else
+                        templateArr = getTemplateArray(CInt(rs))
+                        templateFile = templateArr(2)
+                        currentTypeId = CStr(rs)
+                    End If
+                    rs = Nothing
+                Else
+                    templateFile = "新闻/错误404.html"
+                End If
+            Case ""
+                templateFile = "新闻/首页.html"
+            Case Else
+                If isTemplateName(rArr(0)) AndAlso Fun.isExistFile("/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/" & Fun.getConfig("templateFileFolder") & "/新闻/自定义/" & rArr(0) & ".html") Then
+                    templateFile = "新闻/自定义/" & rArr(0) & ".html"
+                Else
+                    templateFile = "新闻/错误404.html"
+                End If
+        End Select
+        NewsTemplatePath = templateFile
+    End Function
+    Public Function PhotoTemplatePath() As String
+        Dim rs, key, sql, templateFile, templateFilePath, str As String
+        Dim templateArr As Array
+        str = ""
+        templateArr = str.Split(","c)
+        Select Case rArr(0)
+            Case "search" '搜索
+                key = Fun.replacestr(Fun.Unescape(rArr(1)), "{taldebex:|}", "-")
+                key = Replace(key, "'", "''")
+                sql = "select top 1 {pre}id from {pre}photo where {pre}recycle=0  and ({pre}name like '%" & key & "%' or {pre}keyword like '%" & key & "%')"
+                rs = conn.db(sql, "records1")
+                templateFile = "图片/搜索错误404.html"
+                templateFile = "图片/" & IIf(rArr(1) <> "", "搜索", "类型") & ".html"
+                currentTypeId = IIf(Fun.isNul(rArr(3)), -444, rArr(3))
+            Case "list" '列表
+                templateArr = getTemplateArray(CInt(Arr(2)))
+                templateFile = templateArr(1)
+                currentTypeId = templateArr(0)
+                If templateArr(1) = "" Then
+                    templateFile = "图片/错误404.html"
+                End If
+            Case "article" '内容
+                If Fun.isNum(rArr(1)) Then
+                    rs = conn.db("select {pre}type from {pre}photo where {pre}recycle=0 and {pre}id=" & rArr(1), "records1")
+                    templateFile = "图片/错误404.html"
+                    templateFilePath = rs(0)
+                    templateFile = templateArr(4)
+                    currentTypeId = templateFilePath
+                Else
+                    templateFile = "图片/错误404.html"
+                End If
+            Case "" '首页
+                templateFile = "图片/首页.html"
+            Case Else
+                If isTemplateName(rArr(0)) AndAlso Fun.isExistFile("/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/" & Fun.getConfig("templateFileFolder") & "/self_" & rArr(0) & ".html") Then
+                    templateFile = "self_" & rArr(0) & ".html"
+                Else
+                    templateFile = "图片/错误404.html"
+                End If
+        End Select
+        PhotoTemplatePath = templateFile
+    End Function
+    Public Function ProductTemplatePath() As String
+        Dim rs As Object
+        Dim sql, templateFile, templateFilePath As String
+        Dim key As String
+        Dim templateArr() As String
+        templateFile = ""
+        Select Case Arr(1)
+            Case "search"
+                key = Fun.replacestr(Fun.Unescape(Arr(2)), "*", "/")
+                key = Replace(key, "'", "''")
+                sql = "select top 1 {pre}id from {pre}Product where {pre}recycle=0 and ({pre}name like '%" & key & "%' or {pre}keyword like '%" & key & "%')"
+                rs = conn.db(sql, "records1")
+                templateFile = "商品/搜索错误404.html"
+                templateFile = "商品/" & IIf(Arr(2) <> "", "搜索", "类型") & ".html"
+                currentTypeId = IIf(Fun.isNul(Arr(4)), -444, Arr(4))
+            Case "list"
+                templateArr = getTemplateArray(CInt(Arr(2)))
+                templateFile = templateArr(1)
+                currentTypeId = templateArr(0)
+                If templateArr(1) = "" Then
+                    templateFile = "商品/错误404.html"
+                End If
+            Case "article"
+                If Fun.isNum(Arr(2)) Then
+                    rs = conn.db("select top 1 {pre}type from {pre}Product where {pre}recycle=0 and  {pre}id=" & Arr(2), "records1")
+                    If Not rs.read Then
+                        templateFile = "商品/错误404.html"
+                    Else
+                        templateFilePath = rs(0).ToString
+                        templateArr = getTemplateArray(CInt(templateFilePath))
+                        templateFile = templateArr(2)
+                        currentTypeId = templateFilePath
+                    End If
+                Else
+                    templateFile = "商品/错误404.html"
+                End If
+            Case ""
+                templateFile = "商品/首页.html"
+            Case Else
+                If isTemplateName(CStr(Arr(0))) AndAlso Fun.isExistFile("/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/" & Fun.getConfig("templateFileFolder") & "/商品/自定义/" & Arr(0) & ".html") Then
+                    templateFile = "商品/自定义/" & Arr(0) & ".html"
+                Else
+                    templateFile = "商品/错误404.html"
+                End If
+        End Select
+        ProductTemplatePath = templateFile
+    End Function
+    Public Function getTemplateArray(ByVal id As Integer) As String()
+        Dim rs As Object
+        Dim templateFilePath As String
+        rs = conn.db("select top 1 {pre}upid,{pre}template,{pre}subtemplate from {pre}type where  {pre}id=" & id, "")
+        If rs.read Then
+            templateFilePath = rs(0).ToString & "," & rs(1).ToString & "," & rs(2).ToString
+        Else
+            templateFilePath = ",,"
+        End If
+        getTemplateArray = templateFilePath.Split(","c)
+    End Function
+    Private Function isTemplateName(ByVal name As String) As Boolean
+        If name Is Nothing Then Return False
+        For Each part As String In name.Split("/"c, "\"c)
+            If part.Trim() = ".." Then Return False
+        Next
+        Return True
+    End Function
+End Class
