@@ -6,7 +6,7 @@ Public Class club
 	Dim admin As Object = New admin_fun.admin_Global()
 	Sub init()
 		' Runs before dispatch, so every action below goes through it.
-		admin.checkPower()
+		Call New MainClass_Global.MainClass_Global().checkPower()
 		
 		' Arr(0) names the action and Arr(1) and Arr(2) carry its arguments. An unknown action
 		' does nothing.
@@ -528,7 +528,7 @@ Public Class club
 		' Val reads only the leading number and gives 0 when there is none, so "12abc" becomes
 		' "12" and "" becomes "0". The invariant culture keeps "3.5" from turning into "3,5" on
 		' servers whose locale uses a decimal comma.
-		Return Val(CStr(value)).ToString(Globalization.CultureInfo.InvariantCulture)
+		Return Val(CStr(value)).ToString(System.Globalization.CultureInfo.InvariantCulture)
 	End Function
 
 	''' <summary>

@@ -113,10 +113,6 @@ Partial Public Class gathersoft
         Fun.alertMsg("修改成功", Fun.getRefer())
     End Sub
 
-    Private Function QuoteSqlText(ByVal value As String) As String
-        If value Is Nothing Then Return ""
-        Return Replace(value, "'", "''")
-    End Function
 
 
 End Class

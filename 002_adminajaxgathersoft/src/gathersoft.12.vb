@@ -125,13 +125,6 @@ Partial Public Class gathersoft
         End If
     End Sub
 
-    ''' <summary>
-    ''' Doubles each single quote so the value stays inside its quoted literal; O'Neil becomes
-    ''' O''Neil.
-    ''' </summary>
-    Private Shared Function QuoteSqlText(ByVal value As String) As String
-        Return Replace(value, "'", "''")
-    End Function
 
     ''' <summary>
     ''' Any id that is not numeric becomes 0, so the IN list holds only numbers and keeps the

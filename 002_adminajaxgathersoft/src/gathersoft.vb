@@ -16,7 +16,7 @@ Partial Public Class gathersoft
 	Private ESCDIR,ESCACHEDIR,ENGINEDIR As String
 
 	Public Sub init()
-		admin.checkPower()
+		Call New MainClass_Global.MainClass_Global().checkPower()
 		' An unknown action name matches no case and does nothing.
 		select Case Template.Arr(0).ToString()
 		case "CollectGhost"
@@ -146,7 +146,7 @@ Partial Public Class gathersoft
 			filename = Replace(Template.Arr(1), "*","/")
 		end if
 		
-		Dim itemlist, i As Integer, jsonitemlist As String
+		Dim itemlist As Object, i As Integer, jsonitemlist As String
 		Dim filearr As String()
 		filearr = Split(Fun.replaceStr(filename, " ",""),",")
 		If IsArray(filearr) Then

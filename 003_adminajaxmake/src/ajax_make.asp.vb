@@ -13,7 +13,7 @@ Partial Public Class make
 
     '生成所有商品内容页
     Sub MakeProductAllArticle()
-        Dim makeFlag As String, type1 As String, page1 As String, page2 As String, DebugRs, i As Integer
+        Dim makeFlag As String, type1 As String, page1 As String, page2 As String, DebugRs As Object, i As Integer
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
         makeFlag = False

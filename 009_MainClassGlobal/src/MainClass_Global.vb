@@ -482,21 +482,24 @@ Public Class MainClass_Global
         checkPower = False
         If HttpContext.Current.Session("administrator") = True Then
             Dim RS As Object = Me.conn.db("select top 1 {pre}username from {pre}manager", "records1")
-            If RS.read Then
+            If Not RS.eof Then
                 Call Fun.wCookie("pre_username", RS(0))
-            End If
-        Else
-            On Error Resume Next
-            Dim UserName As String, RStr, RS
-            UserName = Fun.rCookie("pre_username")
-            RS = Me.conn.db("select top 1 {pre}random,{pre}level from {pre}manager where {pre}name='" & Replace(UserName, "'", "''") & "'", "records1")
-            If RS.read = False Then Exit Function
-            RStr = Fun.MD5(Fun.getAgent() & RS(0), 32)
-            If Fun.rCookie("check_" & UserName) = RStr Then
-                Call Fun.CheckBanIP(Fun.getIp())
                 checkPower = True
             End If
+        Else
+            Dim UserName As String, RStr, RS
+            UserName = Fun.rCookie("pre_username")
+            RS = Me.conn.db("select top 1 {pre}random,{pre}level from {pre}manager where {pre}username='" & Replace(UserName, "'", "''") & "'", "records1")
+            If Not RS.eof And UserName <> "" Then
+                RStr = Fun.MD5(Fun.getAgent() & RS(0), 32)
+                If Fun.rCookie("check_" & UserName) = RStr Then
+                    Call Fun.CheckBanIP(Fun.getIp())
+                    checkPower = True
+                End If
+            End If
         End If
+        '未通过检查的请求到此结束, 不做任何操作
+        If Not checkPower Then Fun.die("没有权限,请先登录!")
     End Function
 
 #End Region
@@ -608,7 +611,7 @@ Public Class MainClass_Global
     '返回值：文本段落数组
     '结束:**************************************************************************************************************
     Public Function getTextsegments() As String()
-        Dim RS, i As Integer
+        Dim RS As Object, i As Integer
         Dim xmlDom As New XmlDocument
         i = 0
         Dim Arr(0) As String

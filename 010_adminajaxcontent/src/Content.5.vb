@@ -88,8 +88,5 @@ Partial Public Class content
         End Select
     End Sub
 
-    Private Function SqlText(ByVal value As String) As String
-        Return Replace(value, "'", "''")
-    End Function
 
 End Class

@@ -44,17 +44,6 @@ Public Partial Class content
 			Fun.alertMsg("", Fun.getRefer())
 		End If
 	End Sub
-	'只保留数字和逗号的ID列表
-	Private Function SafeIdList(ByVal ids As String) As String
-		If ids Is Nothing Then Return ""
-		Dim result As New System.Text.StringBuilder()
-		For Each ch As Char In ids
-			' Keeps only digits and commas, so "12, 7;x" becomes "12,7" and only id list
-			' characters reach the IN clause.
-			If (ch >= "0"c AndAlso ch <= "9"c) OrElse ch = ","c Then result.Append(ch)
-		Next
-		Return result.ToString()
-	End Function
 	'商品分类相关
 	'类型合并
 	Sub TemplateProductMerge()

@@ -104,7 +104,7 @@ Partial Public Class content
         HttpContext.Current.Response.CacheControl = "no-cache"
         ' A long timeout lets many pages be generated in one request.
         HttpContext.Current.Server.ScriptTimeout = 99999
-        Dim rs, sql As String
+        Dim rs As Object, sql As String
         ids = Regex.Replace(ids & "", "[^0-9,]", "")
         ' Hidden articles (recycle=1) are skipped, so no pages are generated for them.
         sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0 and {pre}id in(" & ids & ")"

@@ -111,13 +111,5 @@ Partial Public Class content
         call Fun.alertMsg("", Fun.getRefer)
     End Sub
 
-    ' Keeps only digits and commas so that a list of ids cannot change the SQL statement.
-    Private Shared Function SafeIdList(ByVal value As String) As String
-        Dim result As New System.Text.StringBuilder()
-        For Each ch As Char In If(value, "")
-            If Char.IsDigit(ch) OrElse ch = ","c Then result.Append(ch)
-        Next
-        Return result.ToString()
-    End Function
 
 End Class

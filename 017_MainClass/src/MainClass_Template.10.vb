@@ -3,7 +3,7 @@ Partial Public Class MainClass_Template
 
     Dim ismakeplay As Integer
 
-    Public Function OrderLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+    Public Function OrderLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
         Select Case fieldName
             Case "link"
                 ' rArr must hold at least two elements here, or indexing rArr(1) throws.
@@ -13,7 +13,7 @@ Partial Public Class MainClass_Template
         End Select
         Return str
     End Function
-    Public Function videoLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+    Public Function videoLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
         Select Case fieldName
             Case "typename"
                 str = Fun.replacestr(str, fieldVal, ClassID3Name(fieldVals))
@@ -48,7 +48,7 @@ Partial Public Class MainClass_Template
             Return "/" & Fun.getConfig("sitePath") & "video/play/" & id & Fun.getConfig("fileSuffix") & "?" & x & "/" & y & Fun.getConfig("fileSuffix")
         End If
     End Function
-    Public Function photoLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+    Public Function photoLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
         Select Case fieldName
             Case "link"
                 str = Fun.replacestr(str, fieldVal, getLink(fieldVals, "article", "photo"))

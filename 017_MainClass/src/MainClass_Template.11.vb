@@ -7,7 +7,7 @@ Partial Public Class MainClass_Template
 ''' Swaps one placeholder (fieldVal) in str for the value chosen by fieldName and returns the
 ''' result.
 ''' </summary>
-Public Function newsLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+Public Function newsLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
     Select Case fieldName
         Case "typename"
             str = Fun.replacestr(str, fieldVal, ClassID3Name(fieldVals))
@@ -34,7 +34,7 @@ Public Function newsLoop(ByVal fieldName As String, ByVal str As String, ByVal f
     newsLoop = str
 End Function
 
-Public Function ProductLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+Public Function ProductLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
     Select Case fieldName
         Case "typename"
             str = Fun.replacestr(str, fieldVal, ClassID3Name(fieldVals))
@@ -48,7 +48,7 @@ Public Function ProductLoop(ByVal fieldName As String, ByVal str As String, ByVa
     ProductLoop = str
 End Function
 
-Public Function typeLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr) As String
+Public Function typeLoop(ByVal fieldName As String, ByVal str As String, ByVal fieldVal As String, ByVal fieldVals As String, ByVal attr As Object) As String
     Select Case fieldName
         Case "link"
             str = Fun.replacestr(str, fieldVal, typelink(fieldVals, attr))

@@ -7,7 +7,7 @@ Partial Public Class MainClass_Template
     Dim CBTag As Integer
     Dim CETag As Integer
     Dim CacheSearchTime As Integer
-    Dim IsCacheSearch As Integer 'rArr:动态uRls数组 CBTag:截取 模板开始标记 0为无 1行首2行中 CETag:截取 模板结束标记 0为无 1行首2行中  CacheSearchTime:分钟数 0表示关闭
+    Public IsCacheSearch As Integer 'rArr:动态uRls数组 CBTag:截取 模板开始标记 0为无 1行首2行中 CETag:截取 模板结束标记 0为无 1行首2行中  CacheSearchTime:分钟数 0表示关闭
     Public Content As String '模板内容
     Public cacheStart As Integer
 
@@ -164,7 +164,7 @@ Partial Public Class MainClass_Template
     End Sub
 
 
-    Sub createTextFile(ByRef Conten As String, ByVal FileName As String)
+    Sub createTextFile(ByVal Conten As String, ByVal FileName As String, Optional ByVal charset As String = "")
         Dim FS As FileStream
         Dim str As String
         Dim Bys() As Byte
@@ -182,9 +182,9 @@ Partial Public Class MainClass_Template
             Directory.CreateDirectory(str)
         End If
         Try
-            ' File.Create replaces any existing file, and the content is written as UTF-8.
+            ' File.Create replaces any existing file, and the content is written in charset (UTF-8 when empty).
             FS = File.Create(FileName)
-            Bys = Encoding.UTF8.GetBytes(Conten.ToCharArray)
+            Bys = Encoding.GetEncoding(If(charset = "", "utf-8", charset)).GetBytes(Conten.ToCharArray)
             FS.Write(Bys, 0, Bys.Length)
             FS.Close()
             FS = Nothing

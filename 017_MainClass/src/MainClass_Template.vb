@@ -2,6 +2,48 @@ Partial Public Class MainClass_Template
     Dim rArr() As String
     Dim Fun, conn As Object
     Public currentTypeId As String
+    Public Arr() As String '请求参数数组: ?Action/arg1/arg2... 去掉文件后缀
+    Public sitePath, defaultTemplate, templateFileFolder, fileSuffix, CDIRNAME, accessFilePath, databaseType, MakeFileSet, siteUrl, newsRunMode As String
+
+    Public Sub New()
+        Fun = New MainClass_Fun
+        conn = New MainClass_DB
+        cache = New MainClass_Cache
+        sitePath = Fun.getConfig("sitePath")
+        defaultTemplate = Fun.getConfig("defaultTemplate")
+        templateFileFolder = Fun.getConfig("templateFileFolder")
+        fileSuffix = Fun.getConfig("fileSuffix")
+        CDIRNAME = Fun.getConfig("CDIRNAME")
+        accessFilePath = Fun.getConfig("accessFilePath")
+        databaseType = Fun.getConfig("databaseType")
+        MakeFileSet = Fun.getConfig("MakeFileSet")
+        siteUrl = Fun.getConfig("siteUrl")
+        newsRunMode = Fun.getConfig("newsRunMode")
+        cacheStart = Val(Fun.getConfig("cacheStart"))
+        ismakeplay = Val(Fun.getConfig("ismakeplay"))
+        IsCacheSearch = Val(Fun.getConfig("IsCacheSearch"))
+        CacheSearchTime = Val(Fun.getConfig("CacheSearchTime"))
+        requestArrey("")
+    End Sub
+
+    '取得请求数组: s 为空时取当前请求的查询字符串, 否则按 s 重建; 至少补足 n 项
+    Public Sub requestArrey(ByVal s As String, Optional ByVal n As Integer = 20)
+        If s = "" AndAlso HttpContext.Current IsNot Nothing Then
+            s = HttpContext.Current.Request.RawUrl
+            s = HttpUtility.UrlDecode(If(InStr(s, "?") > 0, Mid(s, InStr(s, "?") + 1), ""))
+            If fileSuffix <> "" AndAlso s.EndsWith(fileSuffix) Then s = Left(s, Len(s) - Len(fileSuffix))
+        End If
+        Arr = Split(s, "/")
+        If UBound(Arr) < Math.Max(n, 20) - 1 Then ReDim Preserve Arr(Math.Max(n, 20) - 1)
+        For i As Integer = 0 To UBound(Arr)
+            If Arr(i) Is Nothing Then Arr(i) = ""
+        Next
+        rArr = Arr
+    End Sub
+
+    Public Function getAttr(ByVal keyName As String) As String
+        Return Fun.getConfig(keyName)
+    End Function
     Public Function NewsTemplatePath() As String
         Dim rs As Object
         Dim key, sql, templateFile, str As String
