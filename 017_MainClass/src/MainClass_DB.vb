@@ -49,12 +49,28 @@ Public Class MainClass_DB
 
 		Try
 			Dim cmd = New OleDbCommand(sqlStr, dbConn)
-			' "execute" returns the affected row count, "count" the first column of the first row,
-			' and any other type an open data reader.
-			If sqltype = "execute" Then
+			' "execute" returns the affected row count (a SELECT gives a Recordset, as ADO's Execute did),
+			' "count" the first column of the first row (Nothing for NULL), "records1"/"records3" an open
+			' Recordset (lock type 1 or 3), "array" the rows as String(column, row), and any other type
+			' a data reader.
+			If sqltype = "execute" And Not LCase(LTrim(sqlStr)).StartsWith("select") Then
 				db = cmd.ExecuteNonQuery()
 			ElseIf sqltype = "count" Then
 				db = cmd.ExecuteScalar()
+				If IsDBNull(db) Then db = Nothing
+			ElseIf sqltype = "records1" Or sqltype = "records3" Or sqltype = "execute" Or sqltype = "array" Then
+				db = CreateObject("ADODB.Recordset")
+				db.Open(sqlStr, dbConn, 1, IIf(sqltype = "records3", 3, 1))
+				If sqltype = "array" Then
+					Dim rows As Object(,) = db.GetRows(-1)
+					Dim arr(UBound(rows, 1), UBound(rows, 2)) As String
+					For i As Integer = 0 To UBound(rows, 1)
+						For j As Integer = 0 To UBound(rows, 2)
+							arr(i, j) = IIf(IsDBNull(rows(i, j)), "", rows(i, j))
+						Next
+					Next
+					db = arr
+				End If
 			Else
 				db = cmd.ExecuteReader()
 			End If
