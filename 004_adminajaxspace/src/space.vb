@@ -9,7 +9,7 @@ Public Class space
     Public Sub init()
         ' The permission check runs before dispatch; a Template.Arr(0) matching no case does
         ' nothing.
-        admin.checkPower()
+        Call New MainClass_Global.MainClass_Global().checkPower()
         Select Case Template.Arr(0)
         Case "TemplateSpaceAdd"
             TemplateSpaceAdd()

@@ -8,7 +8,7 @@ Public Class webhelper
     End Sub
     Sub init()
         ' The permission check runs before any delete is dispatched.
-        admin.checkPower
+        Call New MainClass_Global.MainClass_Global().checkPower()
         Dim Arr As String = Template.Arr(0)
         Select Case Arr
         Case "GbookDel"

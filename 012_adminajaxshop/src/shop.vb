@@ -12,7 +12,7 @@ Partial Public Class shop
 	End Sub
 
 	Sub init()
-		admin.checkPower()
+		Call New MainClass_Global.MainClass_Global().checkPower()
 		' Every action passes the admin power check first; an unknown action name does nothing.
 		Select Case Template.Arr(0).ToString()
 				Case "PubByUserGroupSave" : PubByUserGroupSave()

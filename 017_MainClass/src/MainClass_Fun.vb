@@ -40,7 +40,7 @@ Public Class MainClass_Fun
         Return a
     End Function
     Public Function parseAttr(ByVal attr As String)
-        Dim dic As New Dictionary(Of String, String), mattr
+        Dim dic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase), mattr
         Dim regex As New Regex("[\""](.*?)[\""]")
         Dim collection As MatchCollection = regex.Matches(attr)
         Dim groups As GroupCollection
@@ -181,14 +181,7 @@ Public Class MainClass_Fun
         FileName = HttpContext.Current.Server.MapPath(FileName)
         Dim getStr As String, bt As Byte()
         If System.IO.File.Exists(FileName) = True Then
-            Dim fs As System.IO.FileStream = System.IO.File.Open(FileName, IO.FileMode.Open)
-            ReDim bt(fs.Length - 1)
-            fs.Read(bt, 0, fs.Length)
-            Dim Ssc As Object = System.Text.Encoding.UTF8
-            fs.Close()
-            fs = Nothing
-            getStr = New String(Ssc.GetChars(bt))
-            Return getStr
+            Return System.IO.File.ReadAllText(FileName, System.Text.Encoding.UTF8)
         Else
             die("加载文件不存在：" & FileName)
             Return ""
@@ -397,7 +390,7 @@ Public Class MainClass_Fun
         End If
     End Function
 
-    Public Function replacestr(ByVal str As String, ByVal finStr As String, ByVal repStr As String) As String
+    Public Function replaceStr(ByVal str As String, ByVal finStr As String, ByVal repStr As String) As String
         replacestr = Replace(str, finStr, repStr)
     End Function
 
@@ -446,15 +439,20 @@ Public Class MainClass_Fun
         escape = pstrInput
     End Function
     Public Function GetMd5Hash(ByVal input As String) As String
-        Dim md5Hash As MD5, data() As Byte, sBuilder As StringBuilder
+        Dim md5Hash As System.Security.Cryptography.MD5, data() As Byte, sBuilder As StringBuilder
         Dim i As Integer
-        md5Hash = MD5.Create()
+        md5Hash = System.Security.Cryptography.MD5.Create()
         data = md5Hash.ComputeHash(Encoding.UTF8.GetBytes(input))
         sBuilder = New StringBuilder()
         For i = 0 To data.Length - 1
-            sBuilder.Append(data(i).ToString())
+            sBuilder.Append(data(i).ToString("x2"))
         Next
         GetMd5Hash = sBuilder.ToString()
+    End Function
+    'md5 小写十六进制; n=16 取中间16位
+    Public Function MD5(ByVal str As String, Optional ByVal n As Integer = 32) As String
+        MD5 = GetMd5Hash(str & "")
+        If n = 16 Then MD5 = Mid(MD5, 9, 16)
     End Function
 
     Public Function getForm(ByVal element As String, ByVal ftype As String) As String
@@ -561,7 +559,7 @@ Public Class MainClass_Fun
 
     End Sub
     Public Function getBanIPS() As String
-        Dim ips As String = ""
+        Dim ips As String = getConfig("banIPS")
 
         Return ips
 
