@@ -29,7 +29,7 @@ namespace admin_ajax_ads
         /// </summary>
         public void Dispatch()
         {
-            this.admin.checkPower();
+            new MainClass_Global.MainClass_Global().checkPower();
             // Arr[0] names the action. The other handlers read the link id from Arr[1], and
             // LinkHide reads the current type from Arr[2].
             string action = Conversions.ToString(this.Template.Arr[0]);
@@ -80,8 +80,8 @@ namespace admin_ajax_ads
             string content = Conversions.ToString(this.Fun.getForm("pre_content", "post"));
             // The database gets the HTML-encoded content, but the .js file below is written from
             // the raw content, so the script file keeps its literal markup.
-            string encodedContent = Conversions.ToString(this.Fun.encodeHtml(ref content));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(ref name), this.Fun.isNul(ref enName)));
+            string encodedContent = Conversions.ToString(this.Fun.encodeHtml(content));
+            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(enName)));
             if (missing)
             {
                 this.Fun.die("出错了！");
@@ -92,11 +92,11 @@ namespace admin_ajax_ads
             {
                 this.Fun.die("出错了！");
             }
-            string sql = "insert into {pre}ads({pre}name,{pre}enname,{pre}des,{pre}des) values ('" + SqlText(name) + "','" + SqlText(enName) + "','" + SqlText(description) + "','" + SqlText(encodedContent) + "')";
+            string sql = "insert into {pre}ads({pre}name,{pre}enname,{pre}des,{pre}content) values ('" + SqlText(name) + "','" + SqlText(enName) + "','" + SqlText(description) + "','" + SqlText(encodedContent) + "')";
             this.conn.db(sql, "execute");
             // The file is written only after the row insert, so a die() during validation leaves
             // neither a row nor a file.
-            this.Template.createTextFile(content, Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject("../template/", this.Template.defaultTemplate), "/ads/"), enName), ".js"), "");
+            this.Template.createTextFile(content, Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject(Operators.ConcatenateObject("../../template/", this.Template.defaultTemplate), "/ads/"), enName), ".js"), "");
             this.Fun.alertMsg("添加成功！", this.Fun.getRefer());
         }
 
@@ -107,22 +107,22 @@ namespace admin_ajax_ads
             string type = Conversions.ToString(this.Fun.getForm("pre_type", "post"));
             string description = Conversions.ToString(this.Fun.getForm("pre_des", "post"));
             string picture = Conversions.ToString(this.Fun.getForm("pre_pic", "post"));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(ref name), this.Fun.isNul(ref url)));
+            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url)));
             if (missing)
             {
                 this.Fun.die("网站名称或网站地址不能为空！");
             }
             string sort = Conversions.ToString(this.Fun.getForm("pre_sort", "post"));
-            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(ref sort));
+            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
             if (sortEmpty)
             {
                 // An empty sort places the new link after the current maximum: with a maximum of
                 // 12, the new sort is 13.
-                sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "execute")[0], 1));
+                sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "count"), 1));
             }
             // Any result that is not numeric, including whatever the max+1 above yields, falls
             // back to 1 instead of aborting.
-            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(ref sort)));
+            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
             if (sortInvalid)
             {
                 sort = Conversions.ToString(1);
@@ -131,48 +131,48 @@ namespace admin_ajax_ads
             this.conn.db(sql, "execute");
             // Add and edit actions log with level 1 after the database write, so a failed write is
             // not logged.
-            this.admin.InsertLog(1, "广告→添加友情链接→添加友情链接");
+            this.admin.InsertLog("1", "广告→添加友情链接→添加友情链接");
             this.Fun.alertMsg("添加成功", this.Fun.getRefer());
         }
 
         public void LinkEditSave()
         {
-            string missingMessage = "";
-            string sortMessage = "";
+            string missingMessage = "网站名称或网站地址不能为空！";
+            string sortMessage = "排序必须为数字！";
             string name = Conversions.ToString(this.Fun.getForm("pre_name", "post"));
             string url = Conversions.ToString(this.Fun.getForm("pre_url", "post"));
             string type = Conversions.ToString(this.Fun.getForm("pre_type", "post"));
             string description = Conversions.ToString(this.Fun.getForm("pre_des", "post"));
             string picture = Conversions.ToString(this.Fun.getForm("pre_pic", "post"));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(ref name), this.Fun.isNul(ref url)));
+            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url)));
             if (missing)
             {
-                this.Fun.die(ref missingMessage);
+                this.Fun.die(missingMessage);
             }
             string sort = Conversions.ToString(this.Fun.getForm("pre_sort", "post"));
-            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(ref sort));
+            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
             if (sortEmpty)
             {
-                sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max(pre_sort) from {pre}link", "execute")[0], 1));
+                sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "count"), 1));
             }
             // Unlike LinkAdd, a non-numeric sort here aborts the edit rather than defaulting to 1.
-            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(ref sort)));
+            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
             if (sortInvalid)
             {
-                this.Fun.die(ref sortMessage);
+                this.Fun.die(sortMessage);
             }
             string sql = "update {pre}link set {pre}type='" + SqlText(type) + "',{pre}name='" + SqlText(name) + "',{pre}pic='" + SqlText(picture) + "',{pre}url='" + SqlText(url) + "',{pre}des='" + SqlText(description) + "',{pre}sort=" + sort + " where {pre}id=";
             // Arr[1] goes through SqlIds, so a malformed id turns into "where id=0".
             string updateSql = sql + SqlIds((object)this.Template.Arr[1]);
             this.conn.db(updateSql, "execute");
-            this.admin.InsertLog(1, Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→编辑→编友情链接(链接ID为:", this.Template.Arr[1]), ")")));
+            this.admin.InsertLog("1", Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→编辑→编友情链接(链接ID为:", this.Template.Arr[1]), ")")));
             this.Fun.alertMsg("修改成功", this.Fun.getRefer());
         }
 
         public void LinkDel()
         {
             this.conn.db("delete from {pre}link where {pre}id=" + SqlIds((object)this.Template.Arr[1]), "execute");
-            this.admin.InsertLog(1, Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→删除(链接ID为:", this.Template.Arr[1]), ")")));
+            this.admin.InsertLog("1", Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→删除(链接ID为:", this.Template.Arr[1]), ")")));
             this.Fun.alertMsg("", this.Fun.getRefer());
         }
 
@@ -196,9 +196,9 @@ namespace admin_ajax_ads
                 type += "hide";
             }
             this.conn.db("UPDATE {pre}link SET {pre}type='" + SqlText(type) + "' where {pre}id=" + SqlIds((object)this.Template.Arr[1]), "execute");
-            this.admin.InsertLog(1, Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→解除隐藏/隐藏链接(链接ID为:", this.Template.Arr[1]), ")")));
+            this.admin.InsertLog("1", Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→解除隐藏/隐藏链接(链接ID为:", this.Template.Arr[1]), ")")));
             // Deletes the cached admin list page so the next view shows the new visibility.
-            this.Fun.delFile(this.Fun.getCacheFile("admin/广告_友情链接管理.html"));
+            this.Fun.delFile(this.Template.getCacheFile("admin/广告_友情链接管理.html"));
             this.Fun.alertMsg("", this.Fun.getRefer());
         }
 
@@ -259,14 +259,14 @@ namespace admin_ajax_ads
             this.conn.db("delete from {pre}link where {pre}id in (" + SqlIds(ids) + ")", "execute");
             // The log records the id list as posted, with spaces removed, even when SqlIds has
             // turned it into "0".
-            this.admin.InsertLog(1, "广告→友情链接管理→批量删除(链接ID为:" + ids + ")");
+            this.admin.InsertLog("1", "广告→友情链接管理→批量删除(链接ID为:" + ids + ")");
             this.Fun.alertMsg("", this.Fun.getRefer());
         }
 
         public void LinkEditAll()
         {
-            string missingMessage = "";
-            string sortMessage = "";
+            string missingMessage = "网站名称或网站地址不能为空！";
+            string sortMessage = "排序必须为数字！";
             string ids = Conversions.ToString(this.Fun.replaceStr(this.Fun.getForm("pre_id", "post"), " ", ""));
             // Each id selects its own form fields, pre_name<id>, pre_url<id> and pre_sort<id>, so
             // the posted field names must match the ids in pre_id.
@@ -276,38 +276,38 @@ namespace admin_ajax_ads
             {
                 string id = items[i];
                 string name = Conversions.ToString(this.Fun.getForm("pre_name" + id, "post"));
-                bool nameEmpty = Conversions.ToBoolean(this.Fun.isNul(ref name));
+                bool nameEmpty = Conversions.ToBoolean(this.Fun.isNul(name));
                 // A die() inside the loop stops the request part-way. Ids processed earlier have
                 // already been updated, and no log entry is written for them.
                 if (nameEmpty)
                 {
-                    this.Fun.die(ref missingMessage);
+                    this.Fun.die(missingMessage);
                 }
                 string sort = Conversions.ToString(this.Fun.getForm("pre_sort" + id, "post"));
-                bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(ref sort));
+                bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
                 if (sortEmpty)
                 {
                     // An empty sort is recomputed from the table on every iteration, so a row
                     // updated earlier in this loop can raise the maximum for later rows.
-                    sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "execute")[0], 1));
+                    sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "count"), 1));
                 }
                 string url = Conversions.ToString(this.Fun.getForm("pre_url" + id, "post"));
-                bool urlEmpty = Conversions.ToBoolean(this.Fun.isNul(ref url));
+                bool urlEmpty = Conversions.ToBoolean(this.Fun.isNul(url));
                 if (urlEmpty)
                 {
-                    this.Fun.die(ref missingMessage);
+                    this.Fun.die(missingMessage);
                 }
-                bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(ref sort)));
+                bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
                 if (sortInvalid)
                 {
-                    this.Fun.die(ref sortMessage);
+                    this.Fun.die(sortMessage);
                 }
                 // Bulk edit changes only the name, url and sort. The type, picture and description
                 // are left as they are.
                 string sql = "update {pre}link set {pre}name='" + SqlText(name) + "',{pre}url='" + SqlText(url) + "',{pre}sort=" + sort + " where {pre}id=" + SqlIds(id);
                 this.conn.db(sql, "execute");
             }
-            this.admin.InsertLog(1, "广告→友情链接管理→批量修改选中友情链接(链接ID为：" + ids + ")");
+            this.admin.InsertLog("1", "广告→友情链接管理→批量修改选中友情链接(链接ID为：" + ids + ")");
             this.Fun.alertMsg("", this.Fun.getRefer());
         }
 
