@@ -1,0 +1,83 @@
+Imports Xunit
+
+' Test helper, served by the test copy of the site at /admin/ajax/dbprobe.aspx: runs
+' MainClass_DB.db(sql, type) inside a real request and writes what it returned.
+Public Class DbProbeHandler
+    Implements IHttpHandler
+
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
+        Dim kind = context.Request.Form("type"), r As Object = New MainClass.MainClass_DB().db(context.Request.Form("sql"), kind)
+        Dim out As String
+        Select Case kind
+            Case "count"
+                out = If(r Is Nothing, "Nothing", CStr(r))
+            Case "records1"
+                r.PageSize = 2
+                r.AbsolutePage = CInt(context.Request.Form("page"))
+                out = r.RecordCount & "/" & r.PageCount & ":"
+                For i = 1 To r.PageSize
+                    If r.EOF Then Exit For
+                    out &= r(0) & ","
+                    r.MoveNext()
+                Next
+            Case "records3"
+                r(1) = "edited"
+                r.Update()
+                r.AddNew()
+                r(1) = "added"
+                r.Update()
+                r.Close()
+                out = "ok"
+            Case "array"
+                out = UBound(r, 1) & "x" & UBound(r, 2) & If(UBound(r, 2) >= 0, ":" & r(0, 0) & "," & r(1, 0), "")
+            Case "execute"
+                out = If(TypeOf r Is Integer, CStr(r), CStr(r(0)))
+            Case Else
+                r.Read()
+                out = r.GetName(0) & "=" & r(0)
+        End Select
+        context.Response.Write(out)
+    End Sub
+End Class
+
+<Collection("site")>
+Public Class DbTests
+    Private ReadOnly Site As Site
+
+    Public Sub New(ByVal site As Site)
+        Me.Site = site
+        site.Execute("delete from cms_Task; insert into cms_Task(cms_id,cms_TaskName,cms_TaskURL) values (1,'a','u1'),(2,'b',NULL),(3,'c','u3')")
+    End Sub
+
+    <Theory>
+    <InlineData("execute", "update {pre}Task set {pre}Remark='r' where {pre}id>1", "2")>
+    <InlineData("execute", "select {pre}TaskName from {pre}Task where {pre}id=3", "c")>
+    <InlineData("count", "select top 1 {pre}TaskName from {pre}Task order by {pre}id desc", "c")>
+    <InlineData("count", "select max({pre}sort) from {pre}link where {pre}id<0", "Nothing")>
+    <InlineData("count", "select count(*) from {pre}Task where datediff('d','2000-01-01',now())>9000 and {pre}id not in (select top 2 {pre}id from {pre}Task order by {pre}id)", "1")>
+    <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id=2", "1x0:2,")>
+    <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id<0", "1x-1")>
+    <InlineData("", "select {pre}TaskName from {pre}Task order by {pre}id", "cms_TaskName=a")>
+    Public Sub DbAnswersEachSqlType(ByVal type As String, ByVal sql As String, ByVal expected As String)
+        Assert.Equal(expected, Site.Request("dbprobe", "", "type", type, "sql", sql))
+    End Sub
+
+    <Fact>
+    Public Sub Records1PagesAndEndsAtEofPastTheLastPage()
+        Assert.Equal("3/2:3,", Site.Request("dbprobe", "", "type", "records1", "sql", "select {pre}id from {pre}Task order by {pre}id", "page", "2"))
+        Assert.Equal("3/2:", Site.Request("dbprobe", "", "type", "records1", "sql", "select {pre}id from {pre}Task order by {pre}id", "page", "5"))
+    End Sub
+
+    <Fact>
+    Public Sub Records3WritesEditsAndNewRowsBack()
+        Assert.Equal("ok", Site.Request("dbprobe", "", "type", "records3", "sql", "select {pre}id,{pre}TaskName from {pre}Task where {pre}id=2"))
+        Assert.Equal("edited", Site.Scalar("select cms_TaskName from cms_Task where cms_id=2"))
+        Assert.Equal(1L, Site.Scalar("select count(*) from cms_Task where cms_TaskName='added' and cms_id>3"))
+    End Sub
+End Class

@@ -1,0 +1,99 @@
+Imports System.Net
+Imports Mono.Data.Sqlite
+Imports Xunit
+
+' Starts the real site with start.sh on a free loopback port, on a fresh copy of the web root
+' (a new database from the schema, the DbProbe test handler added) with one manager row, and
+' sends requests the way an admin page does, with the cookies a login would have set.
+Public Class Site
+    Implements IDisposable
+
+    Public Const Agent As String = "AdminTests/1.0", Random As String = "r4nd0m"
+    Public ReadOnly Root As String, Port As Integer
+    Private ReadOnly Server As Process
+
+    Public Sub New()
+        Dim repo = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(repo, "start.sh"))
+            repo = Path.GetDirectoryName(repo.TrimEnd("/"c))
+        End While
+        Root = Path.Combine(Path.GetTempPath(), "site-" & Guid.NewGuid().ToString("N"))
+        CopyDir(Path.Combine(repo, "web"), Root)
+        File.Copy(GetType(Site).Assembly.Location, Path.Combine(Root, "bin", "AdminTests.dll"), True)
+        Dim config = Path.Combine(Root, "web.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("</httpHandlers>", "<add verb=""*"" path=""admin/ajax/dbprobe*.aspx"" type=""AdminTests.DbProbeHandler, AdminTests"" /></httpHandlers>"))
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start() : Port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Server = Process.Start(New ProcessStartInfo("bash", "start.sh " & Port & " " & Root) With {.WorkingDirectory = repo, .UseShellExecute = False})
+        For i = 1 To 120
+            Threading.Thread.Sleep(500)
+            Try
+                Request("common", "", login:=False)
+                Exit For
+            Catch ex As WebException
+            End Try
+        Next
+        Execute("insert into cms_manager(cms_username,cms_random) values('admin','" & Random & "')")
+    End Sub
+
+    Private Shared Sub CopyDir(ByVal src As String, ByVal dst As String)
+        Directory.CreateDirectory(dst)
+        For Each f In Directory.GetFiles(src)
+            File.Copy(f, Path.Combine(dst, Path.GetFileName(f)))
+        Next
+        For Each d In Directory.GetDirectories(src)
+            If Path.GetFileName(d) <> "data" Then CopyDir(d, Path.Combine(dst, Path.GetFileName(d)))
+        Next
+    End Sub
+
+    ' GET, or POST when fields (name, value, name, value...) are given, to /admin/ajax/admin_<m>.aspx?query.
+    Public Function Request(ByVal m As String, ByVal query As String, ByVal ParamArray fields() As String) As String
+        Return Request(m, query, True, fields)
+    End Function
+
+    Public Function Request(ByVal m As String, ByVal query As String, ByVal login As Boolean, ByVal ParamArray fields() As String) As String
+        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & Port & "/admin/ajax/" & If(m = "dbprobe", m, "admin_" & m) & ".aspx?" & query), HttpWebRequest)
+        req.UserAgent = Agent
+        req.Referer = "http://127.0.0.1/admin/list.html"
+        If login Then req.Headers.Add("Cookie", "pre_username=admin; check_admin=" & New MainClass.MainClass_Fun().GetMd5Hash(Agent & Random))
+        If fields.Length > 0 Then
+            Dim body As New List(Of String)
+            For i = 0 To fields.Length - 1 Step 2
+                body.Add(Uri.EscapeDataString(fields(i)) & "=" & Uri.EscapeDataString(fields(i + 1)))
+            Next
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Using w As New StreamWriter(req.GetRequestStream())
+                w.Write(String.Join("&", body))
+            End Using
+        End If
+        Using r = req.GetResponse(), s As New StreamReader(r.GetResponseStream())
+            Return s.ReadToEnd()
+        End Using
+    End Function
+
+    Public Function Scalar(ByVal sql As String) As Object
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(Root, "data", "site.db"))
+            c.Open()
+            Return New SqliteCommand(sql, c).ExecuteScalar()
+        End Using
+    End Function
+
+    Public Sub Execute(ByVal sql As String)
+        Using c As New SqliteConnection("Data Source=" & Path.Combine(Root, "data", "site.db"))
+            c.Open()
+            Call New SqliteCommand(sql, c).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Process.Start("kill", "-TERM " & Server.Id).WaitForExit()
+        Server.WaitForExit(10000)
+        Directory.Delete(Root, True)
+    End Sub
+End Class
+
+<CollectionDefinition("site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of Site)
+End Class
