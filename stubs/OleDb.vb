@@ -68,29 +68,29 @@ Namespace System.Data.OleDb
             Return db
         End Function
 
-        ' "select [distinct] top N ..." becomes "select [distinct] ... LIMIT N", the LIMIT put at the end
-        ' of that select: its closing bracket when nested, else the end of the statement.
+        ' Access SQL to SQLite, outside string literals: a bare Now becomes now(), and
+        ' "select [distinct] top N ..." becomes "select [distinct] ... LIMIT N", the LIMIT put at the
+        ' end of that select: its closing bracket when nested, else the end of the statement.
         Function Translate(ByVal sql As String) As String
+            Dim literals As New List(Of String)
+            sql = Regex.Replace(sql, "'(?:[^']|'')*'", Function(l As Match)
+                                                           literals.Add(l.Value)
+                                                           Return ChrW(1) & (literals.Count - 1) & ChrW(2)
+                                                       End Function)
+            sql = Regex.Replace(sql, "\bnow\b(?!\s*\()", "now()", RegexOptions.IgnoreCase)
             Dim top As New Regex("\bselect\s+(distinct\s+)?top\s+(\d+)\s+", RegexOptions.IgnoreCase)
             Dim m = top.Match(sql)
             While m.Success
-                Dim start = m.Index + m.Length, e = start, depth = 0, quoted = False
-                While e < sql.Length
-                    Dim c = sql(e)
-                    If c = "'"c Then
-                        quoted = Not quoted
-                    ElseIf Not quoted AndAlso c = "("c Then
-                        depth += 1
-                    ElseIf Not quoted AndAlso c = ")"c Then
-                        If depth = 0 Then Exit While
-                        depth -= 1
-                    End If
+                Dim start = m.Index + m.Length, e = start, depth = 0
+                While e < sql.Length AndAlso Not (sql(e) = ")"c AndAlso depth = 0)
+                    If sql(e) = "("c Then depth += 1
+                    If sql(e) = ")"c Then depth -= 1
                     e += 1
                 End While
                 sql = sql.Substring(0, m.Index) & "select " & m.Groups(1).Value & sql.Substring(start, e - start).TrimEnd() & " LIMIT " & m.Groups(2).Value & sql.Substring(e)
                 m = top.Match(sql)
             End While
-            Return sql
+            Return Regex.Replace(sql, ChrW(1) & "(\d+)" & ChrW(2), Function(l As Match) literals(CInt(l.Groups(1).Value)))
         End Function
 
         ' Reads every row of the command's result into names and rows, then closes the reader.

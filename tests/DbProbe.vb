@@ -61,6 +61,7 @@ Public Class DbTests
     <InlineData("count", "select top 1 {pre}TaskName from {pre}Task order by {pre}id desc", "c")>
     <InlineData("count", "select max({pre}sort) from {pre}link where {pre}id<0", "Nothing")>
     <InlineData("count", "select count(*) from {pre}Task where datediff('d','2000-01-01',now())>9000 and {pre}id not in (select top 2 {pre}id from {pre}Task order by {pre}id)", "1")>
+    <InlineData("count", "select 'select top 2 now' || (datediff('d', '2000-01-01', Now) > 9000)", "select top 2 now1")>
     <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id=2", "1x0:2,")>
     <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id<0", "1x-1")>
     <InlineData("", "select {pre}TaskName from {pre}Task order by {pre}id", "cms_TaskName=a")>

@@ -46,7 +46,7 @@ Partial Class user
 			ElseIf Not IsDate(EndDate) Then
 				Fun.alertMsg("充值截止期限格式不正确!", Fun.getRefer())
 			ElseIf CardType = 1 Then
-				rsobj = HttpContext.Current.Server.CreateObject("adodb.recordset")
+				rsobj = CreateObject("adodb.recordset")
 				' Keyset cursor with optimistic locking lets AddNew and Update write the row.
 				rsobj.open("select top 1 * from ks_usercard", conn, 1, 3)
 				rsobj.addnew()

@@ -11,7 +11,7 @@ Partial Public Class user
 		Dim b As Object
 		Dim Atta As String = ""
 		Dim i As Integer
-		b = HttpContext.Current.Server.CreateObject("JMAIL.Message")
+		b = CreateObject("JMAIL.Message")
 		b.silent = True
 		b.Charset = "GB2312"
 		If Atta = "" Then b.ContentType = "text/html"

@@ -58,7 +58,7 @@ Public Class MainClass_Global
         Dim VStr() As String
         Dim [CStr]() As String
         Dim i As Integer
-        Dim ArrVS = HttpContext.Current.Server.CreateObject("Scripting.Dictionary")
+        Dim ArrVS = CreateObject("Scripting.Dictionary")
         VStr = Split(str, "&")
         For i = 0 To UBound(VStr)
             [CStr] = Split(VStr(i), "=")
@@ -171,7 +171,7 @@ Public Class MainClass_Global
         Dim blnError As Boolean = False, strVersion As String = ""
         Try
             Dim objObj As Object
-            objObj = HttpContext.Current.Server.CreateObject(strObj)
+            objObj = CreateObject(strObj)
             strVersion = objObj.version
             If strVersion = "" Then
                 strVersion = objObj.about
@@ -306,7 +306,7 @@ Public Class MainClass_Global
 
         Dim strName, strVal, str, tmp, i, strList
         strList = ""
-        tmp = HttpContext.Current.Server.CreateObject("WScript.Shell")
+        tmp = CreateObject("WScript.Shell")
         For Each i In tmp.Environment
             str = Split(i, "=")
             strName = str(0)

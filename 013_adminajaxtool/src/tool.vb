@@ -434,7 +434,7 @@ Public Class tool
         chkType()
         TempPath = "../../template/datas_compress.asp"
         Call conn.Class_Terminate()
-        jro_file = HttpContext.Current.Server.CreateObject("JRO.JetEngine")
+        jro_file = CreateObject("JRO.JetEngine")
         jro_file.CompactDatabase("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & HttpContext.Current.Server.MapPath(Template.accessFilePath), "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & HttpContext.Current.Server.MapPath(TempPath))
         conn.moveFile(TempPath, Template.accessFilePath, "del")
         jro_file = Nothing
@@ -657,7 +657,7 @@ Public Class tool
         If datasource = "" Then Fun.die("请输入连接字符串!")
         If Not IsNothing(dbConn) Then
             On Error Resume Next
-            dbConn = System.Web.HttpContext.Current.Server.CreateObject("ADODB.Connection")
+            dbConn = CreateObject("ADODB.Connection")
             dbConn.open(datasource)
             If Err.Number <> 0 Then
                 Err.Clear()
@@ -692,11 +692,11 @@ Public Class tool
         If datasource = "" Then Fun.die("请输入连接字符串!")
         If Not IsNothing(dbConn) Then
             On Error Resume Next
-            dbConn = System.Web.HttpContext.Current.Server.CreateObject("ADODB.Connection")
+            dbConn = CreateObject("ADODB.Connection")
             dbConn.open(datasource)
         End If
         no_title = ""
-        Rs = System.Web.HttpContext.Current.Server.CreateObject("ADODB.RECORDSET")
+        Rs = CreateObject("ADODB.RECORDSET")
         TableName = Fun.getForm("TableName")
         Rs.Open("Select * From [" & TableName & "]", dbConn, 1, 1)
         all_Record = Rs.RecordCount

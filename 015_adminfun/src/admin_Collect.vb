@@ -300,7 +300,7 @@ Public Function ConnectTempDataBase() As String
 	databasePath = Template.accessFilePath
 
 	Template.accessFilePath = Template.accessFilePath
-	ConnectTempDataBase = HttpContext.Current.Server.CreateObject("admin_admin_inc.template")
+	ConnectTempDataBase = CreateObject("admin_admin_inc.template")
 	If Template.databaseType = 0 Then
 		dbType = "acc"
 	Else

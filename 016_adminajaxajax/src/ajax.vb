@@ -110,7 +110,7 @@ Public Class Ajax
         Dim newW As String = ""
         Dim newH As String = ""
         Dim path As String = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/"
-        Dim oImage = HttpContext.Current.Server.CreateObject("Persits.Jpeg")
+        Dim oImage = CreateObject("Persits.Jpeg")
         On Error Resume Next
         PathPic = path & PathPic
         If Not isInsideFolder(path, PathPic) Then Exit Sub
