@@ -112,7 +112,11 @@ Public Class JobsTests
     <Fact>
     Public Sub LinkHideTogglesTheHiddenMark()
         Site.Execute("insert into cms_link(cms_id,cms_name,cms_type) values (331,'a',''),(332,'b','fonthide'),(333,'c','font')")
+        Dim cached = Path.Combine(Site.Root, "admin", "admin", "广告_友情链接管理.html")
+        Directory.CreateDirectory(Path.GetDirectoryName(cached))
+        File.WriteAllText(cached, "old list")
         Assert.Equal(Back, Site.Request("ads", "LinkHide/331/.html"))
+        Assert.False(File.Exists(cached))
         Site.Request("ads", "LinkHide/332/fonthide.html")
         Site.Request("ads", "LinkHide/333/font.html")
         Assert.Equal("fonthide font fonthide", Site.Scalar("select group_concat(cms_type, ' ') from (select cms_type from cms_link where cms_id between 331 and 333 order by cms_id)"))

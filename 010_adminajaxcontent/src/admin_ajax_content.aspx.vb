@@ -9,6 +9,7 @@ Partial Public Class content
     End Sub
     Sub init()
         Template.requestArrey("")
+        Call New MainClass_Global.MainClass_Global().checkPower()
         Select Case Template.Arr(0).ToString
             Case "TemplateBrandAdd"
                 Call TemplateBrandAdd()
