@@ -490,7 +490,7 @@ Public Class MainClass_Global
             Dim UserName As String, RStr, RS
             UserName = Fun.rCookie("pre_username")
             RS = Me.conn.db("select top 1 {pre}random,{pre}level from {pre}manager where {pre}username='" & Replace(UserName, "'", "''") & "'", "records1")
-            If Not RS.eof And UserName <> "" Then
+            If Not RS.eof Then
                 RStr = Fun.MD5(Fun.getAgent() & RS(0), 32)
                 If Fun.rCookie("check_" & UserName) = RStr Then
                     Call Fun.CheckBanIP(Fun.getIp())
