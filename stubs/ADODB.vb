@@ -31,23 +31,22 @@ Namespace ADODB
             Dim sql = SqlDialect.Translate(Source)
             Dim m = Regex.Match(sql, "^\s*select\s+(?!distinct\b)[\s\S]*?\bfrom\s+\[?(\w+)\]?", RegexOptions.IgnoreCase)
             If m.Success Then Table = m.Groups(1).Value
-            Names.Clear() : Rows.Clear() : RowIds.Clear()
-            Try
-                ' The rowid is read beside the selected columns, so that Update knows the row.
-                If Table Is Nothing Then Throw New InvalidOperationException()
-                SqlDialect.Load(New SqliteCommand(Regex.Replace(sql, "^\s*select\s+", "select " & Table & ".rowid AS rowid__, ", RegexOptions.IgnoreCase), Db), Names, Rows)
-                Names.RemoveAt(0)
-                For i = 0 To Rows.Count - 1
-                    RowIds.Add(Rows(i)(0))
-                    Rows(i) = Rows(i).Skip(1).ToArray()
-                Next
-            Catch ex As SqliteException
-                Names.Clear() : Rows.Clear() : RowIds.Clear()
-                SqlDialect.Load(New SqliteCommand(sql, Db), Names, Rows)
-            Catch ex As InvalidOperationException
-                SqlDialect.Load(New SqliteCommand(sql, Db), Names, Rows)
-            End Try
             Pos = 0
+            If Table IsNot Nothing Then
+                Try
+                    ' The rowid is read beside the selected columns, so that Update knows the row.
+                    SqlDialect.Load(New SqliteCommand(Regex.Replace(sql, "^\s*select\s+", "select " & Table & ".rowid AS rowid__, ", RegexOptions.IgnoreCase), Db), Names, Rows)
+                    Names.RemoveAt(0)
+                    For i = 0 To Rows.Count - 1
+                        RowIds.Add(Rows(i)(0))
+                        Rows(i) = Rows(i).Skip(1).ToArray()
+                    Next
+                    Exit Sub
+                Catch ex As SqliteException
+                    Names.Clear() : Rows.Clear()
+                End Try
+            End If
+            SqlDialect.Load(New SqliteCommand(sql, Db), Names, Rows)
         End Sub
 
         Public ReadOnly Property EOF As Boolean
