@@ -25,7 +25,11 @@ Namespace System.Data.OleDb
 
         Public Sub New(ByVal cmdText As String, ByVal connection As OleDbConnection)
             Cmd = New SqliteCommand(SqlDialect.Translate(cmdText), connection.Db)
+            Parameters = New OleDbParameterCollection(Cmd)
         End Sub
+
+        ' The statement's ? placeholders, bound in the order they are added.
+        Public ReadOnly Property Parameters As OleDbParameterCollection
 
         Public Function ExecuteNonQuery() As Integer
             Return Cmd.ExecuteNonQuery()
@@ -48,6 +52,18 @@ Namespace System.Data.OleDb
             Next
             Return t.CreateDataReader()
         End Function
+    End Class
+
+    Public Class OleDbParameterCollection
+        Private ReadOnly Cmd As SqliteCommand
+
+        Friend Sub New(ByVal cmd As SqliteCommand)
+            Me.Cmd = cmd
+        End Sub
+
+        Public Sub AddWithValue(ByVal parameterName As String, ByVal value As Object)
+            Cmd.Parameters.Add(New SqliteParameter With {.Value = If(value, DBNull.Value)})
+        End Sub
     End Class
 
     Friend Module SqlDialect

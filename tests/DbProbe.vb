@@ -12,7 +12,8 @@ Public Class DbProbeHandler
     End Property
 
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim kind = context.Request.Form("type"), r As Object = New MainClass.MainClass_DB().db(context.Request.Form("sql"), kind)
+        Dim kind = context.Request.Form("type"), values As Object() = If(context.Request.Form.GetValues("value"), {})
+        Dim r As Object = New MainClass.MainClass_DB().db(context.Request.Form("sql"), kind, values)
         Dim out As String
         Select Case kind
             Case "count"
@@ -67,6 +68,12 @@ Public Class DbTests
     <InlineData("", "select {pre}TaskName from {pre}Task order by {pre}id", "cms_TaskName=a")>
     Public Sub DbAnswersEachSqlType(ByVal type As String, ByVal sql As String, ByVal expected As String)
         Assert.Equal(expected, Site.Request("dbprobe", "", "type", type, "sql", sql))
+    End Sub
+
+    <Fact>
+    Public Sub DbBindsQuestionMarksToTheGivenValuesInOrder()
+        Assert.Equal("1", Site.Request("dbprobe", "", "type", "execute", "sql", "update {pre}Task set {pre}Remark=? where {pre}TaskName=?", "value", "it's", "value", "b"))
+        Assert.Equal("it's", Site.Request("dbprobe", "", "type", "count", "sql", "select {pre}Remark from {pre}Task where {pre}id=?", "value", "2"))
     End Sub
 
     <Fact>

@@ -32,6 +32,11 @@ CREATE TABLE IF NOT EXISTS cms_LogEdays (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_user TEXT DEFAULT '', cms_descript TEXT DEFAULT '', cms_ip TEXT DEFAULT '',
   cms_InOrOutFlag INTEGER NOT NULL DEFAULT 0, cms_Edays INTEGER NOT NULL DEFAULT 0,
   cms_adddate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
+CREATE TABLE IF NOT EXISTS cms_LogMoney (
+  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_ClientName TEXT DEFAULT '', cms_Money REAL NOT NULL DEFAULT 0,
+  cms_MoneyType INTEGER NOT NULL DEFAULT 0, cms_IncomeOrPayOut INTEGER NOT NULL DEFAULT 0, cms_PayTime TEXT DEFAULT '', cms_OrderID TEXT DEFAULT '',
+  cms_Inputer TEXT DEFAULT '', cms_Remark TEXT DEFAULT '', cms_ChannelID INTEGER NOT NULL DEFAULT 0, cms_InfoID INTEGER NOT NULL DEFAULT 0,
+  cms_IP TEXT DEFAULT '', cms_LogTime TEXT DEFAULT '');
 CREATE TABLE IF NOT EXISTS cms_Client (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_contact TEXT DEFAULT '', cms_email TEXT DEFAULT '', cms_Fixed TEXT DEFAULT '',
   cms_mobile TEXT DEFAULT '', cms_CompanyWeb TEXT DEFAULT '', cms_fromurl TEXT DEFAULT '', cms_address TEXT DEFAULT '', cms_sendemail TEXT DEFAULT '',

@@ -375,6 +375,24 @@ Sub UpdateTypeHide(hide As String,ids As String)
 		conn.db("update {pre}type set {pre}hide=" & Val(hide) & " where {pre}id=" & Val(array1(i)),"execute")
 	next
 End Sub
+'删除文件
+Sub delFile(filePath As String)
+	Fun.delFile(filePath)
+End Sub
+
+'资金收支: 会员 {pre}Money 按 InOrOut(1收入 2支出)增减 Money, 并记一条资金明细 {pre}LogMoney
+Function MoneyInOrOut(UserName As String,ClientName As String,Money As String,MoneyType As String,InOrOut As String,PayTime As String,OrderID As String,Inputer As String,Remark As String,ChannelID As String,InfoID As String,flag As String) As Boolean
+	If Not Fun.isNum(Money) Or (InOrOut<>"1" And InOrOut<>"2") Then
+		MoneyInOrOut=False
+		Exit Function
+	End If
+	If Not IsDate(PayTime) Then PayTime=Now()
+	conn.db("update {pre}User set {pre}Money={pre}Money" & IIf(InOrOut="1","+","-") & "? where {pre}Name=?","execute",CDbl(Money),UserName)
+	conn.db("insert into {pre}LogMoney({pre}UserName,{pre}ClientName,{pre}Money,{pre}MoneyType,{pre}IncomeOrPayOut,{pre}PayTime,{pre}OrderID,{pre}Inputer,{pre}Remark,{pre}ChannelID,{pre}InfoID,{pre}IP,{pre}LogTime) values(?,?,?,?,?,?,?,?,?,?,?,?,?)","execute", _
+		UserName,ClientName,CDbl(Money),Val(MoneyType),Val(InOrOut),CDate(PayTime).ToString("yyyy-MM-dd HH:mm:ss"),OrderID,Inputer,Remark,Val(ChannelID),Val(InfoID),Fun.getIp(),Now().ToString("yyyy-MM-dd HH:mm:ss"))
+	MoneyInOrOut=True
+End Function
+
 ' 转换Japan encode
 Public Function japanEncode(str As String) As String
 japanEncode=str

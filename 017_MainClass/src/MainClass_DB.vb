@@ -38,7 +38,8 @@ Public Class MainClass_DB
 
     End Sub
 
-	Public Function db(ByVal sqlStr As String, ByVal sqltype As String) As Object
+	' values: the ? parameters of an "execute", "count" or reader statement, in order (new SQL passes its values this way).
+	Public Function db(ByVal sqlStr As String, ByVal sqltype As String, ByVal ParamArray values() As Object) As Object
 		If isConnect = False Then
 			connect()
 		End If
@@ -49,6 +50,9 @@ Public Class MainClass_DB
 
 		Try
 			Dim cmd = New OleDbCommand(sqlStr, dbConn)
+			For Each v As Object In values
+				cmd.Parameters.AddWithValue("?", v)
+			Next
 			' "execute" returns the affected row count (a SELECT gives a Recordset, as ADO's Execute did),
 			' "count" the first column of the first row (Nothing for NULL), "records1"/"records3" an open
 			' Recordset (lock type 1 or 3), "array" the rows as String(column, row), and any other type
@@ -80,5 +84,42 @@ Public Class MainClass_DB
             db = ""
 		End Try
 	End Function
+
+	' The page helpers that the modules call on conn: they hand on to MainClass_Fun.
+	Public Sub die(ByVal str As String)
+		Fun.die(str)
+	End Sub
+
+	Public Sub echo(ByVal str As String)
+		Fun.echo(str)
+	End Sub
+
+	Public Function getRunTime() As String
+		Return Fun.getRunTime()
+	End Function
+
+	Public Function isExistFile(ByVal fileDir As String) As Boolean
+		Return Fun.isExistFile(fileDir)
+	End Function
+
+	Public Function LoadFile(ByVal fileName As String) As String
+		Return Fun.LoadFile(fileName)
+	End Function
+
+	Public Function rCookie(ByVal cookieName As String) As String
+		Return Fun.rCookie(cookieName)
+	End Function
+
+	'输出信息, stime 毫秒后转到 link
+	Public Sub makeNextChannel(ByVal str As String, ByVal stime As String, ByVal link As String)
+		Fun.echo(str & "<script language=""javascript"">setTimeout(""makeNextChannel();""," & stime & ");function makeNextChannel(){location.href='" & link & "';}</script>")
+	End Sub
+
+	'清除缓存 cacheFlag & 名称
+	Public Sub clearCache(ByVal cacheName As String)
+		HttpContext.Current.Application.Lock()
+		HttpContext.Current.Application.Item(Fun.getConfig("cacheFlag") & LCase(cacheName)) = ""
+		HttpContext.Current.Application.UnLock()
+	End Sub
 
 End Class

@@ -455,6 +455,48 @@ Public Class MainClass_Fun
         If n = 16 Then MD5 = Mid(MD5, 9, 16)
     End Function
 
+    '数字字符串转为数值, 非数字为0
+    Public Function Str2Num(ByVal str As String) As Double
+        If isNum(str) Then Return CDbl(str)
+        Return 0
+    End Function
+    '转为长整数, 非数字为0
+    Public Function ChkClng(ByVal str As String) As Long
+        If isNum(str) Then Return CLng(str)
+        Return 0
+    End Function
+    '去掉两端所有的 trimStr
+    Public Function trimOuterStr(ByVal str As String, ByVal trimStr As String) As String
+        str = str & ""
+        If trimStr = "" Then Return str
+        While str.StartsWith(trimStr)
+            str = str.Substring(trimStr.Length)
+        End While
+        While str.EndsWith(trimStr)
+            str = str.Substring(0, str.Length - trimStr.Length)
+        End While
+        Return str
+    End Function
+    '按 JS 式正则 "/pattern/flags" 替换: i 不分大小写, g 全部替换(否则只换第一个)
+    Public Function RegReplace(ByVal str As String, ByVal pattern As String, ByVal replaceWith As String) As String
+        Dim e As Integer = pattern.LastIndexOf("/")
+        Dim flags As String = LCase(pattern.Substring(e + 1))
+        Dim r As New Regex(pattern.Substring(1, e - 1), If(flags.Contains("i"), RegexOptions.IgnoreCase, RegexOptions.None))
+        Return r.Replace(str & "", replaceWith, If(flags.Contains("g"), -1, 1))
+    End Function
+    '从0起的位置, 找不到为-1
+    Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
+        Return (str & "").IndexOf(findStr & "", StringComparison.Ordinal)
+    End Function
+    'n 位随机数字
+    Public Function MakeRandom(ByVal n As Integer) As String
+        Dim s As New StringBuilder()
+        For i As Integer = 1 To n
+            s.Append(Math.Min(9, Int(secureRnd() * 10)))
+        Next
+        Return s.ToString()
+    End Function
+
     Public Function getForm(ByVal element As String, ByVal ftype As String) As String
 
         Dim tstr1 As String, tstr2 As String
