@@ -9,6 +9,7 @@ Public Class tool
     Dim conn = New MainClass.MainClass_DB()
     Dim admin = New admin_fun.admin_Global()
     Dim MG = New MainClass_Global.MainClass_Global()
+    Dim i, j, ii As Integer, insertstr As String = "" 'CheckMM: 文件数, 文件夹数, 可疑点数, 可疑文件夹行
 
     Sub New()
         Call init()
@@ -65,7 +66,7 @@ Public Class tool
         Dim records1 As Object
         Dim a As Integer
 
-        Dim field() As String = Split("ddd", ",")
+        Dim field() As String = New String() {}
         fieldName = Template.Arr(1)
         ts = Fun.Str2Num(Template.Arr(2))
         tablename = Template.Arr(3)
@@ -83,7 +84,7 @@ Public Class tool
             Push(field, Arr)
         End If
 
-        v = ""
+        v = Join(field, " AND ")
         sSql = "SELECT {pre}id,{pre}name,{pre}hit,{pre}digg,{pre}tread FROM {pre}" & tablename & IIf(v <> "", " WHERE " & v, "")
         allcount = Template.Arr(8)
         pagecount = Template.Arr(9)
@@ -97,7 +98,7 @@ Public Class tool
 
         If Not records1.EOF Then
             conn.echo("<div class=""container"" id=""cpcontainer"">正在更新,当前是第<font color='red'>" & ts & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & allcount & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
-            For a = 0 To records1.PageSize
+            For a = 0 To records1.PageSize - 1
                 hitNum = records1(2)
                 diggNum = records1(3)
                 treadNum = records1(4)
@@ -159,19 +160,17 @@ Public Class tool
         If delfilelist = "0" Then
             DimFileExt = DimFileExt & ",cdr,asa,cer"
         End If
-        Dim ii As String = 0
-        Dim i As String, j As String
         Dim ParentPath As String, BeginTime As String, EndTime As String, strerr As String, RunTime As String
         i = 0
         j = 1
         If HttpContext.Current.Request.Form("path") = "" Then conn.die("请输入要检测的路径!")
         BeginTime = DateAndTime.Timer
         If HttpContext.Current.Request.Form("path") = "\" Then
-            ParentPath = HttpContext.Current.Server.MapPath("\")
+            ParentPath = HttpContext.Current.Server.MapPath("/")
         ElseIf HttpContext.Current.Request.Form("path") = "." Then
             ParentPath = HttpContext.Current.Server.MapPath(".")
         Else
-            ParentPath = HttpContext.Current.Server.MapPath("\") & "\" & HttpContext.Current.Request.Form("path")
+            ParentPath = HttpContext.Current.Server.MapPath("/") & "/" & HttpContext.Current.Request.Form("path")
         End If
 
         ShowAllFile(ParentPath, DimFileExt, delfilelist)
@@ -181,6 +180,7 @@ Public Class tool
             strerr = "<img src=/template/shop-belralin/config/images/img/succeed.gif align=absmiddle> " & "扫描完毕！一共检查文件夹<font color=""#FF0000"">" & j & "</font>个，文件<font color=""#FF0000"">" & i & "</font>个，发现可疑点<font color=""#FF0000"">" & ii & "</font>个,删除危险文件<dont color=red></font>个"
         End If
         Fun.echo("<script>message.innerHTML='" & strerr & "';</script>")
+        If insertstr <> "" Then Fun.echo("<table>" & insertstr & "</table>")
         EndTime = DateAndTime.Timer
         RunTime = Int((EndTime - BeginTime) * 10000 + 0.5) / 10
 
@@ -212,8 +212,6 @@ Public Class tool
         Dim iTmp
         Dim sFolder As Object, SubFolder As Object
         Dim TmpStr As String = ""
-        Dim insertstr As String = ""
-        Dim i As Integer, j As Integer
         FolderObject = CreateObject("Scripting.FileSystemObject")
         If Not FolderObject.FolderExists(Path) Then
             Exit Sub
@@ -222,10 +220,10 @@ Public Class tool
         sFolder = Folder.files
         For Each File In sFolder
 
-            TheFileExt = FolderObject.GetExtensionName(Path & "\" & File.name)
+            TheFileExt = FolderObject.GetExtensionName(Path & "/" & File.name)
 
-            If CheckExt(TheFileExt, DimFileExt, DimFileExt) = True Or CheckExt(FolderObject.GetExtensionName(Path & "\" & File.name), delfilelist, DimFileExt) = True Then
-                Fun.echo("<script>msg.innerHTML='正在检测文件:" & Replace(Path & "\" & File.name, "\", "\\") & "';</script>")
+            If CheckExt(TheFileExt, DimFileExt, DimFileExt) = True Or CheckExt(FolderObject.GetExtensionName(Path & "/" & File.name), delfilelist, DimFileExt) = True Then
+                Fun.echo("<script>msg.innerHTML='正在检测文件:" & Replace(Path & "/" & File.name, "\", "\\") & "';</script>")
                 If FoundInArr(LCase(TmpStr), LCase(File.name), ",") = False Then
                 End If
                 i = i + 1
@@ -236,9 +234,10 @@ Public Class tool
         SubFolder = Folder.SubFolders
         For Each iTmp In SubFolder
             If InStr(LCase(iTmp.name), ".") <> 0 Then
-                insertstr = insertstr & "<tr><td>" & Replace(Path & "\" & iTmp.name, HttpContext.Current.Server.MapPath("\") & "\", "", 1, 1, CompareMethod.Text) & "</td><td>不合法的文件夹名称</td><td colspan=2>危险文件夹，一般利用IIS的文件名执行漏洞,形式为 x.asp下的图片木马可能被执行</td><td><font color=red>请手工删除该文件夹</font></td></tr>"
+                ii = ii + 1
+                insertstr = insertstr & "<tr><td>" & Replace(Path & "/" & iTmp.name, HttpContext.Current.Server.MapPath("/") & "/", "", 1, 1, CompareMethod.Text) & "</td><td>不合法的文件夹名称</td><td colspan=2>危险文件夹，一般利用IIS的文件名执行漏洞,形式为 x.asp下的图片木马可能被执行</td><td><font color=red>请手工删除该文件夹</font></td></tr>"
             End If
-            ShowAllFile(Path & "\" & iTmp.name, DimFileExt, delfilelist)
+            ShowAllFile(Path & "/" & iTmp.name, DimFileExt, delfilelist)
             j = j + 1
         Next
         FolderObject = Nothing
@@ -444,7 +443,7 @@ Public Class tool
 
     Sub BakUp()
         chkType()
-        conn.moveFile(Template.accessFilePath, "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/databasebak/" & Fun.getconfig("SqlNowString") & "_bak.asp", "")
+        conn.moveFile(Template.accessFilePath, "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/databasebak/" & Fun.GetDateTime() & "_bak.asp", "")
         Call Fun.alertMsg("备份成功!", Fun.getRefer)
 
     End Sub
@@ -457,7 +456,7 @@ Public Class tool
     End Sub
 
     Sub chkType()
-        If Template.databasetype <> 0 Then Fun.die("您的数据库非access,不能使用此功能")
+        If Template.databaseType <> "acc" Then Fun.die("您的数据库非access,不能使用此功能")
     End Sub
 
     Sub BatchReplace()
@@ -502,16 +501,20 @@ Public Class tool
         iEnd = Fun.Str2Num(Fun.getForm("iEnd", "post"))
 
         txt = Split(Trim(strTxt), vbCrLf)
+        Dim words() As String = New String() {}
         For i = 0 To UBound(txt)
             Pos = InStr(txt(i), "=")
             If Pos > 0 Then
-                If txt(i)(0) <> "" And txt(i)(0) <> txt(i)(1) Then
-
+                '保留 旧词=新词 中旧词不为空且与新词不同的行
+                If Left(txt(i), Pos - 1) <> "" And Left(txt(i), Pos - 1) <> Mid(txt(i), Pos + 1) Then
+                    Push(words, txt(i))
                 End If
 
             End If
         Next
-        Fun.alertMsg("", Fun.getRefer)
+        Template.createTextFile(Join(words, vbCrLf), url)
+        '按所填ID范围开始替换
+        Fun.alertMsg("", "?doReplace/0/1/" & iStart & "/" & iEnd & "/0.html")
     End Sub
 
     Sub doReplace()
@@ -532,19 +535,19 @@ Public Class tool
                 limitnum = Fun.Str2Num(Template.Arr(5))
                 pagecount = Fun.Str2Num(Template.Arr(1))
                 pageNo = IIf(pageNo < 1, 1, pageNo)
-                weekArr = Split("ss", ",")
+                weekArr = New String() {}
                 If Channel > 0 Then Call Push(weekArr, "{pre}id>" & (Channel - 1))
                 If l > 0 Then Call Push(weekArr, "{pre}id<" & (l + 1))
                 whereStr = Trim(Join(weekArr, " AND "))
                 Dim rs As Object, oldWord As String
-                rs = conn.db("SELECT {pre}id,{pre}name,{pre}des FROM {pre}video" & IIf(whereStr <> "", " WHERE_str " & whereStr, ""), "records3")
+                rs = conn.db("SELECT {pre}id,{pre}name,{pre}des FROM {pre}video" & IIf(whereStr <> "", " WHERE " & whereStr, ""), "records3")
                 rs.PageSize = 1000
                 limitnum = IIf(limitnum > 0, limitnum, rs.recordcount)
                 pagecount = IIf(pagecount > 0, pagecount, rs.pagecount)
                 If Not rs.EOF Then rs.absolutepage = pageNo
                 If Not rs.EOF Then
                     Fun.echo("<div class=""container"" id=""cpcontainer"">正在替换,当前是第<font color='red'>" & pageNo & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & limitnum & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
-                    For a As Integer = 0 To rs.PageSize
+                    For a As Integer = 0 To rs.PageSize - 1
                         key = rs(2)
                         oldWord = key
                         For j = 0 To UBound(txt) ' 关键词开始
@@ -565,7 +568,7 @@ Public Class tool
 
                         If rs.EOF Then Exit For
                     Next
-                    conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停3秒后继续替换", 3000, "?" & Template.Arr(0) & "-" & pagecount & "-" & (pageNo + 1) & "-" & Channel & "-" & l & "-" & limitnum & ".html")
+                    conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停3秒后继续替换", 3000, "?" & Template.Arr(0) & "/" & pagecount & "/" & (pageNo + 1) & "/" & Channel & "/" & l & "/" & limitnum & ".html")
                 Else
                     Fun.die("操作完成")
                 End If
@@ -586,7 +589,7 @@ Public Class tool
         formStr = Fun.getForm("newtxt", "post")
         If formStr = "" Then
             Fun.die("请输入内容")
-        ElseIf maxid > totalnum And totalnum = -1 Then
+        ElseIf Val(maxid) > Val(totalnum) Then
             Fun.die("修改失败,无效ID")
         ElseIf maxid > -1 Then
             myTextsegments(maxid) = formStr
@@ -622,11 +625,11 @@ Public Class tool
         Fun.alertMsg("删除成功", Fun.getRefer)
     End Sub
 
-    Function ShowField(ByVal Iconn As String) As String
+    Function ShowField(ByVal Iconn As Object) As String
 
         Dim rs As Object, ListStr As String
         ListStr = ""
-        rs = conn.OpenSchema(4)
+        rs = Iconn.OpenSchema(4)
 
         Do While rs.EOF = False
             If ListStr = "" Then
@@ -641,21 +644,23 @@ Public Class tool
         ShowField = ListStr
     End Function
 
+    '连接字符串中的数据源文件(Data Source= 或 dbq=)换成站点上的绝对路径; 没有数据源文件时为空
     Function GetAbsolutePath(ByVal RelativePath As String) As String
         GetAbsolutePath = ""
-
+        Dim m As Match = Regex.Match(RelativePath, "(data source|dbq)=([^;]+)", RegexOptions.IgnoreCase)
+        If m.Success Then GetAbsolutePath = Left(RelativePath, m.Groups(2).Index) & HttpContext.Current.Server.MapPath(Trim(m.Groups(2).Value)) & Mid(RelativePath, m.Groups(2).Index + m.Groups(2).Length + 1)
     End Function
 
     Sub Step2()
         Dim dbConn As Object, datasource As String, datatype As String
-        dbConn = conn.aaa
+        dbConn = Nothing
         Dim channelid As String = Fun.getForm("ChannelID")
-        If channelid = 0 Then Fun.die("请选择要导入的模型!")
+        If Val(channelid) = 0 Then Fun.die("请选择要导入的模型!")
         datasource = Fun.getForm("datasourcestr")
         datatype = Fun.getForm("datasourcetype")
         If datatype = "acc" Or datatype = "excel" Then datasource = GetAbsolutePath(datasource)
         If datasource = "" Then Fun.die("请输入连接字符串!")
-        If Not IsNothing(dbConn) Then
+        If IsNothing(dbConn) Then
             On Error Resume Next
             dbConn = CreateObject("ADODB.Connection")
             dbConn.open(datasource)
@@ -663,6 +668,7 @@ Public Class tool
                 Err.Clear()
                 dbConn = Nothing
                 Fun.die("数据源连接失败,请检查数据库连接!")
+                Exit Sub '错误处理仍打开时 die 之后不会结束
             End If
         End If
         Dim TempField
@@ -673,7 +679,7 @@ Public Class tool
             .parseSelf()
             .parseGlobal()
             .content = .content.replace("{taldebex:TempField}", TempField)
-            .content = .content.replace("{taldebex:runinfo}", .getRunTime())
+            .content = .content.replace("{taldebex:runinfo}", Fun.getRunTime())
             Fun.echo(.content)
         End With
     End Sub
@@ -681,16 +687,23 @@ Public Class tool
     Sub Step3()
         Dim dbConn As Object, Rs As Object, datasource As String, datatype As String
         Dim no_title As String, yes_title As String, all_Record As String, num_error As String, TableName As String, getTitle As String, all_num As String, num_finish As Integer
-        dbConn = conn.dddddd
+        dbConn = Nothing
         Dim channelid As String = Fun.getForm("ChannelID")
         Dim ftitle As String = Fun.getForm("Title")
-        If channelid = 0 Then Fun.die("请选择要导入的模型!")
+        '导入到所选模型的表(分类表的类型代码: 1 新闻, 2 商品, 5 图片)
+        Dim toTable As String = ""
+        Select Case Val(channelid)
+            Case 1 : toTable = "news"
+            Case 2 : toTable = "product"
+            Case 5 : toTable = "photo"
+        End Select
+        If toTable = "" Then Fun.die("请选择要导入的模型!")
         If ftitle = "0" Then Fun.die("名称选项必须选择!")
         datasource = Fun.getForm("datasourcestr")
         datatype = Fun.getForm("datasourcetype")
         If datatype = "acc" Or datatype = "excel" Then datasource = GetAbsolutePath(datasource)
         If datasource = "" Then Fun.die("请输入连接字符串!")
-        If Not IsNothing(dbConn) Then
+        If IsNothing(dbConn) Then
             On Error Resume Next
             dbConn = CreateObject("ADODB.Connection")
             dbConn.open(datasource)
@@ -703,9 +716,9 @@ Public Class tool
         If all_Record <= 0 Then all_Record = dbConn.Execute("Select count(*) From [" & TableName & "]")(0)
         num_finish = 0
         all_num = 0 : yes_title = 0 : num_error = 0
-        For num_finish = 0 To all_Record
+        For num_finish = 1 To all_Record
             all_num = all_num + 1
-            getTitle = Rs(ftitle)
+            getTitle = Rs(ftitle) & ""
             If Fun.isNul(getTitle) Then
                 num_error = num_error + 1
                 no_title = no_title & "源数据库记录没有标题，所以跳过!<br/>"
@@ -713,6 +726,7 @@ Public Class tool
                 num_error = num_error + 1
                 no_title = no_title & "标题有特殊字符跳过!<br/>"
             Else
+                conn.db("insert into {pre}" & toTable & "({pre}name) values(?)", "execute", getTitle)
                 yes_title = yes_title + 1
             End If
             Fun.echo("<br/>共<font color=red>" & all_Record & "</font> 条数据，正在导入第<font color=red>" & num_finish & "</font>条！出错跳过<font color=blue>" & num_error & "</font>条!" & vbCrLf)

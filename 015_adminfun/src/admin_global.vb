@@ -393,9 +393,9 @@ Function MoneyInOrOut(UserName As String,ClientName As String,Money As String,Mo
 	MoneyInOrOut=True
 End Function
 
-' 转换Japan encode
+' 转换Japan encode: 日文假名(U+3040-U+30FF)换成 &#编码;
 Public Function japanEncode(str As String) As String
-japanEncode=str
+japanEncode=Regex.Replace(str & "","[\u3040-\u30FF]",Function(m As Match) "&#" & AscW(m.Value) & ";")
 End Function
 '跳转
 Function SkipLink(filename As String) As String

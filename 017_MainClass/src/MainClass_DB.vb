@@ -115,6 +115,21 @@ Public Class MainClass_DB
 		Fun.echo(str & "<script language=""javascript"">setTimeout(""makeNextChannel();""," & stime & ");function makeNextChannel(){location.href='" & link & "';}</script>")
 	End Sub
 
+	'关闭数据连接(替换数据库文件之前)
+	Public Sub Class_Terminate()
+		If isConnect Then dbConn.Close()
+		isConnect = False
+	End Sub
+
+	'复制文件 src 到 dst (虚拟路径, 建立 dst 的目录, 覆盖已有文件); mode 为 "del" 时删除 src, 即移动
+	Public Sub moveFile(ByVal src As String, ByVal dst As String, ByVal mode As String)
+		src = HttpContext.Current.Server.MapPath(src)
+		dst = HttpContext.Current.Server.MapPath(dst)
+		Directory.CreateDirectory(Path.GetDirectoryName(dst))
+		File.Copy(src, dst, True)
+		If mode = "del" Then File.Delete(src)
+	End Sub
+
 	'清除缓存 cacheFlag & 名称
 	Public Sub clearCache(ByVal cacheName As String)
 		HttpContext.Current.Application.Lock()

@@ -366,7 +366,7 @@ Public Class MainClass_Fun
             GotTopic = str
             Exit Function
         Else
-            str = Replace(Replace(Replace(Replace(str, " & nbsp;", " "), " & quot;", """"), " & gt;", ">"), " & lt;", "<")
+            str = Replace(Replace(Replace(Replace(str, "&nbsp;", " "), "&quot;", """"), "&gt;", ">"), "&lt;", "<")
             Length = Len(str)
             Ll = 0
             L_T = str
@@ -385,7 +385,7 @@ Public Class MainClass_Fun
             If L_T <> str Then
                 L_T = L_T
             End If
-            Rr = Replace(Replace(Replace(Replace(L_T, " ", " & nbsp;"), """", " & quot;"), ">", " & gt;"), "<", " & lt;")
+            Rr = Replace(Replace(Replace(Replace(L_T, " ", "&nbsp;"), """", "&quot;"), ">", "&gt;"), "<", "&lt;")
             GotTopic = Rr
         End If
     End Function
@@ -497,7 +497,7 @@ Public Class MainClass_Fun
         Return s.ToString()
     End Function
 
-    Public Function getForm(ByVal element As String, ByVal ftype As String) As String
+    Public Function getForm(ByVal element As String, Optional ByVal ftype As String = "both") As String
 
         Dim tstr1 As String, tstr2 As String
         tstr1 = Trim(HttpContext.Current.Request.QueryString(element))
