@@ -169,17 +169,21 @@ Public Class MainClass_Global
 #Region "组建检测模块"
     Public Function ObjTest(ByVal strObj As String, ByVal i As Integer) As String
         Dim blnError As Boolean = False, strVersion As String = ""
+        Dim objObj As Object = Nothing
         Try
-            Dim objObj As Object
             objObj = CreateObject(strObj)
+        Catch ex As Exception
+            blnError = True
+        End Try
+        '组件能建立即为支持; 没有 version/about 的组件版本为空
+        Try
             strVersion = objObj.version
             If strVersion = "" Then
                 strVersion = objObj.about
             End If
-            objObj = Nothing
         Catch ex As Exception
-            blnError = True
         End Try
+        objObj = Nothing
         If i = 0 Then
             ObjTest = blnError
         Else
@@ -192,11 +196,11 @@ Public Class MainClass_Global
     '结束**************************************************************************************************************
     '函数名：lastLevelPath
     '作  用：对目录进行过滤
-    '返回值：空字符串
+    '返回值：上一级目录(如 ..*template*a* 为 ..*template*), 已到顶层时为空字符串
     '结束:**************************************************************************************************************
     Public Function lastLevelPath(ByVal path As String) As String
         If path <> "" And path <> "..*" Then
-            lastLevelPath = ""
+            lastLevelPath = Left(path, InStrRev(Left(path, Len(path) - 1), "*"))
             Exit Function
         End If
         lastLevelPath = ""
@@ -235,10 +239,15 @@ Public Class MainClass_Global
     '返回值：全局变量列表
     '结束:**************************************************************************************************************
     Public Function A_Application() As String
-        Dim i As String, ApplicationName As String, Value As String, tmpObj As String, tmpVal As String, TxStr As String = ""
+        Dim i As String, ApplicationName As String, Value As String, tmpObj As Object, tmpVal As String, TxStr As String = ""
         For Each i In HttpContext.Current.Application.Contents
             ApplicationName = i
             tmpObj = HttpContext.Current.Application.Contents(i)
+            '缓存项为(值, 时间)数组, 其它项(如清除后的缓存)为值本身
+            If Not IsArray(tmpObj) Then
+                tmpObj = New Object() {tmpObj, tmpObj}
+            End If
+            tmpVal = tmpObj(1)
             If IsNothing(tmpObj(0)) = True Then
                 tmpObj = "[对象]"
             Else
@@ -248,7 +257,6 @@ Public Class MainClass_Global
                     tmpObj = "[值]"
                 End If
             End If
-            tmpVal = HttpContext.Current.Application.Contents(i)(1)
             TxStr = TxStr & ApplicationName & "[taldebex:1]" & tmpObj & "[taldebex:1]" & tmpVal & "[taldebex:2]"
         Next
         TxStr = Replace(TxStr, " ", "[空格]")
@@ -395,8 +403,8 @@ Public Class MainClass_Global
     Public Sub AdminReplaceSMS()
         Dim xmlDom As New XmlDocument
         xmlDom.Load(HttpContext.Current.Server.MapPath("../inc/SMS.config"))
-        Dim tempNode As XmlNode = xmlDom.SelectSingleNode("/xml/rsdata") '根据某一节点查找
-        Dim objNodeList As Object = tempNode.SelectNodes("zrow")
+        Dim tempNode As XmlNode = xmlDom.SelectSingleNode("/xml/*[local-name()='data']") '根据某一节点查找(rs:data)
+        Dim objNodeList As Object = tempNode.SelectNodes("*[local-name()='row']") 'z:row
         mListAdd("smsenable", objNodeList(0).GetAttribute("Enable"))
         mListAdd("smsid", objNodeList(0).GetAttribute("ID"))
         mListAdd("smspwd", objNodeList(0).GetAttribute("pwd"))
@@ -416,8 +424,8 @@ Public Class MainClass_Global
     Public Sub AdminReplaceAPI()
         Dim xmlDom As New XmlDocument
         xmlDom.Load(HttpContext.Current.Server.MapPath("/inc/API/api.config"))
-        Dim tempNode As XmlNode = xmlDom.SelectSingleNode("/xml/rsdata") '根据某一节点查找
-        Dim objNodeList As Object = tempNode.SelectNodes("zrow")
+        Dim tempNode As XmlNode = xmlDom.SelectSingleNode("/xml/*[local-name()='data']") '根据某一节点查找(rs:data)
+        Dim objNodeList As Object = tempNode.SelectNodes("*[local-name()='row']") 'z:row
 
         mListAdd("api_qqenable", objNodeList(0).GetAttribute("api_qqenable"))
         mListAdd("api_qqappid", objNodeList(0).GetAttribute("api_qqappid"))
@@ -600,7 +608,7 @@ Public Class MainClass_Global
 
         textsegment = getTextsegments()
         For i = 0 To UBound(textsegment)
-            TxStr = TxStr & "<tr><td>" & CStr(i + 1) & ".</td><td>" & Left(textsegment(i), 60) & IIf(Len(textsegment(i)) > 60, "...", "") & "</td><td><a href='?" & Template.Arr(0) & "/" & Template.arr(1) & "/" & (i + 1) & ".html#newtxt'>修改</a>&nbsp;|&nbsp;<a href='ajax/admin_tool.asp?DelTextSegment/" & (i + 1) & "'>删除</a></td></tr>"
+            TxStr = TxStr & "<tr><td>" & CStr(i + 1) & ".</td><td>" & Left(textsegment(i), 60) & IIf(Len(textsegment(i)) > 60, "...", "") & "</td><td><a href='?" & Template.Arr(0) & "/" & Template.arr(1) & "/" & (i + 1) & ".html#newtxt'>修改</a>&nbsp;|&nbsp;<a href='ajax/admin_tool.aspx?DelTextSegment/" & (i + 1) & "'>删除</a></td></tr>"
         Next
         textsegmentarea = TxStr
     End Function
@@ -614,13 +622,12 @@ Public Class MainClass_Global
         Dim RS As Object, i As Integer
         Dim xmlDom As New XmlDocument
         i = 0
-        Dim Arr(0) As String
-        xmlDom.Load("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/textsegment.xml")
+        Dim Arr() As String = {}
+        xmlDom.Load(HttpContext.Current.Server.MapPath("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/textsegment.xml"))
         RS = xmlDom.SelectNodes("/root/item")
         For Each objNode As Object In RS
             ReDim Preserve Arr(i)
             Arr(i) = objNode.InnerText
-            Fun.echo(objNode.InnerText)
             i = i + 1
         Next
         xmlDom = Nothing

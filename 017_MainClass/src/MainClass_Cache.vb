@@ -3,8 +3,8 @@ Imports System.Web
 Public Class MainClass_Cache
     Private v_cacheName As String
     Private cacheData As Object
-    Private vcacheFlag As String
-    Private continueTime As Integer
+    Private vcacheFlag As String = New MainClass_Fun().getConfig("cacheFlag") '缓存名前缀, 与 clearCache 相同
+    Private continueTime As Integer = Val(New MainClass_Fun().getConfig("cacheTime")) '缓存分钟数
     Private vcacheFla As Object
     Private getCacheNum As Object
     Private cacheNum As Object
