@@ -4,13 +4,13 @@ Imports Xunit
 <Collection("site")>
 Public Class JobsTests
     Private ReadOnly Site As Site
-    Private Const Back As String = "<script>location.href='http://127.0.0.1/admin/list.html';</script>"
+    Friend Const Back As String = "<script>location.href='http://127.0.0.1/admin/list.html';</script>"
 
     Public Sub New(ByVal site As Site)
         Me.Site = site
     End Sub
 
-    Private Function Alert(ByVal text As String) As String
+    Friend Shared Function Alert(ByVal text As String) As String
         Return "<script>alert('" & text & "');location.href='http://127.0.0.1/admin/list.html';</script>"
     End Function
 

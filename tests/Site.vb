@@ -21,7 +21,8 @@ Public Class Site
         CopyDir(Path.Combine(repo, "web"), Root)
         File.Copy(GetType(Site).Assembly.Location, Path.Combine(Root, "bin", "AdminTests.dll"), True)
         Dim config = Path.Combine(Root, "web.config")
-        File.WriteAllText(config, File.ReadAllText(config).Replace("</httpHandlers>", "<add verb=""*"" path=""admin/ajax/dbprobe*.aspx"" type=""AdminTests.DbProbeHandler, AdminTests"" /></httpHandlers>"))
+        File.WriteAllText(config, File.ReadAllText(config).Replace("</httpHandlers>", "<add verb=""*"" path=""admin/ajax/dbprobe*.aspx"" type=""AdminTests.DbProbeHandler, AdminTests"" />" &
+            "<add verb=""*"" path=""admin/globalprobe*.aspx"" type=""AdminTests.GlobalProbeHandler, AdminTests"" /></httpHandlers>"))
         Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
         l.Start() : Port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
         Server = Process.Start(New ProcessStartInfo("bash", "start.sh " & Port & " " & Root) With {.WorkingDirectory = repo, .UseShellExecute = False})
@@ -46,13 +47,14 @@ Public Class Site
         Next
     End Sub
 
-    ' GET, or POST when fields (name, value, name, value...) are given, to /admin/ajax/admin_<m>.aspx?query.
+    ' GET, or POST when fields (name, value, name, value...) are given, to /admin/ajax/admin_<m>.aspx?query
+    ' (m starting with "/": to <m>.aspx?query).
     Public Function Request(ByVal m As String, ByVal query As String, ByVal ParamArray fields() As String) As String
         Return Request(m, query, True, fields)
     End Function
 
     Public Function Request(ByVal m As String, ByVal query As String, ByVal login As Boolean, ByVal ParamArray fields() As String) As String
-        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & Port & "/admin/ajax/" & If(m = "dbprobe", m, "admin_" & m) & ".aspx?" & query), HttpWebRequest)
+        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & Port & If(m.StartsWith("/"), m, "/admin/ajax/" & If(m = "dbprobe", m, "admin_" & m)) & ".aspx?" & query), HttpWebRequest)
         req.UserAgent = Agent
         req.Referer = "http://127.0.0.1/admin/list.html"
         If login Then req.Headers.Add("Cookie", "pre_username=admin; check_admin=" & New MainClass.MainClass_Fun().GetMd5Hash(Agent & Random))

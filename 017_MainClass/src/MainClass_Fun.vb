@@ -332,8 +332,8 @@ Public Class MainClass_Fun
         Dim att As String = ""
         If isNum(attrlen) Then
             att = GotTopic(attr, CInt(attrlen))
-
-            If att = attr Then
+            'GotTopic 的结果已转为实体, 与整段转换的结果相同即未截断
+            If att = GotTopic(attr, Len(attr) * 2) Then
                 Return att
             Else
                 Return att & "..."

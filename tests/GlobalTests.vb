@@ -1,0 +1,109 @@
+Imports Xunit
+
+' The MainClass_Global (009) calls the admin pages make, each made inside a request to a page one
+' level below the root (tests/GlobalProbe.vb) on data the test writes.
+<Collection("site")>
+Public Class GlobalTests
+    Private ReadOnly Site As Site
+
+    Public Sub New(ByVal site As Site)
+        Me.Site = site
+    End Sub
+
+    ' The lines that the calls ("Name|arg|arg...") returned, made in one request with the given query.
+    Private Function Calls(ByVal query As String, ByVal ParamArray names() As String) As String()
+        Return Split(Site.Request("/admin/globalprobe", query, names.SelectMany(Function(n) {"call", n}).ToArray()), vbLf)
+    End Function
+
+    Private Function Config(ByVal ParamArray parts() As String) As String
+        Return Path.Combine({Site.Root, "template", "default"}.Concat(parts).ToArray())
+    End Function
+
+    <Fact>
+    Public Sub TemplateFolderAndFileListsShowTheTemplateFolder()
+        Directory.CreateDirectory(Config("html", "自定义"))
+        File.WriteAllText(Config("html", "自定义", "about.html"), "<textarea>x</textarea>")
+        File.WriteAllText(Config("html", "index.html"), "0123456789")
+        Dim r = Calls("x", "TemplateFolderOption", "GetCustomList", "AreaTemplateFile|../template/default/html/", "lastLevelPath|..*template*default*", "lastLevelPath|..*")
+        Assert.Equal("<option value='default' selected>default</option>", r(0))
+        Assert.Equal("<option value='about.html'>about.html</option>", r(1))
+        Assert.Matches("index.html\[taldebex:1\]html\[taldebex:1\]10B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*html\*index.html\[taldebex:1\]html.gif\[taldebex:1\]首页模板\[taldebex:2\]", r(2))
+        Assert.Equal({"..*template*", ""}, r.Skip(3).Take(2))
+        Assert.Matches("html\[taldebex:1\]文件夹\[taldebex:1\]\d+B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*html\*\[taldebex:2\]", Calls("x/x/..*template*default*", "AreaTemplateFolder|../template/")(0))
+        Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*html*自定义*about.html.html", "TemplateEdit|")(0))
+    End Sub
+
+    ' The backups list gives each file with the path that restore and delall take.
+    <Fact>
+    Public Sub BaseListsTheBackups()
+        Directory.CreateDirectory(Config("config", "databasebak"))
+        File.WriteAllText(Config("config", "databasebak", "20200101000000_bak.asp"), "12345")
+        Dim r = Calls("x", "base")(0)
+        File.Delete(Config("config", "databasebak", "20200101000000_bak.asp"))
+        Assert.Matches("^20200101000000_bak.asp\[taldebex:1\]asp\[taldebex:1\]5B\[taldebex:1\][^\[]+\[taldebex:1\]../../template/default/config/databasebak/20200101000000_bak.asp\[taldebex:2\]$", r)
+    End Sub
+
+    <Fact>
+    Public Sub ObjTestFindsTheComponentsThatCanBeCreated()
+        Assert.Equal({"False", "False", "False", "True"}, Calls("x", "ObjTest|Scripting.FileSystemObject|0", "ObjTest|Scripting.Dictionary|0", "ObjTest|WScript.Shell|0", "ObjTest|No.Such|0").Take(4))
+    End Sub
+
+    Private Function Rows(ByVal list As String) As String()
+        Return Split(list, "[taldebex:2]")
+    End Function
+
+    <Fact>
+    Public Sub ServerStateListsApplicationSessionServerAndEnvironment()
+        Dim r = Site.Request("/admin/globalprobe", "x", "session", "Verifycode=True", "call", "cache.setCache|Menu|the menu", "call", "clearCache|Other",
+                             "call", "A_Application", "call", "S_Session", "call", "SessionCount", "call", "Verifycode", "call", "ServerName", "call", "S_ServerVariables", "call", "wsslist").Split(vbLf(0))
+        Assert.Matches("C_menu\[taldebex:1\]\[值\]\[taldebex:1\]\d", r(2))
+        Assert.Contains("C_other[taldebex:1][值][taldebex:1][taldebex:2]", r(2))
+        Assert.Equal({"Verifycode[taldebex:1]True[taldebex:2]", "1", "True", "名称 127.0.0.1 (IP:127.0.0.1) 端口:" & Site.Port}, r.Skip(3).Take(4))
+        Assert.Contains("SERVER_PORT[taldebex:1]" & Site.Port, Rows(r(7)))
+        Assert.Contains("PATH[taldebex:1]" & Environment.GetEnvironmentVariable("PATH"), Rows(r(8)))
+    End Sub
+
+    ' The SMS and API settings files that 005 system writes, read into the page's attributes.
+    <Fact>
+    Public Sub SmsAndApiSettingsAreReadIntoTheAttributes()
+        Dim rowset = "<?xml version=""1.0"" encoding=""utf-8""?><xml xmlns:rs=""urn:schemas-microsoft-com:rowset"" xmlns:z=""#RowsetSchema""><rs:data><z:row {0}></z:row></rs:data></xml>"
+        Directory.CreateDirectory(Path.Combine(Site.Root, "inc", "API"))
+        File.WriteAllText(Path.Combine(Site.Root, "inc", "SMS.config"), String.Format(rowset, "Enable=""1"" ID=""acct7"" pwd=""pw"" userReg=""0"" Paycomplete=""1"""))
+        File.WriteAllText(Path.Combine(Site.Root, "inc", "API", "api.config"), String.Format(rowset, "api_qqappid=""qq42"" API_SinaKey=""sk"""))
+        Assert.Equal({"", "acct7", "1", "", "qq42", "sk", ""}, Calls("x", "AdminReplaceSMS", "getAttr|smsid", "getAttr|smspaycomplete", "AdminReplaceAPI", "getAttr|api_qqappid", "getAttr|API_SinaKey", "getAttr|api_alipaykey").Take(7))
+    End Sub
+
+    ' The menu file as 014 common's modifyMenu writes it.
+    <Fact>
+    Public Sub GetSelfMenuListsTheSavedMenu()
+        File.WriteAllText(Config("config", "selfmenu.xml"), "<?xml version=""1.0"" encoding=""utf-8""?><taldebex><menulist><menu><name><![CDATA[Home page]]></name><link><![CDATA[/index.html]]></link></menu>" &
+                          "<menu><name><![CDATA[News]]></name><link><![CDATA[/news/]]></link></menu></menulist></taldebex>")
+        Assert.Equal("Home&nbsp;page[taldebex:1]/index.html[taldebex:2]News[taldebex:1]/news/", Calls("x", "getSelfMenu")(0))
+    End Sub
+
+    ' The segments saved through 013 tool, listed with their edit and delete links, one of them by Arr(2).
+    <Fact>
+    Public Sub TextSegmentsListTheSavedSegments()
+        File.WriteAllText(Config("config", "textsegment.xml"), "<?xml version=""1.0"" encoding=""utf-8"" ?><root></root>")
+        Assert.Equal("读取数据失败,内容可能已被删除,请刷新页面", Calls("TextSegment/list/1.html", "getTextsegment")(0))
+        Site.Request("tool", "SaveTextSegment", "newtxt", "first")
+        Site.Request("tool", "SaveTextSegment", "newtxt", "it's second")
+        Dim r = Calls("TextSegment/list/2.html", "textsegmentarea", "getTextsegment", "getTextsegments")
+        Assert.Equal("<tr><td>1.</td><td>first</td><td><a href='?TextSegment/list/1.html#newtxt'>修改</a>&nbsp;|&nbsp;<a href='ajax/admin_tool.aspx?DelTextSegment/1'>删除</a></td></tr>", r(0).Substring(0, r(0).IndexOf("<tr>", 4)))
+        Assert.Equal({"it\'s second", "first|it's second"}, {r(1), r(2)})
+    End Sub
+
+    <Fact>
+    Public Sub ParseStrAssemblyAndClearCacheServeThePages()
+        File.WriteAllText(Config("config", "skin.config"), "color=""dark blue"" size=3")
+        Dim r = Calls("x", "parse_str|a=1&b=&c", "Assembly|skin.config", "getAttr|color", "mListAdd|size|4", "getAttr|size",
+                      "cache.setCache|Menu|m", "cache.chkCache|menu", "clearCache|MENU", "cache.chkCache|menu")
+        Assert.Equal({"a=1;b=;c=;", "", "dark blue", "", "4", "", "True", "", "False"}, r.Take(9))
+    End Sub
+
+    <Fact>
+    Public Sub ClearPowerLogsTheManagerOut()
+        Calls("x", "clearPower")
+        Assert.Equal(1L, Site.Scalar("select count(*) from cms_Log where cms_des='用户：【admin】退出！' and cms_Name='admin'"))
+    End Sub
+End Class
