@@ -91,6 +91,11 @@ Public Class Site
         Server.WaitForExit(10000)
         Directory.Delete(Root, True)
     End Sub
+
+    ' What Fun.alertMsg(text, referer) echoes for a request sent by Request ("" text: no alert).
+    Public Shared Function Alert(ByVal text As String) As String
+        Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
+    End Function
 End Class
 
 <CollectionDefinition("site")>

@@ -41,6 +41,10 @@ CREATE TABLE IF NOT EXISTS cms_Client (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_contact TEXT DEFAULT '', cms_email TEXT DEFAULT '', cms_Fixed TEXT DEFAULT '',
   cms_mobile TEXT DEFAULT '', cms_CompanyWeb TEXT DEFAULT '', cms_fromurl TEXT DEFAULT '', cms_address TEXT DEFAULT '', cms_sendemail TEXT DEFAULT '',
   cms_sendtime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
+CREATE TABLE IF NOT EXISTS cms_TempClient (
+  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_contact TEXT DEFAULT '', cms_email TEXT DEFAULT '', cms_Fixed TEXT DEFAULT '',
+  cms_mobile TEXT DEFAULT '', cms_CompanyWeb TEXT DEFAULT '', cms_fromurl TEXT DEFAULT '', cms_address TEXT DEFAULT '',
+  cms_inbase INTEGER NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS cms_books (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, m_mail TEXT DEFAULT '', m_ID INTEGER NOT NULL DEFAULT 0, m_hide INTEGER NOT NULL DEFAULT 0,
   m_send INTEGER NOT NULL DEFAULT 0, m_sendtime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));

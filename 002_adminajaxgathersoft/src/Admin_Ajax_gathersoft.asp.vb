@@ -20,7 +20,7 @@ Dim ChannelShortName As String
 	If Not Fun.isNum(id) Then id=0
 	pChannelID=Fun.getform("pre_vid","post")
 	If Not Fun.isNum(pChannelID) Then pChannelID=0
-	pname=Fun.replaceSpecial(Fun.getform("pre_title","post"))
+	pname=Fun.getform("pre_title","post")
 	pkeyword=replace(replace(Fun.getform("keyword","post"),vbCr,""),vbLf,"")
 	isnewstime = Fun.getform("isuppingyin","post")="1"
 	pEnglishName=Fun.getform("pre_enname","post")
@@ -54,7 +54,7 @@ Dim ChannelShortName As String
 	Next
 	pauthor = Fun.getform("pre_author","post")
 	pOrigin=Fun.getform("pre_outline","post")
-	pPictureContent=Fun.replaceSpecial(Fun.getform("pre_content","post"))
+	pPictureContent=Fun.getform("pre_content","post")
 	pdatetime=Fun.getform("pre_addtime","post")
 	pdatetime=Iif(Fun.IsNul(pdatetime),Now(),pdatetime)
 	Dim tempnote As String

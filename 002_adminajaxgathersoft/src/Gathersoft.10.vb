@@ -31,7 +31,7 @@ Partial Public Class gathersoft
         color = Fun.getForm("pre_color", "post")
         type_ = Fun.getForm("pre_type", "post")
         If Fun.isNul(type_) Then
-            Fun.echoMsgAndGo("请选择分类", 3, False)
+            Fun.echo("请选择分类")
             Fun.die("")
         End If
         If Not IsNumeric(type_) Then type_ = "0"
@@ -102,12 +102,6 @@ Partial Public Class gathersoft
         isupdatetime = Fun.getForm("isupdatetime", "post")
         save = "{pre}letter='" & QuoteSqlText(Left(enname, 1)) & "',{pre}keyword='" & QuoteSqlText(keyword) & "', {pre}hit=" & hit & ",{pre}name='" & pre_title & "',{pre}color='" & QuoteSqlText(color) & "',{pre}type=" & type_ & ",{pre}pic='" & QuoteSqlText(picid) & "',{pre}author='" & QuoteSqlText(author) & "',{pre}outline='" & QuoteSqlText(outline) & "',{pre}des='" & content & "',{pre}from='" & QuoteSqlText([from]) & "',{pre}enname='" & QuoteSqlText(enname) & "',{pre}commend=" & commend & ",{pre}note=" & note & ",{pre}addtime='" & QuoteSqlText(addtime) & "',{pre}fromUrl='" & QuoteSqlText(fromUrl) & "'"
         save = "update {pre}tempnews set " & save & " where {pre}id=" & id
-        If Template.newsRunMode = "static" Then
-            If conn.db("select {pre}hide from {pre}type where {pre}id=" & type_, "array")(0, 0) = 1 Then
-                range = conn.db("select {pre}type,{pre}enname,{pre}datetime from {pre}video where {pre}id=" & vid, "array")
-            End If
-
-        End If
         conn.db(save, "execute")
         admin.InsertLog(1, "采集→新闻临时库→编辑→确认保存（新闻ID为：" & id & ")")
         Fun.alertMsg("修改成功", Fun.getRefer())

@@ -10,8 +10,8 @@ Dim Rs As Object,ArrResult() As String,ArrSpID() As String,UrlParam As String,ty
 Dim rCount As String,pCount As String,fields As String,Cmd As String,SpID As String,recnumTemp As Integer
 Dim sType As String
 Rs=Collect.ConnectTempDataBase()
-ArrSpID=Split("ss",",")
-ArrResult=Split("ss",",")
+ArrSpID=New String() {}
+ArrResult=New String() {}
 UrlParam=""
 
 Dim type1 As String:type1=Template.Arr(1)
@@ -38,7 +38,7 @@ if type1<>"" then
     Rs.absolutepage=pre_id
     for recnumTemp=1 to Rs.pageSize
       if Rs.EOF then exit for
-      Collect.Push(ArrSpID,CLng(Rs("{pre}id")))
+      Collect.Push(ArrSpID,CLng(Rs(0)))
       Rs.movenext()
     next
   End if
@@ -46,7 +46,7 @@ if type1<>"" then
   If UBound(ArrSpID)<>-1 then
     Fun.echo("正在导入数据,当前是第<font color='red'>"&pre_id &"</font>页,共<font color='red'>"&pCount &"</font>页,共<font color='red'>"&rCount &"</font>部数据<hr />")
     ImportTempVideo(ArrSpID,sType,fields)
-    Fun.echo("<br>暂停3秒后继续导入<script language=""javascript"">setTimeout(function (){location.href='?action="&Template.Arr(0)&" & sMode="& type1 &" & type="& sType &" & typename="& HttpContext.Current.Server.UrlEncode(typename) &" & page="&(pre_id+1)&" & pcount="&pCount &" & rcount="&rCount &"';},3000);</script>")
+    Fun.echo("<br>暂停3秒后继续导入<script language=""javascript"">setTimeout(function (){location.href='?"&Template.Arr(0)&"/"& type1 &"/"&(pre_id+1)&".html';},3000);</script>")
 else
     Fun.echo("导入完成")
 end if

@@ -5,9 +5,8 @@ Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As Strin
 	Dim selclassid As String
 	Dim dbts As String
 	Dim vname As String
-	selclassid = ""
+	selclassid = TypeIdList(1)
     Dim arr() As String
-    arr = Split("aaa", ",")
         Dim TempNews As String(,)
         Dim idList As String = JoinIds(idsArray)
         If Not (UBound(idsArray) = -1) AndAlso idList <> "" Then
@@ -22,6 +21,7 @@ Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As Strin
             For i = 0 To UBound(TempNews, 2)
                 dbts = ""
                 sql = ""
+                arr = New String() {}
                 m = TempNews(4, i)
 				' A positive vtype overrides the staged category for every item.
 				kindid = IIf(vtype > 0, vtype, TempNews(6, i))
@@ -98,7 +98,7 @@ Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As Strin
                     ' The staging row is flagged inbase=1 and stamped with the category actually
                     ' used.
                     conn.db("UPDATE {pre}tempnews SET {pre}inbase=1,{pre}type=" & kindid & " where {pre}id=" & TempNews(0, i), "execute")
-                    Fun.echo("<font color=blue>导入成功 ID:" & TempNews(0, i) & vbTab & TempNews(1, i) & "</font><br>")
+                    Fun.echo("<font color=blue>导入成功 ID:" & TempNews(0, i) & vbTab & TempNews(4, i) & "</font><br>")
                 Else
                     Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & TempNews(0, i) & " " & TempNews(4, i) & "<br>")
                 End If
@@ -113,6 +113,19 @@ End Sub
 ''' </summary>
 Private Function SqlText(value As Object) As String
     Return Replace("" & value, "'", "''")
+End Function
+
+''' <summary>
+''' The categories of one kind (0 video, 1 news, 2 product, 5 photo) as ",id,id,": the list an
+''' import checks the chosen category against.
+''' </summary>
+Private Function TypeIdList(kind As Integer) As String
+    Dim rs As Object = conn.db("select {pre}id from {pre}type where {pre}type=?", "reader", kind)
+    TypeIdList = ","
+    While rs.Read()
+        TypeIdList = TypeIdList & rs(0) & ","
+    End While
+    rs.Close()
 End Function
 
 ''' <summary>

@@ -1,13 +1,13 @@
 Partial Public Class gathersoft
     Sub ImportTempVideo(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = ""
+        Dim v_piclist As String = TypeIdList(0)
         Dim sql, sql2, tpath, Reurl As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
-        Dim temp_array() As String = Split("aaa", ",")
+        Dim temp_array() As String = New String() {}
         Dim tempsql, fieldvalue As String
-        Dim MainClass As Object = New MainClass.MainClass_Fun
+        Dim MainClass As Object = conn
         Dim tempRs(,) As String
         If UBound(idsArray) <> -1 Then
             ' Join puts {pre} before every column but the first, and the next line adds the first
@@ -46,7 +46,7 @@ Partial Public Class gathersoft
                     tempRs(1, i) = Fun.getStrByLen(tempRs(1, i), 255)
                     If rs.eof Then
                         '未重复 则直接插入
-                        sql = "insert into {pre}video({pre}name,{pre}type,{pre}state,{pre}pic,{pre}actor,{pre}des,{pre}addtime,{pre}playdata,{pre}publishyear,{pre}publisharea,{pre}director,{pre}lang) values('" & QuoteSqlText(tempRs(1, i)) & "'," & tempRs(2, i) & "," & tempRs(3, i) & ",'" & QuoteSqlText(tempRs(4, i)) & "','" & QuoteSqlText(tempRs(5, i)) & "','" & QuoteSqlText(tempRs(6, i)) & "','" & QuoteSqlText(tempRs(7, i)) & "','" & QuoteSqlText(tempRs(8, i)) & "','" & QuoteSqlText(tempRs(9, i)) & "','" & QuoteSqlText(tempRs(10, i)) & "','" & QuoteSqlText(tempRs(11, i)) & "','" & QuoteSqlText(tempRs(12, i)) & "')"
+                        sql = "insert into {pre}video({pre}name,{pre}type,{pre}state,{pre}pic,{pre}actor,{pre}des,{pre}addtime,{pre}playdata,{pre}publishyear,{pre}publisharea,{pre}director,{pre}lang) values('" & QuoteSqlText(tempRs(1, i)) & "'," & temp_type & "," & tempRs(3, i) & ",'" & QuoteSqlText(tempRs(4, i)) & "','" & QuoteSqlText(tempRs(5, i)) & "','" & QuoteSqlText(tempRs(6, i)) & "','" & QuoteSqlText(tempRs(7, i)) & "','" & QuoteSqlText(tempRs(8, i)) & "','" & QuoteSqlText(tempRs(9, i)) & "','" & QuoteSqlText(tempRs(10, i)) & "','" & QuoteSqlText(tempRs(11, i)) & "','" & QuoteSqlText(tempRs(12, i)) & "')"
                     Else
                         sql2 = Join(temp_array, ",")
                         sql2 = IIf(sql2 <> "", ",", "") & sql2
@@ -58,7 +58,7 @@ Partial Public Class gathersoft
                     MainClass.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
                     Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & tempRs(1, i) & "</font><br>")
                 Else
-                    Fun.die("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & tempRs(1, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & tempRs(1, i) & "<br>")
                 End If
                 ' rs is reopened for every item, so it is closed here on both branches.
                 rs.close()
@@ -67,12 +67,12 @@ Partial Public Class gathersoft
         End If
     End Sub
     Sub ImportTempPhoto(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = ""
+        Dim v_piclist As String = TypeIdList(5)
         Dim sql, sql2, tpath, Reurl As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
-        Dim temp_array() As String = Split("aaa", ",")
+        Dim temp_array() As String = New String() {}
         Dim fieldvalue As String
         Dim tempRs(,) As String
         If UBound(idsArray) <> -1 Then
@@ -104,12 +104,12 @@ Partial Public Class gathersoft
                     tempRs(6, i) = Fun.getStrByLen(tempRs(6, i), 80)
                     If rs.eof Then
                         '未重复 则直接插入
-                        sql = "insert into {pre}photo({pre}type,{pre}KeyWord,{pre}name,{pre}PhotoUrl,{pre}PictureContent,{pre}Author,{pre}Origin,{pre}datetime,{pre}Hit,{pre}HitsByDay,{pre}HitsByWeek,{pre}HitsByMonth,{pre}commend,{pre}Slide,{pre}recycle,{pre}fromUrl,{pre}enname,{pre}letter,{pre}score) values('" & QuoteSqlText(tempRs(1, i)) & "','" & QuoteSqlText(tempRs(2, i)) & "','" & QuoteSqlText(tempRs(3, i)) & "','" & QuoteSqlText(tempRs(4, i)) & "','" & QuoteSqlText(tempRs(5, i)) & "','" & QuoteSqlText(tempRs(6, i)) & "','" & QuoteSqlText(tempRs(7, i)) & "','" & QuoteSqlText(tempRs(8, i)) & "'," & tempRs(9, i) & "," & tempRs(10, i) & "," & tempRs(11, i) & "," & tempRs(12, i) & "," & tempRs(13, i) & "," & tempRs(14, i) & "," & tempRs(15, i) & ",'" & QuoteSqlText(tempRs(16, i)) & "','" & QuoteSqlText(tempRs(17, i)) & "','" & QuoteSqlText(tempRs(18, i)) & "'," & tempRs(19, i) & ")"
+                        sql = "insert into {pre}photo({pre}type,{pre}KeyWord,{pre}name,{pre}PhotoUrl,{pre}PictureContent,{pre}Author,{pre}Origin,{pre}datetime,{pre}Hit,{pre}HitsByDay,{pre}HitsByWeek,{pre}HitsByMonth,{pre}commend,{pre}Slide,{pre}recycle,{pre}fromUrl,{pre}enname,{pre}letter,{pre}score) values('" & temp_type & "','" & QuoteSqlText(tempRs(2, i)) & "','" & QuoteSqlText(tempRs(3, i)) & "','" & QuoteSqlText(tempRs(4, i)) & "','" & QuoteSqlText(tempRs(5, i)) & "','" & QuoteSqlText(tempRs(6, i)) & "','" & QuoteSqlText(tempRs(7, i)) & "','" & QuoteSqlText(tempRs(8, i)) & "'," & tempRs(9, i) & "," & tempRs(10, i) & "," & tempRs(11, i) & "," & tempRs(12, i) & "," & tempRs(13, i) & "," & tempRs(14, i) & "," & tempRs(15, i) & ",'" & QuoteSqlText(tempRs(16, i)) & "','" & QuoteSqlText(tempRs(17, i)) & "','" & QuoteSqlText(tempRs(18, i)) & "'," & tempRs(19, i) & ")"
                     Else
                         sql2 = Join(temp_array, ",")
                         sql2 = IIf(sql2 <> "", ",", "") & sql2
 
-                        sql = "update {pre}tempPhoto set {pre}type=" & temp_type & sql2 & " where {pre}id=" & rs(0)
+                        sql = "update {pre}photo set {pre}type=" & temp_type & sql2 & " where {pre}id=" & rs(0)
                     End If
                     conn.db(sql, "execute")
                     ' The SqlNowString config value is placed into the SQL unquoted, so it must be

@@ -6,12 +6,12 @@ Partial Public Class gathersoft
     Private TK1 As Object
 
     Public Sub ImportTempProduct(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim tempType As String = ""
+        Dim tempType As String = TypeIdList(2)
         Dim i As Integer
         Dim csql, cdbSql, ttype, sql As String
         Dim cdb As Object
         Dim arrProduct As String(,)
-        Dim cFields As String() = Split("森", ",")
+        Dim cFields As String() = New String() {}
         If UBound(idsArray) <> (-1) Then
             Dim tsql, tName As String
             Dim safeIds(UBound(idsArray)) As String
@@ -39,17 +39,17 @@ Partial Public Class gathersoft
                 End If
                 If ttype > 0 Then
                     If cdb.eof Then
-                        tsql = "insert into {pre}product({pre}type,{pre}name,{pre}fromUrl,{pre}enname,{pre}letter,{pre}des,{pre}pic,{pre}price,{pre}attribute) values(" & arrProduct(1, i) & ",'" & Replace(arrProduct(2, i), "'", "''") & "','" & Replace(arrProduct(3, i), "'", "''") & "','" & Replace(arrProduct(4, i), "'", "''") & "','" & Replace(arrProduct(5, i), "'", "''") & "','" & Replace(arrProduct(6, i), "'", "''") & "','" & Replace(arrProduct(7, i), "'", "''") & "'," & arrProduct(8, i) & ",'" & Replace(arrProduct(9, i), "'", "''") & "')"
+                        tsql = "insert into {pre}product({pre}type,{pre}name,{pre}fromUrl,{pre}enname,{pre}letter,{pre}des,{pre}pic,{pre}price,{pre}attribute) values(" & ttype & ",'" & Replace(arrProduct(2, i), "'", "''") & "','" & Replace(arrProduct(3, i), "'", "''") & "','" & Replace(arrProduct(4, i), "'", "''") & "','" & Replace(arrProduct(5, i), "'", "''") & "','" & Replace(arrProduct(6, i), "'", "''") & "','" & Replace(arrProduct(7, i), "'", "''") & "'," & arrProduct(8, i) & ",'" & Replace(arrProduct(9, i), "'", "''") & "')"
                     Else
                         tsql = Join(cFields, ",")
                         tsql = IIf(tsql <> "", ",", "") & tsql
-                        tsql = "update {pre}tempProduct set {pre}type=" & ttype & tsql & " where {pre}id=" & cdb(0)
+                        tsql = "update {pre}product set {pre}type=" & ttype & tsql & " where {pre}id=" & cdb(0)
                     End If
                     conn.db(tsql, "execute")
                     conn.db("update {pre}tempProduct SET {pre}inbase=1,{pre}type=" & ttype & ",{pre}addtime=" & Fun.getconfig("SqlNowString") & " where {pre}id=" & arrProduct(0, i), "execute")
                     Fun.echo("<font color=blue>导入成功 ID:" & arrProduct(0, i) & vbTab & arrProduct(2, i) & "</font><br>")
                 Else
-                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & arrProduct(0, i) & vbTab & arrProduct(3, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & arrProduct(0, i) & vbTab & arrProduct(2, i) & "<br>")
                 End If
             Next
             cdb = Nothing

@@ -5,10 +5,10 @@ Imports MainClass
  
 Partial Public Class gathersoft
 '图片信息入库
-Public Sub TempPhotoImport()
+Public Sub TempPhotoImport(Optional ByVal tbl As String = "tempPhoto")
     Dim ImportPageSize As String = Template.Arr(1)
-    Dim StartPageArr() As String = Split("ss", ",")
-    Dim idArr() As String = Split("ss", ",")
+    Dim StartPageArr() As String = New String() {}
+    Dim idArr() As String = New String() {}
     Dim AbsolutePage, i As Integer
     Dim ChooseType, rCount, PageCount, ck, pre_id, idStr As String
     Dim RecordCount As Object
@@ -21,7 +21,7 @@ Public Sub TempPhotoImport()
     ' posted in pre_id.
     If ImportPageSize<>"" Then
         AbsolutePage=Fun.Str2Num(Template.Arr(2))
-        AbsolutePage=1
+        If AbsolutePage<1 Then AbsolutePage=1
         ' Unless "all" is given, only staged rows with inbase=0 are selected.
         If ImportPageSize<>"all" Then
             Collect.Push(StartPageArr,"{pre}inbase=0")
@@ -30,7 +30,7 @@ Public Sub TempPhotoImport()
         If Not Fun.isNul(ChooseType) Then Collect.Push(StartPageArr,"{pre}typename='"& Replace(ChooseType,"'","''") &"'")
         idStr=Join(StartPageArr," AND ")
         idStr=IIf(idStr<>"", " WHERE ",  "") &idStr
-        RecordCount=conn.db("SELECT {pre}id FROM {pre}tempPhoto"&idStr,"records1")
+        RecordCount=conn.db("SELECT {pre}id FROM {pre}" & tbl & idStr,"records1")
         RecordCount.pageSize=250
         ' Totals posted back from earlier pages are reused; the recordset counts are used only
         ' when zero is posted.
@@ -46,19 +46,18 @@ Public Sub TempPhotoImport()
             Next
         End If
         RecordCount.Close() : RecordCount =Nothing
-        idArr=Split("1国,在1",",")
         If UBound(idArr)<> - 1 Then
             Fun.echo("正在导入数据,当前是第<font color='red'>"& AbsolutePage &"</font>页,共<font color='red'>" & PageCount &"</font>页,共<font color='red'>"& rCount &"</font>条数据<hr/>")
-            Call ImportTempPhoto(idArr,ck,pre_id)
+            If tbl="tempnews" Then ImportTempNews(idArr,ck,pre_id) Else ImportTempPhoto(idArr,ck,pre_id)
             ' The next page is requested after 3000 ms, with the page number one higher.
             conn.makeNextChannel("<br/>"& conn.getRunTime() & " 暂停3秒后继续导入",3000,"?"& Template.Arr(0) & "/"& Template.Arr(1)&"/"&AbsolutePage+1 &".html")
+        Else
             Fun.echo("导入完成")
-            Exit Sub
-        End If    
+        End If
     Else
         idStr=Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
         If Fun.isNul(idStr) Then Fun.die("请选择数据")
-        Call ImportTempPhoto(Split(idStr,","),ck,pre_id)
+        If tbl="tempnews" Then ImportTempNews(Split(idStr,","),ck,pre_id) Else ImportTempPhoto(Split(idStr,","),ck,pre_id)
         ' The logged count is the number of comma-separated ids, e.g. "3,5,9" logs 3.
         Call admin.InsertLog(1,"采集→图片采集数据库→导入" & UBound(Split(idStr,","))+1 &"个选中数据（新闻ID为："& idStr &"）")
         Fun.alertMsg("",Fun.getRefer())

@@ -6,11 +6,11 @@ Public Partial Class gathersoft
 Public Sub TempProductImport()
 	Const pageSize As Integer = 250
 	Dim ID() As String
-	ID = Split("ss",",")
+	ID = New String() {}
 	Dim Page As Integer
 	Dim LinkStr, rCount, pCount, typename, ids, tStr, Str As String
 	Dim ID_Arr() As String
-	ID_Arr = Split("ss",",")
+	ID_Arr = New String() {}
 	Dim cNum As Integer
 	tStr = Template.Arr(1)
 	LinkStr = Fun.Str2Num(Fun.getForm("type","post"))
@@ -21,7 +21,7 @@ Public Sub TempProductImport()
 	Str = "," & Str & ","
 	If tStr<>"" Then
 		Page = Fun.Str2Num(Template.Arr(2))
-		Page = 1
+		If Page < 1 Then Page = 1
 		If Not(tStr="all") Then
 			Collect.Push(ID_Arr,"{pre}inbase=0")
 		End If
@@ -29,7 +29,7 @@ Public Sub TempProductImport()
 			' Doubling single quotes keeps typename inside the SQL string literal.
 			Collect.Push(ID_Arr,"{pre}typename='"&Replace(typename,"'","''")&"'")
 		End If
-		ids = Collect.Join(ID_Arr," AND ")
+		ids = Join(ID_Arr," AND ")
 		' WHERE is only added when there is a condition, so an empty filter selects every row.
 		ids = IIf(Not(ids="")," WHERE ","") & ids
 		Dim records

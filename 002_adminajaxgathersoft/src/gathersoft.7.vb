@@ -13,7 +13,7 @@ Partial Public Class gathersoft
         ' A non-numeric id becomes 0, so the update targets id=0.
         If Not Fun.isNum(ID) Then ID = 0
 
-        Name = Fun.replaceSpecial(Fun.getForm("pre_title", "post"))
+        Name = Fun.getForm("pre_title", "post")
         [Type] = Fun.getForm("pre_type", "post")
         ' This stops the request before anything is written.
         If Fun.isNul([Type]) OrElse Not Fun.isNum([Type]) Then Fun.die("请选择分类")
@@ -44,7 +44,7 @@ Partial Public Class gathersoft
             pic = pic & StrList & "[rendie:3]"
         Next
         Downdata = Fun.getForm("pre_downdata", "post")
-        Attribute = Fun.replaceSpecial(Fun.getForm("pre_attribute", "post"))
+        Attribute = Fun.getForm("pre_attribute", "post")
         Note = Fun.getForm("pre_note", "post")
         ' Line breaks are removed so the keyword stays on one line.
         KeyWord = Replace(Replace(Fun.getForm("keyword", "post"), Chr(13), ""), Chr(10), "") '关键词

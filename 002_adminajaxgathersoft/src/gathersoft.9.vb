@@ -21,7 +21,7 @@ Partial Public Class gathersoft
 
         FormTempVideo_id = Fun.getForm("pre_id", "post") : If Not Fun.isNum(FormTempVideo_id) Then FormTempVideo_id = 0
         FormTempVideo_keyWord = Fun.getForm("pre_vid", "post") : If Not Fun.isNum(FormTempVideo_keyWord) Then FormTempVideo_keyWord = 0
-        FormTempVideo_name = Fun.replaceSpecial(Fun.getForm("pre_name", "post"))
+        FormTempVideo_name = Fun.getForm("pre_name", "post")
         Keyword = Replace(Replace(Fun.getForm("keyword", "post"), vbCr, ""), vbLf, "")
         IsuppingYin = (Fun.getForm("isuppingyin", "post") = "1")
         FormTempVideo_enname = ""
@@ -54,7 +54,7 @@ Partial Public Class gathersoft
         FormTempVideo_publishyear = Fun.getForm("pre_publishyear", "post")
         If Not Fun.isNum(FormTempVideo_publishyear) Then FormTempVideo_publishyear = 0
         FormTempVideo_lang = Fun.getForm("pre_lang", "post")
-        FormTempVideo_des = Fun.replaceSpecial(Fun.getForm("pre_des", "post"))
+        FormTempVideo_des = Fun.getForm("pre_des", "post")
         FormTempVideo_cntype = Fun.getForm("pre_cntype", "post")
         FormTempVideo_publisharea = Fun.getForm("pre_publisharea", "post")
         FormTempVideo_addtime = Fun.getForm("pre_addtime", "post") : FormTempVideo_addtime = IIf(Fun.isNul(FormTempVideo_addtime), Now, FormTempVideo_addtime)
@@ -63,7 +63,7 @@ Partial Public Class gathersoft
         FormTempVideo_playfrom = Fun.getForm("pre_playfrom", "post")
         FormTempVideo_playurl = Fun.getForm("pre_playurl", "post")
         If Not Fun.isNul(FormTempVideo_playurl) Then
-            FormTempVideo_playurl = Collect.repairUrlForm(FormTempVideo_playurl, FormTempVideo_playfrom)
+            FormTempVideo_playurl = admin.repairUrlForm(FormTempVideo_playurl, FormTempVideo_playfrom)
         End If
         FormTempVideo_playdata = admin.transferUrl(FormTempVideo_playfrom, FormTempVideo_playurl)
         FormTempVideo_downfrom = Fun.getForm("pre_downfrom", "post")
@@ -77,11 +77,6 @@ Partial Public Class gathersoft
         sql = "{pre}keyword='" & Replace(Keyword, "'", "''") & "',{pre}hit=" & FormTempVideo_hit & ",{pre}name='" & Replace(FormTempVideo_name, "'", "''") & "',{pre}color='" & Replace(FormTempVideo_color, "'", "''") & "',{pre}type=" & FormTempVideo_type & ",{pre}pic='" & Replace(FormTempVideo_pic, "'", "''") & "',{pre}actor='" & Replace(FormTempVideo_actor, "'", "''") & "',{pre}director='" & Replace(FormTempVideo_director, "'", "''") & "',{pre}publishyear=" & FormTempVideo_publishyear & ",{pre}des='" & Replace(FormTempVideo_des, "'", "''") & "',{pre}lang='" & Replace(FormTempVideo_lang, "'", "''") & "',{pre}cntype='" & _
               Replace(FormTempVideo_cntype, "'", "''") & "',{pre}enname='" & Replace(FormTempVideo_enname, "'", "''") & "',{pre}commend=" & FormTempVideo_commend & ",{pre}note='" & Replace(FormTempVideo_note, "'", "''") & "',{pre}playdata='" & Replace(FormTempVideo_playdata, "'", "''") & "',{pre}publisharea='" & Replace(FormTempVideo_publisharea, "'", "''") & "',{pre}addtime='" & Replace(FormTempVideo_addtime, "'", "''") & "',{pre}fromUrl='" & Replace(fromUrl, "'", "''") & "'"
         sql = "update {pre}tempvideo set " & sql & " where {pre}id=" & FormTempVideo_id
-        If Template.newsRunMode = "static" Then
-            If conn.db("select {pre}hide from {pre}type where {pre}id=" & FormTempVideo_type, "array")(0, 0) = 1 Then
-                ClassId = conn.db("select {pre}type,{pre}enname,{pre}datetime from {pre}tempvideo where {pre}id=" & newsId, "array")
-            End If
-        End If
         conn.db(sql, "execute")
         admin.InsertLog(1, "采集→视频临时库→编辑→确认保存（视频ID为：" & FormTempVideo_id & "）")
         Fun.alertMsg("保存成功", Fun.getRefer())

@@ -26,11 +26,11 @@ Partial Public Class gathersoft
 		case "TempVideoSave"
 			TempVideoSave()
 		case "TempVideoDel"
-			TempVideoDel()
+			TempPhotoDel("tempvideo")
 		case "TempVideoDelAll"
-			TempVideoDelAll()
+			TempPhotoDelAll("tempvideo")
 		case "TempVideoSetType"
-			TempVideoSetType()
+			TempPhotoSetType("tempvideo")
 		case "TempVideoImport"
 			TempVideoImport()
 		case "CollectVideoWizard2Save"
@@ -44,11 +44,11 @@ Partial Public Class gathersoft
 		case "TempNewsSetType"
 			TempNewsSetType()
 		case "TempNewsDel"
-			TempNewsDel()
+			TempPhotoDel("tempnews")
 		case "TempNewsDelAll"
-			TempNewsDelAll()
+			TempPhotoDelAll("tempnews")
 		case "TempNewsImport"
-			TempNewsImport()
+			TempPhotoImport("tempnews")
 		case "CollectNewsDemo"
 			CollectNewsDemo()
 		case "CollectNewsExecesFile"

@@ -293,25 +293,26 @@ Public Sub Push(ByRef Arr() As String, ByRef Val As String)
 
 End Sub
 
-Public Function ConnectTempDataBase() As String
-	Dim databasePath As String
-	Dim dbType As String
-	' The path is saved here and restored afterwards.
-	databasePath = Template.accessFilePath
-
-	Template.accessFilePath = Template.accessFilePath
-	ConnectTempDataBase = CreateObject("admin_admin_inc.template")
-	If Template.databaseType = 0 Then
-		dbType = "acc"
-	Else
-		dbType = "sql"
-	End If
-
-	Template.ConnectTempDataBase.dbType = dbType
-
-	Template.accessFilePath = databasePath
-
+' 采集临时库的数据表在主数据库中
+Public Function ConnectTempDataBase() As Object
+	ConnectTempDataBase = New MainClass_DB()
 End Function
+
+' 采集的客户资料中未导入的导入客户库 {pre}Client, 并标记为已导入
+Public Sub TempClientImport()
+	Dim db As Object = ConnectTempDataBase()
+	Dim n As Integer = db.db("insert into {pre}Client({pre}contact,{pre}email,{pre}Fixed,{pre}mobile,{pre}CompanyWeb,{pre}fromurl,{pre}address) select {pre}contact,{pre}email,{pre}Fixed,{pre}mobile,{pre}CompanyWeb,{pre}fromurl,{pre}address from {pre}TempClient where {pre}inbase=0", "execute")
+	db.db("update {pre}TempClient set {pre}inbase=1 where {pre}inbase=0", "execute")
+	Call New admin_Global().InsertLog(1, "采集→客户临时库→导入" & n & "条数据")
+	Fun.alertMsg("导入完成", Fun.getRefer())
+End Sub
+
+' 清空客户临时库
+Public Sub TempClientDelAll()
+	ConnectTempDataBase().db("delete from {pre}TempClient", "execute")
+	Call New admin_Global().InsertLog(1, "采集→客户临时库→清空临时库")
+	Fun.alertMsg("", Fun.getRefer())
+End Sub
 Public Function ParseJsonFile(ByVal sJsonFile As String) As String
 
 	ParseJsonFile = ""

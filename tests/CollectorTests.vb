@@ -1,0 +1,102 @@
+Imports Xunit
+
+' The jobs of 002 collector, run through the site with a manager's cookies.
+<Collection("site")>
+Public Class CollectorTests
+    Private ReadOnly Site As Site, Back As String = Site.Alert("")
+
+    Public Sub New(ByVal site As Site)
+        Me.Site = site
+        site.Execute("insert or ignore into cms_type(cms_id,cms_name,cms_type) values (1101,'国内',1),(1102,'国际',1),(1121,'电影',0),(1122,'剧集',0),(1151,'风景',5),(1152,'人物',5),(1131,'手机',2),(1132,'电脑',2)")
+    End Sub
+
+    Private Function Rows(ByVal sql As String) As String
+        Return CStr(Site.Scalar("select group_concat(r, ' ') from (" & sql & ")"))
+    End Function
+
+    ' 1. Each kind's Save updates its temp row; an apostrophe is stored once; no category is refused.
+    <Fact>
+    Public Sub TempSavesEditTheCollectedRecordOfEachKind()
+        Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct;
+            insert into cms_tempnews(cms_id,cms_name) values (1,'n'); insert into cms_tempvideo(cms_id,cms_name) values (1,'v');
+            insert into cms_TempPhoto(cms_id,cms_name) values (1,'p'); insert into cms_TempProduct(cms_id,cms_name) values (1,'g')")
+        Assert.Equal(Site.Alert("修改成功"), Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "O'Neil", "pre_type", "1102", "pre_author", "me", "pre_content", "it's", "pre_note", "1,3"))
+        Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "V'1", "pre_type", "1121", "pre_actor", "A", "pre_playfrom", "FLV", "pre_playurl", "http://x/1.flv"))
+        Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempPhotoSave", "pre_id", "1", "pre_title", "P'1", "pre_type", "1152", "pre_from", "src"))
+        Assert.Equal(Site.Alert("商品修改成功！"), Site.Request("gathersoft", "TempProductSave", "pre_id", "1", "pre_title", "G'1", "pre_type", "1132", "pre_price", "12.5", "pre_attribute", "a'b"))
+        Assert.Equal("O'Neil:1102:me:it's:5", Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note r from cms_tempnews"))
+        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv", Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata r from cms_tempvideo"))
+        Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Rows("select cms_name||':'||cms_type||':'||cms_Origin r from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
+        Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "x", "pre_type", ""))
+        Assert.Equal("请选择分类", Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "x", "pre_type", "x"))
+    End Sub
+
+    ' 2. One row by id, a posted list, or the whole table, in each kind's own table.
+    <Fact>
+    Public Sub TempDeletesRemoveTheirKindsRows()
+        Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct;
+            insert into cms_tempnews(cms_id) values (1),(2),(3),(4); insert into cms_tempvideo(cms_id) values (1),(2),(3);
+            insert into cms_TempPhoto(cms_id) values (1),(2),(3),(4); insert into cms_TempProduct(cms_id) values (1),(2),(3)")
+        Assert.Equal(Back, Site.Request("gathersoft", "TempNewsDel/1"))
+        Site.Request("gathersoft", "TempNewsDelAll", "pre_id", "2, 3")
+        Site.Request("gathersoft", "TempVideoDel/2")
+        Site.Request("gathersoft", "TempVideoDelAll", "pre_id", "3")
+        Site.Request("gathersoft", "TempPhotoDel/1")
+        Site.Request("gathersoft", "TempPhotoDelAll", "pre_id", "2")
+        Site.Request("gathersoft", "DelAllTempPhoto", "pre_id", "3")
+        Site.Request("gathersoft", "TempProductDel/3")
+        Site.Request("gathersoft", "TempProductDelAll", "pre_id", "1")
+        Assert.Equal("n4 v1 p4 g2", Rows("select 'n'||cms_id r from cms_tempnews union all select 'v'||cms_id from cms_tempvideo union all select 'p'||cms_id from cms_TempPhoto union all select 'g'||cms_id from cms_TempProduct"))
+        Site.Request("gathersoft", "TempVideoDelAll/all")
+        Site.Request("gathersoft", "DelAllTempPhoto/all")
+        Assert.Equal(0L, Site.Scalar("select (select count(*) from cms_tempvideo)+(select count(*) from cms_TempPhoto)"))
+    End Sub
+
+    ' 3. The posted rows move to the chosen category; no rows posted says so.
+    <Fact>
+    Public Sub TempSetTypesMoveRowsToACategory()
+        Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto;
+            insert into cms_tempnews(cms_id) values (1),(2),(3); insert into cms_tempvideo(cms_id) values (1),(2); insert into cms_TempPhoto(cms_id) values (1),(2)")
+        Assert.Equal(Back, Site.Request("gathersoft", "TempNewsSetType", "movetype", "1102", "pre_id", "1, 3"))
+        Site.Request("gathersoft", "TempVideoSetType", "movetype", "1122", "pre_id", "2")
+        Site.Request("gathersoft", "TempPhotoSetType", "movetype", "1151", "pre_id", "1,2")
+        Assert.Equal("n1:1102 n2:0 n3:1102 v1:0 v2:1122 p1:1151 p2:1151", Rows("select 'n'||cms_id||':'||cms_type r from cms_tempnews union all select 'v'||cms_id||':'||cms_type from cms_tempvideo union all select 'p'||cms_id||':'||cms_type from cms_TempPhoto"))
+        Assert.Equal("请选择需要移动分类的数据", Site.Request("gathersoft", "TempVideoSetType", "movetype", "1122", "pre_id", ""))
+    End Sub
+
+    ' 4. A batch import pages on to "导入完成"; rows without an allowed category are reported and
+    ' left; a live row of the same name is updated; the selected mode takes the chosen category.
+    <Fact>
+    Public Sub TempImportsCopyRowsIntoTheLiveTables()
+        Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct;
+            insert into cms_tempnews(cms_id,cms_name,cms_type,cms_author) values (1,'cn1',1101,'a'),(2,'cn2',0,'b'),(3,'cn3',1121,'c');
+            insert into cms_tempvideo(cms_id,cms_name,cms_type,cms_state,cms_addtime) values (1,'cv1',0,0,'2020-01-01'),(2,'cv2',1122,3,'2020-01-02');
+            insert into cms_TempPhoto(cms_id,cms_name,cms_type) values (1,'cp1',1152); insert into cms_photo(cms_id,cms_name,cms_type) values (7001,'cp1',1151);
+            insert into cms_TempProduct(cms_id,cms_name,cms_type,cms_price) values (1,'cg1',1131,9.5)")
+        Dim page1 = Site.Request("gathersoft", "TempNewsImport/1")
+        Assert.Contains("导入成功 ID:1" & vbTab & "cn1", page1)
+        Assert.Contains("没选择分类</font> 导入失败 ID:2 cn2", page1)
+        Assert.Contains("没选择分类</font> 导入失败 ID:3 cn3", page1)
+        Assert.Contains("location.href='?TempNewsImport/1/2.html'", page1)
+        Assert.Equal("导入完成", Site.Request("gathersoft", "TempNewsImport/1/2.html"))
+        Assert.Contains("导入成功 ID:2" & vbTab & "cn2", Site.Request("gathersoft", "TempNewsImport", "pre_id", "2", "type", "1102"))
+        Assert.Contains("导入成功 ID:2" & vbTab & "cv2", Site.Request("gathersoft", "TempVideoImport/1"))
+        Site.Request("gathersoft", "TempPhotoImport/1")
+        Site.Request("gathersoft", "TempProductImport/all")
+        Assert.Equal("cn1:1101:a cn2:1102:b cv2:1122:3 cp1:1152:7001 cg1:1131:9.5", Rows("select cms_name||':'||cms_type||':'||cms_author r from cms_news where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_state from cms_video where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_id from cms_photo where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_price from cms_product where cms_name glob 'c[nvpg][0-9]'"))
+        Assert.Equal("1:1 2:1 3:0 cv1:0 cv2:1", Rows("select cms_id||':'||cms_inbase r from cms_tempnews union all select cms_name||':'||cms_inbase from cms_tempvideo"))
+        Assert.Equal("请选择数据", Site.Request("gathersoft", "TempPhotoImport", "pre_id", ""))
+    End Sub
+
+    ' 8. Collected clients not yet imported go into the client table once; DelAll empties the temp table.
+    <Fact>
+    Public Sub TempClientImportAndDelAll()
+        Site.Execute("delete from cms_TempClient; delete from cms_Client where cms_email like '%@x';
+            insert into cms_TempClient(cms_contact,cms_email,cms_inbase) values ('Li','li@x',0),('Wang','w@x',0),('Old','o@x',1)")
+        Assert.Equal(Site.Alert("导入完成"), Site.Request("gathersoft", "TempClientImport"))
+        Site.Request("gathersoft", "TempClientImport")
+        Assert.Equal("Li:li@x Wang:w@x", Rows("select cms_contact||':'||cms_email r from cms_Client where cms_email like '%@x'"))
+        Assert.Equal(Back, Site.Request("gathersoft", "TempClientDelAll"))
+        Assert.Equal(0L, Site.Scalar("select count(*) from cms_TempClient"))
+    End Sub
+End Class
