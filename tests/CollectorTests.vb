@@ -10,6 +10,29 @@ Public Class CollectorTests
         site.Execute("insert or ignore into cms_type(cms_id,cms_name,cms_type) values (1101,'国内',1),(1102,'国际',1),(1121,'电影',0),(1122,'剧集',0),(1151,'风景',5),(1152,'人物',5),(1131,'手机',2),(1132,'电脑',2)")
     End Sub
 
+    ' Sample pages served by the site itself: a list of three item pages (links relative, rooted and
+    ' absolute), and a list whose pictures belong to its links.
+    Private Sub WriteSamples()
+        Dim dir = Path.Combine(Site.Root, "samples")
+        Directory.CreateDirectory(dir)
+        Dim list = "<ul id=""list""><li><a href=""item1.html""><img src=""t1.jpg""></a></li><li><a href=""/samples/item2.html""><img src=""t2.jpg""></a></li><li><a href=""http://127.0.0.1:" & Site.Port & "/samples/item3.html"">3</a></li></ul>"
+        File.WriteAllText(Path.Combine(dir, "list1.html"), list)
+        File.WriteAllText(Path.Combine(dir, "list2.html"), list.Replace("item1", "item4"))
+        For i = 1 To 4
+            File.WriteAllText(Path.Combine(dir, "item" & i & ".html"), "<h1>Title " & i & "</h1><b>Au " & i & "</b><div id=""c""><p>Body " & i & " <img src=""p" & i & ".jpg""></p></div><i>" & i & ".5</i><ol><li>http://v/" & i & "/a.flv</li><li>http://v/" & i & "/b.flv</li></ol>")
+        Next
+    End Sub
+
+    ' Saves a rule for a kind through Wizard2Save: the sample list, a title, body, author and more.
+    Private Function SaveRule(ByVal kind As String, ByVal name As String, ByVal ParamArray more() As String) As String
+        Dim fields As New List(Of String) From {"itemname", "Rule " & name, "charset", "utf-8", "pageset", "0", "pageurl0", "http://127.0.0.1:" & Site.Port & "/samples/list1.html",
+            "listA", "<ul id=""list"">", "listB", "</ul>", "mlinkA", "href=""", "mlinkB", """", "nameA", "<h1>", "nameB", "</h1>", "desA", "<div id=""c"">", "desB", "</div>",
+            "authorA", "<b>", "authorB", "</b>", "contactA", "<b>", "contactB", "</b>", "FixedA", "<i>", "FixedB", "</i>", "PicBigA", "<img src=""", "PicBigB", """",
+            "priceA", "<i>", "priceB", "</i>", "msrcA", "<li>", "msrcB", "</li>", "playfrom", "FLV", "removecode", "p", "fields", "des,author,contact,Fixed,PicBig,price"}
+        fields.AddRange(more)
+        Return Site.Request("gathersoft", "Collect" & kind & "Wizard2Save/" & name, fields.ToArray())
+    End Function
+
     Private Function Rows(ByVal sql As String) As String
         Return CStr(Site.Scalar("select group_concat(r, ' ') from (" & sql & ")"))
     End Function
@@ -98,5 +121,91 @@ Public Class CollectorTests
         Assert.Equal("Li:li@x Wang:w@x", Rows("select cms_contact||':'||cms_email r from cms_Client where cms_email like '%@x'"))
         Assert.Equal(Back, Site.Request("gathersoft", "TempClientDelAll"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_TempClient"))
+    End Sub
+
+    ' 5. The posted rule is written as one JSON object, its cache is cleared.
+    <Fact>
+    Public Sub Wizard2SaveWritesTheRuleFile()
+        Dim cache = Path.Combine(Site.Root, "template", "default", "collect", "cache", "news", "w.txt.json")
+        Directory.CreateDirectory(Path.GetDirectoryName(cache))
+        File.WriteAllText(cache, "{}")
+        Assert.Equal(Site.Alert("保存成功"), SaveRule("News", "..*..*template*default*collect*items*news*w.txt", "getpart", "1", "classid", "1101", "pageurl2", "a\nb"))
+        Dim rule = File.ReadAllText(Path.Combine(Site.Root, "template", "default", "collect", "items", "news", "w.txt"))
+        For Each pair In {"""itemname"":""Rule ..*..*template*default*collect*items*news*w.txt""", """getpart"":true", """autocls"":false", """classid"":1101", """pageurl2"":""a\nb""", """authorA"":""\u003cb\u003e""", """removecode"":""p"""}
+            Assert.Contains(pair, rule)
+        Next
+        Assert.False(File.Exists(cache))
+    End Sub
+
+    ' 6. Demo fetches the list and each item and shows the item's fields, storing nothing.
+    <Fact>
+    Public Sub DemoShowsWhatARuleGathers()
+        WriteSamples()
+        SaveRule("News", "demo.txt", "classid", "1101")
+        Dim stored = Site.Scalar("select count(*) from cms_tempnews")
+        Dim page = Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*demo.txt/true")
+        Assert.Contains("添加待采集文章：(3篇)", page)
+        For i = 1 To 3
+            Dim url = "http://127.0.0.1:" & Site.Port & "/samples/"
+            Assert.Contains("来源地址:" & url & "item" & i & ".html" & vbCrLf & "标  题: Title " & i & vbCrLf & "分  类: 国内", page)
+            Assert.Contains("作  者: Au " & i, page)
+            Assert.Contains("正  文: Body " & i & " &lt;img src=&quot;" & url & "p" & i & ".jpg&quot;&gt;", page)
+        Next
+        Assert.EndsWith("采集完成", page)
+        Assert.Equal(stored, Site.Scalar("select count(*) from cms_tempnews"))
+        Assert.Contains("规则不存在", Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*none.txt/true"))
+    End Sub
+
+    ' 7. Each kind's rule stores every item in its temp table; a list of rule files goes on to the
+    ' next one, the last says "采集完成"; a missing rule file is reported.
+    <Fact>
+    Public Sub ExecesFileStoresWhatEachKindsRuleGathers()
+        WriteSamples()
+        Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct; delete from cms_TempClient")
+        SaveRule("News", "e.txt", "classid", "1101")
+        Assert.EndsWith("<script>setTimeout(function (){location='?CollectNewsExecesFile/e.txt,e.txt/1.html'},Math.max(1*100,250));</script>", Site.Request("gathersoft", "CollectNewsExecesFile/e.txt,e.txt/0"))
+        For Each kind In {"Video:1121", "Photo:1151", "Product:1131", "Client:0"}
+            SaveRule(kind.Split(":"c)(0), "e.txt", "classid", kind.Split(":"c)(1))
+            Assert.EndsWith("采集完成", Site.Request("gathersoft", "Collect" & kind.Split(":"c)(0) & "ExecesFile/e.txt/0"))
+        Next
+        Dim url = "http://127.0.0.1:" & Site.Port & "/samples/item"
+        Assert.Equal($"Title 1:1101:国内:Au 1:{url}1.html Title 2:1101:国内:Au 2:{url}2.html Title 3:1101:国内:Au 3:{url}3.html", Rows("select cms_name||':'||cms_type||':'||cms_typename||':'||cms_author||':'||cms_fromurl r from cms_tempnews where cms_inbase=0 order by cms_id"))
+        Assert.Equal("Title 1:1121:FLV$$http://v/1/a.flv##http://v/1/b.flv Title 2:1121:FLV$$http://v/2/a.flv##http://v/2/b.flv Title 3:1121:FLV$$http://v/3/a.flv##http://v/3/b.flv", Rows("select cms_name||':'||cms_type||':'||cms_playdata r from cms_tempvideo order by cms_id"))
+        Assert.Equal("Title 1:1151:Au 1:1 Title 2:1151:Au 2:1 Title 3:1151:Au 3:1", Rows("select cms_name||':'||cms_type||':'||cms_Author||':'||(instr(cms_PhotoUrl,'/samples/p'||substr(cms_name,7)||'.jpg')>0) r from cms_TempPhoto order by cms_id"))
+        Assert.Equal("Title 1:1131:1.5 Title 2:1131:2.5 Title 3:1131:3.5 Au 1:1.5 Au 2:2.5 Au 3:3.5", Rows("select cms_name||':'||cms_type||':'||cms_price r from cms_TempProduct union all select cms_contact||':'||cms_Fixed from cms_TempClient"))
+        Assert.Contains("规则不存在", Site.Request("gathersoft", "CollectProductExecesFile/none.txt/0"))
+    End Sub
+
+    ' Paged list addresses ({$ID} from istart to iend) are each fetched once and the run ends; with
+    ' picmode 1 an item's picture is the one beside its link on the list page.
+    <Fact>
+    Public Sub PagedListsAndListPagePicturesAreGathered()
+        WriteSamples()
+        SaveRule("News", "paged.txt", "classid", "1101", "pageset", "1", "istart", "1", "iend", "2", "step", "1", "picmode", "1", "fields", "pic", "picA", "<img src=""", "picB", """",
+                 "pageurl1", "http://127.0.0.1:" & Site.Port & "/samples/list{$ID}.html")
+        Dim page = Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*paged.txt/true")
+        Assert.Equal(2, Split(page, "添加待采集文章：(3篇)").Length - 1)
+        For Each item In {"1:t1", "2:t2", "4:t1"}
+            Assert.Contains("标  题: Title " & item(0) & vbCrLf & "分  类: 国内" & vbCrLf & "来  源: " & vbCrLf & "作  者: Au " & item(0) & vbCrLf, page)
+            Assert.Matches("Title " & item(0) & "\r\n(.*\r\n){3}日  期: .*\r\n图  片: 颜色\{rendie:##\}http://127.0.0.1:\d+/samples/" & item.Substring(2) & ".jpg", page)
+        Next
+        Assert.EndsWith("采集完成", page)
+    End Sub
+
+    ' 8. FreeGather drops a rule's cache; CollectRemoveesFile also deletes the rule, and only rules.
+    <Fact>
+    Public Sub FreeGatherAndCollectRemoveesFileClearARule()
+        SaveRule("Client", "gone.txt")
+        Dim dir = Path.Combine(Site.Root, "template", "default", "collect")
+        Dim cache = Path.Combine(dir, "cache", "client", "gone.txt")
+        Directory.CreateDirectory(Path.GetDirectoryName(cache))
+        File.WriteAllText(cache & ".json", "{}") : File.WriteAllText(cache & ".tmp", "")
+        Assert.Equal(Back, Site.Request("gathersoft", "FreeGather/..*..*template*default*collect*items*client*gone.txt"))
+        Assert.False(File.Exists(cache & ".json") OrElse File.Exists(cache & ".tmp"))
+        Assert.True(File.Exists(Path.Combine(dir, "items", "client", "gone.txt")))
+        File.WriteAllText(cache & ".json", "{}")
+        Assert.Equal(Back, Site.Request("gathersoft", "CollectRemoveesFile/..*..*template*default*collect*items*client*gone.txt,..*..*inc*inc.config"))
+        Assert.False(File.Exists(Path.Combine(dir, "items", "client", "gone.txt")) OrElse File.Exists(cache & ".json"))
+        Assert.True(File.Exists(Path.Combine(Site.Root, "inc", "inc.config")))
     End Sub
 End Class

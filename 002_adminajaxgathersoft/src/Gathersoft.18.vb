@@ -7,10 +7,10 @@ Partial Public Class gathersoft
     '=================================
     Public Sub NewsTK2Success(ByVal txt As String, ByVal url As String)
         Dim tid As Integer
-        Dim tMappingData, tit As String
+        Dim tMappingData As Object, tit As String
         Dim allpage() As String
         Dim mstr, tText As String
-        Dim newsItem As Object = New MainClass.MainClass_Fun
+        Dim newsItem As Object = New Hashtable
         Dim desA, desB As String
         '设置 内容来自
         newsItem("来自") = url
@@ -27,7 +27,7 @@ Partial Public Class gathersoft
 
         '截取图片START==================================================================
         '判断图片字段是否填写规则
-        If gES.Exists("picB") <> "" Then
+        If gES.Exists("picB") Then
             '清空图片变量
             tit = ""
             '判断是否使用URL映射方式处理图片

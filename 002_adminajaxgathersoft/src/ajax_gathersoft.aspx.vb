@@ -3,12 +3,12 @@ Imports System.Web
 Partial Public Class gathersoft
     Public Sub PhotoTK2Success(ByVal txt As String, ByVal url As String)
         Dim i As Integer
-        Dim ImgArray As String
+        Dim ImgArray As Object
         Dim tmpTxt As String
         Dim PicSink() As String
         Dim PicBig() As String
         Dim strTxt As String
-        Dim MainClass_Fun As Object = New MainClass.MainClass_Fun
+        Dim MainClass_Fun As Object = New Hashtable
         Dim strTemp As String = ""
         MainClass_Fun("来自") = url
         ' The title drives whether the record is stored: an empty title skips storage and takes
@@ -17,17 +17,17 @@ Partial Public Class gathersoft
         tmpTxt = Collect.filterWord(tmpTxt, 0)
         tmpTxt = Collect.RemoveHTMLCode(tmpTxt, "*")
         MainClass_Fun("标题") = Trim(tmpTxt)
-        If gES.Exists("picB") <> "" Then
+        If gES.Exists("picB") Then
             tmpTxt = ""
             If gES("picmode") = 1 Then
                 ImgArray = Collect.CreateMappingFile(GP.ID)
                 ' In mapping mode the url must convert to an integer key, and the entry is removed
                 ' once it has been read.
-                tmpTxt = ImgArray(CInt(url))
-                ImgArray.Remove(CInt(url))
+                tmpTxt = ImgArray(url)
+                ImgArray.Remove(url)
                 ImgArray = Nothing
             Else
-                PicSink = Collect.ProImage(txt)
+                PicSink = ProImage(txt)
                 PicSink = Collect.paseAbsURI(PicSink, url)
                 tmpTxt = Collect.Pop(PicSink)
             End If

@@ -109,7 +109,7 @@ Partial Public Class gathersoft
         End If
 
         gES = Collect.ParseJson(admin.loadFileOnCache("json://", FullItemsDir & sfile))
-        GP = Collect.GatHerProcess(sfile, Mode)
+        GP = Collect.GatHerProcess(sfile, Mode, Me)
         TK1 = GP.CreateTask()
         TK2 = GP.CreateTask()
 

@@ -23,7 +23,7 @@ Dim TkObjDate
   End If
 
   Gath = Collect.ParseJson(admin.loadFileOnCache("json://", file & sfile))
-  TkObjDate=Collect.GatHerProcess(sfile,Mode)
+  TkObjDate=Collect.GatHerProcess(sfile,Mode,Me)
   tkObj = TkObjDate.CreateTask()
   tk = TkObjDate.CreateTask()
   TkObjDate.charset = Gath("charset")
@@ -33,6 +33,7 @@ Dim TkObjDate
   Tkobj.onsuccess="TK1Success([arguments])"
   Tk.onerror="TKError([arguments])"
   Tk.onsuccess="VideoTK2Success([arguments])"
+  gES = Gath : GP = TkObjDate : TK1 = tkObj : TK2 = tk
   TkObjDate.init = "GInit([arguments])"
 
   tk=nothing

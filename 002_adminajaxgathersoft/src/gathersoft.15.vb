@@ -12,7 +12,7 @@ Partial Public Class gathersoft
                 TK1.Add(gES("pageurl0"))
                 GP.Count = TK1.Count
                 '== 翻页采集 ==
-            Case 1, 4
+            Case 1
                 TK1.Add(Collect.stepBatchUrl(gES("pageurl1"), "{$ID}", gES("istart"), gES("iend"), 10, GP.iPage, gES("reverse"), gES("step")))
                 ' Moving the paging cursor forward by the step size lets the next call continue
                 ' paging after this batch.

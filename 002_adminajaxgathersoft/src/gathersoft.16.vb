@@ -59,7 +59,7 @@ Partial Public Class gathersoft
 	Sub GComplete()
 		If Template.Arr(2) = "true" Then Template.Arr(2) = 0
 		Template.Arr(2) = CLng(Template.Arr(2)) + 1
-		If getCurId(Template.Arr(1)) = -1 Then
+		If getCurId(Template.Arr(1)) = "-1" Then
 			Fun.Die("采集完成")
 		End If
 		If gES("picmode") = 1 Then '图片本地化采集

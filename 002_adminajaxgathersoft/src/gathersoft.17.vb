@@ -1,23 +1,23 @@
 Partial Public Class gathersoft
 	Sub TK1Success(ByVal txt As String, ByVal url As String)
 		Dim i, MaxNUM As Integer
-		Dim fromURL(), toURL() As String
+		Dim fromURL As Object, toURL() As String
 		Dim listHtml, itemCount As String
 		Dim lists() As String
 		Dim Ai As String
-		listHtml=Collect.Collect.StrSliceB(txt,gES("listA"),gES("listB"))
+		listHtml=Collect.StrSliceB(txt,gES("listA"),gES("listB"))
 		lists=Collect.StrSplits(listHtml,gES("mlinkA"),gES("mlinkB"))
 		
-		If gES("isspecial")=True Then lists=Collect.SpecialLinks(lists,gES("mlinkRF"),gES("mlinkRR"))
+		If gES("isspecialmlink")=True Then lists=Collect.SpecialLinks(lists,gES("mlinkRF"),gES("mlinkRR"))
 		
 		' Links become absolute and unique first, because the mappings below key on these final
 		' URLs, paired by position.
 		lists=Collect.paseAbsURI(lists,url)
 		lists=Collect.array_unique(lists)
 		Ai=UBound(lists)
-		If gES("picmode")=1 And gES.Exists("picA")<>"" Then
+		If gES("picmode")=1 And gES.Exists("picA") Then
 			fromURL=Collect.CreateMappingFile(GP.ID)
-			toURL=Collect.ProImage(listHtml)
+			toURL=ProImage(listHtml)
 			toURL=Collect.paseAbsURI(toURL,url)
 			MaxNUM=UBound(toURL)
 			' Clamp to the smaller upper bound so both arrays stay in range; e.g. 5 images for 3
@@ -30,7 +30,7 @@ Partial Public Class gathersoft
 			fromURL=Nothing
 		End If
 				
-		If gES("keysmode")=1 And gES.Exists("keysA")<>"" Then
+		If gES("keysmode")=1 And gES.Exists("keysA") Then
 			fromURL=Collect.CreateMappingFile(GP.ID)
 			toURL=Collect.StrSplits(listHtml,gES("keysA"),gES("keysB"))
 			MaxNUM=UBound(toURL)

@@ -6,7 +6,7 @@ Partial Public Class gathersoft
     ''' </summary>
     Sub ClientTK2Success(ByVal txt As String, ByVal url As String)
         Dim datastr As String
-        Dim CustomerData As Object = New MainClass_Fun
+        Dim CustomerData As Object = New Hashtable
         CustomerData("来自") = url
         ' The URL is encoded because it is echoed inside HTML.
         datastr = "<pre>来源地址:" & System.Web.HttpUtility.HtmlEncode(url) & vbCrLf

@@ -5,7 +5,7 @@ Partial Public Class gathersoft
 
     Public Sub ProductTK2Success(ByVal txt As String, ByVal url As String)
         Dim xmName As String, sucess As String
-        Dim product As Object = New MainClass.MainClass_Fun()
+        Dim product As Object = New Hashtable()
         product("来自") = url
 
         xmName = Collect.StrSlice(txt, gES("nameA"), gES("nameB"))

@@ -3,15 +3,15 @@ Partial Public Class gathersoft
 	'下载图片
     Public Function ProductPicFun(ByVal txt As String, ByVal url As String) As String
         Dim text As String=""
-        If gES.Exists("picB") <> "" Then
-            Dim picurl As String = ""
+        Dim picurl As String = ""
+        If gES.Exists("picB") Then
             If gES("picmode") = 1 Then
-                Dim picmap As String = Collect.CreateMappingFile(GP.ID)
+                Dim picmap As Object = Collect.CreateMappingFile(GP.ID)
                 picurl = picmap(url)
                 picmap.Remove(url)
                 picmap = Nothing
             Else
-                Dim picary() As String = Collect.ProImage(txt)
+                Dim picary() As String = ProImage(txt)
                 picary = Collect.paseAbsURI(picary, url)
                 picurl = Collect.Pop(picary)
             End If
@@ -59,7 +59,7 @@ Partial Public Class gathersoft
                 Return ""
             End If
         Else
-            conn.die("[返回采集图片的内容]在开发中。。。")	
+            text = picurl & "[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:3]"
         End If
         Return text
     End Function

@@ -1,6 +1,6 @@
 Partial Public Class gathersoft
     Public Sub VideoTK2Success(ByVal txt As String, ByVal url As String)
-        Dim quState As Integer
+        Dim quState As Object
         Dim a, b As Integer
         Dim tmp, tmpx As String
         Dim tmpArr() As String
@@ -8,8 +8,8 @@ Partial Public Class gathersoft
         Dim quPath As String
         Dim tmpPath() As String
         Dim tmpSep As String
-        Dim GetUrlArr As String
-        Dim DownAddress As Object = New MainClass.MainClass_Fun
+        Dim GetUrlArr As Object
+        Dim DownAddress As Object = New Hashtable
         '来自单页采集
         DownAddress("来自") = url
         '预设文章来源
@@ -21,7 +21,7 @@ Partial Public Class gathersoft
         DownAddress("名称") = Trim(tmp)
 
         '图片采集
-        If (gES.Exists("picB") <> "") Then
+        If (gES.Exists("picB")) Then
             tmp = ""
             If (gES("picmode") = 1) Then
                 GetUrlArr = Collect.CreateMappingFile(GP.ID)
@@ -38,7 +38,7 @@ Partial Public Class gathersoft
         End If
 
         '关键词采集
-        If (gES.Exists("keysB") <> "") Then
+        If (gES.Exists("keysB")) Then
             tmp = ""
             If (gES("keysmode") = 1) Then
                 GetUrlArr = Collect.CreateMappingFile(GP.ID)
@@ -47,9 +47,7 @@ Partial Public Class gathersoft
                 GetUrlArr.Remove("keys_" & url)
                 GetUrlArr = Nothing
             Else
-                tmpPath = Collect.ProImage(txt)
-                tmpPath = Collect.paseAbsURI(tmpPath, "keys_" & url)
-                tmp = Collect.Pop(tmpPath)
+                tmp = Collect.StrSlice(txt, gES("keysA"), gES("keysB"))
             End If
             DownAddress("关键词") = Trim(Collect.RemoveHTMLCode(tmp, "*"))
         End If
@@ -95,7 +93,6 @@ Partial Public Class gathersoft
             DownAddress("影片集名") = tmpPath
         End If
         If (InStr(gES("msrcA"), "[变量]") > 0) Then
-            gES("msrcA") = "aaa[变量]bbb[变量]ccc"
             tmpArr = Split(gES("msrcA"), "[变量]")
             ' quStart is the count of [变量] separators. A pattern split into three pieces gives 2,
             ' so pieces 1 and 2 are applied in turn.

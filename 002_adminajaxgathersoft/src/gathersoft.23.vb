@@ -21,7 +21,6 @@ Partial Public Class gathersoft
         ' extracted address.
         v = Collect.StrSplits(txt, Fun.replaceStr(a, "[变量]", ""), Fun.replaceStr(b, "[变量]", ""))
 
-        v = Split("ass", ",")
 
         If tx <> "" Then '是否替换标记
             s = UBound(v)

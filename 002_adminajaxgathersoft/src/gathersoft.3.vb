@@ -3,12 +3,13 @@ Imports System.Web
 Partial Public Class gathersoft
     Public Sub CollectWizard2Save(ByVal ESCDIR As String)
         HttpContext.Current.Response.AddHeader("Content-Type", "text/plain")
+        ESCACHEDIR = Replace(ESCDIR, "items/", "cache/")
         Dim ft() As String
         Dim ftemplink, filename As String
         Dim i As Integer
         Dim fr() As String
-        Dim p As Object = New MainClass.MainClass_Template
-        ft = Split("autocls,reverse,isspecialmlink,splay,isspecial, getpart", ",")
+        Dim p As Object = New Dictionary(Of String, Object)
+        ft = Split("autocls,reverse,isspecialmlink,splay,isspecial,getpart", ",")
         fr = Split("into,pageset,classid,istart,iend,step,picmode,keysmode,playgetsrc,getherday", ",")
         Dim filedir As String
         Dim fields1() As String = Split("pageurl2,pageurl3,listA,listB,mlinkA,mlinkB,mlinkRF,mlinkRR,nameA,nameB,picvar,plistA,plistB,plinkA,plinkB,playlinkA,playlinkB,linkRF,linkRR,msrcA,msrcB,partA,partB,ReplaceDesLink", ",")
@@ -34,7 +35,7 @@ Partial Public Class gathersoft
         Next
         p("pageurl2") = Collect.DeCrlf(Trim(HttpContext.Current.Request.Form("pageurl2")))
         p("removecode") = Replace(Collect.trimAll(HttpContext.Current.Request.Form("removecode")), ",", "|")
-        templatefiles = ""
+        templatefiles = New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(p)
 
         p = Nothing
 

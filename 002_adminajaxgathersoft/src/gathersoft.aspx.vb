@@ -27,7 +27,7 @@ Partial Public Class gathersoft
             End If
             gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板
             '**导入模块
-            GP = Collect.GatHerProcess(sfile, Mode)
+            GP = Collect.GatHerProcess(sfile, Mode, Me)
             TK1 = GP.CreateTask()
             TK2 = GP.CreateTask()
             ' The rule file must have a "charset" key.
@@ -81,7 +81,7 @@ Partial Public Class gathersoft
             End If
             gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板
             '**导入模块
-            GP = Collect.GatHerProcess(sfile, Mode)
+            GP = Collect.GatHerProcess(sfile, Mode, Me)
             TK1 = GP.CreateTask()
             TK2 = GP.CreateTask()
             GP.charset = gES("charset")
@@ -110,13 +110,11 @@ Partial Public Class gathersoft
                 If conn.isExistFile(ESChcheDir & ".tmp") Then Fun.delFile(ESChcheDir & ".tmp")
                 If Template.cacheStart = 1 Then conn.clearCache("json://" & ESdir & sfile) ''删除缓存
             End If
-            ' Locals are used here, so the class fields gES, GP, TK1 and TK2 are not changed by a
-            ' product harvest.
-            Dim gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板
+            gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板
             '**导入模块
-            Dim GP = Collect.GatHerProcess(sfile, Mode)
-            Dim TK1 = GP.CreateTask()
-            Dim TK2 = GP.CreateTask()
+            GP = Collect.GatHerProcess(sfile, Mode, Me)
+            TK1 = GP.CreateTask()
+            TK2 = GP.CreateTask()
             GP.charset = gES("charset")
             GP.onprogress = "GProgress([arguments])"
             GP.oncomplete = "GComplete([arguments])"

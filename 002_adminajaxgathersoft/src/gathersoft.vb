@@ -9,6 +9,7 @@ Partial Public Class gathersoft
 		conn = new MainClass_DB()
 		admin = new admin_Global()
 		Collect = new admin_Collect()
+		ENGINEDIR = "../../template/" & Template.defaultTemplate & "/collect/"
 	End Sub
 	''' <summary>
 	''' These are set by each action before its collect call runs.

@@ -790,7 +790,7 @@ Public Class MainClass_Global
     Public Function CollectNewsTemplateFolder(ByVal ESCDIR As String) As String
         Dim TxStr As String = ""
         Dim i As Integer, FileInfo As String, max As String, list() As String, Attr() As String
-        Dim newsEnginDir As String = Regex.Replace(ENGINEDIR & ESCDIR, "/([\\|\/]+$)/ig", "")
+        Dim newsEnginDir As String = Fun.RegReplace(ENGINEDIR & ESCDIR, "/([\\|\/]+$)/ig", "")
         If Not (Fun.isExistFolder(newsEnginDir)) Then
             Fun.createFolder(newsEnginDir)
         End If
@@ -819,7 +819,7 @@ Public Class MainClass_Global
     Public Function CollectNewsTemplateFile(ByVal ESCDIR As String) As String
         Dim TxStr As String = ""
         Dim i As Integer, FileInfoS() As String, max As String, FileInfoArr() As String, FileInfo As String
-        Dim newsEnginDir As String = Regex.Replace(ENGINEDIR & ESCDIR, "/([\\|\/]+$)/ig", "")
+        Dim newsEnginDir As String = Fun.RegReplace(ENGINEDIR & ESCDIR, "/([\\|\/]+$)/ig", "")
         FileInfo = HttpUtility.UrlDecode(Replace(Template.Arr(2), "*", "/"))
         If Template.Arr(2) = "" Then
             FileInfo = newsEnginDir & "/"
@@ -836,7 +836,7 @@ Public Class MainClass_Global
                 CollectNewsTemplateFile = ""
                 Exit Function
             Else
-                gES = adminFun.ParseJsonFile(FileInfo & FileInfoArr(0))
+                gES = New admin_Collect().ParseJsonFile(FileInfo & FileInfoArr(0))
                 TxStr = TxStr + FileInfoArr(0) + "[taldebex:1]" + FileInfoArr(1) + "[taldebex:1]" + FileInfoArr(2) + "[taldebex:1]" + FileInfoArr(3) + "[taldebex:1]" + FileInfoArr(4) + "[taldebex:1]" & gES("itemname") & "[taldebex:1]" & gES("playfrom") & "[taldebex:1]" & gES("siteurl") & "[taldebex:2]"
                 gES = Nothing
             End If

@@ -28,6 +28,12 @@ Public Class TMappingFile
         End Set
     End Property
 
+    Public Function Exists(ByVal key As String) As Boolean
+        SyncLock Files
+            Return Items.ContainsKey(key)
+        End SyncLock
+    End Function
+
     Public Sub Remove(ByVal key As String)
         SyncLock Files
             Items.Remove(key)

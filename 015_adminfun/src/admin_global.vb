@@ -409,11 +409,11 @@ Function SkipLink(filename As String) As String
 	 SkipLink=Cur2
   End Function
 '告诉前台当前展现栏目编号
-Function getCurId(filename As String) As Integer
+Function getCurId(filename As String) As String
 	dim i As String,Var() As String
 	Var=Split(filename,",") : i=Template.Arr(2) : i=CInt(IIf(Fun.isNum(i),i,0))
 	 If CDbl(i)<=Ubound(Var) Then
-	 	 getCurId=CInt(Var(i))
+	 	 getCurId=Var(i)
 		 If Right(getCurId,4)=".txt" Then
 		 Exit Function
 		 End If

@@ -484,9 +484,10 @@ Public Class MainClass_Fun
         Dim r As New Regex(pattern.Substring(1, e - 1), If(flags.Contains("i"), RegexOptions.IgnoreCase, RegexOptions.None))
         Return r.Replace(str & "", replaceWith, If(flags.Contains("g"), -1, 1))
     End Function
-    '从0起的位置, 找不到为-1
+    '从1起的位置(同 InStr), 找不到为-1
     Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
-        Return (str & "").IndexOf(findStr & "", StringComparison.Ordinal)
+        JsIndexOf = InStr(str & "", findStr & "")
+        If JsIndexOf = 0 Then JsIndexOf = -1
     End Function
     'n 位随机数字
     Public Function MakeRandom(ByVal n As Integer) As String
