@@ -42,10 +42,10 @@ Partial Public Class content
             Arr = Split(" " & dizhi, ",")
             cop = ""
             For i = 0 To UBound(pic)
-                cop = cop & Trim(pic(i)) & "[" & "rendie:1" & "]" & Trim(ii(j)) & "[" & "rendie:1" & "]" & Trim(info(i)) & "[" & "rendie:1" & "]" & Trim(Arr(i)) & "[" & "rendie:2" & "]"
+                cop = cop & Trim(pic(i)) & "[" & "taldebex:1" & "]" & Trim(ii(j)) & "[" & "taldebex:1" & "]" & Trim(info(i)) & "[" & "taldebex:1" & "]" & Trim(Arr(i)) & "[" & "taldebex:2" & "]"
             Next
             '返回结果
-            text = text & cop & "[" & "rendie:3" & "]"
+            text = text & cop & "[" & "taldebex:3" & "]"
         Next
 
         authorid = Fun.getForm("pre_author", "post")

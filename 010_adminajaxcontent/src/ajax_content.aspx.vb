@@ -46,13 +46,13 @@ Partial Public Class content
             H = Split(" " & Fun.getForm("H" & Trim(pics(k)), "post"), ",")
             Dim dds As String = ""
             For chs = 0 To UBound(pici)
-                dds = dds & Trim(pici(chs)) & "[rendie:1]" & Trim(bgcolors(k)) & "[rendie:1]" & Trim(W(chs)) & "[rendie:1]" & Trim(H(chs)) & "[rendie:2]"
+                dds = dds & Trim(pici(chs)) & "[taldebex:1]" & Trim(bgcolors(k)) & "[taldebex:1]" & Trim(W(chs)) & "[taldebex:1]" & Trim(H(chs)) & "[taldebex:2]"
             Next
-            pic = pic & dds & "[rendie:3]"
+            pic = pic & dds & "[taldebex:3]"
         Next
         author = Fun.getForm("pre_author", "post")
         outline = Fun.replaceStr(Fun.getForm("pre_outline", "post"), "'", "''")
-        des = Fun.replaceStr(Fun.replaceSpecial(Fun.getForm("pre_content", "post")), "'", "''")
+        des = Fun.replaceSpecial(Fun.getForm("pre_content", "post"))
         daxiao = Fun.getForm("pre_addtime", "post")
         daxiao = Fun.replaceStr(daxiao, "&nbsp;", " ")
         daxiao = IIf(Fun.isNul(daxiao), Now, daxiao)
@@ -76,7 +76,6 @@ Partial Public Class content
         End If
         isupdatetime = Fun.getForm("isupdatetime", "post")
         keyword = Replace(keyword, "'", "''")
-        title = Replace(title, "'", "''")
         enname = Replace(enname, "'", "")
         color = Replace(color, "'", "''")
         pic = Replace(pic, "'", "''")
@@ -91,12 +90,6 @@ Partial Public Class content
                     "',{pre}type=" & yuedu & ",{pre}pic='" & pic & "',{pre}author='" & author & "',{pre}outline='" & outline & "',{pre}des='" & des & "',{pre}from='" & [from] & _
                     "',{pre}enname='" & enname & "',{pre}commend=" & commend & ",{pre}note=" & note & ",{pre}fromUrl='" & fromurl & "',{pre}addtime='" & daxiao & "'"
                 sql = "update {pre}news set " & sl & " where {pre}id=" & id
-                If Fun.getconfig("newsRunMode") = "static" Then
-                    taodiao = conn.db("select {pre}hide from {pre}type where {pre}id=" & yuedu, "array")
-                    If taodiao(0, 0) = 1 Then
-                        rodd = conn.db("select {pre}type,{pre}enname,{pre}datetime from {pre}video where {pre}id=" & novelid, "array")
-                    End If
-                End If
                 conn.db(sql, "execute")
                 admin.InsertLog(1, "数据→新闻管理→编辑→确认保存（新闻ID为：" & id & "）")
                 Fun.alertMsg("保存成功", Fun.getRefer())

@@ -12,7 +12,7 @@ Partial Public Class content
         if not fun.isNum(pid) then pid=0
         pv = fun.getForm("pre_vid" , "post")
         if not fun.isNum(pv) then pv=0
-        cname=fun.replaceSpecial(fun.getForm("pre_name" , "post"))
+        cname=fun.getForm("pre_name" , "post")
 
         keyword=replace(replace(fun.getForm("keyword" , "post"),chr(13),""),chr(10),"")
         isuppingyin=fun.getForm("isuppingyin" , "post")="1"
@@ -33,9 +33,9 @@ Partial Public Class content
             H=Split(""&fun.getForm("H"&trim(picname(i)) , "post"),",")
             pics=""
             For j = 0 To UBound(picList)
-                 pics=pics & Trim(picList(j))&"[rendie:1]"&TRIM(pic(i))&"[rendie:1]"&TRIM(W(j))&"[rendie:1]"&TRIM(H(j))&"[rendie:2]"
+                 pics=pics & Trim(picList(j))&"[taldebex:1]"&TRIM(pic(i))&"[taldebex:1]"&TRIM(W(j))&"[taldebex:1]"&TRIM(H(j))&"[taldebex:2]"
             Next
-            picurl=picurl & pics & "[rendie:3]"
+            picurl=picurl & pics & "[taldebex:3]"
         Next
 
         actor = fun.getForm("pre_actor" , "post")
@@ -44,7 +44,7 @@ Partial Public Class content
         if year="" Then year=0
         if not fun.isNum(year) then year=0
         lang = fun.getForm("pre_lang" , "post")
-        des = fun.replaceSpecial(fun.getForm("pre_des" , "post"))
+        des = fun.getForm("pre_des" , "post")
         cntype = fun.getForm("pre_cntype" , "post")
         area = fun.getForm("pre_area" , "post")
         addtime = fun.getForm("pre_addtime" , "post")

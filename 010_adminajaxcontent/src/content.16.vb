@@ -18,7 +18,7 @@ Partial Public Class content
         If Not fun.isNum(id) then
             id=0
         end if
-        name=fun.replaceSpecial(fun.getForm("pre_name","post"))
+        name=fun.getForm("pre_name","post")
         type=fun.getForm("pre_type","post")
         ' type is written unquoted into the SQL, so a non-numeric value is rejected here rather
         ' than defaulted.
@@ -27,7 +27,7 @@ Partial Public Class content
         End If
         pic = fun.getForm("pic","post")
         downdata = fun.getForm("pre_downdata","post")
-        attribute = fun.replaceSpecial(fun.getForm("pre_attribute","post"))
+        attribute = fun.getForm("pre_attribute","post")
         note = fun.getForm("pre_note","post")
         ' CR and LF are stripped so the keyword is stored as one line.
         keyword = Replace(Replace(fun.getForm("keyword","post"),Chr(13),""),Chr(10),"")
