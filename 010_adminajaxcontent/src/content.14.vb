@@ -11,15 +11,15 @@ Partial Public Class content
             fromStr = Fun.replaceStr(fromStr, "$$", "")
             playStr = Fun.replaceStr(Fun.replaceStr(playStr, "##", ""), "$$", "")
             playStr = Fun.replaceStr(playStr, Chr(10), "")
-            ' Each line of an address block becomes one "##"-joined entry, e.g. "x" CR LF "y, z"
-            ' becomes "x##y, z".
+            ' Each line of an address block becomes one "##"-joined entry, e.g. "x" CR LF "y,z"
+            ' becomes "x##y,z".
             playStr = Fun.replaceStr(playStr, Chr(13), "##")
             playStr = Fun.trimOuterStr(playStr, "##")   '去掉左右两边的##
             fromStr = Fun.trimOuterStr(fromStr, ",")    '去掉串左右两边的,号
             playStr = Fun.trimOuterStr(playStr, ",")    '去掉串左右两边的,号
-            Dim fromStrArr() As String = Split(fromStr, ", ")     '将来源串组转成数组
+            Dim fromStrArr() As String = Split(fromStr, ",")     '将来源串组转成数组
             Dim vUBound As Integer = UBound(fromStrArr)           '取数组最大下标
-            Dim playStrArr() As String = Split(playStr, ", ")     '将地址串组转成数组
+            Dim playStrArr() As String = Split(playStr, ",")     '将地址串组转成数组
             Dim formUBound As Integer = UBound(playStrArr)        '取数组最大下标
             ' Sources and addresses are paired by index, so both lists must have the same count.
             If vUBound <> formUBound Then
@@ -31,7 +31,7 @@ Partial Public Class content
             Else      '大于1项需要循环替换
                 Dim i As Integer
                 For i = 0 To vUBound
-                    ' With sources "A, B" and the addresses above, the result is "A$$x##y$$$B$$z".
+                    ' With sources "A,B" and the addresses above, the result is "A$$x##y$$$B$$z".
                     ' A pair with an empty address is dropped without error.
                     If Not Fun.isNul(fromStrArr(i)) And Not Fun.isNul(playStrArr(i)) Then
                         urlTemp = Trim(urlTemp) & Trim(fromStrArr(i)) & "$$" & Trim(Fun.trimOuterStr(playStrArr(i), "##")) & "$$$"
@@ -50,9 +50,9 @@ Partial Public Class content
     '取出外部和内部的地址(默认网址.如A,1,2,3,4,5$$$B,1,2,3,4,5,6)
     Function repairUrlForm(ByVal vstr As String, ByVal formstr As String) As String
         Dim tem As String = ""
-        Dim vArr() As String = Split(Fun.trimOuterStr(vstr, ","), ", ") '去掉串左右两边的,号后将串组转成数组
+        Dim vArr() As String = Split(Fun.trimOuterStr(vstr, ","), ",") '去掉串左右两边的,号后将串组转成数组
         Dim vArrUBound As Integer = UBound(vArr)
-        Dim formArr() As String = Split(Fun.trimOuterStr(formstr, ","), ", ") '去掉串左右两边的,号后将串组转成数组
+        Dim formArr() As String = Split(Fun.trimOuterStr(formstr, ","), ",") '去掉串左右两边的,号后将串组转成数组
         Dim formArrUBound As Integer = UBound(formArr)
         Dim i As Integer
         ' When the counts differ, the result is an empty string.
@@ -61,15 +61,15 @@ Partial Public Class content
         Else
             For i = 0 To vArrUBound
                 If Trim(vArr(i)) <> "" Then
-                    tem = tem & repairStr(vArr(i), getReferedId(formArr(i))) & ", "
+                    tem = tem & repairStr(vArr(i), getReferedId(formArr(i))) & ","
                 Else
                     ' An empty address still keeps its slot, so later entries stay paired with
                     ' their sources.
-                    tem = tem & ", "
+                    tem = tem & ","
                 End If
             Next
         End If
-        repairUrlForm = Fun.trimOuterStr(tem, ", ")
+        repairUrlForm = Fun.trimOuterStr(tem, ",")
     End Function
 
     '取播放器类型
