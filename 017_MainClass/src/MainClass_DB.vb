@@ -115,6 +115,31 @@ Public Class MainClass_DB
 		Fun.echo(str & "<script language=""javascript"">setTimeout(""makeNextChannel();""," & stime & ");function makeNextChannel(){location.href='" & link & "';}</script>")
 	End Sub
 
+	'一类分类的全部行: 数组 (字段, 行), 字段见 MainClass_Fun.TypeFields
+	Private Function getTypeLists(ByVal ttype As Integer) As String(,)
+		Return db("select " & MainClass_Fun.TypeFields & " from {pre}type where {pre}type=" & ttype & " order by {pre}sort,{pre}id", "array")
+	End Function
+
+	Public Function getVideoTypeLists() As String(,)
+		Return getTypeLists(0)
+	End Function
+
+	Public Function getNewsTypeLists() As String(,)
+		Return getTypeLists(1)
+	End Function
+
+	Public Function getProductTypeLists() As String(,)
+		Return getTypeLists(2)
+	End Function
+
+	Public Function getManagerTypeLists() As String(,)
+		Return getTypeLists(3)
+	End Function
+
+	Public Function getPhotoTypeLists() As String(,)
+		Return getTypeLists(5)
+	End Function
+
 	'清除缓存 cacheFlag & 名称
 	Public Sub clearCache(ByVal cacheName As String)
 		HttpContext.Current.Application.Lock()

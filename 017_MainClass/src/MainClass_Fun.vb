@@ -488,6 +488,12 @@ Public Class MainClass_Fun
     Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
         Return (str & "").IndexOf(findStr & "", StringComparison.Ordinal)
     End Function
+    '分类数组 (conn.get*TypeLists) 的字段, 按此顺序
+    Public Const TypeFields As String = "{pre}id,{pre}upid,{pre}name,{pre}enname,{pre}sort,{pre}hide,{pre}template,{pre}subtemplate"
+    '分类数组中字段的下标
+    Public Function getTypeindex(ByVal field As String) As Integer
+        Return Array.IndexOf(Split(TypeFields, ","), field)
+    End Function
     'n 位随机数字
     Public Function MakeRandom(ByVal n As Integer) As String
         Dim s As New StringBuilder()
