@@ -4,7 +4,7 @@ Public Partial Class content
 	Sub kbprice()
 		' Val turns a non-numeric id into 0 and a leading-number id such as "42abc" into 42.
 		Dim rs : rs = conn.db("select top 1 {pre}price from {pre}product where {pre}id=" & Val(CStr(Template.Arr(1))), "records1")
-		if rs.read then
+		if Not rs.eof then
 			conn.echo(rs(0))
 		else
 			conn.echo("err")
