@@ -38,7 +38,7 @@ Public Partial Class content
 		If Template.newsRunMode = "static" Then
 			' The values are HTML-encoded so quotes cannot break the hidden fields. The form
 			' submits itself to rebuild static pages for the restored ids.
-			Fun.echo("数据还原成功,准备重新生成....<form action=""admin_makehtml.asp?action=newsselected"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""" & System.Net.WebUtility.HtmlEncode(pre_id) & """>" & _
+			Fun.echo("数据还原成功,准备重新生成....<form action=""?ProductMakeSelected.html"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""" & System.Net.WebUtility.HtmlEncode(pre_id) & """>" & _
 			"<input type=""hidden"" name=""REFERER"" value=""" & System.Net.WebUtility.HtmlEncode(CStr(Fun.getRefer())) & """></form><script type=""text/javascript"">document.getElementById('makehtml').submit()</script>")
 		Else
 			Fun.alertMsg("", Fun.getRefer())

@@ -71,14 +71,6 @@ Partial Public Class content
         strsql = Fun.replaceStr(ids, " ", "")
         ' Only digits and commas are kept, because the list is placed directly into IN(...).
         strsql = Regex.Replace(strsql & "", "[^0-9,]", "")
-
-        If (Template.newsRunMode = "static" Or Template.IsCacheSearch <> 0) Then
-            srArr = conn.db("select {pre}id,{pre}type,{pre}enname,{pre}datetime from {pre}news where {pre}id in(" & strsql & ")", "array")
-            srMax = UBound(srArr, 2)
-            For i = 0 To srMax
-
-            Next
-        End If
         If sel = "del" Then
             Call conn.db("DELETE FROM {pre}news WHERE {pre}id in(" & strsql & ")", "execute")
             Logstring = "数据→新闻回收站→删除（新闻ID为：" & strsql & "）"
@@ -140,7 +132,7 @@ Partial Public Class content
         ' In static mode, restored articles need their pages regenerated, so the response
         ' auto-posts to the generator.
         If Template.newsRunMode = "static" Then
-            Fun.echo("数据还原成功,准备重新生成....<form action=""admin_makehtml.asp?action=newsselected"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""" & HttpUtility.HtmlAttributeEncode(CStr(Template.Arr(1))) & """><input type=""hidden"" name=""REFERER"" value=""" & HttpUtility.HtmlAttributeEncode(CStr(Fun.getRefer())) & """></form><script type=""text/javascript"">document.getElementById('makehtml').submit()</scr" & "ipt>")
+            Fun.echo("数据还原成功,准备重新生成....<form action=""?NewsMakeSelected.html"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""" & HttpUtility.HtmlAttributeEncode(ids) & """><input type=""hidden"" name=""REFERER"" value=""" & HttpUtility.HtmlAttributeEncode(CStr(Fun.getRefer())) & """></form><script type=""text/javascript"">document.getElementById('makehtml').submit()</scr" & "ipt>")
         Else
             Fun.alertMsg("", Fun.getRefer())
         End If

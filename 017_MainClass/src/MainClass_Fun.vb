@@ -527,6 +527,7 @@ Public Class MainClass_Fun
     Public Function getRefer() As String
         Dim getStr As String
         getStr = HttpUtility.UrlDecode(HttpContext.Current.Server.UrlEncode(HttpContext.Current.Request.ServerVariables("HTTP_REFERER")))   '''来自何处的请求
+        If Not isNul(HttpContext.Current.Request.Form("REFERER")) Then getStr = HttpContext.Current.Request.Form("REFERER") '还原后生成页面的表单带来的来路
         getRefer = getStr
     End Function
 
