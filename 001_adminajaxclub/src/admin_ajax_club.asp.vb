@@ -299,7 +299,7 @@ Public Class club
 	'删除.
 	Sub TemplateClubDel()
 		Call DeleteTypeDelall(Template.Arr(1))
-		ClearCache("Array_UserType_Lists_All")
+		ClearCache("Array_ClubType_Lists_All")
 		admin.InsertLog(1, "论坛→论坛分类→论坛分类管理→删除(分类ID为:" & Template.Arr(1) & ")")
 		Fun.alertMsg("", Fun.getRefer())
 	End Sub
@@ -468,7 +468,7 @@ Public Class club
             Case "delrecycle"
 				If ids <> "" Then
 					' Non-numeric entries become 0 in the id list.
-					conn.db("delete {pre}GuestBook WHERE {pre}ID in(" & ToSqlIdList(ids) & ")", "execute")
+					conn.db("delete from {pre}GuestBook WHERE {pre}ID in(" & ToSqlIdList(ids) & ")", "execute")
 					Fun.alertMsg("", Fun.getRefer())
 				Else
 					Fun.alertMsg("请至少选择一条信息记录!", Fun.getRefer())					
