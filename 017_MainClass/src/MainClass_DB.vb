@@ -132,10 +132,6 @@ Public Class MainClass_DB
 		Return getTypeLists(2)
 	End Function
 
-	Public Function getManagerTypeLists() As String(,)
-		Return getTypeLists(3)
-	End Function
-
 	Public Function getPhotoTypeLists() As String(,)
 		Return getTypeLists(5)
 	End Function
