@@ -10,8 +10,8 @@ Public Class CollectorTests
         site.Execute("insert or ignore into cms_type(cms_id,cms_name,cms_type) values (1101,'国内',1),(1102,'国际',1),(1121,'电影',0),(1122,'剧集',0),(1151,'风景',5),(1152,'人物',5),(1131,'手机',2),(1132,'电脑',2)")
     End Sub
 
-    ' Sample pages served by the site itself: a list of three item pages (links relative, rooted and
-    ' absolute), and a list whose pictures belong to its links.
+    ' Sample pages served by the site itself: two lists of three item pages each (links relative,
+    ' rooted and absolute; the first two links with a picture beside them), and the item pages.
     Private Sub WriteSamples()
         Dim dir = Path.Combine(Site.Root, "samples")
         Directory.CreateDirectory(dir)
@@ -44,11 +44,11 @@ Public Class CollectorTests
             insert into cms_tempnews(cms_id,cms_name) values (1,'n'); insert into cms_tempvideo(cms_id,cms_name) values (1,'v');
             insert into cms_TempPhoto(cms_id,cms_name) values (1,'p'); insert into cms_TempProduct(cms_id,cms_name) values (1,'g')")
         Assert.Equal(Site.Alert("修改成功"), Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "O'Neil", "pre_type", "1102", "pre_author", "me", "pre_content", "it's", "pre_note", "1,3"))
-        Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "V'1", "pre_type", "1121", "pre_actor", "A", "pre_playfrom", "FLV", "pre_playurl", "http://x/1.flv"))
+        Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "V'1", "pre_type", "1121", "pre_actor", "A", "pre_playfrom", "FLV", "pre_playurl", "http://x/1.flv", "pre_playfrom", "优酷", "pre_playurl", "http://y/2"))
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempPhotoSave", "pre_id", "1", "pre_title", "P'1", "pre_type", "1152", "pre_from", "src"))
         Assert.Equal(Site.Alert("商品修改成功！"), Site.Request("gathersoft", "TempProductSave", "pre_id", "1", "pre_title", "G'1", "pre_type", "1132", "pre_price", "12.5", "pre_attribute", "a'b"))
         Assert.Equal("O'Neil:1102:me:it's:5", Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note r from cms_tempnews"))
-        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv", Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata r from cms_tempvideo"))
+        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv$$$优酷$$http://y/2$youku##第1集$http://y/2$youku##http://y/2", Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata r from cms_tempvideo"))
         Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Rows("select cms_name||':'||cms_type||':'||cms_Origin r from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "x", "pre_type", ""))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "x", "pre_type", "x"))

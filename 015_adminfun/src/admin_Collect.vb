@@ -241,10 +241,10 @@ Public Function repairDownUrl(ByVal vstr As String, ByVal formstr As String) As 
 	Dim formArr() As String, vArr() As String
 
 	repairDownUrl = ""
-	vArr = Split(Fun.trimOuterStr(vstr, ","), ", ")
+	vArr = Split(Fun.trimOuterStr(vstr, ","), ",")
 	tmpL = UBound(vArr)
 
-	formArr = Split(Fun.trimOuterStr(formstr, ","), ", ")
+	formArr = Split(Fun.trimOuterStr(formstr, ","), ",")
 	tmpU = UBound(formArr)
 
 	' Both lists must have the same number of items.
@@ -253,15 +253,15 @@ Public Function repairDownUrl(ByVal vstr As String, ByVal formstr As String) As 
 	Else
 		For i = 0 To tmpL
 			If Not Trim(vArr(i)) = "" Then
-				repairDownUrl = repairDownUrl & Fun.repairStr(vArr(i), "down") & ", "
+				repairDownUrl = repairDownUrl & Fun.repairStr(vArr(i), "down") & ","
 			Else
 				' Empty items keep their slot so positions still match the source list.
-				repairDownUrl = repairDownUrl & ", "
+				repairDownUrl = repairDownUrl & ","
 			End If
 		Next
 	End If
 
-	repairDownUrl = Fun.trimOuterStr(repairDownUrl, ", ")
+	repairDownUrl = Fun.trimOuterStr(repairDownUrl, ",")
 End Function
 
 '清除所有空白字符

@@ -43,9 +43,9 @@ else
 	playStr=Fun.trimOuterStr(playStr,"##")
 	fromStr=Fun.trimOuterStr(fromStr,",")
 	playStr=Fun.trimOuterStr(playStr,",")
-	fArr=Split(fromStr,", ")
+	fArr=Split(fromStr,",")
 	u=ubound(fArr)
-	pArr=Split(playStr,", ")
+	pArr=Split(playStr,",")
 	Ua=ubound(pArr)
 	if u<>ua then
 		Fun.die("来源或者地址没有填写完整")
@@ -71,9 +71,9 @@ Function repairUrlForm(vstr As String,formstr As String) As String
 dim i As Integer,vurlparma As String,formurlparma As String,enumstr As String
 dim varr() As String,formarr() As String
 enumstr=""
-varr=Split(Fun.trimOuterStr(vstr,","),", ")
+varr=Split(Fun.trimOuterStr(vstr,","),",")
 vurlparma=ubound(varr)
-formarr=Split(Fun.trimOuterStr(formstr,","),", ")
+formarr=Split(Fun.trimOuterStr(formstr,","),",")
 formurlparma=ubound(formarr)
 
 If vurlparma<>formurlparma Then
@@ -81,13 +81,13 @@ Fun.die("未为每个数据选择数据来源")
 else
 	for i=0 to vurlparma
 		if trim(varr(i))<>"" then
-			enumstr=enumstr & Fun.repairStr(varr(i),getReferedId(formarr(i))) & ", "
+			enumstr=enumstr & Fun.repairStr(varr(i),getReferedId(formarr(i))) & ","
 		else
-			enumstr=enumstr & ", "
+			enumstr=enumstr & ","
 		end if
 	next
 End If
-repairUrlForm=Fun.trimOuterStr(enumstr,", ")
+repairUrlForm=Fun.trimOuterStr(enumstr,",")
 End Function
 
 Function getReferedId(str As String) As String
