@@ -27,14 +27,14 @@ Public Class ToolTests
 
     <Fact>
     Public Sub TaskDoSaveAddsAndEditsATaskAndTaskAllDelDeletesTheList()
-        Dim saved = JobsTests.Alert("恭喜,定时任务添加成功!")
+        Dim saved = Site.Alert("恭喜,定时任务添加成功!")
         Assert.Equal(saved, Site.Request("tool", "TaskDoSave", "TaskName", "Nightly", "TaskURL", "http://x/make", "starttype", "1", "week", "3", "time", "02:00", "Isenable", "1", "limitnum", "5", "Remark", "it's"))
         Dim id = Site.Scalar("select max(cms_id) from cms_Task")
         Assert.Equal("Nightly|http://x/make|1|3|02:00|1|5|it's", Site.Scalar("select cms_TaskName||'|'||cms_TaskURL||'|'||cms_starttype||'|'||cms_week||'|'||cms_time||'|'||cms_Isenable||'|'||cms_limitnum||'|'||cms_Remark from cms_Task where cms_id=" & id))
         Assert.Equal(saved, Site.Request("tool", "TaskDoSave/" & id & "/edit", "TaskName", "Weekly", "starttype", "x"))
         Assert.Equal("Weekly|0", Site.Scalar("select cms_TaskName||'|'||cms_starttype from cms_Task where cms_id=" & id))
         Site.Execute("insert into cms_Task(cms_id) values (961),(962)")
-        Assert.Equal(JobsTests.Back, Site.Request("tool", "TaskAllDel", "pre_id", id & ", 961"))
+        Assert.Equal(Site.Alert(""), Site.Request("tool", "TaskAllDel", "pre_id", id & ", 961"))
         Assert.Equal("962", Ids("cms_Task", "cms_id in (" & id & ",961,962)"))
     End Sub
 
@@ -43,15 +43,15 @@ Public Class ToolTests
     Public Sub BakUpRestoreAndDelallWorkOnTheDatabaseFile()
         Dim folder = Config("databasebak")
         Site.Execute("insert into cms_info(cms_id) values (971)")
-        Assert.Equal(JobsTests.Alert("备份成功!"), Site.Request("tool", "BakUp"))
+        Assert.Equal(Site.Alert("备份成功!"), Site.Request("tool", "BakUp"))
         Threading.Thread.Sleep(1100)
         Site.Request("tool", "BakUp")
         Dim backups = Directory.GetFiles(folder, "*_bak.asp").OrderBy(Function(f) f).Select(Function(f) "..*..*template*default*config*databasebak*" & Path.GetFileName(f)).ToArray()
         Assert.Equal(2, backups.Length)
         Site.Execute("delete from cms_info where cms_id=971")
-        Assert.Equal(JobsTests.Alert("恢复成功!"), Site.Request("tool", "restore/" & backups(0)))
+        Assert.Equal(Site.Alert("恢复成功!"), Site.Request("tool", "restore/" & backups(0)))
         Assert.Equal("971", Ids("cms_info", "cms_id=971"))
-        Assert.Equal(JobsTests.Alert("删除完毕"), Site.Request("tool", "delall", "pre_id", String.Join(",", backups)))
+        Assert.Equal(Site.Alert("删除完毕"), Site.Request("tool", "delall", "pre_id", String.Join(",", backups)))
         Assert.Empty(Directory.GetFiles(folder))
     End Sub
 
@@ -61,7 +61,7 @@ Public Class ToolTests
         Site.Execute("with recursive n(x) as (select 10000 union all select x+1 from n where x<40000) insert into cms_info(cms_id) select x from n")
         Site.Execute("delete from cms_info where cms_id>=10000")
         Dim before = New FileInfo(db).Length
-        Assert.Equal(JobsTests.Alert("恭喜您！压缩成功！"), Site.Request("tool", "compress"))
+        Assert.Equal(Site.Alert("恭喜您！压缩成功！"), Site.Request("tool", "compress"))
         Assert.True(New FileInfo(db).Length < before)
         Assert.Equal(1L, Site.Scalar("select count(*) from cms_manager"))
         Assert.False(File.Exists(Path.Combine(Site.Root, "template", "datas_compress.asp")))
@@ -79,15 +79,15 @@ Public Class ToolTests
     <Fact>
     Public Sub BatchReplaceReplacesInTheMatchingRows()
         Site.Execute("insert into cms_topic(cms_id,cms_des) values (991,'old and old'),(992,'none'),(993,'an old one')")
-        Assert.Equal("ID为991的数据替换成功<br/>ID为993的数据替换成功<br/>" & JobsTests.Alert("替换成功！"), Site.Request("tool", "BatchReplace/{pre}topic", "pre_field", "cms_des", "pre_str1", "old", "pre_str2", "new"))
+        Assert.Equal("ID为991的数据替换成功<br/>ID为993的数据替换成功<br/>" & Site.Alert("替换成功！"), Site.Request("tool", "BatchReplace/{pre}topic", "pre_field", "cms_des", "pre_str1", "old", "pre_str2", "new"))
         Assert.Equal("new and new|none|an new one", Site.Scalar("select group_concat(cms_des,'|') from (select cms_des from cms_topic where cms_id>990 order by cms_id)"))
     End Sub
 
     <Fact>
     Public Sub InfoDelDeletesOneIdOrAPostedList()
         Site.Execute("insert into cms_info(cms_id) values (1001),(1002),(1003),(1004)")
-        Assert.Equal(JobsTests.Back, Site.Request("tool", "InfoDel/1001"))
-        Assert.Equal(JobsTests.Back, Site.Request("tool", "InfoDel", "pre_id", "1002, 1003"))
+        Assert.Equal(Site.Alert(""), Site.Request("tool", "InfoDel/1001"))
+        Assert.Equal(Site.Alert(""), Site.Request("tool", "InfoDel", "pre_id", "1002, 1003"))
         Site.Request("tool", "InfoDel", "pre_id", "1004;x")
         Assert.Equal("1004", Ids("cms_info", "cms_id between 1001 and 1004"))
     End Sub
@@ -146,7 +146,7 @@ Public Class ToolTests
     <Fact>
     Public Sub SaveTextSegmentAddsAndEditsAndDelTextSegmentDeletes()
         File.WriteAllText(Config("textsegment.xml"), "<?xml version=""1.0"" encoding=""utf-8"" ?><root></root>")
-        Assert.Equal(JobsTests.Back, Site.Request("tool", "SaveTextSegment/0", "newtxt", "第一段"))
+        Assert.Equal(Site.Alert(""), Site.Request("tool", "SaveTextSegment/0", "newtxt", "第一段"))
         Site.Request("tool", "SaveTextSegment", "newtxt", "second")
         Site.Request("tool", "SaveTextSegment/1", "newtxt", "一 edited")
         Assert.Equal("修改失败,无效ID", Site.Request("tool", "SaveTextSegment/3", "newtxt", "x"))
@@ -157,7 +157,7 @@ Public Class ToolTests
                         Return String.Join("|", From n In x.SelectNodes("/root/item").Cast(Of XmlNode)() Select n.InnerText)
                     End Function
         Assert.Equal("一 edited|second", items())
-        Assert.Equal(JobsTests.Alert("删除成功"), Site.Request("tool", "DelTextSegment/1"))
+        Assert.Equal(Site.Alert("删除成功"), Site.Request("tool", "DelTextSegment/1"))
         Site.Request("tool", "DelTextSegment/5")
         Assert.Equal("second", items())
     End Sub

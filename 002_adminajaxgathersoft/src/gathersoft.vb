@@ -9,6 +9,7 @@ Partial Public Class gathersoft
 		conn = new MainClass_DB()
 		admin = new admin_Global()
 		Collect = new admin_Collect()
+		ENGINEDIR = "../../template/" & Template.defaultTemplate & "/collect/"
 	End Sub
 	''' <summary>
 	''' These are set by each action before its collect call runs.
@@ -26,11 +27,11 @@ Partial Public Class gathersoft
 		case "TempVideoSave"
 			TempVideoSave()
 		case "TempVideoDel"
-			TempVideoDel()
+			TempPhotoDel("tempvideo")
 		case "TempVideoDelAll"
-			TempVideoDelAll()
+			TempPhotoDelAll("tempvideo")
 		case "TempVideoSetType"
-			TempVideoSetType()
+			TempPhotoSetType("tempvideo")
 		case "TempVideoImport"
 			TempVideoImport()
 		case "CollectVideoWizard2Save"
@@ -44,11 +45,11 @@ Partial Public Class gathersoft
 		case "TempNewsSetType"
 			TempNewsSetType()
 		case "TempNewsDel"
-			TempNewsDel()
+			TempPhotoDel("tempnews")
 		case "TempNewsDelAll"
-			TempNewsDelAll()
+			TempPhotoDelAll("tempnews")
 		case "TempNewsImport"
-			TempNewsImport()
+			TempPhotoImport("tempnews")
 		case "CollectNewsDemo"
 			CollectNewsDemo()
 		case "CollectNewsExecesFile"

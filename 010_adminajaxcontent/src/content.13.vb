@@ -12,7 +12,7 @@ Partial Public Class content
         if not fun.isNum(pid) then pid=0
         pv = fun.getForm("pre_vid" , "post")
         if not fun.isNum(pv) then pv=0
-        cname=fun.replaceSpecial(fun.getForm("pre_name" , "post"))
+        cname=fun.getForm("pre_name" , "post")
 
         keyword=replace(replace(fun.getForm("keyword" , "post"),chr(13),""),chr(10),"")
         isuppingyin=fun.getForm("isuppingyin" , "post")="1"
@@ -33,9 +33,9 @@ Partial Public Class content
             H=Split(""&fun.getForm("H"&trim(picname(i)) , "post"),",")
             pics=""
             For j = 0 To UBound(picList)
-                 pics=pics & Trim(picList(j))&"[rendie:1]"&TRIM(pic(i))&"[rendie:1]"&TRIM(W(j))&"[rendie:1]"&TRIM(H(j))&"[rendie:2]"
+                 pics=pics & Trim(picList(j))&"[taldebex:1]"&TRIM(pic(i))&"[taldebex:1]"&TRIM(W(j))&"[taldebex:1]"&TRIM(H(j))&"[taldebex:2]"
             Next
-            picurl=picurl & pics & "[rendie:3]"
+            picurl=picurl & pics & "[taldebex:3]"
         Next
 
         actor = fun.getForm("pre_actor" , "post")
@@ -44,7 +44,7 @@ Partial Public Class content
         if year="" Then year=0
         if not fun.isNum(year) then year=0
         lang = fun.getForm("pre_lang" , "post")
-        des = fun.replaceSpecial(fun.getForm("pre_des" , "post"))
+        des = fun.getForm("pre_des" , "post")
         cntype = fun.getForm("pre_cntype" , "post")
         area = fun.getForm("pre_area" , "post")
         addtime = fun.getForm("pre_addtime" , "post")
@@ -70,7 +70,7 @@ Partial Public Class content
       
         select case Action
         case "edit"
-	        sql="{pre}letter='" & sqlText(Left(enname,1)) & "',{pre}keyword='" & sqlText(keyword) & "',{pre}hit=" & hit & ",{pre}name='" & sqlText(cname) & "',{pre}color='" & sqlText(color) & "',{pre}type=" & vtype & ",{pre}pic='" & sqlText(picurl) & "',{pre}actor='" & sqlText(actor) & "',{pre}director='" & sqlText(director) & "',{pre}year=" & year & ",{pre}des='" & sqlText(des) & "',{pre}lang='" & sqlText(lang) & "',{pre}cntype='" & sqlText(cntype) & "',{pre}enname='" & sqlText(enname) & "',{pre}commend=" & commend & ",{pre}note='" & sqlText(note) & "',{pre}playdata='" & sqlText(pLink) & "',{pre}area='" & sqlText(area) & "',{pre}addtime='" & sqlText(addtime) & "',{pre}fromUrl='" & sqlText(pLink2) & "'"
+	        sql="{pre}letter='" & sqlText(Left(enname,1)) & "',{pre}keyword='" & sqlText(keyword) & "',{pre}hit=" & hit & ",{pre}name='" & sqlText(cname) & "',{pre}color='" & sqlText(color) & "',{pre}type=" & vtype & ",{pre}pic='" & sqlText(picurl) & "',{pre}actor='" & sqlText(actor) & "',{pre}director='" & sqlText(director) & "',{pre}year=" & year & ",{pre}des='" & sqlText(des) & "',{pre}lang='" & sqlText(lang) & "',{pre}cntype='" & sqlText(cntype) & "',{pre}enname='" & sqlText(enname) & "',{pre}commend=" & commend & ",{pre}note='" & sqlText(note) & "',{pre}playdata='" & sqlText(pLink) & "',{pre}downdata='" & sqlText(fromUrl) & "',{pre}area='" & sqlText(area) & "',{pre}addtime='" & sqlText(addtime) & "',{pre}fromUrl='" & sqlText(pLink2) & "'"
 	        sql="update {pre}video set " & sql & " where {pre}id=" & pid
 			if Template.newsRunMode="static" then
 				if Conn.db("select {pre}hide from {pre}type where {pre}id="&vtype,"array")(0,0)=1 Then
@@ -80,7 +80,7 @@ Partial Public Class content
 	    	admin.InsertLog(1,"数据→视频管理→编辑→确认保存（视频ID为：" & pid & "）")
 		    fun.alertMsg("保存成功", fun.getRefer()) '保存成功跳转回来路页面 
         Case "add"
-	        sql="insert into {pre}video({pre}letter,{pre}keyword,{pre}hit,{pre}name,{pre}color,{pre}type,{pre}pic,{pre}actor,{pre}director,{pre}year,{pre}des,{pre}lang,{pre}cntype,{pre}enname,{pre}commend,{pre}note,{pre}playdata,{pre}area,{pre}addtime,{pre}fromUrl) values ('" & sqlText(Left(enname,1)) & "','" & sqlText(keyword) & "'," & hit & ",'" & sqlText(cname) & "','" & sqlText(color) & "'," & vtype & ",'" & sqlText(picurl) & "','" & sqlText(actor) & "','" & sqlText(director) & "'," & year & ",'" & sqlText(des) & "','" & sqlText(lang) & "','" & sqlText(cntype) & "','" & sqlText(enname) & "'," & commend & ",'" & sqlText(note) & "','" & sqlText(pLink) & "','" & sqlText(area) & "','" & sqlText(addtime) & "','" & sqlText(pLink2) & "')"
+	        sql="insert into {pre}video({pre}letter,{pre}keyword,{pre}hit,{pre}name,{pre}color,{pre}type,{pre}pic,{pre}actor,{pre}director,{pre}year,{pre}des,{pre}lang,{pre}cntype,{pre}enname,{pre}commend,{pre}note,{pre}playdata,{pre}downdata,{pre}area,{pre}addtime,{pre}fromUrl) values ('" & sqlText(Left(enname,1)) & "','" & sqlText(keyword) & "'," & hit & ",'" & sqlText(cname) & "','" & sqlText(color) & "'," & vtype & ",'" & sqlText(picurl) & "','" & sqlText(actor) & "','" & sqlText(director) & "'," & year & ",'" & sqlText(des) & "','" & sqlText(lang) & "','" & sqlText(cntype) & "','" & sqlText(enname) & "'," & commend & ",'" & sqlText(note) & "','" & sqlText(pLink) & "','" & sqlText(fromUrl) & "','" & sqlText(area) & "','" & sqlText(addtime) & "','" & sqlText(pLink2) & "')"
 	        Conn.db(sql,"execute")
 	    	admin.InsertLog(1,"数据→视频添加")
 		    fun.alertMsg("添加成功", fun.getRefer()) '添加成功跳转回来路页面 
