@@ -7,8 +7,7 @@ CREATE TABLE IF NOT EXISTS cms_user (
   cms_LoginTimes INTEGER NOT NULL DEFAULT 0, cms_EDays INTEGER NOT NULL DEFAULT 0, cms_Point INTEGER NOT NULL DEFAULT 0,
   cms_Money REAL NOT NULL DEFAULT 0, cms_LastLoginTime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')),
   cms_JoinDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')),
-  cms_BeginDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')), u_id INTEGER NOT NULL DEFAULT 0, u_userName TEXT DEFAULT '',
-  u_mail TEXT DEFAULT '');
+  cms_BeginDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
 CREATE TABLE IF NOT EXISTS cms_UserGroup (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_Name TEXT DEFAULT '', cms_PowerList TEXT DEFAULT '', cms_Descript TEXT DEFAULT '',
   cms_TemplateFile TEXT DEFAULT '', cms_ValidEmail TEXT DEFAULT '', cms_GroupSetting TEXT DEFAULT '', cms_ChargeType INTEGER NOT NULL DEFAULT 0,
@@ -21,17 +20,14 @@ CREATE TABLE IF NOT EXISTS cms_UserCard (
   cms_IsUsed INTEGER NOT NULL DEFAULT 0, cms_IsSale INTEGER NOT NULL DEFAULT 0, cms_GroupID INTEGER NOT NULL DEFAULT 0,
   cms_ExpireGroupID INTEGER NOT NULL DEFAULT 0, cms_CardType INTEGER NOT NULL DEFAULT 0,
   cms_AddDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')), cms_EndDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
-CREATE TABLE IF NOT EXISTS ks_usercard (
-  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cardnum TEXT DEFAULT '', cardpass TEXT DEFAULT '', groupname TEXT DEFAULT '', allowgroupid TEXT DEFAULT '',
-  money REAL NOT NULL DEFAULT 0, ValidNum REAL NOT NULL DEFAULT 0, ValidUnit INTEGER NOT NULL DEFAULT 0, isused INTEGER NOT NULL DEFAULT 0,
-  isSale INTEGER NOT NULL DEFAULT 0, groupid INTEGER NOT NULL DEFAULT 0, expiregroupid INTEGER NOT NULL DEFAULT 0, cardtype INTEGER NOT NULL DEFAULT 0,
-  AddDate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')), enddate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
-CREATE TABLE IF NOT EXISTS KS_User (
-  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, Email TEXT DEFAULT '', GroupID INTEGER NOT NULL DEFAULT 0, UserID INTEGER NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS cms_LogEdays (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_user TEXT DEFAULT '', cms_descript TEXT DEFAULT '', cms_ip TEXT DEFAULT '',
   cms_InOrOutFlag INTEGER NOT NULL DEFAULT 0, cms_Edays INTEGER NOT NULL DEFAULT 0,
   cms_adddate TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
+CREATE TABLE IF NOT EXISTS cms_LogPoint (
+  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_user TEXT DEFAULT '', cms_descript TEXT DEFAULT '', cms_ip TEXT DEFAULT '',
+  cms_ChannelID INTEGER NOT NULL DEFAULT 0, cms_InfoID INTEGER NOT NULL DEFAULT 0, cms_InOrOutFlag INTEGER NOT NULL DEFAULT 0,
+  cms_Point INTEGER NOT NULL DEFAULT 0, cms_ContributeFlag INTEGER NOT NULL DEFAULT 0, cms_adddate TEXT DEFAULT '');
 CREATE TABLE IF NOT EXISTS cms_LogMoney (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_ClientName TEXT DEFAULT '', cms_Money REAL NOT NULL DEFAULT 0,
   cms_MoneyType INTEGER NOT NULL DEFAULT 0, cms_IncomeOrPayOut INTEGER NOT NULL DEFAULT 0, cms_PayTime TEXT DEFAULT '', cms_OrderID TEXT DEFAULT '',

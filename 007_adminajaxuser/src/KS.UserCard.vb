@@ -5,7 +5,6 @@ Partial Class user
 	'用户充值卡管理
 	Public Sub DoAddMore()
 		Dim AllowGroupID, CardNumPrefix, Nums, CardNumLen, PasswordLen, EndDate, money, ValidUnit, ValidNum, zhtype, GroupName, CardNum, CardPass, Sql1, CardType, GroupID, ExpireGroupID As String
-		Dim rsobj As Object
 		Dim i As Integer
 		Nums = Fun.getForm("Nums", "post")
 		CardNumPrefix = Fun.getForm("CardNumPrefix", "post")
@@ -39,63 +38,46 @@ Partial Class user
 				End If
 			End If
 
-			If Not IsNumeric(money) Or money = 0 Then
+			If Not IsNumeric(money) OrElse money = 0 Then
 				Fun.alertMsg("充值卡面值，必须大于0", Fun.getRefer())
 			ElseIf ValidNum = 0 Then
 				Fun.alertMsg("充值卡点数，必须大于0", Fun.getRefer())
 			ElseIf Not IsDate(EndDate) Then
 				Fun.alertMsg("充值截止期限格式不正确!", Fun.getRefer())
-			ElseIf CardType = 1 Then
-				rsobj = CreateObject("adodb.recordset")
-				' Keyset cursor with optimistic locking lets AddNew and Update write the row.
-				rsobj.open("select top 1 * from ks_usercard", conn, 1, 3)
-				rsobj.addnew()
-				rsobj("cardnum") = ""
-				rsobj("cardpass") = ""
-				rsobj("money") = money
-				rsobj("ValidNum") = ValidNum
-				rsobj("ValidUnit") = ValidUnit
-				rsobj("AddDate") = Now()
-				rsobj("enddate") = EndDate
-				rsobj("isused") = 0
-				rsobj("isSale") = 0
-				rsobj("groupname") = GroupName
-				rsobj("groupid") = GroupID
-				rsobj("expiregroupid") = ExpireGroupID
-				rsobj("allowgroupid") = AllowGroupID
-				rsobj("cardtype") = 1
-				rsobj.update()
-				rsobj.close()
-				rsobj = Nothing
-				Fun.echo("<script>alert('恭喜，在线充值卡已生成！');location.href='KS.Card.asp?cardtype=1';</script>")
 			Else
+				' An online card (CardType 1) is one card with an empty number and password.
+				If CardType = 1 Then Nums = 1
 				For i = 1 To Nums
-					' The random part is shortened by the prefix length so the full number is
-					' CardNumLen long. For example, a 3-character prefix with CardNumLen 10
-					' gives 7 random characters.
-					CardNum = Fun.MakeRandom(CardNumLen - Len(CardNumPrefix))
-					CardNum = CardNumPrefix & CardNum
-					If zhtype = 2 Then
-						CardPass = Fun.GetRndPassword(PasswordLen)
+					If CardType = 1 Then
+						CardNum = "" : CardPass = ""
 					Else
-						CardPass = Fun.MakeRandom(PasswordLen)
-					End If
-					' The loop redraws only the card number until no stored card has it. The
-					' password is never checked for duplicates.
-					Do While Not conn.db("select {pre}CardNum From {pre}UserCard Where {pre}CardNum='" & Replace(CardNum, "'", "''") & "'", "execute").eof
+						' The random part is shortened by the prefix length so the full number is
+						' CardNumLen long. For example, a 3-character prefix with CardNumLen 10
+						' gives 7 random characters.
 						CardNum = Fun.MakeRandom(CardNumLen - Len(CardNumPrefix))
 						CardNum = CardNumPrefix & CardNum
-					Loop
+						If zhtype = 2 Then
+							CardPass = Fun.GetRndPassword(PasswordLen)
+						Else
+							CardPass = Fun.MakeRandom(PasswordLen)
+						End If
+						' The loop redraws only the card number until no stored card has it. The
+						' password is never checked for duplicates.
+						Do While Not conn.db("select {pre}CardNum From {pre}UserCard Where {pre}CardNum='" & Replace(CardNum, "'", "''") & "'", "execute").eof
+							CardNum = Fun.MakeRandom(CardNumLen - Len(CardNumPrefix))
+							CardNum = CardNumPrefix & CardNum
+						Loop
+					End If
 					' Money and ValidNum are written with the invariant culture so the decimal
 					' separator is always a point. Val turns non-numeric text into 0, and
 					' quotes in text fields are doubled.
-					Sql1 = "({pre}cardnum,{pre}cardpass,{pre}money,{pre}ValidNum,{pre}ValidUnit,{pre}AddDate,{pre}enddate,{pre}isused,{pre}isSale,{pre}groupname,{pre}groupid,{pre}expiregroupid,{pre}allowgroupid,{pre}cardtype) values ('" & Replace(CardNum, "'", "''") & "','" & Replace(CardPass, "'", "''") & "'," & Convert.ToString(Val(money), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(Val(ValidNum), System.Globalization.CultureInfo.InvariantCulture) & "," & Val(ValidUnit) & "," & Fun.getconfig("SqlNowString") & ",'" & Replace(EndDate, "'", "''") & "',0,0,'" & Replace(GroupName, "'", "''") & "'," & Val(GroupID) & "," & Val(ExpireGroupID) & ",'" & Replace(AllowGroupID, "'", "''") & "',0)"
+					Sql1 = "({pre}cardnum,{pre}cardpass,{pre}money,{pre}ValidNum,{pre}ValidUnit,{pre}AddDate,{pre}enddate,{pre}isused,{pre}isSale,{pre}groupname,{pre}groupid,{pre}expiregroupid,{pre}allowgroupid,{pre}cardtype) values ('" & Replace(CardNum, "'", "''") & "','" & Replace(CardPass, "'", "''") & "'," & Convert.ToString(Val(money), System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(Val(ValidNum), System.Globalization.CultureInfo.InvariantCulture) & "," & Val(ValidUnit) & "," & Fun.getconfig("SqlNowString") & ",'" & Replace(EndDate, "'", "''") & "',0,0,'" & Replace(GroupName, "'", "''") & "'," & Val(GroupID) & "," & Val(ExpireGroupID) & ",'" & Replace(AllowGroupID, "'", "''") & "'," & Val(CardType) & ")"
 
 					' Each card is its own insert with no transaction, so a failure partway
 					' keeps the cards already added.
 					conn.db("insert into {pre}usercard" & Sql1, "execute")
 				Next
-				Fun.alertMsg("恭喜,生成充值卡成功!", Fun.getRefer())
+				Fun.alertMsg(IIf(CardType = 1, "恭喜，在线充值卡已生成！", "恭喜,生成充值卡成功!"), Fun.getRefer())
 			End If
 		End If
 	End Sub

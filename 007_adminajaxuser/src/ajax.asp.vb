@@ -44,7 +44,7 @@ Partial Public Class user
         If Not IsDate(PayTime) Then
             Fun.die("日期格式有误")
         End If
-        If Money < 0 Then
+        If Not IsNumeric(Money) OrElse Money <= 0 Then
             Fun.die("金额比须大于0")
         End If
         If Remark = "" Then
@@ -54,7 +54,7 @@ Partial Public Class user
         If Record.Eof Then
             Fun.alertMsg("操作失败!", Fun.getRefer)
         Else
-            admin.MoneyInOrOut(Record(0), Record(1), Money, 1, InOrOut, PayTime, "0", "", Remark, 0, 0, 0)
+            admin.MoneyInOrOut(Record(0), Record(1), Money, 1, InOrOut, PayTime, "0", Fun.rCookie("pre_username"), Remark, 0, 0, 0)
             Fun.alertMsg("操作成功!", Fun.getRefer)
         End If
         Record = Nothing

@@ -14,11 +14,11 @@ Partial Class user
             MailTitle = Fun.replaceStr(HttpUtility.UrlDecode(CStr(Template.Arr(3))), "{taldebex:|}", "-")
             ' Later batches arrive by a GET reload with no form data, so the content posted with
             ' the first batch is cached and reused.
-            If cacheObj.chkCache("mail_Content") Then
-                MailContent = cacheObj.getCache("mail_Content")
-            Else
-                MailContent = Fun.getForm("mailtemplate", "post")
+            MailContent = Fun.getForm("mailtemplate", "post")
+            If MailContent <> "" Then
                 cacheObj.setCache("mail_Content", MailContent)
+            Else
+                MailContent = cacheObj.getCache("mail_Content")
             End If
             urlContent = Fun.replaceStr(HttpUtility.UrlDecode(CStr(Template.Arr(5))), "{taldebex:|}", "-")
             mailtemplate = Fun.replaceStr(HttpUtility.UrlDecode(CStr(Template.Arr(7))), "{taldebex:|}", "-")
@@ -30,12 +30,12 @@ Partial Class user
             SendMail = "Select m_mail From {pre}books Where m_hide=0 and m_send=0 Order By m_ID Desc"
             Rs = conn.db(SendMail, "records1")
             If Not Rs.eof Then
-                ' Each run handles one page of five unsent addresses, chosen by PageNo from the
-                ' URL.
+                ' Each run handles five unsent addresses: the ones sent before are no longer in the
+                ' set, so they are always its first page.
                 Rs.pagesize = 5
-                Rs.absolutepage = PageNo
 
                 Do While count < 5 And Not Rs.eof
+                    MailTo(Rs(0), MailTitle, "", MailContent)
                     ' Doubling single quotes keeps the address inside the SQL string literal.
                     conn.db("update {pre}books set m_sendtime=now(),m_send=1 where m_mail='" & Replace(Rs(0) & "", "'", "''") & "'", "execute")
                     Fun.echo(Rs(0) & "已发送！<br/>")
@@ -60,56 +60,52 @@ Partial Class user
           Rs.Close() : Rs = Nothing
         End Sub
         Sub SaveMsg_0()
-            Dim mailcount As String = "", Rs As Object, SendMail As String, MailTitle As String, MailContent As String, User_Position As Integer, sendfile As String, para As String = "", SendNum As String, senderName As String
-            SendNum = ""
+            Dim Rs As Object, SendMail As String, MailTitle As String, MailContent As String, User_Position As Integer, sendfile As String, senderName As String
             MailTitle = Fun.getForm("title", "post")
-            If Fun.getForm("sendtype", "post") = "1" Then ''发送文章 
-                 MailContent = Fun.getForm("Content", "post")
-            Else '自定义内容 
-                 MailContent = Fun.getForm("mailtemplate", "post")
-                 MailContent = Replace(MailContent, "{taldebex:time}", Now())
-                 GetMailContent()
-                   If Not IsArray(para) Then Fun.die("系统找不到" & Fun.getForm("sendday", "post") & "天内可发送的文章!") : Exit Sub
-                   If SendNum <> "-1" Then
-                      MailContent = Replace(MailContent, "{$MailContent}", mailcount)
-                   End If
-            End If
+            MailContent = GetMailContent()
 
             senderName = Fun.getForm("sendername", "post")
-            Fun.die(senderName)
             sendfile = Fun.getForm("sendfile", "post")
             If MailTitle = "" Or MailContent = "" Then Fun.die("请填写邮件的主题和内容!")
 
-            SendMail = "Select u_mail From {pre}User Order By u_id Desc"
+            SendMail = "Select {pre}eMail From {pre}User Order By {pre}ID Desc"
             Rs = conn.db(SendMail, "records1")
             ' Only non-empty addresses are counted, so User_Position ends as the number of members
             ' with an address.
             Do While Not Rs.Eof
                 If Not Fun.isNul(Rs(0)) Then
+                    MailTo(Rs(0), MailTitle, senderName, MailContent, sendfile)
                     User_Position = User_Position + 1
                 End If
                  Rs.MoveNext()
             Loop
             Rs = Nothing
+            Fun.alertMsg("已发送" & User_Position & "封邮件!", Fun.getRefer())
         End Sub
         Sub SaveMsg_1()
-        Dim GroupID As String, Rs As Object, SQL As String, i As Integer, rsR As String(), E As String
+        Dim GroupID As String, Rs As Object, SQL As String, i As Integer, rsR As Object, E As String, MailTitle As String, MailContent As String, Num As Integer
         GroupID = Replace(Fun.getForm("GroupID", "post"), " ", "")
         ' GroupID is put straight into the IN list, so it must be numeric once commas are removed.
         If GroupID <> "" And IsNumeric(Replace(GroupID, ",", "")) = False Then
             E = "请正确选取相应的用户组。"
-            Exit Sub
+            Fun.die(E)
         End If
-		SQL = "Select Email From KS_User Where GroupID in(" & GroupID & ") Order By UserID Desc"
-		Rs = conn.Execute(SQL)
+        MailTitle = Fun.getForm("title", "post")
+        MailContent = GetMailContent()
+        If MailTitle = "" Or MailContent = "" Then Fun.die("请填写邮件的主题和内容!")
+		SQL = "Select {pre}eMail From {pre}User Where {pre}GroupID in(" & GroupID & ") Order By {pre}ID Desc"
+		Rs = conn.db(SQL, "records1")
 		If Not Rs.eof Then
 			rsR = Rs.GetRows(-1)
-			For i = 0 To UBound(rsR, 1)
-				If Not Fun.isNull(rsR(i)) And rsR(i) <> "" Then
+			For i = 0 To UBound(rsR, 2)
+				If Not Fun.isNul(rsR(0, i)) And rsR(0, i) <> "" Then
+					MailTo(rsR(0, i), MailTitle, Fun.getForm("sendername", "post"), MailContent, Fun.getForm("sendfile", "post"))
+					Num = Num + 1
 				End If
 			Next
 		End If
 		Rs.Close()
 		Rs = Nothing
+		Fun.alertMsg("已发送" & Num & "封邮件!", Fun.getRefer())
         End Sub
 End Class

@@ -4,12 +4,29 @@ Imports System.Web
 
 Partial Public Class user
 
-	Function SendMail(ByVal MailAddress As String, ByVal LoginName As String, ByVal LoginPass As String, ByVal Subject As String, ByVal Email As String, ByVal Sender As String, ByVal Content As String, ByVal Fromer As String) As String
+	' SendMailSave/<mode>/...: 0 all members, 1 members of groups, 2 named members, 3 addresses,
+	' 4 clients, 100 subscribers.
+	Sub SendMailSave()
+		Select Case Template.Arr(1).ToString
+			Case "0" : SaveMsg_0()
+			Case "1" : SaveMsg_1()
+			Case "2" : SaveMsg_2()
+			Case "3" : SaveMsg_3()
+			Case "4" : SaveMsg_4()
+			Case "100" : SaveMsg_100()
+		End Select
+	End Sub
+
+	' Sends one mail through the SMTP server of the settings, from the SMTP_name account.
+	Function MailTo(ByVal Email As String, ByVal Subject As String, ByVal Sender As String, ByVal Content As String, Optional ByVal Atta As String = "") As String
+		Return SendMail(Fun.getConfig("SMTP_server_address"), Fun.getConfig("SMTP_name"), Fun.getConfig("SMTP_password"), Subject, Email, Sender, Content, Fun.getConfig("SMTP_name"), Atta)
+	End Function
+
+	Function SendMail(ByVal MailAddress As String, ByVal LoginName As String, ByVal LoginPass As String, ByVal Subject As String, ByVal Email As String, ByVal Sender As String, ByVal Content As String, ByVal Fromer As String, Optional ByVal Atta As String = "") As String
 		' Every failing step is skipped and execution continues, so "OK" is returned even when
 		' creating the object or sending fails.
 		On Error Resume Next
 		Dim b As Object
-		Dim Atta As String = ""
 		Dim i As Integer
 		b = CreateObject("JMAIL.Message")
 		b.silent = True

@@ -96,6 +96,16 @@ Partial Public Class user
 
     End Sub
 
+    Sub ClientDelAll()
+        Dim IDs As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+        ' The delete runs only if the posted id list passes isNum, as for the cards.
+        If Fun.isNum(IDs) Then
+            Dim ID() As Object = Array.ConvertAll(Split(IDs, ","), Function(x) CObj(CLng(x)))
+            conn.db("delete from {pre}Client where {pre}id in(" & Mid(Replace(Space(ID.Length), " ", ",?"), 2) & ")", "execute", ID)
+        End If
+        Fun.alertMsg("", Fun.getRefer())
+    End Sub
+
     Sub DelUser()
         Dim ConStr, ID As String
         ID = Template.Arr(1)
