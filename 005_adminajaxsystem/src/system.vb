@@ -1,3 +1,4 @@
+Imports System.Security
 Partial Public Class system
 
     Private Template
@@ -88,12 +89,42 @@ Partial Public Class system
 		userReg=Fun.getForm("userReg","post")
 		Paycomplete=Fun.getForm("Paycomplete","post")
 
-		stry="<?xml version=""1.0"" encoding=""gbk""?>" & vbcrlf & _
+		stry = RowsetXml("Enable=""" & SecurityElement.Escape(Enable) & """ ID=""" & SecurityElement.Escape(ID) & """ pwd=""" & SecurityElement.Escape(pwd) & """ userReg=""" & SecurityElement.Escape(userReg) & """ Paycomplete=""" & SecurityElement.Escape(Paycomplete) & """")
+		Template.createTextFile(stry,"../../inc/SMS.config")
+		Fun.alertMsg("保存成功",Fun.getRefer())
+	End Sub
+
+	'一行设置 (z:row 的属性) 写成 ADO 行集 XML, 与 inc/API/api.config 同样的格式
+	Private Function RowsetXml(ByVal row As String) As String
+		RowsetXml="<?xml version=""1.0"" encoding=""utf-8""?>" & vbcrlf & _
 			 "<xml xmlns:s=""uuid:BDC6E3F0-6DA3-11d1-A2A3-00AA00C14882"" xmlns:dt=""uuid:C2F41010-65B3-11d1-A29F-00AA00C14882"" xmlns:rs=""urn:schemas-microsoft-com:rowset"" xmlns:z=""#RowsetSchema"">" & vbcrlf & _
 			 vbTab & "<rs:data>" & vbcrlf
-		stry = stry & vbTab & vbTab & "<z:row Enable=""" & Enable & """ ID=""" & ID & """ pwd=""" & pwd & """ userReg=""" & userReg & """ Paycomplete=""" & Paycomplete & """></z:row>" & vbcrlf
-		stry = stry & vbTab & "</rs:data>" & vbcrlf & _
+		RowsetXml = RowsetXml & vbTab & vbTab & "<z:row " & row & "></z:row>" & vbcrlf
+		RowsetXml = RowsetXml & vbTab & "</rs:data>" & vbcrlf & _
 			 "</xml>"
+	End Function
+
+	'商城、论坛、会员设置: 提交的每一项存为 inc/<名称>.config 中 z:row 的一个属性
+	Public Sub MallsetSave()
+		SaveFormConfig("Mallset", "糸统→商城设置→确认保存")
+	End Sub
+
+	Public Sub bbsConfigSave()
+		SaveFormConfig("bbsConfig", "糸统→论坛设置→确认保存")
+	End Sub
+
+	Public Sub MemberConfigSave()
+		SaveFormConfig("MemberConfig", "糸统→会员设置→确认保存")
+	End Sub
+
+	Private Sub SaveFormConfig(ByVal name As String, ByVal logStr As String)
+		Dim row As String = "", key As String
+		For Each key In HttpContext.Current.Request.Form.AllKeys
+			row = row & XmlConvert.EncodeLocalName(key) & "=""" & SecurityElement.Escape(Fun.getForm(key, "post")) & """ "
+		Next
+		Template.createTextFile(RowsetXml(row), "../../inc/" & name & ".config")
+		admin.InsertLog(1, logStr)
+		Fun.alertMsg("保存成功", Fun.getRefer())
 	End Sub
 	
     Public Sub ManagerDel()
