@@ -9,17 +9,18 @@ Partial Public Class system
         opwd2 = Fun.getForm("pre_pwd2", "post")
         comstate = Fun.getForm("pre_state", "post")
         If Fun.isNul(adminname) Or Fun.isNul(opwd) Or Fun.isNul(opwd2) Then
+            Fun.die("用户名和密码不能为空")
         End If
         If Not opwd = opwd2 Then
-            Fun.die(sysname)
+            Fun.die("两次输入的密码不一致")
         End If
         If Template.Arr(1) = "edit" Then '更新管理员
-            rsL = conn.db("select count(*) from {pre}manager where {pre}id<>" & Val(AdminID) & " and {pre}name='" & Replace(adminname, "'", "''") & "'", "execute")
+            rsL = conn.db("select count(*) from {pre}manager where {pre}id<>" & Val(AdminID) & " and {pre}username='" & Replace(adminname, "'", "''") & "'", "execute")
             n = rsL(0)
             If n > 0 Then
                 Fun.die("已经存在此管理员，请更换名称")
             End If
-            SQL = "update {pre}manager set {pre}name='" & Replace(adminname, "'", "''") & "',{pre}pwd='" & Fun.md5(opwd, 32) & "',{pre}level='" & Replace(olevel, "'", "''") & "',{pre}state=" & Val(comstate) & " where {pre}id=" & Val(AdminID)
+            SQL = "update {pre}manager set {pre}username='" & Replace(adminname, "'", "''") & "',{pre}pwd='" & Fun.md5(opwd, 32) & "',{pre}level='" & Replace(olevel, "'", "''") & "',{pre}state=" & Val(comstate) & " where {pre}id=" & Val(AdminID)
             conn.db(SQL, "execute")
             LogStr = "系统→系统账号管理→编辑→修改管理员（用户ID为：" & AdminID & ")"
             Fun.alertMsg("编辑成功", Fun.getRefer())

@@ -56,6 +56,10 @@ Partial Public Class system
         str = str & "newsRunMode=""" &  Fun.getForm("newsRunMode","post") & """'新闻模式" & vbCrLf
         str = str & "sitePic=""" &  Fun.getForm("sitePic","post") & """'图片目录" & vbCrLf
         str = str & "siteAd=""" &  Fun.getForm("siteAd","post") & """'广告代码" & vbCrLf
+        '表单不含而其他地方读取的设置项 (如 CDIRNAME) 保持原值
+        For Each key As String In Fun.ConfigAttr.Keys
+            If InStr(1, vbLf & str, vbLf & key & "=", vbTextCompare) = 0 Then str = str & key & "=""" & Fun.getconfig(key) & """" & vbCrLf
+        Next
         Template.createTextFile(vbCrLf & str & vbCrLf ,"../../inc/inc.config")
         admin.InsertLog(1,"糸统→基本配置→ 确认更新")
         Fun.clearAll()

@@ -3,7 +3,8 @@ Partial Public Class system
     Sub ClearSearch()
         ' Errors do not stop the sub; Err.Description reports them below.
         On Error Resume Next
-        If admin.isExistFolder("../../" & Template.CDIRNAME & "/") = True Then
+        Fun.DeleteDir(HttpContext.Current.Server.MapPath("../../" & Template.CDIRNAME & "/"))
+        If Err.Number <> 0 Then
             Fun.alertMsg("清空缓存目录失败:" & Err.Description, Fun.getRefer)
             Err.Clear()
             Fun.die("")

@@ -39,13 +39,13 @@ Partial Class system
 		content = Fun.replaceStr(content,"{playPageName4}",getRuleFormValue("playPageName4"))
 
 		'----ModelID1----
-		content = Fun.replaceStr(content,"{channelDirName1}",template.channelDirName1)
-		content = Fun.replaceStr(content,"{contentDirName1}",template.contentDirName1)
-		content = Fun.replaceStr(content,"{playDirName1}",template.playDirName1)
+		content = Fun.replaceStr(content,"{channelDirName1}",getRuleFormValue("channeldirname1"))
+		content = Fun.replaceStr(content,"{contentDirName1}",getRuleFormValue("contentdirname1"))
+		content = Fun.replaceStr(content,"{playDirName1}",getRuleFormValue("playdirname1"))
 
 		content = Fun.replaceStr(content,"{sitePath}",Fun.getconfig("sitePath"))
 
-                        Fun.createTextFile(content,"../../httpd.ini","")
+                        Template.createTextFile(content,"../../httpd.ini")
 
                     end if
 
