@@ -86,7 +86,7 @@ Public Class template
         pre_content = Fun.encodeHtml(pre_content)
         If Fun.isNul(pre_name) Then Fun.die("自定义标签名不能为空")
 
-        sql = "update {pre}selflabel set {pre}name='" & Replace(pre_name, "'", "''") & "',{pre}des='" & Replace(pre_des, "'", "''") & "',{pre}des='" & Replace(pre_content, "'", "''") & "',{pre}addtime='" & Now() & "' where {pre}id=" & CLng(Val(id))
+        sql = "update {pre}selflabel set {pre}name='" & Replace(pre_name, "'", "''") & "',{pre}des='" & Replace(pre_des, "'", "''") & "',{pre}content='" & Replace(pre_content, "'", "''") & "',{pre}addtime='" & Now() & "' where {pre}id=" & CLng(Val(id))
         conn.db(sql, "execute")
         admin.InsertLog(1, "模板→自定义标签→ 编辑→修改自定义标签（标签ID为：" & id & ")")
         Fun.alertMsg("修改成功", Fun.getRefer)
@@ -107,7 +107,7 @@ Public Class template
 
         count = conn.db("select count(*) from {pre}selflabel where {pre}name='" & Replace(pre_name, "'", "''") & "'", "execute")(0)
         If count > 0 Then Fun.die(" 自定义标签名( " & pre_name & " )已存在,请更换自定义标签名 ")
-        sql = "insert into {pre}selflabel({pre}name,{pre}des,{pre}des,{pre}addtime) values ('" & Replace(pre_name, "'", "''") & "','" & Replace(pre_des, "'", "''") & "','" & Replace(pre_content, "'", "''") & "','" & Now() & "')"
+        sql = "insert into {pre}selflabel({pre}name,{pre}des,{pre}content,{pre}addtime) values ('" & Replace(pre_name, "'", "''") & "','" & Replace(pre_des, "'", "''") & "','" & Replace(pre_content, "'", "''") & "','" & Now() & "')"
         conn.db(sql, "execute")
         admin.InsertLog(1, "模板→自定义标签→ 自定义标签添加（标签名为：[" & pre_name & "])")
         Fun.alertMsg("添加成功", Fun.getRefer)
@@ -118,9 +118,9 @@ Public Class template
         FileName = "../" & Fun.replaceStr(FileName, "*", "/")
         PathName = Mid(FileName, 1, InStrRev(FileName, "/"))
         If FileName = PathName Then
-            Fun.DeleteDir(PathName)
+            PathName = HttpContext.Current.Server.MapPath(PathName)
+            If IO.Directory.Exists(PathName) Then IO.Directory.Delete(PathName, True)
         Else
-            FileName = HttpContext.Current.Server.MapPath(FileName)
             Fun.delFile(FileName)
         End If
 
