@@ -71,11 +71,11 @@ Public Class Ajax
         meSql = "select top 10 {pre}name from {pre}TempPhoto where {pre}recycle=0 AND {pre}name like '%" & sqlQuery & "%' or {pre}keyword like '%" & sqlQuery & "%' or {pre}Origin='" & sqlQuery & "'"
         records = ""
         Dim rs = conn.db(meSql, "records1")
-        While Not rs.read()
+        While Not rs.eof
             If records = "" Then
-                records = "'" & rs("{pre}name") & "'"
+                records = "'" & rs(0) & "'"
             Else
-                records &= ",'" & rs("{pre}name") & "'"
+                records &= ",'" & rs(0) & "'"
             End If
             rs.MoveNext()
         End While
@@ -91,11 +91,11 @@ Public Class Ajax
         meSql = "select top 10 {pre}name from {pre}tempnews where {pre}recycle=0 AND {pre}name like '%" & sqlQuery & "%' or {pre}keyword like '%" & sqlQuery & "%' or {pre}from like '" & sqlQuery & "'"
         records = ""
         Dim rs = conn.db(meSql, "records1")
-        While Not rs.read()
+        While Not rs.eof
             If records = "" Then
-                records = "'" & rs("{pre}name") & "'"
+                records = "'" & rs(0) & "'"
             Else
-                records &= ",'" & rs("{pre}name") & "'"
+                records &= ",'" & rs(0) & "'"
             End If
             rs.MoveNext()
         End While
@@ -209,6 +209,7 @@ Public Class Ajax
     Public Sub getTopicDes()
         Dim pre_id As String = Fun.getForm("pre_id", "get")
         Dim getter As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(conn.db("select {pre}des from {pre}topic where {pre}id=" & Val(pre_id), "execute")(0)))
+        Fun.echo(getter)
     End Sub
     '后台推荐_相册
     Public Sub commendPhoto()
@@ -248,8 +249,8 @@ Public Class Ajax
         Dim id As String = Fun.getForm("id", "get")
         Dim getter As String
         On Error Resume Next
-        Dim rs = conn.db("select top 1 {pre}des from {pre}selflabel where {pre}id=" & Val(id), "records1")
-        getter = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(rs("{pre}des")))
+        Dim rs = conn.db("select top 1 {pre}content from {pre}selflabel where {pre}id=" & Val(id), "records1")
+        getter = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(rs(0)))
         rs = Nothing
         Fun.echo(getter)
     End Sub
@@ -269,6 +270,7 @@ Public Class Ajax
         On Error Resume Next
         Dim URL As String = Fun.getForm("path", "get")
         Dim getter As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(Fun.LoadFile(URL)))
+        Fun.echo(getter)
     End Sub
     Public Sub viewVideoTopic()
         Dim id As String = Fun.getForm("id", "get")
@@ -278,6 +280,7 @@ Public Class Ajax
         If Fun.computeStrLen(N_name) > 8 Then
             N_name = Fun.getStrByLen(N_name, 14) & ".."
         End If
+        Fun.echo(N_name)
     End Sub
     Public Sub proxy()
         Dim fales As String = ""

@@ -150,11 +150,11 @@ Public Class MainClass_Fun
             st = Len(str)
             n = 0
             For i = 1 To st
-                c = Asc(Mid(str, i, 1))
+                c = AscW(Mid(str, i, 1))
                 If c < 0 Or c > 255 Then
-                    n = n + 1
-                Else
                     n = n + 2
+                Else
+                    n = n + 1
                 End If
                 If n >= strlen Then
                     getStrByLen = Left(str, i)
@@ -163,6 +163,12 @@ Public Class MainClass_Fun
             Next
             getStrByLen = Left(str, st)
         End If
+    End Function
+    '显示长度: 双字节字符(中文等)算 2, 其余算 1
+    Public Function computeStrLen(ByVal str As String) As Integer
+        For Each ch As Char In str & ""
+            computeStrLen += If(AscW(ch) > 255, 2, 1)
+        Next
     End Function
     Public Sub clearAll()
         HttpContext.Current.Application.Lock()
