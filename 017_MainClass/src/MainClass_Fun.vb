@@ -166,9 +166,7 @@ Public Class MainClass_Fun
     End Function
     '显示长度: 双字节字符(中文等)算 2, 其余算 1
     Public Function computeStrLen(ByVal str As String) As Integer
-        For Each ch As Char In str & ""
-            computeStrLen += If(AscW(ch) > 255, 2, 1)
-        Next
+        Return (str & "").Sum(Function(ch) If(AscW(ch) > 255, 2, 1))
     End Function
     Public Sub clearAll()
         HttpContext.Current.Application.Lock()
