@@ -233,7 +233,9 @@ CREATE TABLE IF NOT EXISTS cms_PaymentType (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_Name TEXT DEFAULT '', cms_Discount REAL NOT NULL DEFAULT 0, cms_orderid INTEGER NOT NULL DEFAULT 0,
   cms_isDefault INTEGER NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS cms_LogDeliver (
-  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_OrderID TEXT DEFAULT '', cms_Status INTEGER NOT NULL DEFAULT 0);
+  cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_OrderID TEXT DEFAULT '', cms_UserName TEXT DEFAULT '', cms_ExpressCompany TEXT DEFAULT '',
+  cms_ExpressNumber TEXT DEFAULT '', cms_HandlerName TEXT DEFAULT '', cms_Remark TEXT DEFAULT '', cms_DeliverDate TEXT DEFAULT '',
+  cms_Status INTEGER NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS cms_LogInvoice (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_UserName TEXT DEFAULT '', cms_ClientName TEXT DEFAULT '', cms_OrderID TEXT DEFAULT '',
   cms_InvoiceType TEXT DEFAULT '', cms_InvoiceNum TEXT DEFAULT '', cms_InvoiceContent TEXT DEFAULT '', cms_Inputer TEXT DEFAULT '',

@@ -34,7 +34,7 @@ Partial Class shop
         Next
         Select Case Template.Arr(1).ToString
             Case "edit"
-                conn.db("update {pre}ShopUserOrder set " & UserAddress & ",{pre}Province='" & SafeSqlText(Province) & "' where {pre}id=" & SafeSqlIds(Template.Arr(1)), "execute")
+                conn.db("update {pre}ShopUserOrder set " & UserAddress & ",{pre}Province='" & SafeSqlText(Province) & "' where {pre}id=" & SafeSqlIds(Template.Arr(2)), "execute")
             Case "add"
                 conn.db("insert into {pre}ShopUserOrder({pre}" & Join(ArrField, ",{pre}") & ",{pre}Province)values (" & Valuestr & ",'" & SafeSqlText(Province) & "')", "execute")
         End Select
@@ -58,14 +58,15 @@ Partial Class shop
         ' Stops here if the order is already flagged as paid, so the flag is never set twice.
         If Not conn.db("Select {pre}PayToUser From {pre}Order Where {pre}Paytouser=1 and {pre}OrderID='" & SafeSqlText(OrderID) & "'", "execute").eof Then conn.die("对不起，该订单已支付过。不能重复支付!")
 
-        rs_cart = conn.db("select a.{pre}TotalPrice from {pre}orderitem a inner join {pre}product b on a.{pre}proid=b.{pre}id where a.{pre}orderid=" & SafeSqlIds(OrderID), "records3")
+        rs_cart = conn.db("select a.{pre}TotalPrice from {pre}orderitem a inner join {pre}product b on a.{pre}proid=b.{pre}id where a.{pre}orderid in(select {pre}id from {pre}Order where {pre}OrderID='" & SafeSqlText(OrderID) & "')", "records3")
 
         While Not rs_cart.eof
             rs = conn.db("select top 1 {pre}Name,{pre}RealName from {pre}user where {pre}name='admin'", "records1")
-            If Not rs.read Then
+            If Not rs.eof Then
                 f_user = rs_cart(0)
                 f_FromMoney = f_user * 100 / 100
                 f_ToMoney = f_user - f_FromMoney
+                admin.MoneyInOrOut(rs(0), rs(1), f_FromMoney, 4, 1, PayDate, OrderID, Fun.rCookie("pre_username"), Remark, 0, 0, 0)
             End If
             rs.close()
 
@@ -118,7 +119,7 @@ Partial Class shop
                 Dim rs As Object, idall As String
                 idall = "select {pre}id,{pre}name,{pre}orderid,{pre}enname from {pre}DeliveryType where {pre}ID in(" & SafeSqlIds(Fun.getForm("pre_id", "post")) & ")"
                 rs = conn.db(idall, "records3")
-                While Not rs.read
+                While Not rs.eof
                     ' Posted field names carry the row id as a suffix, e.g. Name5 and orderid5 for
                     ' row 5.
                     rs(1) = Fun.getForm("Name" & rs(0), "post")

@@ -104,8 +104,21 @@ Partial Class shop
         End if
     End Sub
 
+    ' The reverse of DoBankPay: the order's received money goes down and the member's money up.
     Public Sub DoRefundMoney()
-
+        Dim PayDate As String = Fun.getForm("PayDate", "post"), Money As String = Fun.getForm("Money", "post"), Remark As String = Fun.getForm("Remark", "post")
+        If Not IsDate(PayDate) Then conn.die("退款日期格式有误")
+        If Not IsNumeric(Money) OrElse CDbl(Money) <= 0 Then conn.die("退款金额必须大于0!")
+        Dim rs = conn.db("Select top 1 {pre}OrderID,{pre}MoneyReceipt,{pre}PayStatus,{pre}UserName,{pre}ContactMan From {pre}Order Where {pre}ID=" & Fun.ChkClng(Template.Arr(1)), "records3")
+        If rs.Eof Then rs.close() : Fun.die("参数错误!")
+        If CDbl(Money) > CDbl(rs(1)) Then rs.close() : conn.die("退款金额不能大于已收款!")
+        rs(1) = CDbl(rs(1)) - CDbl(Money)
+        rs(2) = IIf(rs(1) > 0, 2, 0)
+        rs.Update()
+        If Remark = "" Then Remark = "退还订单费用，订单号：" & rs(0)
+        admin.MoneyInOrOut(rs(3), rs(4), Money, 4, 1, PayDate, rs(0), Fun.rCookie("pre_username"), Remark, 0, 0, 0)
+        rs.Close()
+        Fun.alertMsg("恭喜你！退款成功！", Fun.getRefer)
     End Sub
 
 End Class

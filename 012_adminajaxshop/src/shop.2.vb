@@ -32,7 +32,7 @@ partial Public Class shop
 	Public Sub CouponSave()
 		Dim DoType, Sql,CouponID,Coupon,BeginDate,EndDate,FaceValue,MaxDiscount,CouponType,MinAmount,Status As String
 		DoType = Template.Arr(1)	
-		CouponID = Int(Template.Arr(2))
+		CouponID = Val(Template.Arr(2))
 		Coupon = Fun.getForm("Coupon","post")
 		BeginDate = Fun.getForm("BeginDate","post")
 		EndDate = Fun.getForm("EndDate","post")

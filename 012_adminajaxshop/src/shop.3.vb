@@ -8,7 +8,7 @@ Partial Public Class shop
                 Dim sql As String, rs
                 sql = "select {pre}id,{pre}Name,{pre}Discount,{pre}orderid from {pre}PaymentType where {pre}ID in(" & SafeSqlNumbers(Fun.getForm("pre_id", "post")) & ")"
                 rs = conn.db(sql, "records3")
-                Do While rs.read
+                Do While Not rs.eof
                     ' Each posted field is keyed by column name plus row id, e.g. row 7 reads
                     ' "Name7", "Discount7" and "OrderID7".
                     rs(1) = Fun.getForm("Name" & rs(0), "post")
@@ -58,7 +58,7 @@ Partial Public Class shop
         Dim sql As String, rs
         sql = "select {pre}id,{pre}amount,{pre}priceOriginal,{pre}realprice,{pre}AttributeCart from {pre}orderitem where {pre}ID in(" & SafeSqlNumbers(Fun.getForm("pre_id", "post")) & ")"
         rs = conn.db(sql, "records3")
-        Do While rs.read
+        Do While Not rs.eof
             ' Fields are keyed by row id, e.g. "Amount12" for order item 12.
             rs(1) = Fun.getForm("Amount" & rs(0), "post")
             rs(2) = Fun.getForm("PriceOriginal" & rs(0), "post")
@@ -87,7 +87,7 @@ Partial Public Class shop
         If Keywords <> "" Then sqlWhere = sqlWhere & " and {pre}name like '%" & Replace(Keywords, "'", "''") & "%'"
         ' Type 0 means no price filter; 1 filters on price, 2 on PriceOriginal, 3 on
         ' PriceMember, with both bounds inclusive.
-        If CDbl(strType) <> 0 Then
+        If Val(strType) <> 0 Then
             Select Case strType
                 Case 1
                     sqlWhere = sqlWhere & " and {pre}price>=" & SafeSqlNumbers(priceStart) & " and {pre}price<=" & SafeSqlNumbers(priceEnd)
@@ -100,7 +100,7 @@ Partial Public Class shop
         ' Returns at most the 30 newest products, newest first by id.
         sql = "select top 30 {pre}id,{pre}name from {pre}product" & sqlWhere & " order by {pre}id desc"
         rs = conn.db(sql, "records1")
-        While rs.read
+        While Not rs.eof
             Fun.echo("<option value='" & rs(0) & "'>" & rs(1) & "</option>")
             rs.MoveNext
         End While

@@ -15,9 +15,8 @@ Partial Public Class shop
         Dim rs1
         While Not rs.eof
 
-            ' The lookup is by product id alone, so a new line is written only when no order item
-            ' row exists for this product.
-            sql1 = "select top 1 {pre}orderid,{pre}proid,{pre}PriceOriginal,{pre}Price,{pre}IsChangedBuy,{pre}LimitBuyTaskID,{pre}IsLimitBuy,{pre}RealPrice,{pre}Amount,{pre}AttributeCart,{pre}TotalPrice,{pre}BeginDate,{pre}ServiceTerm,{pre}PackID,{pre}BundleSaleProID from {pre}orderitem where {pre}proid=" & rs(0)
+            ' A new line is written only when this order has no order item row for this product.
+            sql1 = "select top 1 {pre}orderid,{pre}proid,{pre}PriceOriginal,{pre}Price,{pre}IsChangedBuy,{pre}LimitBuyTaskID,{pre}IsLimitBuy,{pre}RealPrice,{pre}Amount,{pre}AttributeCart,{pre}TotalPrice,{pre}BeginDate,{pre}ServiceTerm,{pre}PackID,{pre}BundleSaleProID from {pre}orderitem where {pre}proid=" & rs(0) & " and {pre}orderid=" & Fun.ChkClng(Art)
             rs1 = conn.db(sql1, "records3")
             If rs1.eof Then
                 rs1.addnew()
@@ -74,7 +73,7 @@ Partial Public Class shop
             Fun.die("参数错误!")
         End If
         Dim rs1 = conn.db("Select top 1 {pre}DeliverStatus,{pre}alipaytradeno,{pre}PaymentPlatId,{pre}DeliveryDate,{pre}Email,{pre}Contactman,{pre}OrderID,{pre}UserName From {pre}Order Where {pre}ID=" & ID, "records3")
-        If Not rs1.read() Then
+        If rs1.eof Then
             rs1.close() : rs1 = Nothing
             Fun.die("参数错误!")
         Else
@@ -84,6 +83,12 @@ Partial Public Class shop
                 conn.die("此订单已经发过货!")
             End If
         End If
+        rs1(0) = 1
+        rs1(3) = DeliveryDate
+        rs1.update()
+        conn.db("insert into {pre}LogDeliver({pre}OrderID,{pre}UserName,{pre}ExpressCompany,{pre}ExpressNumber,{pre}HandlerName,{pre}Remark,{pre}DeliverDate,{pre}Status) values(?,?,?,?,?,?,?,0)", "execute", rs1(6), rs1(7), ExpressCompany, ExpressNumber, HandlerName, Remark, DeliveryDate)
+        rs1.close() : rs1 = Nothing
+        Fun.alertMsg("恭喜你！保存发货信息成功！", Fun.getRefer)
     End Sub
 
 End Class

@@ -70,6 +70,10 @@ Partial Public Class shop
 
     ''批量设置抢购商品
     Public Sub BatchSaveLimitBuy()
+        ' The limited-sale fields that ProductSave writes, set on every posted product (pre_id).
+        Dim IsLimitbuy As Double = Val(Fun.getForm("IsLimitbuy", "post"))
+        Dim LimitBuyTaskID As String = Fun.getForm("LimitBuyTaskID" & IsLimitbuy, "post"), LimitBuyPrice As String = Fun.getForm("LimitBuyPrice", "post"), LimitBuyAmount As String = Fun.getForm("LimitBuyAmount", "post")
+        conn.db("update {pre}product set {pre}IsLimitbuy=?,{pre}LimitBuyTaskID=?,{pre}LimitBuyPrice=?,{pre}LimitBuyAmount=? where {pre}id in(" & SafeIdList(Fun.getForm("pre_id", "post")) & ")", "execute", IsLimitbuy, Val(LimitBuyTaskID), Val(LimitBuyPrice), Val(LimitBuyAmount))
         conn.die("恭喜,批量设置抢购商品成功!")
     End Sub
 

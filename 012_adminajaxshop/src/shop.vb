@@ -129,10 +129,10 @@ Sub PubByUserGroupSave()
 	Else
 		rs2 = conn.db("Select {pre}Name From {pre}User Where {pre}GroupID in(" & GroupID & ")","records1")
 		rs = conn.db("Select top 1 {pre}FaceValue From {pre}ShopCoupon Where {pre}ID=" & CouponID,"records1")
-		If Not rs.read() Then rs.Close() : rs = Nothing : Exit Sub
+		If rs.eof Then rs.Close() : rs = Nothing : Exit Sub
 		CouponNum = rs(0)
 		rs.Close()
-		Do While Not rs2.read()
+		Do While Not rs2.eof
 			n = n + 1
 			' Single quotes in the user name are doubled to fit the quoted SQL string.
 			sql2 = "insert into {pre}ShopCouponUser({pre}CouponID,{pre}CouponNum,{pre}UserName,{pre}UseFlag,{pre}AddDate,{pre}AvailableMoney) values (" & CouponID & ",'" & GetCouponNum() & "','" & Replace(rs2(0) & "", "'", "''") & "',0," & Fun.getconfig("SqlNowString") & "," & CouponNum & ")"

@@ -37,14 +37,15 @@ Partial Class shop
             PayOrderStatus = rs(1)
             ' Caps the received amount at the order total. For example, 80 received plus 50 paid
             ' against a total of 100 stores 100.
-            If Math.Round(CLng(rs(1)) + PayMoney, 2) > Math.Round(CLng(rs(2)), 2) Then
+            If Math.Round(CDbl(rs(1)) + PayMoney, 2) > Math.Round(CDbl(rs(2)), 2) Then
                 rs(1) = rs(2)
             Else
-                rs(1) = CLng(rs(1)) + PayMoney
+                rs(1) = CDbl(rs(1)) + PayMoney
             End If
-            TotalMoney = CStr(CLng(rs(2)))
-            rs(2) = 1
-            rs(3) = Now
+            ' TotalMoney keeps the order's Status from before this payment: stock goes down only once.
+            TotalMoney = CStr(CLng(rs(3)))
+            rs(3) = 1
+            rs(4) = Now
             rs.Update()
             Title = rs(5)
             If CLng(rs(1)) >= CLng(rs(2)) And CLng(PayOrderStatus) = 0 Then
@@ -54,10 +55,10 @@ Partial Class shop
             End If
             ' PayStatus is set to 1 when received reaches the total, 2 when partly paid, and 0
             ' when nothing is received.
-            If CLng(rs(1)) >= CLng(rs(2)) Then
+            If CDbl(rs(1)) >= CDbl(rs(2)) Then
                 rs(6) = 1
             Else
-                If CLng(rs(1)) <> 0 Then
+                If CDbl(rs(1)) <> 0 Then
                     rs(6) = 2
                 Else
                     rs(6) = 0
@@ -65,9 +66,9 @@ Partial Class shop
             End If
             rs.Update()
             temp = rs(7)
-            If SendMessageToUser = 1 And rs(8) <> "游客" Then
+            If SendMessageToUser = "1" And rs(8) <> "游客" Then
             End If
-            If SendMailToUser = 1 And Title <> "" Then
+            If SendMailToUser = "1" And Title <> "" Then
             End If
             Msg = "恭喜你！保存汇款信息成功！"
             rs1 = conn.db("select {pre}id,{pre}name from {pre}product where {pre}id in(select {pre}proid from {pre}OrderItem where {pre}orderid=" & rs(9) & ")", "records1")
