@@ -1,6 +1,7 @@
 Imports System.Collections.Specialized
 Imports System.Net
 Imports Xunit
+Imports AdminTests.Site
 
 ' The jobs of 012 shop, run through the site with a manager's cookies.
 <Collection("site")>
@@ -10,11 +11,6 @@ Public Class ShopTests
     Public Sub New(ByVal site As Site)
         Me.Site = site
     End Sub
-
-    ' What Fun.alertMsg writes: the alert, if any, then back to the referring page.
-    Private Function Done(Optional ByVal text As String = "") As String
-        Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
-    End Function
 
     Private Function Shop(ByVal query As String, ByVal ParamArray fields() As String) As String
         Return Site.Request("shop", query, fields)

@@ -91,6 +91,11 @@ Public Class Site
         Server.WaitForExit(10000)
         Directory.Delete(Root, True)
     End Sub
+
+    ' What Fun.alertMsg writes: the alert, if any, then back to the referring page.
+    Public Shared Function Done(Optional ByVal text As String = "") As String
+        Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
+    End Function
 End Class
 
 <CollectionDefinition("site")>
