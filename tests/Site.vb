@@ -103,11 +103,3 @@ Public Class SiteCollection
     Implements ICollectionFixture(Of Site)
 End Class
 
-' What Fun.alertMsg echoes to a test request: an alert when there is text, then back to the referring page.
-Public Module Echoed
-    Public Const Back As String = "<script>location.href='http://127.0.0.1/admin/list.html';</script>"
-
-    Public Function Alert(ByVal text As String) As String
-        Return "<script>alert('" & text & "');location.href='http://127.0.0.1/admin/list.html';</script>"
-    End Function
-End Module

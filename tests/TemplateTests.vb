@@ -16,9 +16,9 @@ Public Class TemplateTests
     ' The admin page names files from its own folder, one level above the handler.
     <Fact>
     Public Sub TemplateSaveWritesTemplateFilesOnly()
-        Assert.Equal(Alert("操作成功"), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.html", "content", "<textarea>a[/textarea]"))
+        Assert.Equal(Site.Alert("操作成功"), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.html", "content", "<textarea>a[/textarea]"))
         Assert.Equal("<textarea>a</textarea>", File.ReadAllText(Html("saved.html")))
-        Assert.Equal(Alert(" 操作被禁止 "), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.vb", "content", "x"))
+        Assert.Equal(Site.Alert(" 操作被禁止 "), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.vb", "content", "x"))
         Assert.False(File.Exists(Html("saved.vb")))
         Assert.Equal("1 0", Site.Scalar("select group_concat(cms_ResultTF, ' ') from (select cms_ResultTF from cms_Log where cms_des like '%saved.%' order by cms_id)"))
     End Sub
@@ -29,9 +29,9 @@ Public Class TemplateTests
         File.WriteAllText(Html("old", "sub", "a.html"), "a")
         File.WriteAllText(Html("del.css"), "c")
         File.WriteAllText(Html("keep.css"), "c")
-        Assert.Equal(Back, Site.Request("template", "TemplateDel/..*template*default*html*del.css"))
-        Assert.Equal(Back, Site.Request("template", "TemplateDel/..*template*default*html*old*"))
-        Assert.Equal(Back, Site.Request("template", "TemplateDel/..*template*default*html*gone*"))
+        Assert.Equal(Site.Alert(), Site.Request("template", "TemplateDel/..*template*default*html*del.css"))
+        Assert.Equal(Site.Alert(), Site.Request("template", "TemplateDel/..*template*default*html*old*"))
+        Assert.Equal(Site.Alert(), Site.Request("template", "TemplateDel/..*template*default*html*gone*"))
         Assert.False(File.Exists(Html("del.css")))
         Assert.False(Directory.Exists(Html("old")))
         Assert.True(File.Exists(Html("keep.css")))
@@ -42,16 +42,16 @@ Public Class TemplateTests
     <Fact>
     Public Sub SelfLabelJobsKeepNameDescriptionAndContent()
         Dim encoded = New MainClass.MainClass_Fun().encodeHtml("<b>Hi</b>")
-        Assert.Equal(Alert("添加成功"), Site.Request("template", "SelfLabelAddSave", "pre_name", "hello", "pre_des", "greeting", "pre_content", "<b>Hi</b>"))
+        Assert.Equal(Site.Alert("添加成功"), Site.Request("template", "SelfLabelAddSave", "pre_name", "hello", "pre_des", "greeting", "pre_content", "<b>Hi</b>"))
         Site.Request("template", "SelfLabelAddSave", "pre_name", "bye", "pre_des", "farewell", "pre_content", "x")
         Assert.Equal(" 自定义标签名( hello )已存在,请更换自定义标签名 ", Site.Request("template", "SelfLabelAddSave", "pre_name", "hello", "pre_content", "y"))
         Assert.Equal("自定义标签名不能为空", Site.Request("template", "SelfLabelAddSave", "pre_name", "", "pre_content", "y"))
         Assert.Equal("hello|greeting|" & encoded, Site.Scalar("select cms_name||'|'||cms_des||'|'||cms_content from cms_selflabel where cms_name='hello'"))
         Dim bye = Site.Scalar("select cms_id from cms_selflabel where cms_name='bye'")
-        Assert.Equal(Alert("修改成功"), Site.Request("template", "SelfLabelSave/" & bye, "pre_name", "bye2", "pre_des", "f2", "pre_content", "<i>B</i>"))
+        Assert.Equal(Site.Alert("修改成功"), Site.Request("template", "SelfLabelSave/" & bye, "pre_name", "bye2", "pre_des", "f2", "pre_content", "<i>B</i>"))
         Assert.Equal("自定义标签名不能为空", Site.Request("template", "SelfLabelSave/" & bye, "pre_name", "", "pre_content", "z"))
         Assert.Equal("bye2|f2|" & New MainClass.MainClass_Fun().encodeHtml("<i>B</i>"), Site.Scalar("select cms_name||'|'||cms_des||'|'||cms_content from cms_selflabel where cms_id=" & bye))
-        Assert.Equal(Back, Site.Request("template", "SelfLabelDel/" & bye))
+        Assert.Equal(Site.Alert(), Site.Request("template", "SelfLabelDel/" & bye))
         Assert.Equal("hello", CStr(Site.Scalar("select group_concat(cms_name) from cms_selflabel where cms_name in ('hello','bye','bye2')")))
     End Sub
 End Class

@@ -17,9 +17,6 @@ Public Class UserTests
     End Sub
 
     ' What Fun.alertMsg writes: the alert, if any, then back to the referring page.
-    Private Function Done(Optional ByVal text As String = "") As String
-        Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
-    End Function
 
     Private Function Value(ByVal sql As String) As String
         Return Convert.ToString(Site.Scalar(sql), Globalization.CultureInfo.InvariantCulture)
@@ -48,20 +45,20 @@ Public Class UserTests
     Public Sub UserSaveAddsAMemberAndEditsItKeepingAnEmptyPassword()
         Site.Execute("delete from cms_user where cms_Name in ('dora','dot')")
         Dim hash = String.Concat(Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes("pw")).Select(Function(b) b.ToString("x2"))).Substring(8, 16)
-        Assert.Equal(Done("恭喜,dora用户添加成功!"), Site.Request("user", "UserSave/add", "UserName", "dora", "Email", "d@mail.test", "Password", "pw", "GroupID", "3", "clubgradeid", "x"))
+        Assert.Equal(Site.Alert("恭喜,dora用户添加成功!"), Site.Request("user", "UserSave/add", "UserName", "dora", "Email", "d@mail.test", "Password", "pw", "GroupID", "3", "clubgradeid", "x"))
         Dim id = Value("select cms_id from cms_user where cms_Name='dora'")
         Assert.Equal("d@mail.test|" & hash & "|3|0", Value("select cms_eMail||'|'||cms_PassWord||'|'||cms_GroupID||'|'||cms_ClubGradeID from cms_user where cms_id=" & id))
-        Assert.Equal(Done("恭喜,dot用户修改成功!"), Site.Request("user", "UserSave/edit/" & id, "UserName", "dot", "Email", "dot@mail.test", "Password", "", "Point", "9", "Money", "2.5", "locked", "1"))
+        Assert.Equal(Site.Alert("恭喜,dot用户修改成功!"), Site.Request("user", "UserSave/edit/" & id, "UserName", "dot", "Email", "dot@mail.test", "Password", "", "Point", "9", "Money", "2.5", "locked", "1"))
         Assert.Equal("dot|dot@mail.test|" & hash & "|9|2.5|1", Value("select cms_Name||'|'||cms_eMail||'|'||cms_PassWord||'|'||cms_Point||'|'||cms_Money||'|'||cms_Locked from cms_user where cms_id=" & id))
     End Sub
 
     <Fact>
     Public Sub RenewSaveMovesMoneyInAndOutAndLogsIt()
         AddMembers()
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "RenewSave/7001", "InOrOut", "1", "Money", "9.5", "PayTime", "2026-03-04", "Remark", "cash"))
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "RenewSave/7001", "InOrOut", "2", "Money", "20", "PayTime", "2026-03-05", "Remark", "refund"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "RenewSave/7001", "InOrOut", "1", "Money", "9.5", "PayTime", "2026-03-04", "Remark", "cash"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "RenewSave/7001", "InOrOut", "2", "Money", "20", "PayTime", "2026-03-05", "Remark", "refund"))
         Assert.Equal("金额比须大于0", Site.Request("user", "RenewSave/7001", "InOrOut", "1", "Money", "", "PayTime", "2026-03-05", "Remark", "x"))
-        Assert.Equal(Done("操作失败!"), Site.Request("user", "RenewSave/7099", "InOrOut", "1", "Money", "5", "PayTime", "2026-03-05", "Remark", "x"))
+        Assert.Equal(Site.Alert("操作失败!"), Site.Request("user", "RenewSave/7099", "InOrOut", "1", "Money", "5", "PayTime", "2026-03-05", "Remark", "x"))
         Assert.Equal("40.0 10.0 0.0", Members("cms_Money"))
         Assert.Equal("9.5:1:2026-03-04 00:00:00:cash:admin 20.0:2:2026-03-05 00:00:00:refund:admin",
                      Value("select group_concat(cms_Money||':'||cms_IncomeOrPayOut||':'||cms_PayTime||':'||cms_Remark||':'||cms_Inputer, ' ') from (select * from cms_LogMoney where cms_UserName='ann' order by cms_id)"))
@@ -70,11 +67,11 @@ Public Class UserTests
     <Fact>
     Public Sub DoAddMoreMakesABatchOfCardsAndAnOnlineCard()
         Site.Execute("delete from cms_UserCard where cms_GroupName in ('Gold','Web','Bad')")
-        Assert.Equal(Done("恭喜,生成充值卡成功!"), Site.Request("user", "DoAddMore", "Nums", "3", "CardNumPrefix", "VIP", "CardNumLen", "10", "PasswordLen", "6", "zhtype", "1",
+        Assert.Equal(Site.Alert("恭喜,生成充值卡成功!"), Site.Request("user", "DoAddMore", "Nums", "3", "CardNumPrefix", "VIP", "CardNumLen", "10", "PasswordLen", "6", "zhtype", "1",
                                                           "money", "50", "ValidNum", "100", "ValidUnit", "1", "EndDate", "2030-12-31", "GroupName", "Gold", "CardType", "0", "GroupID", "2"))
-        Assert.Equal(Done("恭喜，在线充值卡已生成！"), Site.Request("user", "DoAddMore", "money", "10", "ValidNum", "5", "ValidUnit", "2", "EndDate", "2030-06-30",
+        Assert.Equal(Site.Alert("恭喜，在线充值卡已生成！"), Site.Request("user", "DoAddMore", "money", "10", "ValidNum", "5", "ValidUnit", "2", "EndDate", "2030-06-30",
                                                            "GroupName", "Web", "CardType", "1", "AllowGroupID", "1,2"))
-        Assert.Equal(Done("充值截止期限格式不正确!"), Site.Request("user", "DoAddMore", "Nums", "2", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
+        Assert.Equal(Site.Alert("充值截止期限格式不正确!"), Site.Request("user", "DoAddMore", "Nums", "2", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
                                                             "EndDate", "someday", "GroupName", "Bad", "CardType", "0"))
         Assert.Equal("3", Value("select count(distinct cms_CardNum) from cms_UserCard where cms_GroupName='Gold' and cms_CardNum glob 'VIP[0-9][0-9][0-9][0-9][0-9][0-9][0-9]'
                                  and cms_CardPass glob '[0-9][0-9][0-9][0-9][0-9][0-9]' and cms_Money=50 and cms_GroupID=2 and cms_CardType=0 and cms_IsUsed=0"))
@@ -84,33 +81,33 @@ Public Class UserTests
     <Fact>
     Public Sub UserCardDelDeletesTheListedCards()
         Site.Execute("insert into cms_UserCard(cms_id,cms_CardNum) values (7101,'a'),(7102,'b'),(7103,'c')")
-        Assert.Equal(Done(), Site.Request("user", "UserCardDel", "pre_id", "7101, 7103"))
-        Assert.Equal(Done(), Site.Request("user", "UserCardDel", "pre_id", "7102;x"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "UserCardDel", "pre_id", "7101, 7103"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "UserCardDel", "pre_id", "7102;x"))
         Assert.Equal("7102", Value("select group_concat(cms_id) from cms_UserCard where cms_id between 7101 and 7103"))
     End Sub
 
     <Fact>
     Public Sub LockUnLockAndDelUserTakeAnIdList()
         AddMembers()
-        Assert.Equal(Done(), Site.Request("user", "Lock/7001,7002,7003"))
-        Assert.Equal(Done(), Site.Request("user", "UnLock/7002, 7003"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "Lock/7001,7002,7003"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "UnLock/7002, 7003"))
         Assert.Equal("1 0 0", Members("cms_Locked"))
-        Assert.Equal(Done(), Site.Request("user", "DelUser/7001,7003"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "DelUser/7001,7003"))
         Assert.Equal("ben", Members("cms_Name"))
     End Sub
 
     <Fact>
     Public Sub TemplateUserJobsKeepTheMemberCategories()
         Site.Execute("delete from cms_type where cms_type=4")
-        Assert.Equal(Done(), Site.Request("user", "TemplateUserAdd", "pre_name", "Gold", "pre_enname", "gold", "pre_upid", "0", "pre_sort", "2"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "TemplateUserAdd", "pre_name", "Gold", "pre_enname", "gold", "pre_upid", "0", "pre_sort", "2"))
         Site.Request("user", "TemplateUserAdd", "pre_name", "Silver", "pre_enname", "silver", "pre_upid", "0")
-        Assert.Equal(Done("信息填写不完整，请检查"), Site.Request("user", "TemplateUserAdd", "pre_name", "", "pre_enname", "none"))
+        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("user", "TemplateUserAdd", "pre_name", "", "pre_enname", "none"))
         Dim ids = Value("select group_concat(cms_id) from (select cms_id from cms_type where cms_type=4 order by cms_id)").Split(","c)
         Site.Request("user", "TemplateUserEdit", "pre_id", "0," & ids(0) & ", " & ids(1), "pre_name", "⒜Gold+⒜Silver+", "pre_enname", "⒜g⒜s", "pre_sort", "⒜5⒜6",
                      "pre_template", "⒜⒜", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜")
         Site.Request("user", "TemplateUserHide", "pre_id", ids(0) & ", " & ids(1))
         Site.Request("user", "TemplateUserNoHide/" & ids(1))
-        Assert.Equal(Done("已经成功移动分类！"), Site.Request("user", "TemplateUserMove", "pre_upid_to", ids(0), "pre_id", ids(0) & "," & ids(1)))
+        Assert.Equal(Site.Alert("已经成功移动分类！"), Site.Request("user", "TemplateUserMove", "pre_upid_to", ids(0), "pre_id", ids(0) & "," & ids(1)))
         Assert.Equal("Gold+:g:5:1:0 Silver+:s:6:0:" & ids(0), Value("select group_concat(cms_name||':'||cms_enname||':'||cms_sort||':'||cms_hide||':'||cms_upid, ' ') from (select * from cms_type where cms_type=4 order by cms_id)"))
         Site.Request("user", "TemplateUserDelAll", "pre_id", ids(0))
         Assert.Equal("2", Value("select count(*) from cms_type where cms_type=4"))
@@ -121,14 +118,14 @@ Public Class UserTests
     <Fact>
     Public Sub UserGroupSaveAddsAndEditsAndUserGroupDelDeletes()
         Site.Execute("delete from cms_UserGroup where cms_Name like 'Grp%'")
-        Assert.Equal(Done("添加新用户组成功"), Site.Request("user", "UserGroupSave/add", "GroupName", "GrpA", "ChargeType", "2", "PowerList", "a, b", "ValidDays", "30", "GroupSetting1", "5", "GroupSetting18", "txt"))
+        Assert.Equal(Site.Alert("添加新用户组成功"), Site.Request("user", "UserGroupSave/add", "GroupName", "GrpA", "ChargeType", "2", "PowerList", "a, b", "ValidDays", "30", "GroupSetting1", "5", "GroupSetting18", "txt"))
         Site.Request("user", "UserGroupSave/add", "GroupName", "GrpB", "ChargeType", "9")
         Assert.Equal("<br><li>用户组名称不能为空！</li>", Site.Request("user", "UserGroupSave/add", "GroupName", ""))
         Dim a = Value("select cms_id from cms_UserGroup where cms_Name='GrpA'"), b = Value("select cms_id from cms_UserGroup where cms_Name='GrpB'")
         Assert.Equal("2|a,b|30|1|5" & String.Concat(Enumerable.Range(2, 29).Select(Function(i) If(i = 18, "[tag]txt", "[tag]0"))), Value("select cms_ChargeType||'|'||cms_PowerList||'|'||cms_ValidDays||'|'||cms_Type||'|'||cms_GroupSetting from cms_UserGroup where cms_id=" & a))
-        Assert.Equal(Done("用户组权限修改成功！"), Site.Request("user", "UserGroupSave/edit/" & a, "GroupName", "GrpA2", "ChargeType", "3"))
+        Assert.Equal(Site.Alert("用户组权限修改成功！"), Site.Request("user", "UserGroupSave/edit/" & a, "GroupName", "GrpA2", "ChargeType", "3"))
         Assert.Equal("GrpA2:3 GrpB:1", Value("select group_concat(cms_Name||':'||cms_ChargeType, ' ') from (select * from cms_UserGroup where cms_id in (" & a & "," & b & ") order by cms_id)"))
-        Assert.Equal(Done(), Site.Request("user", "UserGroupDel/" & b))
+        Assert.Equal(Site.Alert(), Site.Request("user", "UserGroupDel/" & b))
         Assert.Equal("<br><li>您不能删除系统用户组！</li>", Site.Request("user", "UserGroupDel/0"))
         Assert.Equal("GrpA2", Value("select group_concat(cms_Name) from cms_UserGroup where cms_Name like 'Grp%'"))
     End Sub
@@ -136,21 +133,21 @@ Public Class UserTests
     <Fact>
     Public Sub ClientSaveAndClientDelAllKeepTheClients()
         Site.Execute("delete from cms_Client")
-        Assert.Equal(Done("恭喜,corp.test客户添加成功!"), Site.Request("user", "ClientSave/add", "contact", "Ann", "email", "ann@corp.test", "CompanyWeb", "corp.test", "address", "Main St"))
+        Assert.Equal(Site.Alert("恭喜,corp.test客户添加成功!"), Site.Request("user", "ClientSave/add", "contact", "Ann", "email", "ann@corp.test", "CompanyWeb", "corp.test", "address", "Main St"))
         Site.Request("user", "ClientSave/add", "contact", "Bo", "email", "bo@firm.test", "CompanyWeb", "firm.test")
         Site.Request("user", "ClientSave/add", "contact", "Cy", "email", "cy@shop.test", "CompanyWeb", "shop.test")
         Dim ids = Value("select group_concat(cms_id) from (select cms_id from cms_Client order by cms_id)").Split(","c)
-        Assert.Equal(Done("恭喜,firm.test客户修改成功!"), Site.Request("user", "ClientSave/edit/" & ids(1), "contact", "Bob", "email", "bob@firm.test", "CompanyWeb", "firm.test"))
-        Assert.Equal(Done(), Site.Request("user", "ClientDelAll", "pre_id", ids(0) & ", " & ids(2)))
-        Assert.Equal(Done(), Site.Request("user", "ClientDelAll", "pre_id", ids(1) & ";x"))
+        Assert.Equal(Site.Alert("恭喜,firm.test客户修改成功!"), Site.Request("user", "ClientSave/edit/" & ids(1), "contact", "Bob", "email", "bob@firm.test", "CompanyWeb", "firm.test"))
+        Assert.Equal(Site.Alert(), Site.Request("user", "ClientDelAll", "pre_id", ids(0) & ", " & ids(2)))
+        Assert.Equal(Site.Alert(), Site.Request("user", "ClientDelAll", "pre_id", ids(1) & ";x"))
         Assert.Equal("Bob:bob@firm.test:firm.test", Value("select group_concat(cms_contact||':'||cms_email||':'||cms_CompanyWeb) from cms_Client"))
     End Sub
 
     <Fact>
     Public Sub SaveAddScoreAddsPointsAndLogsThem()
         AddMembers()
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "SaveAddScore/7001", "Point", "15", "Reason", "contest"))
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "SaveAddScore/7002", "Point", "4", "Reason", "bonus"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "SaveAddScore/7001", "Point", "15", "Reason", "contest"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "SaveAddScore/7002", "Point", "4", "Reason", "bonus"))
         Assert.Equal("请输入操作原因 ", Site.Request("user", "SaveAddScore/7002", "Point", "4", "Reason", ""))
         Assert.Equal("找不到指定的用户！ ", Site.Request("user", "SaveAddScore/7099", "Point", "4", "Reason", "x"))
         Assert.Equal("18 4 0", Members("cms_Point"))
@@ -160,9 +157,9 @@ Public Class UserTests
     <Fact>
     Public Sub SaveAddMoneySpendsTheMembersMoneyOnPointsOrDays()
         AddMembers()
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "SaveAddMoney/7001", "Money", "20.5", "ChargeType", "1", "Point", "40", "Reason", "shop"))
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "SaveAddMoney/7001", "Money", "0", "ChargeType", "2", "Edays", "5", "Reason", "gift"))
-        Assert.Equal(Done("操作成功!"), Site.Request("user", "SaveAddMoney/7002", "Money", "10", "ChargeType", "2", "Edays", "7", "Reason", "renew"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "SaveAddMoney/7001", "Money", "20.5", "ChargeType", "1", "Point", "40", "Reason", "shop"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "SaveAddMoney/7001", "Money", "0", "ChargeType", "2", "Edays", "5", "Reason", "gift"))
+        Assert.Equal(Site.Alert("操作成功!"), Site.Request("user", "SaveAddMoney/7002", "Money", "10", "ChargeType", "2", "Edays", "7", "Reason", "renew"))
         Assert.Equal(" 该用户的可用资金不足！ ", Site.Request("user", "SaveAddMoney/7002", "Money", "1", "ChargeType", "1", "Point", "5", "Reason", "more"))
         Assert.Equal("30.0:43:35 0.0:0:7 0.0:0:0", Members("cms_Money||':'||cms_Point||':'||cms_EDays"))
         Assert.Equal("1", Value("select count(*) from cms_user where cms_id=7002 and date(cms_BeginDate)=date('now','localtime')"))
@@ -179,7 +176,7 @@ Public Class UserTests
             insert into cms_ItemInfo(id,title,Fname,tid,Verific,adddate) values (7101,'Fresh','/n/1.html',71,1,datetime('now','localtime','-1 days')),
             (7102,'Other','/n/2.html',72,1,datetime('now','localtime')),(7103,'Stale','/n/3.html',71,1,'2020-01-01'),(7104,'Draft','/n/4.html',71,0,datetime('now','localtime'))")
         Dim count = Value("select count(*) from cms_user where cms_eMail<>''"), texts As String() = Nothing
-        Assert.Equal(Done("已发送" & count & "封邮件!"), Site.Request("user", "SendMailSave/0", "title", "Digest", "sendtype", "2", "SendDay", "30", "sendername", "Team", "mailtemplate", "<ul>{$MailContent}</ul>"))
+        Assert.Equal(Site.Alert("已发送" & count & "封邮件!"), Site.Request("user", "SendMailSave/0", "title", "Digest", "sendtype", "2", "SendDay", "30", "sendername", "Team", "mailtemplate", "<ul>{$MailContent}</ul>"))
         Dim tos = Sent(texts).Split(" "c)
         Assert.Equal(CInt(count), tos.Length)
         Assert.Contains("ann@mail.test", tos)
@@ -192,7 +189,7 @@ Public Class UserTests
     Public Sub SendMailToGroupsSendsToTheirMembers()
         AddMembers()
         Dim texts As String() = Nothing
-        Assert.Equal(Done("已发送1封邮件!"), Site.Request("user", "SendMailSave/1", "GroupID", "71, 73", "title", "Hello", "sendtype", "1", "Content", "<b>group</b>"))
+        Assert.Equal(Site.Alert("已发送1封邮件!"), Site.Request("user", "SendMailSave/1", "GroupID", "71, 73", "title", "Hello", "sendtype", "1", "Content", "<b>group</b>"))
         Assert.Equal("ann@mail.test", Sent(texts))
         Assert.Contains("<b>group</b>", texts(0))
         Assert.Equal("请正确选取相应的用户组。", Site.Request("user", "SendMailSave/1", "GroupID", "71,x", "title", "Hello", "sendtype", "1", "Content", "x"))
@@ -204,7 +201,7 @@ Public Class UserTests
         AddMembers()
         File.WriteAllText(Path.Combine(Site.Root, "note.txt"), "attached words")
         Dim texts As String() = Nothing
-        Assert.Equal(Done("已发送2封邮件!"), Site.Request("user", "SendMailSave/2", "inceptUser", "ann,nobody,ben,cat", "title", "Hi", "sendtype", "1", "Content", "For you", "sendername", "Boss", "sendfile", "/note.txt"))
+        Assert.Equal(Site.Alert("已发送2封邮件!"), Site.Request("user", "SendMailSave/2", "inceptUser", "ann,nobody,ben,cat", "title", "Hi", "sendtype", "1", "Content", "For you", "sendername", "Boss", "sendfile", "/note.txt"))
         Assert.Equal("ann@mail.test ben@mail.test", Sent(texts))
         Assert.All(texts, Sub(t) Assert.True(t.Contains("From: ""Boss"" <site@localhost>") AndAlso t.Contains("For you") AndAlso t.Contains("attached words")))
     End Sub
