@@ -269,9 +269,14 @@ Public Class MainClass_Fun
         str = Replace(str, " & apos;", "'")
         decodeHtml = str
     End Function
+    ' style's yyyy, mm (month), dd, hh, nn (minute) and ss become the parts of the date Times, two
+    ' digits each but the year: "yyyymm" gives "202405". A value that is no date is returned as is.
     Public Function ReplaceTime(ByVal Times As String, ByVal style As String) As String
         ReplaceTime = Times
-
+        If Not IsDate(Times) Then Exit Function
+        Dim t As Date = CDate(Times)
+        ReplaceTime = Replace(Replace(Replace(style, "yyyy", t.ToString("yyyy")), "mm", t.ToString("MM")), "dd", t.ToString("dd"))
+        ReplaceTime = Replace(Replace(Replace(ReplaceTime, "hh", t.ToString("HH")), "nn", t.ToString("mm")), "ss", t.ToString("ss"))
     End Function
 
     Public Function getSubStrByFromAndEnd(ByVal str As String, ByVal startStr As String, ByVal endStr As String, ByVal operType As String) As String
@@ -484,9 +489,9 @@ Public Class MainClass_Fun
         Dim r As New Regex(pattern.Substring(1, e - 1), If(flags.Contains("i"), RegexOptions.IgnoreCase, RegexOptions.None))
         Return r.Replace(str & "", replaceWith, If(flags.Contains("g"), -1, 1))
     End Function
-    '从0起的位置, 找不到为-1
+    '从1起的位置 (as InStr gives it: the callers cut with Mid from there), 找不到为-1
     Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
-        Return (str & "").IndexOf(findStr & "", StringComparison.Ordinal)
+        Return IIf(InStr(str, findStr) = 0, -1, InStr(str, findStr))
     End Function
     'n 位随机数字
     Public Function MakeRandom(ByVal n As Integer) As String
