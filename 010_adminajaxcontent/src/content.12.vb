@@ -76,12 +76,13 @@ Partial Public Class content
 				For inf = 1 To 30
 						Arr = Split(rs(1), "{taldebex:###}")
 						Arr2 = Split(Arr(0), "{taldebex:##}")
-						If InStr(Arr2(1), "{taldebex:#}") <> 0 Then
+						If UBound(Arr2) > 0 AndAlso InStr(Arr2(1), "{taldebex:#}") <> 0 Then
 							theID = Fun.ReplaceTime(rs(2), "yyyymm")
 							xPaths = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/" & Split(Arr2(1), "{taldebex:#}")(0)
 							Paths = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & theID & "_water/"
 							x = Paths & rs(0) & "_1_1.png"
 							x2 = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & theID & "_bak/" & rs(0) & "_1_1.jpg"
+							count_img = conn.AspJPEG(xPaths, x, x2, Template.Arr(3), Template.Arr(4))
 							Fun.echo(inf & ":据数ID为:" & rs(0) & "<br/>")
 							' With size values 200 and 150, row 42 gets
 							' "video/<yyyymm>_water/42_1_1.png{taldebex:#}200x150".
@@ -90,7 +91,7 @@ Partial Public Class content
 							Fun.echo("据数已跳过ID为:" & rs(0) & "<br/>")
 							count_img = False
 						End If
-						If Not count_img Then
+						If Not count_img And UBound(Arr2) > 0 Then
 							Arr2(1) = ""
 						End If
 						Arr(0) = Join(Arr2, "{taldebex:##}")
@@ -105,6 +106,8 @@ Partial Public Class content
 							Exit For
 						End If
 				Next
+				Else
+					outleep = True
 				End If
 				If outleep Then
 					Fun.echo("全部搞定")

@@ -84,7 +84,7 @@ Partial Public Class content
         End If
         Album = Fun.replaceStr(sAdd + Album, "*", "/")
 
-        AlbumArr = conn.getFileList(Album)
+        AlbumArr = New MainClass_Global.MainClass_Global().getFileList(Album)
 
         Dim k As String
         k = UBound(AlbumArr)
@@ -99,7 +99,7 @@ Partial Public Class content
                 picPathTmp2 = sAdd & "photo/" & img & "_bak/" & fileTitle & "_" & i + 1 + startNum & "_1.jpg"
 
                 fsoType = conn.AspJPEG(sourceFile, picPathTmp, picPathTmp2, picArr, path)
-                If Not fsoType Then
+                If Not CBool(fsoType) Then
                     picPathTmp = ""
                 End If
                 picPath = picPath & picPathTmp & "[taldebex:1][taldebex:1][taldebex:1][taldebex:2][taldebex:3]"

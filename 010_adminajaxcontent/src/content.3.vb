@@ -2,7 +2,7 @@ Partial Public Class content
 	Sub MakeThumbnail()
 		dim finished As Boolean    :finished	= false
 		dim i As Integer
-		dim iPage As Integer
+		dim iPage As String
 		dim strSql As String		:strSql		= "select {pre}id,{pre}pic,{pre}datetime,{pre}name from {pre}Photo where {pre}recycle=0 and {pre}pic not LIKE '%http://%'"
 		dim RS			:RS		= conn.db(strSql, "records3")
 		if not RS.eof then

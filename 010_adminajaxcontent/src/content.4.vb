@@ -14,7 +14,7 @@ Sub PhotoPicWater()
 	Dim nextChannel As Boolean
 	Dim x As Integer, absolutepage As Integer
 	Dim dataRs As Object
-	Dim sql As String = "select {pre}id,{pre}name,{pre}pic,{pre}datetime from {pre}photo where {pre}recycle=0 and {pre}pic and {pre}pic not LIKE '%http://%' order by {pre}Addtime desc"
+	Dim sql As String = "select {pre}id,{pre}name,{pre}pic,{pre}datetime from {pre}photo where {pre}recycle=0 and {pre}pic<>'' and {pre}pic not LIKE '%http://%' order by {pre}Addtime desc"
 	dataRs = conn.db(sql, "records1")
 	dataRs.pagesize = 5
 	If Fun.isNul(Template.Arr(2)) Then

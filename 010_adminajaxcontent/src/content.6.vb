@@ -63,7 +63,7 @@ Partial Class content
     Public Sub NewsDesPicWater()
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
-        Dim RsCmd As Object, TmpSql As String, i As Integer, nextGO As Boolean, PageNo As Integer
+        Dim RsCmd As Object, TmpSql As String, i As Integer, nextGO As Boolean, PageNo As String
         nextGO = False
         TmpSql = "select {pre}id,{pre}name,{pre}des,{pre}datetime from {pre}news where {pre}des not LIKE '%http://%' order by {pre}addtime desc"
         RsCmd = conn.db(TmpSql, "records1")

@@ -10,19 +10,16 @@ Partial Class content
 
         Dim i As Integer = 1
         Dim sMatch, matches
-        Dim regEx As Object = New MainClass.MainClass_DB()
         Dim pic_localath As String, pic_water_localath As String, pic_bak_localath As String
-        regEx.IgnoreCase = True
-        regEx.Global = True
-        regEx.Pattern = "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>"
-        matches = regEx.Execute(des)
+        matches = Regex.Matches(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>", RegexOptions.IgnoreCase)
         If matches.Count > 0 Then
             For Each sMatch In matches
-                pic_localath = sMatch.SubMatches(0)
+                pic_localath = sMatch.Groups(1).Value
                 ' For example, id 12 and i 2 give images/news/<pre_type>_water/12_2.png under the
                 ' default template.
                 pic_water_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_water/" & id & "_" & i & ".png"
                 pic_bak_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_bak/" & id & "_" & i & ".jpg"
+                again = conn.AspJPEG(pic_localath, pic_water_localath, pic_bak_localath, "", "")
                 If again = False Then
                     pic_water_localath = ""
                 End If
@@ -34,7 +31,6 @@ Partial Class content
         End If
 
         matches = Nothing
-        regEx = Nothing
         ' Doubling single quotes lets the body sit inside the quoted SQL literal.
         des = Replace(des, "'", "''")
         ' CLng makes the id numeric before it is put into the SQL.
@@ -45,7 +41,7 @@ Partial Class content
     Sub ImportPhoto()
         Dim complete As Boolean = False
         Dim i As Integer
-        Dim pages As Integer
+        Dim pages As String
         Dim rs
         Dim sql As String = "select {pre}id,{pre}name,{pre}des,{pre}pic from {pre}news where {pre}recycle=0 order by {pre}addtime desc"
         rs = conn.db(sql, "records1")
@@ -66,6 +62,8 @@ Partial Class content
             Next
             rs.close()
             rs = Nothing
+        Else
+            complete = True
         End If
         If complete = True Then
             Fun.echo("恭喜，所有资源库图片已经导入成功。")
@@ -124,8 +122,7 @@ Partial Class content
     End Sub
 
     Public Function regexFind(ByVal str As String, ByVal pattern As String) As String
-        Dim DataReturn As String = ""
-
+        Dim DataReturn As String = Regex.Match(str, pattern, RegexOptions.IgnoreCase).Groups(1).Value
 
         Return DataReturn
     End Function
@@ -138,7 +135,7 @@ Partial Class content
         HttpContext.Current.Server.ScriptTimeout = 99999
         Dim receive As Boolean = False
         Dim i As Integer
-        Dim pages As Integer
+        Dim pages As String
         Dim rs
         Dim sql As String = "select {pre}id,{pre}name,{pre}des from {pre}news where {pre}des like '%http://%' order by {pre}addtime desc"
         rs = conn.db(sql, "records1")

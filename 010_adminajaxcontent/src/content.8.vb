@@ -11,20 +11,13 @@ Partial Public Class content
         Dim StrImagesPatch As String
         Dim pics As String = ""
         Dim getend As String
-		Dim Re
 		i = 1
-        Re = New MainClass.MainClass_DB()
-        With Re
-            .IgnoreCase = True
-            .Global = True
-            ' Captures a quoted src value of at least four characters from each img tag, matching
-            ' across line breaks.
-            .Pattern = "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>"
-        End With
-        imgs = Re.Execute(des)
+        ' Captures a quoted src value of at least four characters from each img tag, matching
+        ' across line breaks.
+        imgs = Regex.Matches(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>", RegexOptions.IgnoreCase)
         If imgs.Count > 0 Then
             For Each imgMatch In imgs
-                StrImagesPatch = imgMatch.SubMatches(0)
+                StrImagesPatch = imgMatch.Groups(1).Value
                 If InStr(StrImagesPatch, "http://") > 0 Then
                     CompDes = conn.getRemoteContent(StrImagesPatch, "body")
                     getend = CStr(Len(CompDes))
@@ -44,18 +37,15 @@ Partial Public Class content
                         Else
                             ' Size in KB is the length divided by 1024, so 5120 gives 5.00.
                             Fun.echo("图片(" & HttpUtility.HtmlEncode(pics) & ")下载成功,大小为<font color=red>" & FormatNumber(getend / 1024, 2) & "</font>KB <a target='_blank 'href='" & HttpUtility.HtmlAttributeEncode(pics) & "'>预览图片</a><br/>")
-
+                            des = Fun.replaceStr(des, StrImagesPatch, pics)
                         End If
                     End If
                 End If
                 i = i + 1
 
-                des = Fun.replaceStr(des, imgMatch.SubMatches(0), pics)
-
             Next
         End If
         imgs = Nothing
-        Re = Nothing
         ' Single quotes are doubled because the description is placed inside a SQL string literal.
         des = Replace(des, "'", "''")
         id = Regex.Replace(id & "", "[^0-9]", "")
