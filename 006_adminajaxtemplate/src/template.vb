@@ -34,7 +34,7 @@ Public Class template
         DownLoadUrl = Fun.getForm("DownloadURL", "post")
         DownLoadUrl_New = Fun.getForm("ReplaceURL", "post")
 
-        PostCode_Ar = Fun.StrSplits(pre_Code, PicPost, Start_Ar)
+        PostCode_Ar = New admin_fun.admin_Collect().StrSplits(pre_Code, PicPost, Start_Ar)
 
         For i = 0 To UBound(PostCode_Ar)
             If InStr(PostCode_Ar(i), PicArrInUrl) Then
@@ -54,7 +54,7 @@ Public Class template
                     conn.echo("<a target='_blank' href='" & PostCode_Ar(i) & "'>链接</a>：<a target='_blank 'href='" & NewDownLoadUrl & "'>" & NewDownLoadUrl & "</a>")
                     picContent = conn.getRemoteContent(PostCode_Ar(i), "body")
                     code = Len(picContent)
-                    If code = 161 Then
+                    If code = 0 Then
                         conn.echo("<br/>链接为：<a target='_blank' href='" & PostCode_Ar(i) & "'>" & PostCode_Ar(i) & "</a> 的图片地址无效<br/>")
                     Else
 

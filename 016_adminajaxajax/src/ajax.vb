@@ -142,7 +142,7 @@ Public Class Ajax
         Dim newName As String
         Randomize()
         newName = W & "x" & H & "/" & Year(Now) & Month(Now) & Day(Now) & Hour(Now) & Minute(Now) & Second(Now) & (Int(90000 * Rnd()) + 10000) & ".png"
-        conn.createFolder(path & newName, "filedir")
+        Fun.createFolder(path & W & "x" & H & "/")
         oImage.Save(HttpContext.Current.Server.MapPath(path & newName))
         '销毁组件
         oImage = Nothing
