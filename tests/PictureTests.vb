@@ -144,12 +144,15 @@ Public Class PictureTests
         Assert.Equal("red{taldebex:##}old.jpg{taldebex:#}x{taldebex:##}news/i.jpg{taldebex:#}x", Pic("news", 41))
     End Sub
 
-    ' These chains asked for their next page forever when there was no row at all.
+    ' ImportPhoto and SetFirstImgSize asked for their next page forever when there was no row at all;
+    ' NewsDesPicDown's set shrinks as it downloads, and it read past the end of the page it asked for.
     <Fact>
-    Public Sub ChainsEndOnAnEmptySet()
+    Public Sub ChainsEndOnAnEmptySetOrAPagePastItsEnd()
         Site.Execute("delete from cms_news; delete from cms_video")
         Assert.EndsWith("恭喜，所有资源库图片已经导入成功。", Site.Request("content", "ImportPhoto/1/1"))
         Assert.Equal("全部搞定", Site.Request("content", "SetFirstImgSize//1/80/60"))
+        Site.Execute("insert into cms_news(cms_id,cms_des) values (42,'<img src=""" & Url("none.jpg") & """>')")
+        Assert.Equal(Done, Site.Request("content", "NewsDesPicDown//2"))
     End Sub
 
     <Fact>

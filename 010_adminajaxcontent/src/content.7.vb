@@ -142,11 +142,12 @@ Partial Class content
         rs.pagesize = 5
         pages = Template.Arr(2)
         If Fun.isNul(pages) Then pages = 1 Else pages = CLng(pages)
+        ' Downloaded articles leave the set, so the page asked for may be past its end.
+        rs.absolutepage = pages
         If Not rs.eof Then
             ' The total page count is kept from the first call, so later pages show the same
             ' total.
             If HttpContext.Current.Session("下载图片总页") = "" Then HttpContext.Current.Session("下载图片总页") = rs.pagecount
-            rs.absolutepage = pages
             Fun.echo("每页5条<font color=red>共" & HttpContext.Current.Session("下载图片总页") & "页,正在开始下载第" & pages & "页数据的的图片</font><br>")
             For i = 1 To 5
                 Fun.echo("<font color=red>编号：" & i & " ，标题：" & rs(1) & "</font><br/>")
