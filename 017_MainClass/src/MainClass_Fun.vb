@@ -489,9 +489,10 @@ Public Class MainClass_Fun
         Dim r As New Regex(pattern.Substring(1, e - 1), If(flags.Contains("i"), RegexOptions.IgnoreCase, RegexOptions.None))
         Return r.Replace(str & "", replaceWith, If(flags.Contains("g"), -1, 1))
     End Function
-    '从1起的位置 (as InStr gives it: the callers cut with Mid from there), 找不到为-1
+    '从1起的位置(同 InStr), 找不到为-1
     Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
-        Return IIf(InStr(str, findStr) = 0, -1, InStr(str, findStr))
+        JsIndexOf = InStr(str & "", findStr & "")
+        If JsIndexOf = 0 Then JsIndexOf = -1
     End Function
     '分类数组 (conn.get*TypeLists) 的字段, 按此顺序
     Public Const TypeFields As String = "{pre}id,{pre}upid,{pre}name,{pre}enname,{pre}sort,{pre}hide,{pre}template,{pre}subtemplate"
@@ -617,6 +618,17 @@ Public Class MainClass_Fun
 
         Return ips
 
+    End Function
+    '播放地址(每行一个)整理为播放列表, formstr 为播放器ID: 每行给出 "地址$ID"、"第N集$地址$ID"、"地址" 三行
+    Public Function repairStr(ByVal vstr As String, ByVal formstr As String) As String
+        Dim n As Integer = 1
+        repairStr = ""
+        For Each v As String In Split(Replace("" & vstr, Chr(10), ""), Chr(13))
+            If Not isNul(v) Then
+                repairStr = repairStr & Trim(v) & "$" & formstr & vbCrLf & "第" & n & "集$" & Trim(v) & "$" & formstr & vbCrLf & Trim(v) & vbCrLf
+                n = n + 1
+            End If
+        Next
     End Function
 
 End Class
