@@ -273,9 +273,14 @@ Public Class MainClass_Fun
         str = Replace(str, " & apos;", "'")
         decodeHtml = str
     End Function
+    ' style's yyyy, mm (month), dd, hh, nn (minute) and ss become the parts of the date Times, two
+    ' digits each but the year: "yyyymm" gives "202405". A value that is no date is returned as is.
     Public Function ReplaceTime(ByVal Times As String, ByVal style As String) As String
         ReplaceTime = Times
-
+        If Not IsDate(Times) Then Exit Function
+        Dim t As Date = CDate(Times)
+        ReplaceTime = Replace(Replace(Replace(style, "yyyy", t.ToString("yyyy")), "mm", t.ToString("MM")), "dd", t.ToString("dd"))
+        ReplaceTime = Replace(Replace(Replace(ReplaceTime, "hh", t.ToString("HH")), "nn", t.ToString("mm")), "ss", t.ToString("ss"))
     End Function
 
     Public Function getSubStrByFromAndEnd(ByVal str As String, ByVal startStr As String, ByVal endStr As String, ByVal operType As String) As String
