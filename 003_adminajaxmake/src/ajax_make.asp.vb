@@ -5,7 +5,7 @@ Partial Public Class make
     Sub ProductArticle(id As String)
         Dim ToFiletoFile As String
         ToFiletoFile = "/" & Template.sitePath & "product/article/" & id & ".html"
-        Call Template.requestArrey("article/" & id)
+        Call Template.requestArrey("product/article/" & id)
         Call Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.ProductTemplatePath)
         Call Template.createTextFile(Template.Content, ToFiletoFile, "")
         Call Fun.echo("已生成内容页：<a href='" & ToFiletoFile & "' target=""_blank"">" & ToFiletoFile & "</a><br/>")
@@ -21,7 +21,7 @@ Partial Public Class make
         If Template.Arr(1) = "" Then page1 = 1 Else page1 = CLng(Template.Arr(1))
         page2 = "select {pre}id from {pre}product where {pre}recycle=0"
         If Not Fun.isNul(Template.Arr(2)) Then
-            If Not Fun.isNum(Template.Arr(2)) Then Call Fun.die("请选择商品分类") Else page2 = page2 & " and {pre}type in("
+            If Not Fun.isNum(Template.Arr(2)) Then Call Fun.die("请选择商品分类") Else page2 = page2 & " and {pre}type in(" & Template.getTypeIds(Template.Arr(2), "") & ")"
         End If
         DebugRs = Conn.db(page2, "records1")
         DebugRs.PageSize = 5
@@ -51,22 +51,35 @@ Partial Public Class make
     End Sub
 
     Sub MakePhotoDaysView()
+        Call MakeDaysView("photo", "?MakeProductIndex/////SiteDay.html")
+    End Sub
+
+    Sub MakeProductDaysView()
+        Call MakeDaysView("product", "")
+    End Sub
+
+    Sub MakeVideoDaysView()
+        Call MakeDaysView("video", "?MakeNewsIndex/////SiteDay.html")
+    End Sub
+
+    'kind 在 Arr(1) 日内的内容页; 每日生成(SiteDay)完成后转到 nextLink (空为结束)
+    Sub MakeDaysView(ByVal kind As String, ByVal nextLink As String)
         Dim act As String, keep As String, sql As String, records
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
         act = Template.Arr(1)
         keep = Template.Arr(5)
-        sql = "SELECT {pre}id FROM {pre}photo where {pre}recycle=0 AND datediff('d',{pre}datetime," & Fun.getconfig("SqlNowString") & ")<" & (act + 1)
+        sql = "SELECT {pre}id FROM {pre}" & kind & " where {pre}recycle=0 AND datediff('d',{pre}datetime," & Fun.getconfig("SqlNowString") & ")<" & (act + 1)
         records = conn.db(sql, "records1")
         Do While Not records.EOF
-            Call PhotoArticle(records(0))
+            Call CallByName(Me, kind & "Article", CallType.Method, records(0))
             records.movenext
         Loop
         records.Close
         records = Nothing
         Call Fun.echo(act & "日内内容页，已全部生成")
-        If keep = "SiteDay" Then
-            Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakeProductIndex/////SiteDay.html")
+        If keep = "SiteDay" And nextLink <> "" Then
+            Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, nextLink)
         End If
     End Sub
 
@@ -76,10 +89,9 @@ Partial Public Class make
         If Template.MakeFileSet = 1 Then
             make = True
         Else
-            If Template.isExistFile(ToFiletoFile) = True Then make = False Else make = True
+            If Fun.isExistFile(ToFiletoFile) = True Then make = False Else make = True
         End If
         If make Then
-            Call PhotoMakePhoto(CInt(id))
             Call Template.requestArrey("article/" & id)
             Dim url As String
             url = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.PhotoTemplatePath

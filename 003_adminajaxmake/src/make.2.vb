@@ -3,14 +3,23 @@ Imports System.Web
 Partial Public Class make
 
 
-    Dim conn
+    Dim conn = New MainClass.MainClass_DB()
 
-    '批量生成全部产品
     Public Sub MakePhotoAllArticle()
+        Call MakeAllArticle("photo", "图片", "MakeProductIndex")
+    End Sub
+
+    Public Sub MakeVideoAllArticle()
+        Call MakeAllArticle("video", "视频", "MakeNewsIndex")
+    End Sub
+
+    '批量生成全部产品: kind 的内容页每页3条, 逐页接续; 全站生成(site)完成后转到 nextIndex
+    Sub MakeAllArticle(ByVal kind As String, ByVal kindName As String, ByVal nextIndex As String)
         Dim i As Integer
         Dim ChannelID, Sql, ToF As String
         Dim recordset1 As Object
         Dim pagenum As String
+        Dim typeArg As String = Template.Arr(2), action As String = Template.Arr(0)
         '获取传递过来的page
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
@@ -25,12 +34,12 @@ Partial Public Class make
             pagenum = CLng(Template.Arr(1))
         End If
 
-        Sql = "select {pre}id from {pre}photo where {pre}recycle=0"
+        Sql = "select {pre}id from {pre}" & kind & " where {pre}recycle=0"
         If Not Fun.isNul(Template.Arr(2)) Then
             If Not Fun.isNum(Template.Arr(2)) Then
-                Fun.die("请选择图片分类")
+                Fun.die("请选择" & kindName & "分类")
             Else
-                Sql=Sql & " and {pre}type in("
+                Sql=Sql & " and {pre}type in(" & Template.getTypeIds(typeArg, "") & ")"
             End If
         End If
 
@@ -41,7 +50,7 @@ Partial Public Class make
         If Not recordset1.EOF Then
             recordset1.absolutepage = pagenum
             For i = 0 To 2
-                Call PhotoArticle(recordset1(0))
+                Call CallByName(Me, kind & "Article", CallType.Method, recordset1(0))
                 recordset1.movenext()
                 If recordset1.EOF Then
                     ToF = True
@@ -58,10 +67,10 @@ Partial Public Class make
         If ToF = True Then
             Fun.echo("已完成")
             If ChannelID = "site" Then
-                Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeProductIndex/////" & ChannelID & ".html")
+                Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?" & nextIndex & "/////" & ChannelID & ".html")
             End If
         Else
-            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 100, "?MakePhotoAllArticle/" & CStr(pagenum + 1) & "/" & Template.Arr(2) & "///" & ChannelID & ".html")
+            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 100, "?" & action & "/" & CStr(pagenum + 1) & "/" & typeArg & "///" & ChannelID & ".html")
         End If
     End Sub
     '生成全部内容页
@@ -72,6 +81,7 @@ Partial Public Class make
         Dim Day As String
         Dim rs As Object
         Dim Sql As String
+        Dim keep As String = Template.Arr(5)
         Day = Template.Arr(1)
 
         Sql = "SELECT {pre}id,{pre}des FROM {pre}news where {pre}recycle=0 AND datediff('d',{pre}datetime,"&Fun.getconfig("SqlNowString")&")<"&Day+1
@@ -85,7 +95,9 @@ Partial Public Class make
         rs = Nothing
 
         Fun.echo(Day & "日内内容页，已全部生成")
-
+        If keep = "SiteDay" Then
+            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakePhotoIndex/////SiteDay.html")
+        End If
     End Sub
     Public Sub NewsArticle(id As String, des As String)
         Dim fn, istrue As String
@@ -104,7 +116,7 @@ Partial Public Class make
             Arr1Value = Template.Arr(1)
             Arr2Value = Template.Arr(2)
 
-            Template.requestArrey("news/article/" & id & "/" & Template.Arr(2))
+            Template.requestArrey("news/article/" & id)
             Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.NewsTemplatePath)
             Template.createTextFile(Template.content,fn)
             Fun.echo("已生成内容页：<a href=""" & fn & """ target=""_blank"">" & fn & "</a><br/>")
@@ -114,9 +126,8 @@ Partial Public Class make
             imax = Ubound(Split(" " & des,"#p#"))
             If imax > 0 Then
                 For i = 1 To imax
-                    Template.Arr(2) = i + 1
-                    Template.requestArrey("article/" & Template.Arr(1) & "/" &Template.Arr(2))
-                    fn = "/" & Template.sitePath & "news/article/" & id & "/" & Template.Arr(2) & ".html"
+                    Template.requestArrey("news/article/" & id & "/" & (i + 1))
+                    fn = "/" & Template.sitePath & "news/article/" & id & "/" & Template.Arr(3) & ".html"
                     Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.NewsTemplatePath)
                     Template.createTextFile(Template.content,fn,"")
                     Fun.echo("已生成内容页：<a href=""" & fn & """ target=""_blank"">" & fn & "</a><br/>")

@@ -8,6 +8,7 @@ Partial Public Class make
         Dim n As Object
         Dim isMake As Boolean = True
         Dim makeMsg As String = ""
+        Dim typeArg As String = Template.Arr(2), i As Integer
         sTypeId = Template.Arr(5)
         ' Batch generation runs long, so the response is not cached and the script timeout is
         ' raised.
@@ -31,21 +32,27 @@ Partial Public Class make
                 makeMsg = "请选择新闻分类"
                 isMake = False
             Else
-                sTypeIdSql = sTypeIdSql & " and {pre}type in("
+                sTypeIdSql = sTypeIdSql & " and {pre}type in(" & Template.getTypeIds(typeArg, "") & ")"
             End If
         End If
+        If Not isMake Then Fun.die(makeMsg)
 
         ' Page count rounds up, so 23 articles at 5 per page give 5 pages.
         toPage = Math.Ceiling(sCount / 5) '将x进行上舍入。
         ' A page past the last one means the run is finished, so nothing is generated and it
         ' reports done.
         If page <= toPage Then
-            n = (conn.db(sTypeIdSql, "records1", True, False))
+            n = conn.db(sTypeIdSql, "records1")
+            n.PageSize = 5
+            n.AbsolutePage = page
             Fun.echo("<div class=""container"">共" & sCount & "条,正在生成页面,每页生成5条,当前是第<font color='red'>" & page & "</font>页,共<font color='red'>" & toPage & "</font>页。<hr style=""border:1px solid #DEEFFA""/>")
-            Do While n.read
+            For i = 1 To 5
+                If n.EOF Then Exit For
                 Call NewsArticle(n(0), n(1))
-            Loop
+                n.MoveNext()
+            Next
             n = Nothing
+            Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 1000, "?MakeNewsAllArticle/" & (page + 1) & "/" & typeArg & "///" & sTypeId & ".html")
         Else
             Fun.echo("已完成")
             ' Only a whole-site run ("site") goes on to the photo index channel.
@@ -106,7 +113,7 @@ Partial Public Class make
         Dim Arr() As String, template_path As String
         Select Case Template.Arr(0).ToString
             Case "list"
-                Arr = Split(",aaa", ",", -1)
+                Arr = Template.getTemplateArray(CInt(Val(Template.Arr(1))))
                 template_path = Arr(1)
                 Template.currentTypeId = Arr(0)
                 If Arr(0) = "" Then
@@ -123,7 +130,7 @@ Partial Public Class make
             Case ""
                 template_path = pre_name & "首页.html"
             Case Else
-                If Template.isExistFile("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & pre_name & "自定义/" & Template.Arr(0) & ".html") Then
+                If Fun.isExistFile("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & pre_name & "自定义/" & Template.Arr(0) & ".html") Then
                     Dim TemplatePathStr As String = pre_name & "自定义/"
                     template_path = TemplatePathStr & Template.Arr(0) & ".html"
                 Else

@@ -1,11 +1,11 @@
 Partial Public Class make
 
     Sub MakeHelpAllChannel()
-        Dim Arr = Split("ddd", ","), MaxId As Integer = UBound(Arr), id As String = Template.Arr(2), stype As String = Template.Arr(5)
+        Dim Arr = Split(Template.getTypeIds("0", 6), ","), MaxId As Integer = UBound(Arr), id As String = Template.Arr(2), stype As String = Template.Arr(5)
         Template.Arr(5) = ""
-        If Fun.isNul(id) Then id = 0
+        If Fun.isNul(id) Then id = 1
         ' UBound gives the last index, so id equal to MaxId is still built; only an id past it
-        ' ends the run. An empty id starts at 0.
+        ' ends the run. An empty id starts at 1, past the root "0" that heads the list.
         If CLng(id) > MaxId Then
             Fun.echo("已完成")
             ' When the whole site is being rebuilt ("site"), the chain continues to
@@ -26,8 +26,8 @@ Partial Public Class make
         makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 1000, "?MakeHelpAllChannel/" & Template.Arr(1) & "/" & id + 1 & "///" & stype & ".html")
     End Sub
     Sub MakeTopicAllChannel()
-        Dim Arr = Split("ss", ","), MaxId As String = UBound(Arr), id As String = Template.Arr(2), stype As String = Template.Arr(5), ArrPath As String = Template.Arr(1)
-        If Fun.isNul(id) Then id = 0
+        Dim Arr = Split(Template.getTypeIds("0", 7), ","), MaxId As String = UBound(Arr), id As String = Template.Arr(2), stype As String = Template.Arr(5), ArrPath As String = Template.Arr(1)
+        If Fun.isNul(id) Then id = 1
         If CLng(id) > CLng(MaxId) Then
             Fun.echo("已完成")
             If stype = "site" Then makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeHelpIndex/////" & stype & ".html")

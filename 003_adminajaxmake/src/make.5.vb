@@ -84,7 +84,7 @@ Partial Public Class make
                         If Template.MakeFileSet = 1 Then
                             made = True
                         Else
-                            If Template.isExistFile(channelPage) = True Then
+                            If Fun.isExistFile(channelPage) = True Then
                                 made = False
                             Else
                                 made = True

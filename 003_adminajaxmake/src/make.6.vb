@@ -41,7 +41,7 @@ Partial Public Class make
 					IF channelArrNumb2="VideoDay" or channelArrNumb2="SiteDay" then call makeNextChannel ("<br/>"&Fun.getRunTime &"<br/>",0,"?MakeVideoDaysView/1////"&channelArrNumb2 &".html")
 		      Else
 			    channelZiLanmuID=channelArrNumbArr(nowCount - 1)
-                If channelZiLanmuID="0" then 
+                If channelZiLanmuID="0" AndAlso nowCount <= clng(channelArrNumbCount) then 
 				      nowCount=nowCount+1
 					  channelZiLanmuID=channelArrNumbArr(nowCount - 1)
 					  End if
@@ -49,7 +49,7 @@ Partial Public Class make
                   Call fun.echo("分类丢失")
                    else
 				  
-				  Call Template.requestArrey("video/list/"&channelZiLanmuID &"/"&channelCount)
+				  Call Template.requestArrey("list/"&channelZiLanmuID &"/"&channelCount)
 				            Call Template.parseIndex("/"&Template.sitePath &"template/"&Template.defaultTemplate &"/"&Template.templateFileFolder &"/"&Template.VideoTemplatePath)
                    ' Page 1 is written as list/ID plus fileSuffix; later pages go under
                    ' list/ID/page.

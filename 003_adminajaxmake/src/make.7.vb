@@ -40,7 +40,7 @@ Partial Public Class make
             Else
                 ChannelName = ChannelList(MaxCount - 1)
                 ' An entry of "0" is skipped by moving one position on.
-                If ChannelName = "0" Then MaxCount = MaxCount + 1 : ChannelName = ChannelList(MaxCount - 1)
+                If ChannelName = "0" AndAlso MaxCount <= CLng(UbChannelList) Then MaxCount = MaxCount + 1 : ChannelName = ChannelList(MaxCount - 1)
                 If Fun.isNul(ChannelName) Then Fun.echo("分类丢失") : Exit Sub
                 Template.requestArrey("product/list/" & ChannelName & "/" & PageSize)
                 Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.ProductTemplatePath)

@@ -69,16 +69,16 @@ Sub MakeNewsAllChannel()
             If CLng(pagea - 1) > CLng(maxIndex) Then
                 Fun.echo("已完成")
                 If type = "site" Or type = "news" Then
-                    Call makeNextChannel("<br/>" & template.getRunTime & "<br/>", 0, "?MakeNewsAllArticle/////" & type & ".html")
+                    Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakeNewsAllArticle/////" & type & ".html")
                 End If
                 If type = "SiteDay" Or type = "NewsDay" Then
-                    Call makeNextChannel("<br/>" & template.getRunTime & "<br/>", 0, "?MakeNewsDaysView/1////" & type & ".html")
+                    Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakeNewsDaysView/1////" & type & ".html")
                 End If
             Else
 
                 typeid = sql(pagea - 1)
                 ' A "0" entry is skipped by moving one position forward.
-                If typeid = "0" Then
+                If typeid = "0" AndAlso pagea <= CLng(maxIndex) Then
                     pagea = pagea + 1
                     typeid = sql(pagea - 1)
                 End If
@@ -108,7 +108,7 @@ Sub MakeNewsAllChannel()
                     Fun.echo("已生成栏目页：<a href='" & rootpath & "' target=""_blank"">" & rootpath & "</a><br/>")
                     ' The URL segments must stay in the same order as template.Arr(1) to Arr(5),
                     ' because the next request reads its state back from them.
-                    Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 0, "?MakeNewsAllChannel/" & pagea & "/" & example & "/" & typeids & "/" & template.Arr(4) & "/" & type & ".html")
+                    Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 0, "?MakeNewsAllChannel/" & pagea & "/" & example & "/" & typeids & "/" & runpage & "/" & type & ".html")
                 End If
             End If
         Else

@@ -47,7 +47,7 @@ Partial Public Class make
 
         Select Case Arr
             Case "site", "video", "news", "photo", "product", "SiteDay", "VideoDay", "NewsDay", "PhotoDay", "ProductDay"
-                makeNextChannel("<br/>" & Template.getRunTime & "<br/>", 0, url)
+                makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, url)
         End Select
     End Sub
 
@@ -70,7 +70,7 @@ Partial Public Class make
         sSql = "select {pre}id,{pre}addtime from {pre}" & strClass & " WHERE {pre}recycle=0 order by {pre}addtime desc"
         rsObj = conn.db(sSql, "records1")
 
-        If Not rsObj.read Then
+        If Not rsObj.EOF Then
             rsObj.pagesize = Template.Arr(3) : rsObj.absolutepage = iPageNo
             iPageCount = rsObj.pagecount
             If Val(iPageCount) < Val(iPageNo) Then endMark = True : GoTo exitFor
@@ -79,11 +79,11 @@ Partial Public Class make
             Content = Content & "<url>" & vbCrLf
             Content = Content & "<loc>http://" & Template.siteUrl & "</loc>" & vbCrLf
             Content = Content & "</url>" & vbCrLf
-            For iLoop = 0 To rsObj.pagesize
+            For iLoop = 0 To rsObj.pagesize - 1
                 strTime = rsObj(1)
                 strDate = Year(strTime) & "-" & Right("00" & Month(strTime), 2) & "-" & Right("00" & Day(strTime), 2) & "T" & Right("00" & Hour(strTime), 2) & ":" & Right("00" & Minute(strTime), 2) & ":00+00:00"
                 Content = Content & "<url>" & vbCrLf
-                Content = Content & "<loc>http://" & Template.siteUrl & conn.getLink(rsObj(0), "article", strClass) & "</loc>" & vbCrLf
+                Content = Content & "<loc>http://" & Template.siteUrl & Template.getLink(rsObj(0), "article", strClass) & "</loc>" & vbCrLf
                 Content = Content & "<lastmod>" & strDate & "</lastmod>" & vbCrLf
                 Content = Content & "</url>" & vbCrLf
                 rsObj.movenext()

@@ -3,8 +3,38 @@ Imports System.Web
 
 Partial Public Class make
 
-    Private Template As Object
-    Private Fun As Object
+    Public Template As Object = New MainClass.MainClass_Template()
+    Private Fun As Object = New MainClass.MainClass_Fun()
+    Private MG As Object = New MainClass_Global.MainClass_Global()
+
+    Sub init()
+        MG.checkPower()
+        Select Case Template.Arr(0).ToString
+            Case "MakeIndex", "MakeVideoIndex", "MakeNewsIndex", "MakePhotoIndex", "MakeProductIndex", "MakeTopicIndex", "MakeHelpIndex", "MakeClubIndex"
+                Call MakeIndex(Template.Arr(0))
+            Case "MakeNewsAllChannel" : Call MakeNewsAllChannel()
+            Case "MakePhotoAllChannel" : Call MakePhotoAllChannel()
+            Case "MakeProductAllChannel" : Call MakeProductAllChannel()
+            Case "MakeVideoAllChannel" : Call MakeVideoAllChannel()
+            Case "MakeNewsAllArticle" : Call MakeNewsAllArticle()
+            Case "MakePhotoAllArticle" : Call MakePhotoAllArticle()
+            Case "MakeProductAllArticle" : Call MakeProductAllArticle()
+            Case "MakeVideoAllArticle" : Call MakeVideoAllArticle()
+            Case "MakeNewsDaysView" : Call MakeNewsDaysView()
+            Case "MakePhotoDaysView" : Call MakePhotoDaysView()
+            Case "MakeProductDaysView" : Call MakeProductDaysView()
+            Case "MakeVideoDaysView" : Call MakeVideoDaysView()
+            Case "VideoMakeRadio" : Call VideoMakeRadio()
+            Case "VideoMakeSelected" : Call VideoMakeSelected()
+            Case "MakeHelp" : Call MakeHelp()
+            Case "MakeHelpAllChannel" : Call MakeHelpAllChannel()
+            Case "MakeTopic" : Call MakeTopic()
+            Case "MakeTopicAllChannel" : Call MakeTopicAllChannel()
+            Case "MakeAllCustomList" : Call MakeAllCustomList()
+            Case "MakeGetCustomList" : Call MakeGetCustomList()
+            Case "MakeGoogle" : Call MakeGoogle()
+        End Select
+    End Sub
 
     Private Function IsInsideFolder(ByVal virtualPath As String, ByVal virtualBase As String) As Boolean
         Try
@@ -21,7 +51,7 @@ Partial Public Class make
     Public Sub MakeAllCustomList()
 
         Dim ArrNum As String = Template.Arr(5)
-        Dim CustomArr() As String = Template.getFileList("../../template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/")
+        Dim CustomArr() As String = MG.getFileList("../../template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/")
         Dim ArrLen As String = UBound(CustomArr)
         Dim CustomTypeDir, CustomPath As String
         For i = 0 To CInt(ArrLen)
@@ -60,7 +90,12 @@ Partial Public Class make
     End Sub
 
     Public Sub VideoMakeRadio()
-        Dim ArrID As String = Template.Arr(1)
+        Call VideoArticle(Template.Arr(1))
+        Fun.alertMsg("", Fun.getRefer)
+    End Sub
+
+    '视频内容页 video/article/<id>.html 及其播放页
+    Sub VideoArticle(ByVal ArrID As String)
         Dim savePath As String = "/" & Template.sitePath & "video/article/" & ArrID & ".html"
         If Not IsInsideFolder(savePath, "/" & Template.sitePath & "video/article/") Then
             Exit Sub
@@ -71,7 +106,15 @@ Partial Public Class make
         Fun.echo("<a href='" & savePath & "' target=""_blank"">" & savePath & "</a>已生成。<br/>")
 
         VideoPlay(ArrID, "")
-        Fun.alertMsg("", Fun.getRefer)
+    End Sub
+
+    '播放页 video/play/<id><x><fileSuffix>, 用 视频/播放.html
+    Sub VideoPlay(ByVal id As String, ByVal x As String)
+        Dim playPath As String = "/" & Template.sitePath & "video/play/" & id & x & Template.fileSuffix
+        Template.requestArrey("play/" & id)
+        Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.VideoTemplatePath)
+        Template.createTextFile(Template.Content, playPath, "")
+        Fun.echo("<a href='" & playPath & "' target=""_blank"">" & playPath & "</a>已生成。<br/>")
     End Sub
 
 End Class

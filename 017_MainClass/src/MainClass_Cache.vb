@@ -8,8 +8,14 @@ Public Class MainClass_Cache
     Private vcacheFla As Object
     Private getCacheNum As Object
     Private cacheNum As Object
+
+    Public Sub New()
+        Dim Fun As New MainClass_Fun
+        vcacheFlag = Fun.getConfig("cacheFlag")
+        continueTime = CInt(Fun.getConfig("cacheTime"))
+    End Sub
     '取得缓存数据
-    Public Function getCache(ByVal p_cacheName As String) As String
+    Public Function getCache(ByVal p_cacheName As String) As Object
         On Error Resume Next
         ' Names are lowercased, so keys differ only by flag and case-insensitive name.
         v_cacheName = LCase(p_cacheName)
@@ -47,7 +53,7 @@ Public Class MainClass_Cache
         End If
     End Function
     '赋值缓存
-    Public Sub setCache(ByVal p_cacheName As String, ByVal p_cacheValue As String)
+    Public Sub setCache(ByVal p_cacheName As String, ByVal p_cacheValue As Object)
         ' Trimming runs before the new entry is stored.
         If getCacheNum > cacheNum Then
             clearOtherCache()

@@ -28,8 +28,6 @@ Partial Public Class MainClass_Template
             Case "playlink"
                 ' Always builds the play link with x and y both 1.
                 str = Fun.replacestr(str, fieldVal, getPlayLink(fieldVals, 1, 1))
-            Case "from"
-                str = Fun.replacestr(str, fieldVal, Fun.getFromStr(fieldVals))
             Case "desktopurl"
                 ' Only the link is URL-encoded, so its slashes and "?" stay inside one value;
                 ' fieldVals goes in as it is.

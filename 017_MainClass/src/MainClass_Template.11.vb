@@ -16,15 +16,6 @@ Public Function newsLoop(ByVal fieldName As String, ByVal str As String, ByVal f
 		Case "isExistFile"
 			' Checks the same article link the "link" case writes.
 			str = Fun.replacestr(str, fieldVal, Fun.isExistFile(getLink(fieldVals, "article", "news")))
-        Case "dayhit"
-            ' All hit and score fields go through parseNewsNote.
-            str = Fun.replacestr(str, fieldVal, Fun.parseNewsNote(fieldVals))
-        Case "weekhit"
-            str = Fun.replacestr(str, fieldVal, Fun.parseNewsNote(fieldVals))
-        Case "monthhit"
-            str = Fun.replacestr(str, fieldVal, Fun.parseNewsNote(fieldVals))
-        Case "score"
-            str = Fun.replacestr(str, fieldVal, Fun.parseNewsNote(fieldVals))
         Case "typelink"
             str = Fun.replacestr(str, fieldVal, getLink(fieldVals, "list", "news"))
         ' Unlisted fields get the raw value.
@@ -56,7 +47,7 @@ Public Function typeLoop(ByVal fieldName As String, ByVal str As String, ByVal f
             ' Val turns non-numeric text into 0 and CLng makes it a whole number, so only an
             ' integer reaches the SQL. Out-of-range values make CLng throw. Top 1 takes the first
             ' child category row.
-            str = Fun.replacestr(str, fieldVal, conn.db("select top 1 {pre}id from {pre}type where {pre}upid=" & CLng(Val(fieldVals)), "").read())
+            str = Fun.replacestr(str, fieldVal, conn.db("select top 1 {pre}id from {pre}type where {pre}upid=" & CLng(Val(fieldVals)), "count"))
         Case Else
             str = Fun.replacestr(str, fieldVal, fieldVals)
     End Select

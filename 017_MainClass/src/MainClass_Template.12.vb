@@ -127,7 +127,7 @@ Partial Public Class MainClass_Template
         If temp_num < 0 Then temp_num = 0
         field_arr = Mid(pre_fields, 1, temp_num)
         fieldIndex = UBound(Split(field_arr, ","))
-        If Not IsNothing(rsObj) Then
+        If Not IsArray(rsObj) Then
             ArrayOrObject = rsObj(fieldIndex).ToString()
         Else
             ArrayOrObject = rsObj(fieldIndex, x)

@@ -38,6 +38,7 @@ Partial Public Class MainClass_Template
         If currentPage > PageCount Then
             currentPage = PageCount
         End If
+        allPages = IIf(PageCount < 1, 1, PageCount)
 
         If InStr(Content, "{/taldebex:pagenumber}") > 0 Then
             colls = New System.Text.RegularExpressions.Regex(pat)
@@ -88,14 +89,11 @@ Partial Public Class MainClass_Template
 
             ' start is 1-based, so it becomes the number of rows to skip.
             vstart = vstart - 1
-
-            For jBr = 1 To vstart
-                rsObj.Read()
-            Next
         End If
 
-        For iBr = vstart To vsize + vstart
-            If rsObj.Read() Then
+        ' rsObj holds the rows as (column, row).
+        For iBr = vstart To vsize + vstart - 1
+            If iBr <= UBound(rsObj, 2) Then
 
                 bakloopstrChannel = loopstrChannel
 
@@ -196,7 +194,9 @@ Partial Public Class MainClass_Template
             rsobj = parseTemplateListArrOnCache(sql, "array")
 
 
-            Content = Replace(Content, srcM.Value, loopstrTotal2(rsobj, pageListType, ListFirstLabel, matchGroups(2).Value, size, start, page, attr, sql))
+            ' The rows are built first: page="sub" fills the {list:...} labels of Content while they are built.
+            replaceStr = loopstrTotal2(rsobj, pageListType, ListFirstLabel, matchGroups(2).Value, size, start, page, attr, sql)
+            Content = Replace(Content, srcM.Value, replaceStr)
 
 
         Next

@@ -81,9 +81,9 @@ Partial Public Class MainClass_Template
                 selfArray = cache.getCache("array_allselflabel_name_content")
             End If
         Else
-            selfArray = Split("aaaa", "a")
+            selfArray = conn.db(selfSQL, "array")
         End If
-        If Not (IsArray(selfArray)) Then
+        If IsArray(selfArray) Then
             For i = 0 To UBound(selfArray, 2)
                 selfArrayTemp = selfArray(0, i)
                 selfRd = Fun.decodeHtml(selfArray(1, i))
@@ -93,7 +93,7 @@ Partial Public Class MainClass_Template
                 If mxTag > 0 Then
                     selfRd = Split(selfRd, "$$$")(selfR)
                 End If
-                Call Fun.mListAdd(selfArrayTemp, selfRd)
+                Content = Replace(Content, "{self:" & selfArrayTemp & "}", selfRd)
             Next
         End If
 

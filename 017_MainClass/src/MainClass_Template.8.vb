@@ -93,28 +93,29 @@ Partial Public Class MainClass_Template
     Public Sub parseSubpage(ByVal rsObj As Object, ByVal pageListType As String, ByVal j As Integer)
         Dim page, rd, rev, fen, sTemp, tempstr, subm As String
         tempstr = ""
-        subm = ""
-        Dim t_rec As Array = subm.Split(",")
+        subm = ",,"
+        Dim t_rec As Array = subm.Split(",") '分页数-1, 标题, 内容
 
         Dim rev_va As Array
 
         rev = "\{list:pagenumber([\s\S]*?)\}([\s\S]*?){/list:pagenumber}"
         ' A missing or non-numeric page number falls back to page 1.
-        If (Not Fun.isNum(rArr(2))) Then page = 1 Else page = rArr(2)
+        If (Not Fun.isNum(rArr(3))) Then page = 1 Else page = rArr(3)
         Select Case pageListType
             Case "news"
-                tempstr = rsObj(7, j)
+                tempstr = ArrayOrObject(rsObj, j, "des")
         End Select
 
 
-        rev_va = tempstr.Split("#")
+        rev_va = Split(tempstr, "#p#")
+        t_rec(0) = UBound(rev_va)
 
         ' rd is the zero-based index of the requested sub-page.
         rd = page - 1
 
         If rd > -1 And t_rec(0) >= rd Then
             If Not Fun.isExistStr(rev_va(rd), "#e#") Then rev_va(rd) = "#e#" & rev_va(rd)
-            Dim fenxiao As String = rev_va(rd).Split("#e#")
+            Dim fenxiao() As String = Split(rev_va(rd), "#e#")
             t_rec(1) = fenxiao(0)
             t_rec(2) = fenxiao(1)
         End If
@@ -136,10 +137,10 @@ Partial Public Class MainClass_Template
             For Each Match In Matches
                 ssr_mg = Match.Groups '创建分组 
                 len_str = Fun.parseAttr(ssr_mg(1).Value)("len") '获取第一个分组之值，如果是match对象，就是创建的局部的几组，references是调用match的分组
-                sTemp = Match.SubMatches(1)
+                sTemp = ssr_mg(2).Value
                 ' Without a len attribute, 10 page numbers are listed.
                 If Fun.isNul(len_str) Then len_str = 10 Else len_str = CLng(len_str)
-                sTemp = makePagenumberLoop(page, len_str, allPages, sTemp, 2)
+                sTemp = makePagenumberLoop(page, len_str, allPages, sTemp, 3)
                 Content = Replace(Content, Match.Value, sTemp)
             Next
         End If
@@ -147,12 +148,12 @@ Partial Public Class MainClass_Template
         Content = Replace(Content, "{list:subdes}", t_rec(2))
         Content = Replace(Content, "{list:page}", page)
         Content = Replace(Content, "{list:pagecount}", allPages)
-        Content = Replace(Content, "{list:firstlink}", getPageLink(1, 2))
+        Content = Replace(Content, "{list:firstlink}", getPageLink(1, 3))
         ' Previous stops at page 1 and next stops at the last page, so at either end the link
         ' points to the current page.
-        Content = Replace(Content, "{list:backlink}", getPageLink(IIf((CDbl(page) > 1), CDbl(page) - 1, 1), 2))
-        Content = Replace(Content, "{list:nextlink}", getPageLink(IIf((CDbl(page) < allPages), CDbl(page) + 1, allPages), 2))
-        Content = Replace(Content, "{list:lastlink}", getPageLink(allPages, 2))
+        Content = Replace(Content, "{list:backlink}", getPageLink(IIf((CDbl(page) > 1), CDbl(page) - 1, 1), 3))
+        Content = Replace(Content, "{list:nextlink}", getPageLink(IIf((CDbl(page) < allPages), CDbl(page) + 1, allPages), 3))
+        Content = Replace(Content, "{list:lastlink}", getPageLink(allPages, 3))
     End Sub
 
 

@@ -23,6 +23,7 @@ Partial Public Class MainClass_Template
         ismakeplay = Val(Fun.getConfig("ismakeplay"))
         IsCacheSearch = Val(Fun.getConfig("IsCacheSearch"))
         CacheSearchTime = Val(Fun.getConfig("CacheSearchTime"))
+        objScrCtl = CreateObject("MSScriptControl.ScriptControl")
         requestArrey("")
     End Sub
 
@@ -111,7 +112,7 @@ Partial Public Class MainClass_Template
                 templateFile = "图片/" & IIf(rArr(1) <> "", "搜索", "类型") & ".html"
                 currentTypeId = IIf(Fun.isNul(rArr(3)), -444, rArr(3))
             Case "list" '列表
-                templateArr = getTemplateArray(CInt(Arr(2)))
+                templateArr = getTemplateArray(CInt(rArr(1)))
                 templateFile = templateArr(1)
                 currentTypeId = templateArr(0)
                 If templateArr(1) = "" Then
@@ -119,11 +120,13 @@ Partial Public Class MainClass_Template
                 End If
             Case "article" '内容
                 If Fun.isNum(rArr(1)) Then
-                    rs = conn.db("select {pre}type from {pre}photo where {pre}recycle=0 and {pre}id=" & rArr(1), "records1")
+                    rs = conn.db("select {pre}type from {pre}photo where {pre}recycle=0 and {pre}id=" & rArr(1), "count")
                     templateFile = "图片/错误404.html"
-                    templateFilePath = rs(0)
-                    templateFile = templateArr(4)
-                    currentTypeId = templateFilePath
+                    If Not Fun.isNul(rs) Then
+                        templateFilePath = rs
+                        templateFile = getTemplateArray(CInt(rs))(2)
+                        currentTypeId = templateFilePath
+                    End If
                 Else
                     templateFile = "图片/错误404.html"
                 End If
@@ -162,7 +165,7 @@ Partial Public Class MainClass_Template
                 End If
             Case "article"
                 If Fun.isNum(Arr(2)) Then
-                    rs = conn.db("select top 1 {pre}type from {pre}Product where {pre}recycle=0 and  {pre}id=" & Arr(2), "records1")
+                    rs = conn.db("select top 1 {pre}type from {pre}Product where {pre}recycle=0 and  {pre}id=" & Arr(2), "")
                     If Not rs.read Then
                         templateFile = "商品/错误404.html"
                     Else
@@ -184,6 +187,28 @@ Partial Public Class MainClass_Template
                 End If
         End Select
         ProductTemplatePath = templateFile
+    End Function
+    '视频模板: list/<分类id>/<页>, article/<id>, play/<id>, 空为首页
+    Public Function VideoTemplatePath() As String
+        Dim rs As Object
+        Dim templateFile As String = "视频/错误404.html"
+        Select Case rArr(0)
+            Case "list"
+                Dim templateArr() As String = getTemplateArray(CInt(Val(rArr(1))))
+                If templateArr(1) <> "" Then templateFile = templateArr(1)
+                currentTypeId = templateArr(0)
+            Case "article"
+                rs = conn.db("select top 1 {pre}type from {pre}video where {pre}recycle=0 and {pre}id=" & CLng(Val(rArr(1))), "count")
+                If Not Fun.isNul(rs) Then
+                    If getTemplateArray(CInt(rs))(2) <> "" Then templateFile = getTemplateArray(CInt(rs))(2)
+                    currentTypeId = CStr(rs)
+                End If
+            Case "play"
+                templateFile = "视频/播放.html"
+            Case ""
+                templateFile = "视频/首页.html"
+        End Select
+        Return templateFile
     End Function
     Public Function getTemplateArray(ByVal id As Integer) As String()
         Dim rs As Object
