@@ -75,7 +75,7 @@ Partial Public Class content
             Case "ProductRestore"
                 Call ProductRestore()
             Case "ProductMakeSelected"
-                conn.runMode2 = True
+                Template.runMode2 = True
                 Call ProductMakeSelected()
             Case "ProductRecycle"
                 Call ProductDelAll("")
@@ -84,7 +84,7 @@ Partial Public Class content
                 Call ProductDelAll("recycle")
                 Fun.alertMsg("", Fun.getRefer)
             Case "ProductMakeRadio"
-                conn.runMode2 = True
+                Template.runMode2 = True
                 Call ProductMakeRadio()
             Case "ProductSetType"
                 Call ProductSetType()

@@ -96,7 +96,7 @@ Partial Public Class content
     End Sub
     '批量生成
     Public Sub NewsMakeRadio()
-        conn.RunMode2 = True
+        Template.runMode2 = True
         Call NewsMakeArticle(Template.Arr(1))
         Fun.alertMsg("", Fun.getRefer())
     End Sub
@@ -109,8 +109,11 @@ Partial Public Class content
         ' Hidden articles (recycle=1) are skipped, so no pages are generated for them.
         sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0 and {pre}id in(" & ids & ")"
 		rs = conn.db(sql, "records1")
+        '内容页由生成模块(003)按本请求的模板设置生成
+        Dim maker As Object = New admin_ajax_make.make()
+        maker.Template = Template
         While Not rs.eof
-            conn.NewsArticle(rs(0), rs(1))
+            maker.NewsArticle(rs(0), rs(1))
             rs.movenext()
         End While
         rs = Nothing
@@ -118,7 +121,7 @@ Partial Public Class content
     '选中生成
     Public Sub NewsMakeSelected()
         Dim ids As String
-        conn.RunMode2 = True
+        Template.runMode2 = True
         ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
         Call NewsMakeArticle(ids)
         Fun.alertMsg("", Fun.getRefer())

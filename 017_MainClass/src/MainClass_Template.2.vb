@@ -56,7 +56,7 @@ Partial Public Class MainClass_Template
             fileName As String = "",
             sArr As Array
 
-        sArr = fileName.Split(",")
+        sArr = getTemplateArray(CInt(Val(rArr(1))))
     
         Select Case rArr(0)
             Case "list"
