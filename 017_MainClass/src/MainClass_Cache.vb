@@ -37,7 +37,7 @@ Public Class MainClass_Cache
 
     End Function
     '检测缓存是否存在
-    Public Function chkCache(ByVal p_cacheName As String) As String
+    Public Function chkCache(ByVal p_cacheName As String) As Boolean
         v_cacheName = LCase(p_cacheName)
         chkCache = False
         ' Any error while reading leaves the result False, so the entry counts as missing.
