@@ -488,6 +488,12 @@ Public Class MainClass_Fun
     Public Function JsIndexOf(ByVal str As String, ByVal findStr As String) As Integer
         Return (str & "").IndexOf(findStr & "", StringComparison.Ordinal)
     End Function
+    '分类数组 (conn.get*TypeLists) 的字段, 按此顺序
+    Public Const TypeFields As String = "{pre}id,{pre}upid,{pre}name,{pre}enname,{pre}sort,{pre}hide,{pre}template,{pre}subtemplate"
+    '分类数组中字段的下标
+    Public Function getTypeindex(ByVal field As String) As Integer
+        Return Array.IndexOf(Split(TypeFields, ","), field)
+    End Function
     'n 位随机数字
     Public Function MakeRandom(ByVal n As Integer) As String
         Dim s As New StringBuilder()
@@ -521,6 +527,7 @@ Public Class MainClass_Fun
     Public Function getRefer() As String
         Dim getStr As String
         getStr = HttpUtility.UrlDecode(HttpContext.Current.Server.UrlEncode(HttpContext.Current.Request.ServerVariables("HTTP_REFERER")))   '''来自何处的请求
+        If Not isNul(HttpContext.Current.Request.Form("REFERER")) Then getStr = HttpContext.Current.Request.Form("REFERER") '还原后生成页面的表单带来的来路
         getRefer = getStr
     End Function
 
