@@ -19,18 +19,20 @@ Public Class GlobalTests
         Return Path.Combine({Site.Root, "template", "default"}.Concat(parts).ToArray())
     End Function
 
+    ' On files of the test's own (probe/ and a custom page, deleted again), beside those the site ships.
     <Fact>
     Public Sub TemplateFolderAndFileListsShowTheTemplateFolder()
-        Directory.CreateDirectory(Config("html", "自定义"))
-        File.WriteAllText(Config("html", "自定义", "about.html"), "<textarea>x</textarea>")
-        File.WriteAllText(Config("html", "index.html"), "0123456789")
-        Dim r = Calls("x", "TemplateFolderOption", "GetCustomList", "AreaTemplateFile|../template/default/html/", "lastLevelPath|..*template*default*", "lastLevelPath|..*")
+        Directory.CreateDirectory(Config("probe", "sub"))
+        File.WriteAllText(Config("probe", "globalself.html"), "<textarea>x</textarea>")
+        File.WriteAllText(Config("html", "自定义", "probe.html"), "")
+        Dim r = Calls("x", "TemplateFolderOption", "GetCustomList", "AreaTemplateFile|../template/default/probe/", "lastLevelPath|..*template*default*", "lastLevelPath|..*")
+        File.Delete(Config("html", "自定义", "probe.html"))
         Assert.Equal("<option value='default' selected>default</option>", r(0))
-        Assert.Equal("<option value='about.html'>about.html</option>", r(1))
-        Assert.Matches("index.html\[taldebex:1\]html\[taldebex:1\]10B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*html\*index.html\[taldebex:1\]html.gif\[taldebex:1\]首页模板\[taldebex:2\]", r(2))
+        Assert.Contains("<option value='probe.html'>probe.html</option>", r(1))
+        Assert.Matches("^globalself.html\[taldebex:1\]html\[taldebex:1\]22B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*probe\*globalself.html\[taldebex:1\]html.gif\[taldebex:1\]自定义模板\[taldebex:2\]$", r(2))
         Assert.Equal({"..*template*", ""}, r.Skip(3).Take(2))
-        Assert.Matches("html\[taldebex:1\]文件夹\[taldebex:1\]\d+B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*html\*\[taldebex:2\]", Calls("x/x/..*template*default*", "AreaTemplateFolder|../template/")(0))
-        Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*html*自定义*about.html.html", "TemplateEdit|")(0))
+        Assert.Matches("^sub\[taldebex:1\]文件夹\[taldebex:1\]0B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*probe\*sub\*\[taldebex:2\]$", Calls("x/x/..*template*default*probe*", "AreaTemplateFolder|../template/")(0))
+        Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*probe*globalself.html.html", "TemplateEdit|")(0))
     End Sub
 
     ' The backups list gives each file with the path that restore and delall take.
@@ -63,14 +65,12 @@ Public Class GlobalTests
         Assert.Contains("PATH[taldebex:1]" & Environment.GetEnvironmentVariable("PATH"), Rows(r(8)))
     End Sub
 
-    ' The SMS and API settings files that 005 system writes, read into the page's attributes.
+    ' The SMS and API settings files, as 005 system's SMSSave and APISave write them, read into the page's attributes.
     <Fact>
     Public Sub SmsAndApiSettingsAreReadIntoTheAttributes()
-        Dim rowset = "<?xml version=""1.0"" encoding=""utf-8""?><xml xmlns:rs=""urn:schemas-microsoft-com:rowset"" xmlns:z=""#RowsetSchema""><rs:data><z:row {0}></z:row></rs:data></xml>"
-        Directory.CreateDirectory(Path.Combine(Site.Root, "inc", "API"))
-        File.WriteAllText(Path.Combine(Site.Root, "inc", "SMS.config"), String.Format(rowset, "Enable=""1"" ID=""acct7"" pwd=""pw"" userReg=""0"" Paycomplete=""1"""))
-        File.WriteAllText(Path.Combine(Site.Root, "inc", "API", "api.config"), String.Format(rowset, "api_qqappid=""qq42"" API_SinaKey=""sk"""))
-        Assert.Equal({"", "acct7", "1", "", "qq42", "sk", ""}, Calls("x", "AdminReplaceSMS", "getAttr|smsid", "getAttr|smspaycomplete", "AdminReplaceAPI", "getAttr|api_qqappid", "getAttr|API_SinaKey", "getAttr|api_alipaykey").Take(7))
+        Site.Request("system", "SMSSave", "Enable", "1", "ID", "acct7", "pwd", "pw", "userReg", "0", "Paycomplete", "1")
+        Site.Request("system", "APISave", "API_QQAppId", "qq42", "API_SinaKey", "s&k")
+        Assert.Equal({"", "acct7", "1", "", "qq42", "s&k", ""}, Calls("x", "AdminReplaceSMS", "getAttr|smsid", "getAttr|smspaycomplete", "AdminReplaceAPI", "getAttr|api_qqappid", "getAttr|API_SinaKey", "getAttr|api_alipaykey").Take(7))
     End Sub
 
     ' The menu file as 014 common's modifyMenu writes it.

@@ -95,7 +95,7 @@ Public Class Site
     End Sub
 
     ' What Fun.alertMsg(text, referer) echoes for a request sent by Request ("" text: no alert).
-    Public Shared Function Alert(ByVal text As String) As String
+    Public Shared Function Alert(Optional ByVal text As String = "") As String
         Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
     End Function
 End Class
@@ -104,3 +104,4 @@ End Class
 Public Class SiteCollection
     Implements ICollectionFixture(Of Site)
 End Class
+

@@ -11,20 +11,13 @@ Partial Public Class content
         Dim StrImagesPatch As String
         Dim pics As String = ""
         Dim getend As String
-		Dim Re
 		i = 1
-        Re = New MainClass.MainClass_DB()
-        With Re
-            .IgnoreCase = True
-            .Global = True
-            ' Captures a quoted src value of at least four characters from each img tag, matching
-            ' across line breaks.
-            .Pattern = "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>"
-        End With
-        imgs = Re.Execute(des)
+        ' Captures a quoted src value of at least four characters from each img tag, matching
+        ' across line breaks.
+        imgs = Regex.Matches(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>", RegexOptions.IgnoreCase)
         If imgs.Count > 0 Then
             For Each imgMatch In imgs
-                StrImagesPatch = imgMatch.SubMatches(0)
+                StrImagesPatch = imgMatch.Groups(1).Value
                 If InStr(StrImagesPatch, "http://") > 0 Then
                     CompDes = conn.getRemoteContent(StrImagesPatch, "body")
                     getend = CStr(Len(CompDes))
@@ -44,18 +37,15 @@ Partial Public Class content
                         Else
                             ' Size in KB is the length divided by 1024, so 5120 gives 5.00.
                             Fun.echo("图片(" & HttpUtility.HtmlEncode(pics) & ")下载成功,大小为<font color=red>" & FormatNumber(getend / 1024, 2) & "</font>KB <a target='_blank 'href='" & HttpUtility.HtmlAttributeEncode(pics) & "'>预览图片</a><br/>")
-
+                            des = Fun.replaceStr(des, StrImagesPatch, pics)
                         End If
                     End If
                 End If
                 i = i + 1
 
-                des = Fun.replaceStr(des, imgMatch.SubMatches(0), pics)
-
             Next
         End If
         imgs = Nothing
-        Re = Nothing
         ' Single quotes are doubled because the description is placed inside a SQL string literal.
         des = Replace(des, "'", "''")
         id = Regex.Replace(id & "", "[^0-9]", "")
@@ -88,7 +78,7 @@ Partial Public Class content
     End Sub
     '批量生成
     Public Sub NewsMakeRadio()
-        conn.RunMode2 = True
+        Template.runMode2 = True
         Call NewsMakeArticle(Template.Arr(1))
         Fun.alertMsg("", Fun.getRefer())
     End Sub
@@ -101,8 +91,11 @@ Partial Public Class content
         ' Hidden articles (recycle=1) are skipped, so no pages are generated for them.
         sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0 and {pre}id in(" & ids & ")"
 		rs = conn.db(sql, "records1")
+        '内容页由生成模块(003)按本请求的模板设置生成
+        Dim maker As Object = New admin_ajax_make.make()
+        maker.Template = Template
         While Not rs.eof
-            conn.NewsArticle(rs(0), rs(1))
+            maker.NewsArticle(rs(0), rs(1))
             rs.movenext()
         End While
         rs = Nothing
@@ -110,7 +103,7 @@ Partial Public Class content
     '选中生成
     Public Sub NewsMakeSelected()
         Dim ids As String
-        conn.RunMode2 = True
+        Template.runMode2 = True
         ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
         Call NewsMakeArticle(ids)
         Fun.alertMsg("", Fun.getRefer())

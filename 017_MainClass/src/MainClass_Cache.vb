@@ -3,13 +3,19 @@ Imports System.Web
 Public Class MainClass_Cache
     Private v_cacheName As String
     Private cacheData As Object
-    Private vcacheFlag As String = New MainClass_Fun().getConfig("cacheFlag") '缓存名前缀, 与 clearCache 相同
-    Private continueTime As Integer = Val(New MainClass_Fun().getConfig("cacheTime")) '缓存分钟数
+    Private vcacheFlag As String
+    Private continueTime As Integer
     Private vcacheFla As Object
     Private getCacheNum As Object
     Private cacheNum As Object
+
+    Public Sub New()
+        Dim Fun As New MainClass_Fun
+        vcacheFlag = Fun.getConfig("cacheFlag")
+        continueTime = CInt(Fun.getConfig("cacheTime"))
+    End Sub
     '取得缓存数据
-    Public Function getCache(ByVal p_cacheName As String) As String
+    Public Function getCache(ByVal p_cacheName As String) As Object
         On Error Resume Next
         ' Names are lowercased, so keys differ only by flag and case-insensitive name.
         v_cacheName = LCase(p_cacheName)
@@ -31,7 +37,7 @@ Public Class MainClass_Cache
 
     End Function
     '检测缓存是否存在
-    Public Function chkCache(ByVal p_cacheName As String) As String
+    Public Function chkCache(ByVal p_cacheName As String) As Boolean
         v_cacheName = LCase(p_cacheName)
         chkCache = False
         ' Any error while reading leaves the result False, so the entry counts as missing.
@@ -47,7 +53,7 @@ Public Class MainClass_Cache
         End If
     End Function
     '赋值缓存
-    Public Sub setCache(ByVal p_cacheName As String, ByVal p_cacheValue As String)
+    Public Sub setCache(ByVal p_cacheName As String, ByVal p_cacheValue As Object)
         ' Trimming runs before the new entry is stored.
         If getCacheNum > cacheNum Then
             clearOtherCache()

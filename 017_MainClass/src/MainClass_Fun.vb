@@ -150,11 +150,11 @@ Public Class MainClass_Fun
             st = Len(str)
             n = 0
             For i = 1 To st
-                c = Asc(Mid(str, i, 1))
+                c = AscW(Mid(str, i, 1))
                 If c < 0 Or c > 255 Then
-                    n = n + 1
-                Else
                     n = n + 2
+                Else
+                    n = n + 1
                 End If
                 If n >= strlen Then
                     getStrByLen = Left(str, i)
@@ -163,6 +163,10 @@ Public Class MainClass_Fun
             Next
             getStrByLen = Left(str, st)
         End If
+    End Function
+    '显示长度: 双字节字符(中文等)算 2, 其余算 1
+    Public Function computeStrLen(ByVal str As String) As Integer
+        Return (str & "").Sum(Function(ch) If(AscW(ch) > 255, 2, 1))
     End Function
     Public Sub clearAll()
         HttpContext.Current.Application.Lock()
@@ -269,9 +273,14 @@ Public Class MainClass_Fun
         str = Replace(str, " & apos;", "'")
         decodeHtml = str
     End Function
+    ' style's yyyy, mm (month), dd, hh, nn (minute) and ss become the parts of the date Times, two
+    ' digits each but the year: "yyyymm" gives "202405". A value that is no date is returned as is.
     Public Function ReplaceTime(ByVal Times As String, ByVal style As String) As String
         ReplaceTime = Times
-
+        If Not IsDate(Times) Then Exit Function
+        Dim t As Date = CDate(Times)
+        ReplaceTime = Replace(Replace(Replace(style, "yyyy", t.ToString("yyyy")), "mm", t.ToString("MM")), "dd", t.ToString("dd"))
+        ReplaceTime = Replace(Replace(Replace(ReplaceTime, "hh", t.ToString("HH")), "nn", t.ToString("mm")), "ss", t.ToString("ss"))
     End Function
 
     Public Function getSubStrByFromAndEnd(ByVal str As String, ByVal startStr As String, ByVal endStr As String, ByVal operType As String) As String
