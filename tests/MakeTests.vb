@@ -89,6 +89,20 @@ Public Class MakeTests
         Assert.False(File.Exists(Path.Combine(Site.Root, "product", "article", "4.html")))
     End Sub
 
+    ' Before its page is written, each photo gets the 116x86 thumbnails of its pictures.
+    <Fact>
+    Public Sub MakePhotoAllArticleWritesThePagesAndThePhotosThumbnails()
+        Using b As New Drawing.Bitmap(58, 43)
+            b.Save(Directory.CreateDirectory(Path.Combine(Site.Root, "template", "default", "images")).FullName & "/p2.png", Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Site.Execute("update cms_photo set cms_pic='p2.png',cms_datetime='2024-07-01 10:00:00' where cms_id=2")
+        Assert.EndsWith("已完成", Chain("MakePhotoAllArticle/1/903.html"))
+        Assert.Contains("F2", Page("photo", "article", "2.html"))
+        Using thumb = Drawing.Image.FromFile(Path.Combine(Site.Root, "template", "default", "images", "photo", "202407_116x86", "2_1_1.jpg"))
+            Assert.Equal("116x86", thumb.Width & "x" & thumb.Height)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub VideoMakeSelectedAndRadioWriteTheArticleAndPlayPages()
         Site.Request("make", "VideoMakeSelected", "pre_id", "1, x,2")

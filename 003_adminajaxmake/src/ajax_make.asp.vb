@@ -83,6 +83,12 @@ Partial Public Class make
         End If
     End Sub
 
+    '图片内容页所用的缩略图: 该图片的每张图做成 116x86 (photo/<yyyymm>_116x86/<id>_<组>_<张>.jpg)
+    Sub PhotoMakePhoto(ByVal id As Integer)
+        Dim rs As Object = conn.db("select {pre}pic,{pre}datetime from {pre}photo where {pre}id=?", "", id)
+        If rs.Read() Then conn.MakePhoto116x86(rs(0).ToString(), rs(1).ToString(), CStr(id), "", "")
+    End Sub
+
     Sub PhotoArticle(id As String)
         Dim ToFiletoFile As String, make As Boolean
         ToFiletoFile = "/" & Template.sitePath & "photo/article/" & id & ".html"
@@ -92,6 +98,7 @@ Partial Public Class make
             If Fun.isExistFile(ToFiletoFile) = True Then make = False Else make = True
         End If
         If make Then
+            Call PhotoMakePhoto(CInt(id))
             Call Template.requestArrey("article/" & id)
             Dim url As String
             url = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.PhotoTemplatePath
