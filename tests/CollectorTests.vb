@@ -187,7 +187,7 @@ Public Class CollectorTests
         Assert.Equal(2, Split(page, "添加待采集文章：(3篇)").Length - 1)
         For Each item In {"1:t1", "2:t2", "4:t1"}
             Assert.Contains("标  题: Title " & item(0) & vbCrLf & "分  类: 国内" & vbCrLf & "来  源: " & vbCrLf & "作  者: Au " & item(0) & vbCrLf, page)
-            Assert.Matches("Title " & item(0) & "\r\n(.*\r\n){3}日  期: .*\r\n图  片: 颜色\{rendie:##\}http://127.0.0.1:\d+/samples/" & item.Substring(2) & ".jpg", page)
+            Assert.Matches("Title " & item(0) & "\r\n(.*\r\n){3}日  期: .*\r\n图  片: 颜色\{taldebex:##\}http://127.0.0.1:\d+/samples/" & item.Substring(2) & ".jpg", page)
         Next
         Assert.EndsWith("采集完成", page)
     End Sub

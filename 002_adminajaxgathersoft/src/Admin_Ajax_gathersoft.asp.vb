@@ -44,12 +44,12 @@ Dim ChannelShortName As String
 		For i = 0 To UBound(PicOrWordArr)
 			ClassID = Trim(WordArr(i))
 			modelid = Trim(modelIdArr(i))
-			LoopAttributes = LoopAttributes & "{rendie:##}" & Trim(PicOrWordArr(i)) & "{rendie:#}" & ClassID & "x" & modelid
+			LoopAttributes = LoopAttributes & "{taldebex:##}" & Trim(PicOrWordArr(i)) & "{taldebex:#}" & ClassID & "x" & modelid
 		Next
 		If j = 0 Then
 			PhotoUrl = Trim(bgcolorArr(0)) & "" & LoopAttributes
 		Else
-			PhotoUrl = PhotoUrl & "{rendie:###}" & Trim(bgcolorArr(j)) & LoopAttributes
+			PhotoUrl = PhotoUrl & "{taldebex:###}" & Trim(bgcolorArr(j)) & LoopAttributes
 		End If
 	Next
 	pauthor = Fun.getform("pre_author","post")

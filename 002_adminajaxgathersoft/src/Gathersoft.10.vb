@@ -50,12 +50,12 @@ Partial Public Class gathersoft
             For I = 0 To UBound(sp)
                 rw = Trim(splongw(I))
                 rh = Trim(splongh(I))
-                splong = splong & "{rendie:##}" & Trim(sp(I)) & "{rendie:#}" & rw & "x" & rh
+                splong = splong & "{taldebex:##}" & Trim(sp(I)) & "{taldebex:#}" & rw & "x" & rh
             Next
             If j = 0 Then
                 picid = Trim(array_bgcolor(0)) & "" & splong
             Else
-                picid &= "{rendie:###}" & Trim(array_bgcolor(j)) & splong
+                picid &= "{taldebex:###}" & Trim(array_bgcolor(j)) & splong
             End If
 
         Next

@@ -44,7 +44,7 @@ Partial Public Class gathersoft
                 tit = Collect.Pop(allpage)
             End If
             '设置图片和颜色
-            newsItem("图片") = "颜色{rendie:##}" & Collect.RemoveHTMLCode(tit, "*") & "{rendie:#}宽x高"
+            newsItem("图片") = "颜色{taldebex:##}" & Collect.RemoveHTMLCode(tit, "*") & "{taldebex:#}宽x高"
         End If
         '截取图片END====================================================================
 

@@ -50,8 +50,8 @@ Partial Public Class gathersoft
                     For i As Integer=0 To spxs
                         ' Pictures are paired by index, so all three groups must list them in the
                         ' same order. Each entry holds large, medium and small, split by
-                        ' [rendie:2] and ended by [rendie:3].
-                        text = text & bigpicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:2]"& centrespicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:2]"& smallpicary(i)&"[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:3]"
+                        ' [taldebex:2] and ended by [taldebex:3].
+                        text = text & bigpicary(i)&"[taldebex:1]颜色[taldebex:1]宽[taldebex:1]高[taldebex:2]"& centrespicary(i)&"[taldebex:1]颜色[taldebex:1]宽[taldebex:1]高[taldebex:2]"& smallpicary(i)&"[taldebex:1]颜色[taldebex:1]宽[taldebex:1]高[taldebex:3]"
                     Next
                 End If
             Else
@@ -59,7 +59,7 @@ Partial Public Class gathersoft
                 Return ""
             End If
         Else
-            text = picurl & "[rendie:1]颜色[rendie:1]宽[rendie:1]高[rendie:3]"
+            text = picurl & "[taldebex:1]颜色[taldebex:1]宽[taldebex:1]高[taldebex:3]"
         End If
         Return text
     End Function

@@ -34,7 +34,7 @@ Partial Public Class gathersoft
                 tmpPath = Collect.paseAbsURI(tmpPath, url)
                 tmp = Collect.Pop(tmpPath)
             End If
-            DownAddress("图片") = "颜色{rendie:##}" & Collect.RemoveHTMLCode(tmp, "*") & "{rendie:#}宽x高"
+            DownAddress("图片") = "颜色{taldebex:##}" & Collect.RemoveHTMLCode(tmp, "*") & "{taldebex:#}宽x高"
         End If
 
         '关键词采集

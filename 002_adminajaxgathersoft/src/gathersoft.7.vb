@@ -35,13 +35,13 @@ Partial Public Class gathersoft
             ' The W and H lists need at least as many entries as the picture list, because they
             ' are indexed by the same i.
             For i = 0 To UBound(AttributePic)
-                ' Each picture becomes "file[rendie:1]colour[rendie:1]W[rendie:1]H[rendie:2]", and
-                ' each group ends with "[rendie:3]". For example, pic1="a.jpg,b.jpg", colour
+                ' Each picture becomes "file[taldebex:1]colour[taldebex:1]W[taldebex:1]H[taldebex:2]", and
+                ' each group ends with "[taldebex:3]". For example, pic1="a.jpg,b.jpg", colour
                 ' "red", W="100,200", H="50,60" gives
-                ' "a.jpg[rendie:1]red[rendie:1]100[rendie:1]50[rendie:2]b.jpg[rendie:1]red[rendie:1]200[rendie:1]60[rendie:2][rendie:3]".
-                StrList = StrList & Trim(AttributePic(i)) & "[rendie:1]" & Trim(BgColor(j)) & "[rendie:1]" & Trim(AttributeW(i)) & "[rendie:1]" & Trim(AttributeH(i)) & "[rendie:2]"
+                ' "a.jpg[taldebex:1]red[taldebex:1]100[taldebex:1]50[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]200[taldebex:1]60[taldebex:2][taldebex:3]".
+                StrList = StrList & Trim(AttributePic(i)) & "[taldebex:1]" & Trim(BgColor(j)) & "[taldebex:1]" & Trim(AttributeW(i)) & "[taldebex:1]" & Trim(AttributeH(i)) & "[taldebex:2]"
             Next
-            pic = pic & StrList & "[rendie:3]"
+            pic = pic & StrList & "[taldebex:3]"
         Next
         Downdata = Fun.getForm("pre_downdata", "post")
         Attribute = Fun.getForm("pre_attribute", "post")
