@@ -51,11 +51,11 @@ Partial Public Class make
     Public Sub MakeAllCustomList()
 
         Dim ArrNum As String = Template.Arr(5)
-        Dim CustomArr() As String = Directory.GetFiles(HttpContext.Current.Server.MapPath("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/"))
+        Dim CustomArr() As String = MG.getFileList("../../template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/")
         Dim ArrLen As String = UBound(CustomArr)
         Dim CustomTypeDir, CustomPath As String
         For i = 0 To CInt(ArrLen)
-            CustomTypeDir = Path.GetFileName(CustomArr(i))
+            CustomTypeDir = Split(CustomArr(i), ",")(0)
             Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/" & CustomTypeDir)
             CustomPath = "/" & Template.sitePath & Fun.replacestr(CustomTypeDir, "_", "/")
             Template.createTextFile(Template.content, CustomPath, "")
