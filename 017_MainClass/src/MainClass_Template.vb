@@ -198,9 +198,10 @@ Partial Public Class MainClass_Template
                 If templateArr(1) <> "" Then templateFile = templateArr(1)
                 currentTypeId = templateArr(0)
             Case "article"
-                rs = conn.db("select top 1 {pre}type from {pre}video where {pre}recycle=0 and {pre}id=" & CLng(Val(rArr(1))), "count")
+                rs = conn.db("select top 1 {pre}type from {pre}video where {pre}recycle=0 and {pre}id=?", "count", CLng(Val(rArr(1))))
                 If Not Fun.isNul(rs) Then
-                    If getTemplateArray(CInt(rs))(2) <> "" Then templateFile = getTemplateArray(CInt(rs))(2)
+                    Dim templateArr() As String = getTemplateArray(CInt(rs))
+                    If templateArr(2) <> "" Then templateFile = templateArr(2)
                     currentTypeId = CStr(rs)
                 End If
             Case "play"
