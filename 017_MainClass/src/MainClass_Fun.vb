@@ -508,7 +508,7 @@ Public Class MainClass_Fun
     Public Function MakeRandom(ByVal n As Integer) As String
         Dim s As New StringBuilder()
         For i As Integer = 1 To n
-            s.Append(Math.Min(9, Int(secureRnd() * 10)))
+            s.Append(Int(secureRnd() * 10))
         Next
         Return s.ToString()
     End Function
