@@ -11,7 +11,7 @@ Partial Public Class user
 
     Public Sub init()
         ' Rights are checked before any action is dispatched.
-        Call New MainClass_Global.MainClass_Global().checkPower()
+        MG.checkPower()
         ' An action name with no matching case does nothing.
         Select Case Template.Arr(0).ToString
         '管理员设置
