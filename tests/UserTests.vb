@@ -201,7 +201,7 @@ Public Class UserTests
         AddMembers()
         File.WriteAllText(Path.Combine(Site.Root, "note.txt"), "attached words")
         Dim texts As String() = Nothing
-        Assert.Equal(Site.Alert("已发送2封邮件!"), Site.Request("user", "SendMailSave/2", "inceptUser", "ann,nobody,ben,cat", "title", "Hi", "sendtype", "1", "Content", "For you", "sendername", "Boss", "sendfile", "/note.txt"))
+        Assert.Equal(Site.Alert("已发送2封邮件!"), Site.Request("user", "SendMailSave/2", "InceptEmail", "members", "inceptUser", "ann,nobody,ben,cat", "title", "Hi", "sendtype", "1", "Content", "For you", "sendername", "Boss", "sendfile", "/note.txt"))
         Assert.Equal("ann@mail.test ben@mail.test", Sent(texts))
         Assert.All(texts, Sub(t) Assert.True(t.Contains("From: ""Boss"" <site@localhost>") AndAlso t.Contains("For you") AndAlso t.Contains("attached words")))
     End Sub

@@ -9,6 +9,8 @@ Partial Public Class user
         SenderName = Fun.getForm("sendername", "post")
         SendFile = Fun.getForm("sendfile", "post")
         If Title = "" Or Content = "" Then Fun.die("请填写邮件的主题和内容!")
+        InceptEmail = Fun.getForm("InceptEmail", "post")
+        If InceptEmail = "" Then Fun.echo("请填写待发送的邮件地址!") : Exit Sub
         inceptUser = Fun.getForm("inceptUser", "post")
         If inceptUser = "" Then Fun.die("请填写目标用户名，注意区分大小写。")
         inceptUser = Replace(inceptUser, "'", "")
