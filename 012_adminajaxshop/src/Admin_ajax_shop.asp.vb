@@ -58,7 +58,7 @@ Partial Class shop
         ' Stops here if the order is already flagged as paid, so the flag is never set twice.
         If Not conn.db("Select {pre}PayToUser From {pre}Order Where {pre}Paytouser=1 and {pre}OrderID='" & SafeSqlText(OrderID) & "'", "execute").eof Then conn.die("对不起，该订单已支付过。不能重复支付!")
 
-        rs_cart = conn.db("select a.{pre}TotalPrice from {pre}orderitem a inner join {pre}product b on a.{pre}proid=b.{pre}id where a.{pre}orderid in(select {pre}id from {pre}Order where {pre}OrderID='" & SafeSqlText(OrderID) & "')", "records3")
+        rs_cart = conn.db("select a.{pre}TotalPrice from {pre}orderitem a inner join {pre}product b on a.{pre}proid=b.{pre}id where a.{pre}orderid=" & Val(conn.db("select {pre}id from {pre}Order where {pre}OrderID=?", "count", OrderID) & ""), "records3")
 
         While Not rs_cart.eof
             rs = conn.db("select top 1 {pre}Name,{pre}RealName from {pre}user where {pre}name='admin'", "records1")
