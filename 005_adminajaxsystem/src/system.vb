@@ -1,4 +1,3 @@
-Imports System.Security
 Partial Public Class system
 
     Private Template
