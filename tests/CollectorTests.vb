@@ -100,7 +100,7 @@ Public Class CollectorTests
         Assert.Contains("导入成功 ID:1" & vbTab & "cn1", page1)
         Assert.Contains("没选择分类</font> 导入失败 ID:2 cn2", page1)
         Assert.Contains("没选择分类</font> 导入失败 ID:3 cn3", page1)
-        Assert.Contains("location.href='?TempNewsImport/1/2.html'", page1)
+        Assert.Contains("location.href='?TempNewsImport/1/1.html'", page1)
         Assert.Equal("导入完成", Site.Request("gathersoft", "TempNewsImport/1/2.html"))
         Assert.Contains("导入成功 ID:2" & vbTab & "cn2", Site.Request("gathersoft", "TempNewsImport", "pre_id", "2", "type", "1102"))
         Assert.Contains("导入成功 ID:2" & vbTab & "cv2", Site.Request("gathersoft", "TempVideoImport/1"))
@@ -109,6 +109,22 @@ Public Class CollectorTests
         Assert.Equal("cn1:1101:a cn2:1102:b cv2:1122:3 cp1:1152:7001 cg1:1131:9.5", Rows("select cms_name||':'||cms_type||':'||cms_author r from cms_news where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_state from cms_video where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_id from cms_photo where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_price from cms_product where cms_name glob 'c[nvpg][0-9]'"))
         Assert.Equal("1:1 2:1 3:0 cv1:0 cv2:1", Rows("select cms_id||':'||cms_inbase r from cms_tempnews union all select cms_name||':'||cms_inbase from cms_tempvideo"))
         Assert.Equal("请选择数据", Site.Request("gathersoft", "TempPhotoImport", "pre_id", ""))
+    End Sub
+
+    ' 4b. Imported rows leave the inbase=0 set, so a batch run reads a page again until it imports
+    ' nothing there: every row of a set longer than a page is reached, and rows without a category end it.
+    <Fact>
+    Public Sub BatchImportReachesEveryRowOfALongSet()
+        Site.Execute("delete from cms_tempnews; with recursive n(i) as (select 1 union all select i+1 from n where i<260)
+            insert into cms_tempnews(cms_id,cms_name,cms_type) select i,'bn'||i,case when i<3 then 0 else 1101 end from n")
+        Dim reply = Site.Request("gathersoft", "TempNewsImport/1"), pages = 1
+        While reply <> "导入完成" AndAlso pages < 10
+            reply = Site.Request("gathersoft", Text.RegularExpressions.Regex.Match(reply, "location.href='\?([^']+)'").Groups(1).Value)
+            pages += 1
+        End While
+        Site.Execute("delete from cms_news where cms_name like 'bn%'")
+        Assert.Equal("导入完成", reply)
+        Assert.Equal("1 2", Rows("select cms_id r from cms_tempnews where cms_inbase=0"))
     End Sub
 
     ' 8. Collected clients not yet imported go into the client table once; DelAll empties the temp table.

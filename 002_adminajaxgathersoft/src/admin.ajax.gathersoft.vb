@@ -32,6 +32,7 @@ if type1<>"" then
   Cmd=IIf(Cmd<>"" ," WHERE "  , "") & Cmd
   Rs=Rs.db("SELECT {pre}id FROM {pre}tempVideo"&Cmd,"records1")
   Rs.pageSize=250
+  Dim setSize As Integer=Rs.recordcount
   rCount=IIf(rCount>0,rCount, Rs.recordcount)
   pCount=IIf(pCount>0,pCount, Rs.pagecount)
   If Not Rs.EOF Then
@@ -46,7 +47,7 @@ if type1<>"" then
   If UBound(ArrSpID)<>-1 then
     Fun.echo("正在导入数据,当前是第<font color='red'>"&pre_id &"</font>页,共<font color='red'>"&pCount &"</font>页,共<font color='red'>"&rCount &"</font>部数据<hr />")
     ImportTempVideo(ArrSpID,sType,fields)
-    Fun.echo("<br>暂停3秒后继续导入<script language=""javascript"">setTimeout(function (){location.href='?"&Template.Arr(0)&"/"& type1 &"/"&(pre_id+1)&".html';},3000);</script>")
+    Fun.echo("<br>暂停3秒后继续导入<script language=""javascript"">setTimeout(function (){location.href='?"&Template.Arr(0)&"/"& type1 &"/"&NextImportPage("tempVideo",Cmd,setSize,pre_id)&".html';},3000);</script>")
 else
     Fun.echo("导入完成")
 end if

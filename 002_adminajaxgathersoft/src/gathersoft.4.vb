@@ -32,6 +32,7 @@ Public Sub TempPhotoImport(Optional ByVal tbl As String = "tempPhoto")
         idStr=IIf(idStr<>"", " WHERE ",  "") &idStr
         RecordCount=conn.db("SELECT {pre}id FROM {pre}" & tbl & idStr,"records1")
         RecordCount.pageSize=250
+        Dim SetSize As Integer = RecordCount.recordcount
         ' Totals posted back from earlier pages are reused; the recordset counts are used only
         ' when zero is posted.
         rCount=IIf(rCount>0,rCount,RecordCount.recordcount)
@@ -49,8 +50,8 @@ Public Sub TempPhotoImport(Optional ByVal tbl As String = "tempPhoto")
         If UBound(idArr)<> - 1 Then
             Fun.echo("正在导入数据,当前是第<font color='red'>"& AbsolutePage &"</font>页,共<font color='red'>" & PageCount &"</font>页,共<font color='red'>"& rCount &"</font>条数据<hr/>")
             If tbl="tempnews" Then ImportTempNews(idArr,ck,pre_id) Else ImportTempPhoto(idArr,ck,pre_id)
-            ' The next page is requested after 3000 ms, with the page number one higher.
-            conn.makeNextChannel("<br/>"& conn.getRunTime() & " 暂停3秒后继续导入",3000,"?"& Template.Arr(0) & "/"& Template.Arr(1)&"/"&AbsolutePage+1 &".html")
+            ' The next page is requested after 3000 ms.
+            conn.makeNextChannel("<br/>"& conn.getRunTime() & " 暂停3秒后继续导入",3000,"?"& Template.Arr(0) & "/"& Template.Arr(1)&"/"&NextImportPage(tbl,idStr,SetSize,AbsolutePage) &".html")
         Else
             Fun.echo("导入完成")
         End If
@@ -63,4 +64,15 @@ Public Sub TempPhotoImport(Optional ByVal tbl As String = "tempPhoto")
         Fun.alertMsg("",Fun.getRefer())
     End If 
 End Sub
+
+''' <summary>
+''' The page a batch import asks for next. Imported rows leave an inbase=0 set and the rows after
+''' them move up, so while a page shrinks the set the same page is read again; a page that imports
+''' nothing (no allowed category, or "all", whose set keeps its rows) is passed, so every run ends.
+''' </summary>
+Private Function NextImportPage(ByVal tbl As String, ByVal where As String, ByVal setSize As Integer, ByVal page As Integer) As Integer
+    Dim rs As Object = conn.db("SELECT {pre}id FROM {pre}" & tbl & where, "records1")
+    NextImportPage = IIf(rs.recordcount < setSize, page, page + 1)
+    rs.Close()
+End Function
 End Class

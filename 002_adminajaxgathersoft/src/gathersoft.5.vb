@@ -35,6 +35,7 @@ Public Sub TempProductImport()
 		Dim records
 		records = conn.db("SELECT {pre}id FROM {pre}tempProduct"&ids,"records1")
 		records.pageSize = pageSize
+		Dim setSize As Integer = records.recordcount
 		' Totals posted by the previous page are reused, so they are only counted from the
 		' recordset when zero or missing. For example, 1,000 rows at 250 per page gives 4 pages.
 		rCount = IIf(rCount > 0, rCount, (records.recordcount))
@@ -54,7 +55,7 @@ Public Sub TempProductImport()
 			Fun.echo("正在导入数据,当前是第<font color='red'>"&Page &"</font>页,共<font color='red'>"&pCount &"</font>页,共<font color='red'>"&rCount &"</font>条数据<hr/>")
 			ImportTempProduct(ID,LinkStr,Str)
 			' Loads the next page after a 3000 ms pause.
-			conn.makeNextChannel("<br/>"&conn.getRunTime &" 暂停3秒后继续导入",3000,"?"&Template.Arr(0)&"/"&Template.Arr(1)&"/"&(Page + 1)&".html")
+			conn.makeNextChannel("<br/>"&conn.getRunTime &" 暂停3秒后继续导入",3000,"?"&Template.Arr(0)&"/"&Template.Arr(1)&"/"&NextImportPage("tempProduct",ids,setSize,Page)&".html")
 		Else
 			Fun.echo("导入完成")
 		End If
