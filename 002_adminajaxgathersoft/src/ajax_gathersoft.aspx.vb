@@ -21,8 +21,8 @@ Partial Public Class gathersoft
             tmpTxt = ""
             If gES("picmode") = 1 Then
                 ImgArray = Collect.CreateMappingFile(GP.ID)
-                ' In mapping mode the url must convert to an integer key, and the entry is removed
-                ' once it has been read.
+                ' In mapping mode the picture is found under the item's url, as the list page stored
+                ' it, and the entry is removed once it has been read.
                 tmpTxt = ImgArray(url)
                 ImgArray.Remove(url)
                 ImgArray = Nothing
