@@ -190,4 +190,16 @@ Public Class MakeTests
             Site.Execute("delete from cms_type where cms_id=990")
         End Try
     End Sub
+
+    ' With no custom page left in the folder, the run still ends as done.
+    <Fact>
+    Public Sub MakeAllCustomListEndsWithAnEmptyFolder()
+        Dim about = Path.Combine(Site.Root, "template", "default", "html", "自定义", "about.html")
+        File.Move(about, Path.Combine(Site.Root, "about.bak"))
+        Try
+            Assert.Equal("自定义页已全部生成完毕。", Site.Request("make", "MakeAllCustomList.html"))
+        Finally
+            File.Move(Path.Combine(Site.Root, "about.bak"), about)
+        End Try
+    End Sub
 End Class

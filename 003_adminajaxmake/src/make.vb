@@ -55,6 +55,8 @@ Partial Public Class make
         Dim ArrLen As String = UBound(CustomArr)
         Dim CustomTypeDir, CustomPath As String
         For i = 0 To CInt(ArrLen)
+            '文件夹为空时列表只有一个空项
+            If InStr(CustomArr(i), ",") = 0 Then Exit For
             CustomTypeDir = Split(CustomArr(i), ",")(0)
             Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/" & CustomTypeDir)
             CustomPath = "/" & Template.sitePath & Fun.replacestr(CustomTypeDir, "_", "/")
