@@ -54,13 +54,21 @@ Partial Public Class content
     '批量删除
     Public Sub NewsDelAll(ByVal sel As String)
         Dim Logstring As String, strsql As String, srMax As String
-        Dim srArr As String(), i As Integer, ids As String
+        Dim srArr(,) As String, i As Integer, ids As String
         ids = Fun.getForm("pre_id", "post")
         ' With no posted pre_id, the single id from Template.Arr(1) is used.
         If (Fun.isNul(ids)) Then ids = Template.Arr(1)
         strsql = Fun.replaceStr(ids, " ", "")
         ' Only digits and commas are kept, because the list is placed directly into IN(...).
         strsql = Regex.Replace(strsql & "", "[^0-9,]", "")
+
+        If (Template.newsRunMode = "static" Or Template.IsCacheSearch <> 0) Then
+            srArr = conn.db("select {pre}id,{pre}type,{pre}enname,{pre}datetime from {pre}news where {pre}id in(" & strsql & ")", "array")
+            srMax = UBound(srArr, 2)
+            For i = 0 To srMax
+
+            Next
+        End If
         If sel = "del" Then
             Call conn.db("DELETE FROM {pre}news WHERE {pre}id in(" & strsql & ")", "execute")
             Logstring = "数据→新闻回收站→删除（新闻ID为：" & strsql & "）"
