@@ -7,7 +7,7 @@ Partial Public Class MainClass_Template
     Dim CBTag As Integer
     Dim CETag As Integer
     Dim CacheSearchTime As Integer
-    Dim IsCacheSearch As Integer 'rArr:动态uRls数组 CBTag:截取 模板开始标记 0为无 1行首2行中 CETag:截取 模板结束标记 0为无 1行首2行中  CacheSearchTime:分钟数 0表示关闭
+    Public IsCacheSearch As Integer 'rArr:动态uRls数组 CBTag:截取 模板开始标记 0为无 1行首2行中 CETag:截取 模板结束标记 0为无 1行首2行中  CacheSearchTime:分钟数 0表示关闭
     Public Content As String '模板内容
     Public cacheStart As Integer
 
