@@ -9,13 +9,6 @@ Public Class ClubTests
         Me.Site = site
     End Sub
 
-    ' What Fun.alertMsg writes: the alert, if any, then back to the referring page.
-
-    ' Values of one column, in id order, for the rows that match.
-    Private Function Column(ByVal table As String, ByVal col As String, ByVal where As String) As String
-        Return CStr(Site.Scalar("select group_concat(" & col & ", ' ') from (select * from cms_" & table & " where " & where & " order by cms_id)"))
-    End Function
-
     Private Sub AddUsers()
         Site.Execute("delete from cms_user where cms_userName like 'club%'; delete from cms_ItemInfo where cms_inputer like 'club%';
             insert into cms_user(cms_userName,cms_GroupID,cms_LoginTimes,cms_LastLoginTime,cms_JoinDate) values
@@ -31,7 +24,7 @@ Public Class ClubTests
         Assert.Equal(Site.Alert("操作成功!"), Site.Request("club", "GuestMedalPubSave", "UserType", "0", "medalid", "1, 2"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_user where cms_medal<>'1,2'"))
         Assert.Equal(Site.Alert("操作成功!本次颁发2个用户."), Site.Request("club", "GuestMedalPubSave", "UserType", "1", "medalid", "3", "UserName", "club_a,club_c"))
-        Assert.Equal("3 1,2 3", Column("user", "cms_medal", "cms_userName like 'club%'"))
+        Assert.Equal("3 1,2 3", Site.Column("user", "cms_medal", "cms_userName like 'club%'"))
         Assert.Equal("请选择勋章的用户类别!", Site.Request("club", "GuestMedalPubSave", "medalid", "3"))
         Assert.Equal("对不起,您没有选择勋章!", Site.Request("club", "GuestMedalPubSave", "UserType", "1", "medalid", " ", "UserName", "club_b"))
     End Sub
@@ -43,7 +36,7 @@ Public Class ClubTests
         Site.Request("club", "GuestMedalPubSave", "UserType", "2", "medalid", "4", "GroupID", "81, 82", "Logins", "10", "LoginsType", "0")
         Site.Request("club", "GuestMedalPubSave", "UserType", "2", "medalid", "5", "GroupID", "81,82", "UserArticle", "2", "UserArticleType", "0", "LoginTime", "7", "LoginTimeType", "1")
         Site.Request("club", "GuestMedalPubSave", "UserType", "2", "medalid", "6", "GroupID", "81", "RegTime", "200", "RegTimeType", "0")
-        Assert.Equal("5 4 6", Column("user", "cms_medal", "cms_userName like 'club%'"))
+        Assert.Equal("5 4 6", Site.Column("user", "cms_medal", "cms_userName like 'club%'"))
         Assert.Equal("请正确选取相应的用户组.", Site.Request("club", "GuestMedalPubSave", "UserType", "2", "medalid", "7", "GroupID", "81,x"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_user where cms_medal='7'"))
     End Sub
@@ -66,9 +59,9 @@ Public Class ClubTests
         Assert.Equal("请输入勋章名称!", Site.Request("club", "GuestMedalAdd", "MedalName", ""))
         Assert.Equal(Site.Alert("恭喜您!批量更新勋章成功!"), Site.Request("club", "GuestMedalSave", "MedalID", "811, 812", "MedalName811", "A'1", "Ico811", "a.gif", "Status811", "1",
                                                                "MedalName812", "B", "Ico812", "b.gif"))
-        Assert.Equal("A1:a.gif:1 B:b.gif:0", Column("GuestMedal", "cms_Name||':'||cms_ICO||':'||cms_Status", "cms_id in (811,812)"))
+        Assert.Equal("A1:a.gif:1 B:b.gif:0", Site.Column("GuestMedal", "cms_Name||':'||cms_ICO||':'||cms_Status", "cms_id in (811,812)"))
         Assert.Equal(Site.Alert("恭喜,勋章删除成功!"), Site.Request("club", "GuestMedalDel/811"))
-        Assert.Equal("812", Column("GuestMedal", "cms_id", "cms_id in (811,812)"))
+        Assert.Equal("812", Site.Column("GuestMedal", "cms_id", "cms_id in (811,812)"))
     End Sub
 
     <Fact>
@@ -79,9 +72,9 @@ Public Class ClubTests
         Assert.Equal("积分必须用数字!", Site.Request("club", "AskGradeAdd", "UserTitle", "Bad", "Score", "ten"))
         Assert.Equal(Site.Alert("恭喜您!保存用户积分等级成功!"), Site.Request("club", "AskGradeSave", "GradeID", "821, 822", "UserTitle821", "A", "Score821", "", "Ico821", "a.gif", "Color821", "green", "clubpostnum821", "3",
                                                                   "UserTitle822", "B", "Score822", "200", "Ico822", "b.gif", "Color822", "gold"))
-        Assert.Equal("A:0:a.gif:green:3 B:200:b.gif:gold:0", Column("AskGrade", "cms_UserTitle||':'||cms_Score||':'||cms_Ico||':'||cms_Color||':'||cms_clubpostnum", "cms_id in (821,822)"))
+        Assert.Equal("A:0:a.gif:green:3 B:200:b.gif:gold:0", Site.Column("AskGrade", "cms_UserTitle||':'||cms_Score||':'||cms_Ico||':'||cms_Color||':'||cms_clubpostnum", "cms_id in (821,822)"))
         Assert.Equal(Site.Alert("恭喜,等级头衔删除成功!"), Site.Request("club", "AskGradeDel/822"))
-        Assert.Equal("821", Column("AskGrade", "cms_id", "cms_id in (821,822)"))
+        Assert.Equal("821", Site.Column("AskGrade", "cms_id", "cms_id in (821,822)"))
     End Sub
 
     <Fact>
@@ -89,7 +82,7 @@ Public Class ClubTests
         Assert.Equal(Site.Alert("添加成功,是否继续添加"), Site.Request("club", "GuestBoardSave/add", "Locked", "1", "BoardName", "Chat", "Note", "talk", "OrderID", "x"))
         Dim id = CLng(Site.Scalar("select max(cms_id) from cms_GuestBoard"))
         Assert.Equal(Site.Alert(), Site.Request("club", "GuestBoardSave/edit/" & id, "Locked", "0", "BoardName", "Chat2", "Note", "talk2", "OrderID", "5"))
-        Assert.Equal("Chat2:talk2:0:5:0", Column("GuestBoard", "cms_BoardName||':'||cms_Note||':'||cms_Locked||':'||cms_OrderID||':'||cms_ParentID", "cms_id=" & id))
+        Assert.Equal("Chat2:talk2:0:5:0", Site.Column("GuestBoard", "cms_BoardName||':'||cms_Note||':'||cms_Locked||':'||cms_OrderID||':'||cms_ParentID", "cms_id=" & id))
     End Sub
 
     <Fact>
@@ -114,7 +107,7 @@ Public Class ClubTests
         Site.Request("club", "GuestBookUpdate/delrecycle", "pre_id", "843, x")
         Assert.Equal(Site.Alert("信息审核成功,确认返回!"), Site.Request("club", "GuestBookUpdate/check", "pre_id", "841, 842,844"))
         Assert.Equal(Site.Alert("信息撤销成功,确认返回!"), Site.Request("club", "GuestBookUpdate/uncheck/842"))
-        Assert.Equal("841:1:1 842:0:0 844:0:1", Column("GuestBook", "cms_id||':'||cms_DelTF||':'||cms_Verific", "cms_id between 841 and 844"))
+        Assert.Equal("841:1:1 842:0:0 844:0:1", Site.Column("GuestBook", "cms_id||':'||cms_DelTF||':'||cms_Verific", "cms_id between 841 and 844"))
         Assert.Equal(Site.Alert("请至少选择一条信息记录!"), Site.Request("club", "GuestBookUpdate/delrecycle", "pre_id", ""))
     End Sub
 
@@ -122,7 +115,7 @@ Public Class ClubTests
     Public Sub ClubSetTypeMovesPostsAndLogs()
         Site.Execute("insert into cms_GuestBook(cms_id) values (851),(852),(853)")
         Assert.Equal(Site.Alert(), Site.Request("club", "ClubSetType", "movetype", "7", "pre_id", "851, 853"))
-        Assert.Equal("7 0 7", Column("GuestBook", "cms_BoardID", "cms_id between 851 and 853"))
+        Assert.Equal("7 0 7", Site.Column("GuestBook", "cms_BoardID", "cms_id between 851 and 853"))
         Assert.Equal(1L, Site.Scalar("select count(*) from cms_Log where cms_des like '%[851,853]%[7]%' and cms_Name='admin'"))
         Assert.Equal("请选择需要移动分类的数据!", Site.Request("club", "ClubSetType", "movetype", "7", "pre_id", ""))
     End Sub
@@ -135,7 +128,7 @@ Public Class ClubTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type) values (861,'e1',8),(862,'e2',8)")
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubEdit", "pre_id", "0,861, 862", "pre_name", "⒜E1⒜E2", "pre_enname", "⒜e1⒜e2", "pre_sort", "⒜4⒜5",
                                         "pre_template", "⒜⒜t.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜k⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜"))
-        Assert.Equal("E1:e1:4:列表页.html:k E2:e2:5:t.html:", Column("type", "cms_name||':'||cms_enname||':'||cms_sort||':'||cms_template||':'||cms_keyword", "cms_id in (861,862)"))
+        Assert.Equal("E1:e1:4:列表页.html:k E2:e2:5:t.html:", Site.Column("type", "cms_name||':'||cms_enname||':'||cms_sort||':'||cms_template||':'||cms_keyword", "cms_id in (861,862)"))
     End Sub
 
     <Fact>
@@ -143,9 +136,9 @@ Public Class ClubTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type) values (871,'h1',8),(872,'h2',8),(873,'h3',8)")
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubHide", "pre_id", "871, 872,873"))
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubNoHide/872"))
-        Assert.Equal("1 0 1", Column("type", "cms_hide", "cms_id between 871 and 873"))
+        Assert.Equal("1 0 1", Site.Column("type", "cms_hide", "cms_id between 871 and 873"))
         Assert.Equal(Site.Alert("已经成功移动分类!"), Site.Request("club", "TemplateClubMove", "pre_upid_to", "871", "pre_id", "871, 872,873"))
-        Assert.Equal("0 871 871", Column("type", "cms_upid", "cms_id between 871 and 873"))
+        Assert.Equal("0 871 871", Site.Column("type", "cms_upid", "cms_id between 871 and 873"))
     End Sub
 
     ' A category with children stays, with one alert for each; the others are deleted.
@@ -154,6 +147,6 @@ Public Class ClubTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type,cms_upid) values (881,'p',8,0),(882,'c',8,881),(883,'x',8,0),(884,'y',8,0)")
         Assert.Equal(Site.Alert("请先删除该分类的子类") & Site.Alert(), Site.Request("club", "TemplateClubDel/881"))
         Site.Request("club", "TemplateClubDelAll", "pre_id", "883, 884")
-        Assert.Equal("881 882", Column("type", "cms_id", "cms_id between 881 and 884"))
+        Assert.Equal("881 882", Site.Column("type", "cms_id", "cms_id between 881 and 884"))
     End Sub
 End Class

@@ -33,10 +33,6 @@ Public Class CollectorTests
         Return Site.Request("gathersoft", "Collect" & kind & "Wizard2Save/" & name, fields.ToArray())
     End Function
 
-    Private Function Rows(ByVal sql As String) As String
-        Return CStr(Site.Scalar("select group_concat(r, ' ') from (" & sql & ")"))
-    End Function
-
     ' 1. Each kind's Save updates its temp row; an apostrophe is stored once; no category is refused.
     <Fact>
     Public Sub TempSavesEditTheCollectedRecordOfEachKind()
@@ -47,9 +43,9 @@ Public Class CollectorTests
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "V'1", "pre_type", "1121", "pre_actor", "A", "pre_playfrom", "FLV", "pre_playurl", "http://x/1.flv", "pre_playfrom", "优酷", "pre_playurl", "http://y/2"))
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempPhotoSave", "pre_id", "1", "pre_title", "P'1", "pre_type", "1152", "pre_from", "src"))
         Assert.Equal(Site.Alert("商品修改成功！"), Site.Request("gathersoft", "TempProductSave", "pre_id", "1", "pre_title", "G'1", "pre_type", "1132", "pre_price", "12.5", "pre_attribute", "a'b"))
-        Assert.Equal("O'Neil:1102:me:it's:5", Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note r from cms_tempnews"))
-        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv$$$优酷$$http://y/2$youku##第1集$http://y/2$youku##http://y/2", Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata r from cms_tempvideo"))
-        Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Rows("select cms_name||':'||cms_type||':'||cms_Origin r from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
+        Assert.Equal("O'Neil:1102:me:it's:5", Site.Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note v from cms_tempnews"))
+        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv$$$优酷$$http://y/2$youku##第1集$http://y/2$youku##http://y/2", Site.Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata v from cms_tempvideo"))
+        Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Site.Rows("select cms_name||':'||cms_type||':'||cms_Origin v from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "x", "pre_type", ""))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "x", "pre_type", "x"))
     End Sub
@@ -69,7 +65,7 @@ Public Class CollectorTests
         Site.Request("gathersoft", "DelAllTempPhoto", "pre_id", "3")
         Site.Request("gathersoft", "TempProductDel/3")
         Site.Request("gathersoft", "TempProductDelAll", "pre_id", "1")
-        Assert.Equal("n4 v1 p4 g2", Rows("select 'n'||cms_id r from cms_tempnews union all select 'v'||cms_id from cms_tempvideo union all select 'p'||cms_id from cms_TempPhoto union all select 'g'||cms_id from cms_TempProduct"))
+        Assert.Equal("n4 v1 p4 g2", Site.Rows("select 'n'||cms_id v from cms_tempnews union all select 'v'||cms_id from cms_tempvideo union all select 'p'||cms_id from cms_TempPhoto union all select 'g'||cms_id from cms_TempProduct"))
         Site.Request("gathersoft", "TempVideoDelAll/all")
         Site.Request("gathersoft", "DelAllTempPhoto/all")
         Assert.Equal(0L, Site.Scalar("select (select count(*) from cms_tempvideo)+(select count(*) from cms_TempPhoto)"))
@@ -83,7 +79,7 @@ Public Class CollectorTests
         Assert.Equal(Back, Site.Request("gathersoft", "TempNewsSetType", "movetype", "1102", "pre_id", "1, 3"))
         Site.Request("gathersoft", "TempVideoSetType", "movetype", "1122", "pre_id", "2")
         Site.Request("gathersoft", "TempPhotoSetType", "movetype", "1151", "pre_id", "1,2")
-        Assert.Equal("n1:1102 n2:0 n3:1102 v1:0 v2:1122 p1:1151 p2:1151", Rows("select 'n'||cms_id||':'||cms_type r from cms_tempnews union all select 'v'||cms_id||':'||cms_type from cms_tempvideo union all select 'p'||cms_id||':'||cms_type from cms_TempPhoto"))
+        Assert.Equal("n1:1102 n2:0 n3:1102 v1:0 v2:1122 p1:1151 p2:1151", Site.Rows("select 'n'||cms_id||':'||cms_type v from cms_tempnews union all select 'v'||cms_id||':'||cms_type from cms_tempvideo union all select 'p'||cms_id||':'||cms_type from cms_TempPhoto"))
         Assert.Equal("请选择需要移动分类的数据", Site.Request("gathersoft", "TempVideoSetType", "movetype", "1122", "pre_id", ""))
     End Sub
 
@@ -106,8 +102,8 @@ Public Class CollectorTests
         Assert.Contains("导入成功 ID:2" & vbTab & "cv2", Site.Request("gathersoft", "TempVideoImport/1"))
         Site.Request("gathersoft", "TempPhotoImport/1")
         Site.Request("gathersoft", "TempProductImport/all")
-        Assert.Equal("cn1:1101:a cn2:1102:b cv2:1122:3 cp1:1152:7001 cg1:1131:9.5", Rows("select cms_name||':'||cms_type||':'||cms_author r from cms_news where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_state from cms_video where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_id from cms_photo where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_price from cms_product where cms_name glob 'c[nvpg][0-9]'"))
-        Assert.Equal("1:1 2:1 3:0 cv1:0 cv2:1", Rows("select cms_id||':'||cms_inbase r from cms_tempnews union all select cms_name||':'||cms_inbase from cms_tempvideo"))
+        Assert.Equal("cn1:1101:a cn2:1102:b cv2:1122:3 cp1:1152:7001 cg1:1131:9.5", Site.Rows("select cms_name||':'||cms_type||':'||cms_author v from cms_news where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_state from cms_video where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_id from cms_photo where cms_name glob 'c[nvpg][0-9]' union all select cms_name||':'||cms_type||':'||cms_price from cms_product where cms_name glob 'c[nvpg][0-9]'"))
+        Assert.Equal("1:1 2:1 3:0 cv1:0 cv2:1", Site.Rows("select cms_id||':'||cms_inbase v from cms_tempnews union all select cms_name||':'||cms_inbase from cms_tempvideo"))
         Assert.Equal("请选择数据", Site.Request("gathersoft", "TempPhotoImport", "pre_id", ""))
     End Sub
 
@@ -118,7 +114,7 @@ Public Class CollectorTests
             insert into cms_TempClient(cms_contact,cms_email,cms_inbase) values ('Li','li@x',0),('Wang','w@x',0),('Old','o@x',1)")
         Assert.Equal(Site.Alert("导入完成"), Site.Request("gathersoft", "TempClientImport"))
         Site.Request("gathersoft", "TempClientImport")
-        Assert.Equal("Li:li@x Wang:w@x", Rows("select cms_contact||':'||cms_email r from cms_Client where cms_email like '%@x'"))
+        Assert.Equal("Li:li@x Wang:w@x", Site.Rows("select cms_contact||':'||cms_email v from cms_Client where cms_email like '%@x'"))
         Assert.Equal(Back, Site.Request("gathersoft", "TempClientDelAll"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_TempClient"))
     End Sub
@@ -169,10 +165,10 @@ Public Class CollectorTests
             Assert.EndsWith("采集完成", Site.Request("gathersoft", "Collect" & kind.Split(":"c)(0) & "ExecesFile/e.txt/0"))
         Next
         Dim url = "http://127.0.0.1:" & Site.Port & "/samples/item"
-        Assert.Equal($"Title 1:1101:国内:Au 1:{url}1.html Title 2:1101:国内:Au 2:{url}2.html Title 3:1101:国内:Au 3:{url}3.html", Rows("select cms_name||':'||cms_type||':'||cms_typename||':'||cms_author||':'||cms_fromurl r from cms_tempnews where cms_inbase=0 order by cms_id"))
-        Assert.Equal("Title 1:1121:FLV$$http://v/1/a.flv##http://v/1/b.flv Title 2:1121:FLV$$http://v/2/a.flv##http://v/2/b.flv Title 3:1121:FLV$$http://v/3/a.flv##http://v/3/b.flv", Rows("select cms_name||':'||cms_type||':'||cms_playdata r from cms_tempvideo order by cms_id"))
-        Assert.Equal("Title 1:1151:Au 1:1 Title 2:1151:Au 2:1 Title 3:1151:Au 3:1", Rows("select cms_name||':'||cms_type||':'||cms_Author||':'||(instr(cms_PhotoUrl,'/samples/p'||substr(cms_name,7)||'.jpg')>0) r from cms_TempPhoto order by cms_id"))
-        Assert.Equal("Title 1:1131:1.5 Title 2:1131:2.5 Title 3:1131:3.5 Au 1:1.5 Au 2:2.5 Au 3:3.5", Rows("select cms_name||':'||cms_type||':'||cms_price r from cms_TempProduct union all select cms_contact||':'||cms_Fixed from cms_TempClient"))
+        Assert.Equal($"Title 1:1101:国内:Au 1:{url}1.html Title 2:1101:国内:Au 2:{url}2.html Title 3:1101:国内:Au 3:{url}3.html", Site.Rows("select cms_name||':'||cms_type||':'||cms_typename||':'||cms_author||':'||cms_fromurl v from cms_tempnews where cms_inbase=0 order by cms_id"))
+        Assert.Equal("Title 1:1121:FLV$$http://v/1/a.flv##http://v/1/b.flv Title 2:1121:FLV$$http://v/2/a.flv##http://v/2/b.flv Title 3:1121:FLV$$http://v/3/a.flv##http://v/3/b.flv", Site.Rows("select cms_name||':'||cms_type||':'||cms_playdata v from cms_tempvideo order by cms_id"))
+        Assert.Equal("Title 1:1151:Au 1:1 Title 2:1151:Au 2:1 Title 3:1151:Au 3:1", Site.Rows("select cms_name||':'||cms_type||':'||cms_Author||':'||(instr(cms_PhotoUrl,'/samples/p'||substr(cms_name,7)||'.jpg')>0) v from cms_TempPhoto order by cms_id"))
+        Assert.Equal("Title 1:1131:1.5 Title 2:1131:2.5 Title 3:1131:3.5 Au 1:1.5 Au 2:2.5 Au 3:3.5", Site.Rows("select cms_name||':'||cms_type||':'||cms_price v from cms_TempProduct union all select cms_contact||':'||cms_Fixed from cms_TempClient"))
         Assert.Contains("规则不存在", Site.Request("gathersoft", "CollectProductExecesFile/none.txt/0"))
     End Sub
 

@@ -10,16 +10,12 @@ Public Class ContentTests
         Me.Site = site
     End Sub
 
-    Private Function Rows(ByVal table As String, ByVal columns As String, ByVal where As String) As String
-        Return CStr(Site.Scalar("select group_concat(" & columns & ", ' ') from (select * from cms_" & table & " where " & where & " order by cms_id)"))
-    End Function
-
     <Fact>
     Public Sub TemplateAddStoresEachKindsCodeAndRefusesAMissingName()
         For Each kind In {"Video", "News", "Product", "Photo", "Help", "Topic", "Brand"}
             Assert.Equal(Site.Alert(), Site.Request("content", "Template" & kind & "Add", "pre_name", kind & "'s", "pre_enname", "content" & kind, "pre_sort", "3", "pre_description", "d"))
         Next
-        Assert.Equal("Video's:0 News's:1 Product's:2 Photo's:5 Help's:6 Topic's:7 Brand's:9", Rows("type", "cms_name||':'||cms_type", "cms_enname like 'content%'"))
+        Assert.Equal("Video's:0 News's:1 Product's:2 Photo's:5 Help's:6 Topic's:7 Brand's:9", Site.Column("type", "cms_name||':'||cms_type", "cms_enname like 'content%'"))
         Assert.Equal("3:d:列表页.html:内容页.html", Site.Scalar("select cms_sort||':'||cms_des||':'||cms_template||':'||cms_subtemplate from cms_type where cms_enname='contentNews'"))
         Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("content", "TemplateNewsAdd", "pre_name", "", "pre_enname", "addNone"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_type where cms_enname='addNone'"))
@@ -31,17 +27,17 @@ Public Class ContentTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type,cms_sort) values (51001,'a',1,5),(51002,'b',1,6)")
         Assert.Equal(Site.Alert(), Site.Request("content", "TemplateNewsEdit", "pre_id", "0,51001, 51002", "pre_name", "⒜A⒜B", "pre_enname", "⒜a⒜b", "pre_sort", "⒜8⒜9",
                                         "pre_template", "⒜⒜l.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜k⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜p.jpg"))
-        Assert.Equal("A:8:列表页.html:k: B:9:l.html::p.jpg", Rows("type", "cms_name||':'||cms_sort||':'||cms_template||':'||cms_keyword||':'||cms_pic", "cms_id in (51001,51002)"))
+        Assert.Equal("A:8:列表页.html:k: B:9:l.html::p.jpg", Site.Column("type", "cms_name||':'||cms_sort||':'||cms_template||':'||cms_keyword||':'||cms_pic", "cms_id in (51001,51002)"))
         Assert.Equal(Site.Alert(), Site.Request("content", "TemplateNewsHide", "pre_id", "51001, 51002"))
         Assert.Equal(Site.Alert(), Site.Request("content", "TemplateNewsNoHide/51002"))
-        Assert.Equal("1 0", Rows("type", "cms_hide", "cms_id in (51001,51002)"))
+        Assert.Equal("1 0", Site.Column("type", "cms_hide", "cms_id in (51001,51002)"))
     End Sub
 
     <Fact>
     Public Sub TemplateMoveSkipsTheTargetAndRefusesAnEmptyList()
         Site.Execute("insert into cms_type(cms_id,cms_type) values (52005,7),(52006,7),(52007,7)")
         Assert.Equal(Site.Alert("已经成功移动分类！"), Site.Request("content", "TemplateTopicMove", "pre_upid_to", "52005", "pre_id", "52005, 52006,52007"))
-        Assert.Equal("0 52005 52005", Rows("type", "cms_upid", "cms_id between 52005 and 52007"))
+        Assert.Equal("0 52005 52005", Site.Column("type", "cms_upid", "cms_id between 52005 and 52007"))
         Assert.Equal("请选择需要移动的分类", Site.Request("content", "TemplateTopicMove", "pre_upid_to", "52005", "pre_id", ""))
     End Sub
 
@@ -52,7 +48,7 @@ Public Class ContentTests
         Assert.Equal(Site.Alert("请先删除该分类的子类") & Site.Alert(), Site.Request("content", "TemplatePhotoDelAll", "pre_id", "53011, 53013"))
         Assert.Equal(Site.Alert(), Site.Request("content", "TemplatePhotoDel/53012"))
         Assert.Equal(Site.Alert("请先删除该分类的子类") & Site.Alert(), Site.Request("content", "TemplateProductDelall", "pre_id", "53014, 53016"))
-        Assert.Equal("53011 53014 53015", Rows("type", "cms_id", "cms_id between 53011 and 53016"))
+        Assert.Equal("53011 53014 53015", Site.Column("type", "cms_id", "cms_id between 53011 and 53016"))
     End Sub
 
     ' The left category is a child, so getTypePath walks up to its parent.
@@ -62,7 +58,7 @@ Public Class ContentTests
         For Each kind In {"News", "Product", "Video", "Photo"}
             Site.Execute("insert into cms_" & kind & "(cms_name,cms_type) values ('merge',54021),('merge',54021),('stay',54020)")
             Assert.Equal(Site.Alert(), Site.Request("content", "Template" & kind & "Merge", "leftSelect", "54021", "rightSelect", "54022"))
-            Assert.Equal("merge:54022 merge:54022 stay:54020", Rows(kind, "cms_name||':'||cms_type", "cms_name in ('merge','stay')"))
+            Assert.Equal("merge:54022 merge:54022 stay:54020", Site.Column(kind, "cms_name||':'||cms_type", "cms_name in ('merge','stay')"))
         Next
         Assert.Equal("请选择分类", Site.Request("content", "TemplateNewsMerge", "leftSelect", "54020", "rightSelect", ""))
     End Sub
@@ -74,11 +70,11 @@ Public Class ContentTests
         Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "NewsSave/add", "pre_name", "Tom's day", "pre_content", "<p>It's</p>", "pre_type", "55031", "pre_enname", "toms",
                                                    "picid", "1,2", "pic1", "a.jpg,b.jpg", "W1", "100,200", "H1", "50,60", "pic2", "c.jpg", "W2", "3", "H2", "4", "bgcolor", "red,blue", "pre_note", "1,3"))
         Assert.Equal("t:55031:<p>It's</p>:5:a.jpg[taldebex:1]red[taldebex:1]100[taldebex:1]50[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]200[taldebex:1]60[taldebex:2][taldebex:3]" &
-                     "c.jpg[taldebex:1]blue[taldebex:1]3[taldebex:1]4[taldebex:2][taldebex:3]", Rows("news", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_note||':'||cms_pic", "cms_name='Tom''s day'"))
+                     "c.jpg[taldebex:1]blue[taldebex:1]3[taldebex:1]4[taldebex:2][taldebex:3]", Site.Column("news", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_note||':'||cms_pic", "cms_name='Tom''s day'"))
         Dim id = Site.Scalar("select cms_id from cms_news where cms_name='Tom''s day'")
         ' A hidden category once made the edit throw.
         Assert.Equal(Site.Alert("保存成功"), Site.Request("content", "NewsSave/edit", "pre_id", CStr(id), "pre_name", "Ann's day", "pre_type", "55032", "picid", ""))
-        Assert.Equal("Ann's day:55032", Rows("news", "cms_name||':'||cms_type", "cms_id=" & CStr(id)))
+        Assert.Equal("Ann's day:55032", Site.Column("news", "cms_name||':'||cms_type", "cms_id=" & CStr(id)))
         Assert.Equal("请选择分类", Site.Request("content", "NewsSave/add", "pre_name", "none", "pre_type", ""))
     End Sub
 
@@ -87,10 +83,10 @@ Public Class ContentTests
         Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "PhotoSave/add", "pre_name", "Tom's album", "pre_content", "It's", "pre_type", "1041", "pre_enname", "album",
                                                    "picid", "1", "pic1", "a.jpg,b.jpg", "W1", "10,20", "H1", "5,6", "bgcolor", "red"))
         Assert.Equal("a:1041:It's:a.jpg[taldebex:1]red[taldebex:1]10[taldebex:1]5[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]20[taldebex:1]6[taldebex:2][taldebex:3]",
-                     Rows("photo", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_pic", "cms_name='Tom''s album'"))
+                     Site.Column("photo", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_pic", "cms_name='Tom''s album'"))
         Dim id = CStr(Site.Scalar("select cms_id from cms_photo where cms_name='Tom''s album'"))
         Assert.Equal(Site.Alert("保存成功"), Site.Request("content", "PhotoSave/edit", "pre_id", id, "pre_name", "Ann's album", "pre_type", "1042", "picid", "1", "pic1", "c.jpg", "W1", "1", "H1", "2", "bgcolor", ""))
-        Assert.Equal("Ann's album:1042:c.jpg[taldebex:1][taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]", Rows("photo", "cms_name||':'||cms_type||':'||cms_pic", "cms_id=" & id))
+        Assert.Equal("Ann's album:1042:c.jpg[taldebex:1][taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]", Site.Column("photo", "cms_name||':'||cms_type||':'||cms_pic", "cms_id=" & id))
     End Sub
 
     ' Several sources come as one ','-joined field each; each address line becomes an episode.
@@ -99,7 +95,7 @@ Public Class ContentTests
         Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "VideoSave/add", "pre_name", "Tom's film", "pre_des", "It's", "pre_type", "1043", "picid", "1", "pic1", "a.jpg", "W1", "1", "H1", "2", "bgcolor", "red",
                                                    "pre_playfrom", "优酷", "pre_playfrom", "FLV", "pre_playurl", "u1" & vbCrLf & "u2", "pre_playurl", "f1", "pre_downfrom", "FLV", "pre_downurl", "d1"))
         Assert.Equal("It's:a.jpg[taldebex:1]red[taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]:优酷$$u1$youku##第1集$u1$youku##u1##u2$youku##第2集$u2$youku##u2$$$FLV$$f1$flv##第1集$f1$flv##f1:FLV$$d1",
-                     Rows("video", "cms_des||':'||cms_pic||':'||cms_playdata||':'||cms_downdata", "cms_name='Tom''s film'"))
+                     Site.Column("video", "cms_des||':'||cms_pic||':'||cms_playdata||':'||cms_downdata", "cms_name='Tom''s film'"))
         Assert.Equal("来源或者地址没有填写完整", Site.Request("content", "VideoSave/add", "pre_name", "none", "pre_type", "1043", "picid", "", "pre_playfrom", "FLV", "pre_playfrom", "SWF", "pre_playurl", "f1"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_video where cms_name='none'"))
     End Sub
@@ -108,12 +104,12 @@ Public Class ContentTests
     <Fact>
     Public Sub ProductSaveAddsAndEditsAProductWithItsBundles()
         Assert.Equal("商品添加成功！", Site.Request("content", "ProductSave/add", "pre_name", "Tom's lamp", "pre_attribute", "It's red", "pre_type", "1051", "pre_price", "9.5", "Property", "a, b", "IsLimitbuy", "2", "LimitBuyTaskID2", "8"))
-        Assert.Equal("It's red:1051:9.5:a,b:2:8", Rows("product", "cms_attribute||':'||cms_type||':'||cms_price||':'||cms_Property||':'||cms_IsLimitbuy||':'||cms_LimitBuyTaskID", "cms_name='Tom''s lamp'"))
+        Assert.Equal("It's red:1051:9.5:a,b:2:8", Site.Column("product", "cms_attribute||':'||cms_type||':'||cms_price||':'||cms_Property||':'||cms_IsLimitbuy||':'||cms_LimitBuyTaskID", "cms_name='Tom''s lamp'"))
         Dim id = CStr(Site.Scalar("select cms_id from cms_product where cms_name='Tom''s lamp'"))
         Site.Execute("insert into cms_ShopBundleSale(cms_ProID,cms_KBProID,cms_KBPrice) values (" & id & ",1061,1)")
         Assert.Equal("商品修改成功！", Site.Request("content", "ProductSave/edit", "pre_id", id, "pre_name", "Ann's lamp", "pre_type", "1052", "KBProList", "1061|2.5, 1062|3"))
-        Assert.Equal("Ann's lamp:1052", Rows("product", "cms_name||':'||cms_type", "cms_id=" & id))
-        Assert.Equal("1061:2.5 1062:3.0", Rows("ShopBundleSale", "cms_KBProID||':'||cms_KBPrice", "cms_ProID=" & id))
+        Assert.Equal("Ann's lamp:1052", Site.Column("product", "cms_name||':'||cms_type", "cms_id=" & id))
+        Assert.Equal("1061:2.5 1062:3.0", Site.Column("ShopBundleSale", "cms_KBProID||':'||cms_KBPrice", "cms_ProID=" & id))
         Assert.Equal("请选择分类", Site.Request("content", "ProductSave/add", "pre_name", "none", "pre_type", "x"))
     End Sub
 
@@ -122,7 +118,7 @@ Public Class ContentTests
         For Each kind In {"News", "Photo", "Video", "Product"}
             Site.Execute("insert into cms_" & kind & "(cms_id,cms_name,cms_type) values (61101,'s',1),(61102,'s',1),(61103,'s',1)")
             Assert.Equal(Site.Alert(), Site.Request("content", kind & "SetType", "pre_id", "61101, 61103", "movetype", "1109"))
-            Assert.Equal("1109 1 1109", Rows(kind, "cms_type", "cms_id between 61101 and 61103"))
+            Assert.Equal("1109 1 1109", Site.Column(kind, "cms_type", "cms_id between 61101 and 61103"))
             Assert.Equal("请选择需要移动分类的数据", Site.Request("content", kind & "SetType", "pre_id", "", "movetype", "1109"))
         Next
         Assert.Equal("请选择需要移动到的分类", Site.Request("content", "NewsSetType", "pre_id", "61102", "movetype", ""))
@@ -137,10 +133,10 @@ Public Class ContentTests
             Site.Execute("insert into cms_" & p(0) & "(cms_id,cms_name) values (62201,'r'),(62202,'r'),(62203,'r'),(62204,'r')")
             Assert.Equal(Site.Alert(), Site.Request("content", p(1), "pre_id", "62201, 62202"))
             Assert.Equal(Site.Alert(), Site.Request("content", p(1) & "/62203"))
-            Assert.Equal("1 1 1 0", Rows(p(0), "cms_recycle", "cms_id between 62201 and 62204"))
+            Assert.Equal("1 1 1 0", Site.Column(p(0), "cms_recycle", "cms_id between 62201 and 62204"))
             Assert.Equal(Site.Alert(), Site.Request("content", p(2), "pre_id", "62201, 62202"))
             Assert.Equal(Site.Alert(), Site.Request("content", p(2) & "/62204"))
-            Assert.Equal("62203", Rows(p(0), "cms_id", "cms_id between 62201 and 62204"))
+            Assert.Equal("62203", Site.Column(p(0), "cms_id", "cms_id between 62201 and 62204"))
         Next
     End Sub
 
@@ -155,8 +151,8 @@ Public Class ContentTests
         Assert.StartsWith(String.Format(form, "?ProductMakeSelected.html", "63301,63302"), Site.Request("content", "ProductRestore", "pre_id", "63301, 63302"))
         Assert.StartsWith(String.Format(form, "admin_make.aspx?MakePhotoAllArticle.html", "63303"), Site.Request("content", "PhotoRestore/63303"))
         Assert.Equal(Site.Alert(), Site.Request("content", "VideoRestore/63302"))
-        Assert.Equal("0 0 1 1 1 0 1 0 1 0 0 1", Rows("News", "cms_recycle", "cms_id between 63301 and 63303") & " " & Rows("Photo", "cms_recycle", "cms_id between 63301 and 63303") & " " &
-                     Rows("Video", "cms_recycle", "cms_id between 63301 and 63303") & " " & Rows("Product", "cms_recycle", "cms_id between 63301 and 63303"))
+        Assert.Equal("0 0 1 1 1 0 1 0 1 0 0 1", Site.Column("News", "cms_recycle", "cms_id between 63301 and 63303") & " " & Site.Column("Photo", "cms_recycle", "cms_id between 63301 and 63303") & " " &
+                     Site.Column("Video", "cms_recycle", "cms_id between 63301 and 63303") & " " & Site.Column("Product", "cms_recycle", "cms_id between 63301 and 63303"))
     End Sub
 
     <Fact>

@@ -10,7 +10,7 @@ Public Class JobsTests
     End Sub
 
     Private Function Links(ByVal where As String) As String
-        Return CStr(Site.Scalar("select group_concat(cms_name||':'||cms_type||':'||cms_url||':'||cms_sort, ' ') from (select * from cms_link where " & where & " order by cms_id)"))
+        Return Site.Column("link", "cms_name||':'||cms_type||':'||cms_url||':'||cms_sort", where)
     End Function
 
     <Fact>
@@ -25,7 +25,7 @@ Public Class JobsTests
     Public Sub TemplateSpaceMoveSkipsTheTarget()
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type) values (101,'m1',10),(102,'m2',10),(103,'m3',10)")
         Assert.Equal(Site.Alert("已经成功移动分类!"), Site.Request("space", "TemplateSpaceMove", "pre_upid_to", "101", "pre_id", "101, 102,103"))
-        Assert.Equal("0,101,101", Site.Scalar("select group_concat(cms_upid) from (select cms_upid from cms_type where cms_id between 101 and 103 order by cms_id)"))
+        Assert.Equal("0 101 101", Site.Column("type", "cms_upid", "cms_id between 101 and 103"))
     End Sub
 
     ' The page posts the ids and the ⒜-joined fields with a leading empty item.
@@ -35,7 +35,7 @@ Public Class JobsTests
         Assert.Equal(Site.Alert(), Site.Request("space", "TemplateSpaceEdit", "pre_id", "0,201,202", "pre_name", "⒜E1⒜E2", "pre_enname", "⒜e1⒜e2", "pre_sort", "⒜8⒜",
                                         "pre_template", "⒜⒜list.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜"))
         Dim maxSort = CLng(Site.Scalar("select max(cms_sort) from cms_type where cms_type=10 and cms_id<>202"))
-        Assert.Equal("E1:8:列表页.html E2:" & (maxSort + 1) & ":list.html", Site.Scalar("select group_concat(cms_name||':'||cms_sort||':'||cms_template, ' ') from (select * from cms_type where cms_id in (201,202) order by cms_id)"))
+        Assert.Equal("E1:8:列表页.html E2:" & (maxSort + 1) & ":list.html", Site.Column("type", "cms_name||':'||cms_sort||':'||cms_template", "cms_id in (201,202)"))
     End Sub
 
     <Fact>
@@ -43,7 +43,7 @@ Public Class JobsTests
         Site.Execute("insert into cms_leaveword(cms_id) values (11),(12),(13),(14)")
         Assert.Equal(Site.Alert(), Site.Request("webhelper", "GbookDel/11"))
         Assert.Equal(Site.Alert(), Site.Request("webhelper", "GbookDel", "pre_id", "12, x,13"))
-        Assert.Equal("14", CStr(Site.Scalar("select group_concat(cms_id) from cms_leaveword")))
+        Assert.Equal("14", Site.Column("leaveword", "cms_id", "1=1"))
         Site.Request("webhelper", "GbookDel/all")
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_leaveword"))
     End Sub
@@ -55,7 +55,7 @@ Public Class JobsTests
         Site.Request("webhelper", "CommentDelNews/2")
         Site.Request("webhelper", "CommentDelProduct", "pre_id", "3,4,5")
         Site.Request("webhelper", "CommentDelVideo/all")
-        Assert.Equal("4", CStr(Site.Scalar("select group_concat(cms_id) from (select cms_id from cms_review order by cms_id)")))
+        Assert.Equal("4", Site.Column("review", "cms_id", "1=1"))
     End Sub
 
     <Fact>
@@ -114,7 +114,7 @@ Public Class JobsTests
         Assert.False(File.Exists(cached))
         Site.Request("ads", "LinkHide/332/fonthide.html")
         Site.Request("ads", "LinkHide/333/font.html")
-        Assert.Equal("fonthide font fonthide", Site.Scalar("select group_concat(cms_type, ' ') from (select cms_type from cms_link where cms_id between 331 and 333 order by cms_id)"))
+        Assert.Equal("fonthide font fonthide", Site.Column("link", "cms_type", "cms_id between 331 and 333"))
     End Sub
 
     <Fact>
@@ -123,6 +123,6 @@ Public Class JobsTests
         Assert.Equal(Site.Alert(), Site.Request("ads", "LinkMoveToLast/342"))
         Site.Request("ads", "LinkMoveToNext/341")
         Site.Request("ads", "LinkMoveToNext/343")
-        Assert.Equal("9,3,10", Site.Scalar("select group_concat(cms_sort) from (select cms_sort from cms_link order by cms_id)"))
+        Assert.Equal("9 3 10", Site.Column("link", "cms_sort", "1=1"))
     End Sub
 End Class

@@ -15,16 +15,11 @@ Public Class ShopTests
         Return Site.Request("shop", query, fields)
     End Function
 
-    ' The values of column v of a select, joined by spaces.
-    Private Function Rows(ByVal sql As String) As String
-        Return CStr(Site.Scalar("select group_concat(v, ' ') from (" & sql & ")"))
-    End Function
-
     <Fact>
     Public Sub PubByxxMakesUnassignedCodesAndRefusesACountOfNought()
         Site.Execute("insert into cms_ShopCoupon(cms_id,cms_FaceValue) values (1201,10)")
         Assert.Equal(Site.Alert("恭喜,批量生成了3张优惠券号!"), Shop("PubByxx/1201", "Num", "3"))
-        Assert.Equal("11|0|10.0 11|0|10.0 11|0|10.0", Rows("select length(cms_CouponNum)||'|'||cms_UseFlag||'|'||cms_AvailableMoney as v from cms_ShopCouponUser where cms_CouponID=1201 and cms_UserName='' and cms_CouponNum like 'C%'"))
+        Assert.Equal("11|0|10.0 11|0|10.0 11|0|10.0", Site.Column("ShopCouponUser", "length(cms_CouponNum)||'|'||cms_UseFlag||'|'||cms_AvailableMoney", "cms_CouponID=1201 and cms_UserName='' and cms_CouponNum like 'C%'"))
         Assert.Equal("对不起,输入的生成张数必须大于0", Shop("PubByxx/1201", "Num", "0"))
         Assert.Equal(3L, Site.Scalar("select count(*) from cms_ShopCouponUser where cms_CouponID=1201"))
     End Sub
@@ -34,7 +29,7 @@ Public Class ShopTests
         Site.Execute("insert into cms_ShopCoupon(cms_id,cms_FaceValue) values (1202,25);
             insert into cms_user(cms_Name,cms_GroupID) values ('shop_g1',1202),('shop_g2',1203),('shop_g3',1204)")
         Assert.Equal(Site.Alert("恭喜,成功发放2个用户!"), Shop("PubByUserGroupSave/1202", "GroupID", "1202, 1203"))
-        Assert.Equal("shop_g1:25.0 shop_g2:25.0", Rows("select cms_UserName||':'||cms_AvailableMoney as v from cms_ShopCouponUser where cms_CouponID=1202 order by cms_id"))
+        Assert.Equal("shop_g1:25.0 shop_g2:25.0", Site.Column("ShopCouponUser", "cms_UserName||':'||cms_AvailableMoney", "cms_CouponID=1202"))
         Assert.Equal("对不起,您没有选择用户组", Shop("PubByUserGroupSave/1202", "GroupID", "1204;x"))
     End Sub
 
@@ -42,7 +37,7 @@ Public Class ShopTests
     Public Sub PubByUserSaveGivesACodeToEachNamedUser()
         Site.Execute("insert into cms_ShopCoupon(cms_id,cms_FaceValue) values (1203,5)")
         Assert.Equal(Site.Alert("恭喜,成功发放2个用户!"), Shop("PubByUserSave/1203", "user", "shop_u1, o'shop"))
-        Assert.Equal("shop_u1:5.0 o'shop:5.0", Rows("select cms_UserName||':'||cms_AvailableMoney as v from cms_ShopCouponUser where cms_CouponID=1203 order by cms_id"))
+        Assert.Equal("shop_u1:5.0 o'shop:5.0", Site.Column("ShopCouponUser", "cms_UserName||':'||cms_AvailableMoney", "cms_CouponID=1203"))
         Assert.Equal("对不起,您没有选择用户", Shop("PubByUserSave/1203", "user", " "))
     End Sub
 
@@ -54,7 +49,7 @@ Public Class ShopTests
         Assert.Equal("True", Shop("CouponSave/add", fields))
         Dim id = Site.Scalar("select cms_id from cms_ShopCoupon where cms_name='shop_c2'")
         Assert.Equal(Site.Alert(), Shop("CouponSave/edit/" & id, "Coupon", "shop_c2'", "BeginDate", "2024-06-01", "EndDate", "2024-09-30", "FaceValue", "20.5", "MaxDiscount", "1", "CouponType", "2", "MinAmount", "90", "Status", "0"))
-        Assert.Equal("shop_c1|10.0|5.0|1|50.0|1|2024-12-31 shop_c2'|20.5|1.0|2|90.0|0|2024-09-30", Rows("select cms_name||'|'||cms_FaceValue||'|'||cms_MaxDiscount||'|'||cms_CouponType||'|'||cms_MinAmount||'|'||cms_Status||'|'||cms_EndDate as v from cms_ShopCoupon where cms_name like 'shop_c%' order by cms_id"))
+        Assert.Equal("shop_c1|10.0|5.0|1|50.0|1|2024-12-31 shop_c2'|20.5|1.0|2|90.0|0|2024-09-30", Site.Column("ShopCoupon", "cms_name||'|'||cms_FaceValue||'|'||cms_MaxDiscount||'|'||cms_CouponType||'|'||cms_MinAmount||'|'||cms_Status||'|'||cms_EndDate", "cms_name like 'shop_c%'"))
         Assert.Equal("True", Shop("CouponDel/" & (id - 1) & ", " & id))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_ShopCoupon where cms_name like 'shop_c%'"))
     End Sub
@@ -63,13 +58,13 @@ Public Class ShopTests
     Public Sub DeliveryUpdateAddsEditsAndDeletesRates()
         Assert.Equal(Site.Alert("恭喜您！保存设置成功！"), Shop("DeliveryUpdate/add", "Order", "", "ExpressID", "1", "ToCity", "Shop'ville", "carriage", "5", "fweight", "1", "cFee", "2", "wFee", "0.5", "DefaultCity", "FR"))
         Shop("DeliveryUpdate/add", "Order", "2", "ExpressID", "1", "ToCity", "ShopTown", "carriage", "6", "fweight", "1", "cFee", "2", "wFee", "1", "DefaultCity", "FR")
-        Dim ids = Rows("select cms_id as v from cms_Delivery where cms_ToCity like 'Shop%' order by cms_id").Split(" "c)
+        Dim ids = Site.Column("Delivery", "cms_id", "cms_ToCity like 'Shop%'").Split(" "c)
         Assert.Equal(Site.Alert(), Shop("DeliveryUpdate/edit", "pre_id", ids(0) & ", " & ids(1), "isDefault", ids(1),
                                   "ExpressID" & ids(0), "7", "Order" & ids(0), "3", "ToCity" & ids(0), "ShopA", "carriage" & ids(0), "4", "fweight" & ids(0), "1", "cFee" & ids(0), "1", "wFee" & ids(0), "1", "DefaultCity" & ids(0), "IT",
                                   "ExpressID" & ids(1), "8", "Order" & ids(1), "4", "ToCity" & ids(1), "ShopB", "carriage" & ids(1), "9", "fweight" & ids(1), "2", "cFee" & ids(1), "3", "wFee" & ids(1), "0", "DefaultCity" & ids(1), "DE"))
-        Assert.Equal("ShopA|7|3|4.0|IT|0 ShopB|8|4|9.0|DE|1", Rows("select cms_ToCity||'|'||cms_ExpressID||'|'||cms_orderid||'|'||cms_carriage||'|'||cms_DefaultCity||'|'||cms_isDefault as v from cms_Delivery where cms_ToCity like 'Shop%' order by cms_id"))
+        Assert.Equal("ShopA|7|3|4.0|IT|0 ShopB|8|4|9.0|DE|1", Site.Column("Delivery", "cms_ToCity||'|'||cms_ExpressID||'|'||cms_orderid||'|'||cms_carriage||'|'||cms_DefaultCity||'|'||cms_isDefault", "cms_ToCity like 'Shop%'"))
         Assert.Equal(Site.Alert("删除成功！"), Shop("DeliveryUpdate/del/" & ids(0)))
-        Assert.Equal("ShopB", Rows("select cms_ToCity as v from cms_Delivery where cms_ToCity like 'Shop%'"))
+        Assert.Equal("ShopB", Site.Column("Delivery", "cms_ToCity", "cms_ToCity like 'Shop%'"))
     End Sub
 
     <Fact>
@@ -77,12 +72,12 @@ Public Class ShopTests
         Assert.Equal(Site.Alert(), Shop("DeliveryType/add", "name", "ShopPost", "enname", "post", "orderid", ""))
         Shop("DeliveryType/add", "name", "ShopShip", "enname", "ship", "orderid", "3")
         Assert.Equal("请输入付款方式名!", Shop("DeliveryType/add", "name", "", "enname", "none"))
-        Dim ids = Rows("select cms_id as v from cms_DeliveryType where cms_name like 'Shop%' order by cms_id").Split(" "c)
+        Dim ids = Site.Column("DeliveryType", "cms_id", "cms_name like 'Shop%'").Split(" "c)
         Shop("DeliveryType/edit", "pre_id", ids(0) & "," & ids(1), "isDefault", ids(0), "Name" & ids(0), "ShopMail", "orderid" & ids(0), "7", "enname" & ids(0), "mail",
              "Name" & ids(1), "ShopBoat", "orderid" & ids(1), "8", "enname" & ids(1), "boat")
-        Assert.Equal("ShopMail|mail|7|1 ShopBoat|boat|8|0", Rows("select cms_name||'|'||cms_enname||'|'||cms_orderid||'|'||cms_isDefault as v from cms_DeliveryType where cms_name like 'Shop%' order by cms_id"))
+        Assert.Equal("ShopMail|mail|7|1 ShopBoat|boat|8|0", Site.Column("DeliveryType", "cms_name||'|'||cms_enname||'|'||cms_orderid||'|'||cms_isDefault", "cms_name like 'Shop%'"))
         Assert.Equal(Site.Alert(), Shop("DeliveryType/del", "pre_id", ids(0)))
-        Assert.Equal("ShopBoat", Rows("select cms_name as v from cms_DeliveryType where cms_name like 'Shop%'"))
+        Assert.Equal("ShopBoat", Site.Column("DeliveryType", "cms_name", "cms_name like 'Shop%'"))
     End Sub
 
     <Fact>
@@ -90,10 +85,10 @@ Public Class ShopTests
         Assert.Equal(Site.Alert(), Shop("PaymentType/add", "TypeName", "ShopBank", "Discount", "0", "OrderID", ""))
         Shop("PaymentType/add", "TypeName", "ShopCard", "Discount", "1.5", "OrderID", "2")
         Assert.Equal("加收费用必须用数字!", Shop("PaymentType/add", "TypeName", "ShopCash", "Discount", ""))
-        Dim ids = Rows("select cms_id as v from cms_PaymentType where cms_Name like 'Shop%' order by cms_id").Split(" "c)
+        Dim ids = Site.Column("PaymentType", "cms_id", "cms_Name like 'Shop%'").Split(" "c)
         Shop("PaymentType/edit", "pre_id", ids(0) & "," & ids(1), "isDefault", ids(1), "Name" & ids(0), "ShopWire", "Discount" & ids(0), "0.5", "OrderID" & ids(0), "4",
              "Name" & ids(1), "ShopCredit", "Discount" & ids(1), "2", "OrderID" & ids(1), "5")
-        Assert.Equal("ShopWire|0.5|4|0 ShopCredit|2.0|5|1", Rows("select cms_Name||'|'||cms_Discount||'|'||cms_orderid||'|'||cms_isDefault as v from cms_PaymentType where cms_Name like 'Shop%' order by cms_id"))
+        Assert.Equal("ShopWire|0.5|4|0 ShopCredit|2.0|5|1", Site.Column("PaymentType", "cms_Name||'|'||cms_Discount||'|'||cms_orderid||'|'||cms_isDefault", "cms_Name like 'Shop%'"))
         Assert.Equal(Site.Alert(), Shop("PaymentType/del/" & ids(0) & "," & ids(1)))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_PaymentType where cms_Name like 'Shop%'"))
     End Sub
@@ -127,7 +122,7 @@ Public Class ShopTests
         Site.Execute("insert into cms_OrderItem(cms_id,cms_orderid) values (1208,1208),(1209,1208)")
         Assert.Equal(Site.Alert("恭喜，订单商品修改成功"), Shop("doModifyProductSave", "pre_id", "1208,1209", "Amount1208", "2", "PriceOriginal1208", "11", "RealPrice1208", "8.5", "AttributeCart1208", "red",
                                                       "Amount1209", "3", "PriceOriginal1209", "44", "RealPrice1209", "33", "AttributeCart1209", "L"))
-        Assert.Equal("2|11.0|8.5|red 3|44.0|33.0|L", Rows("select cms_Amount||'|'||cms_PriceOriginal||'|'||cms_RealPrice||'|'||cms_AttributeCart as v from cms_OrderItem where cms_orderid=1208 order by cms_id"))
+        Assert.Equal("2|11.0|8.5|red 3|44.0|33.0|L", Site.Column("OrderItem", "cms_Amount||'|'||cms_PriceOriginal||'|'||cms_RealPrice||'|'||cms_AttributeCart", "cms_orderid=1208"))
     End Sub
 
     ' A product that is already a line of another order is still added to this one, once.
@@ -137,7 +132,7 @@ Public Class ShopTests
             insert into cms_OrderItem(cms_orderid,cms_proid) values (1299,1211)")
         Assert.Equal(Site.Alert("恭喜，已成功将选中的商品加入订单中!"), Shop("ProAddToOrder/1210/1211, 1212"))
         Shop("ProAddToOrder/1210/1212")
-        Assert.Equal("1211|10.0|9.0|9.0|9.0|1|1 1212|40.0|35.0|35.0|35.0|1|0", Rows("select cms_proid||'|'||cms_PriceOriginal||'|'||cms_Price||'|'||cms_RealPrice||'|'||cms_TotalPrice||'|'||cms_Amount||'|'||cms_ServiceTerm as v from cms_OrderItem where cms_orderid=1210 order by cms_id"))
+        Assert.Equal("1211|10.0|9.0|9.0|9.0|1|1 1212|40.0|35.0|35.0|35.0|1|0", Site.Column("OrderItem", "cms_proid||'|'||cms_PriceOriginal||'|'||cms_Price||'|'||cms_RealPrice||'|'||cms_TotalPrice||'|'||cms_Amount||'|'||cms_ServiceTerm", "cms_orderid=1210"))
         Assert.Equal("参数错误!", Shop("ProAddToOrder/1210/1211;x"))
     End Sub
 
@@ -162,9 +157,9 @@ Public Class ShopTests
         Assert.Equal(Site.Alert("恭喜，信息修改成功！"), Shop("ShopUserOrderSave/add", "ContactMan", "Ann", "Address", "Road 1", "UserName", "shop_o1", "prov", "P1", "town", "T1", "city", "C1"))
         Shop("ShopUserOrderSave/add", "ContactMan", "Bob", "UserName", "shop_o2")
         Shop("ShopUserOrderSave/add", "ContactMan", "Cy", "UserName", "shop_o3")
-        Dim ids = Rows("select cms_id as v from cms_ShopUserOrder where cms_UserName like 'shop_o%' order by cms_id").Split(" "c)
+        Dim ids = Site.Column("ShopUserOrder", "cms_id", "cms_UserName like 'shop_o%'").Split(" "c)
         Assert.Equal(Site.Alert("恭喜，信息修改成功！"), Shop("ShopUserOrderSave/edit/" & ids(1), "ContactMan", "Bob's", "Address", "Road 2", "Zip", "222", "UserName", "shop_o2", "prov", "P2", "town", "T2", "city", "C2"))
-        Assert.Equal("Ann|Road 1|P1[taldebex:1]T1[taldebex:1]C1 Bob's|Road 2|P2[taldebex:1]T2[taldebex:1]C2 Cy||[taldebex:1][taldebex:1]", Rows("select cms_ContactMan||'|'||cms_Address||'|'||cms_Province as v from cms_ShopUserOrder where cms_UserName like 'shop_o%' order by cms_id"))
+        Assert.Equal("Ann|Road 1|P1[taldebex:1]T1[taldebex:1]C1 Bob's|Road 2|P2[taldebex:1]T2[taldebex:1]C2 Cy||[taldebex:1][taldebex:1]", Site.Column("ShopUserOrder", "cms_ContactMan||'|'||cms_Address||'|'||cms_Province", "cms_UserName like 'shop_o%'"))
         Assert.Equal(Site.Alert(), Shop("ShopUserOrderDel/" & ids(0)))
         Assert.Equal(Site.Alert(), Shop("ShopUserOrderAllDel", "pre_id", ids(1) & ", " & ids(2)))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_ShopUserOrder where cms_UserName like 'shop_o%'"))
@@ -178,7 +173,7 @@ Public Class ShopTests
         Assert.Equal(Site.Alert("恭喜你！保存发货信息成功！"), Shop("DoDeliverGoods/1219", "DeliverDate", "2024-05-01", "ExpressCompany", "EMS", "ExpressNumber", "E123", "HandlerName", "Tom", "Remark", "fragile"))
         Assert.Equal("此订单已经发过货!", Shop("DoDeliverGoods/1219", "DeliverDate", "2024-05-02", "ExpressCompany", "UPS", "ExpressNumber", "U9", "HandlerName", "Tom"))
         Assert.Equal("1|2024-05-01", Site.Scalar("select cms_DeliverStatus||'|'||cms_DeliveryDate from cms_Order where cms_id=1219"))
-        Assert.Equal("shop_d|EMS|E123|Tom|fragile|2024-05-01|0", Rows("select cms_UserName||'|'||cms_ExpressCompany||'|'||cms_ExpressNumber||'|'||cms_HandlerName||'|'||cms_Remark||'|'||cms_DeliverDate||'|'||cms_Status as v from cms_LogDeliver where cms_OrderID='SO1219'"))
+        Assert.Equal("shop_d|EMS|E123|Tom|fragile|2024-05-01|0", Site.Column("LogDeliver", "cms_UserName||'|'||cms_ExpressCompany||'|'||cms_ExpressNumber||'|'||cms_HandlerName||'|'||cms_Remark||'|'||cms_DeliverDate||'|'||cms_Status", "cms_OrderID='SO1219'"))
     End Sub
 
     <Fact>
@@ -187,7 +182,7 @@ Public Class ShopTests
         Assert.Equal("发票抬头必须填写", Shop("DoSaveInvoice/1220", "InvoiceDate", "2024-05-06", "InvoiceTitle", "", "HandlerName", "Ann"))
         Assert.Equal(Site.Alert("恭喜你！保存开发票信息成功！"), Shop("DoSaveInvoice/1220", "InvoiceDate", "2024-05-06", "InvoiceType", "VAT", "InvoiceNum", "N2", "InvoiceTitle", "Co", "MoneyTotal", "30", "HandlerName", "Ann", "InvoiceBank", "IB"))
         Assert.Equal(1L, Site.Scalar("select cms_Invoiced from cms_Order where cms_id=1220"))
-        Assert.Equal("游客|Guest|VAT|N2|2024-05-06|30.0|admin|Ann|IB", Rows("select cms_UserName||'|'||cms_ClientName||'|'||cms_InvoiceType||'|'||cms_InvoiceNum||'|'||cms_InvoiceDate||'|'||cms_MoneyTotal||'|'||cms_Inputer||'|'||cms_HandlerName||'|'||cms_InvoiceBank as v from cms_LogInvoice where cms_OrderID='SO1220'"))
+        Assert.Equal("游客|Guest|VAT|N2|2024-05-06|30.0|admin|Ann|IB", Site.Column("LogInvoice", "cms_UserName||'|'||cms_ClientName||'|'||cms_InvoiceType||'|'||cms_InvoiceNum||'|'||cms_InvoiceDate||'|'||cms_MoneyTotal||'|'||cms_Inputer||'|'||cms_HandlerName||'|'||cms_InvoiceBank", "cms_OrderID='SO1220'"))
     End Sub
 
     ' The seller (the member named admin) is credited each line's total once; a second payout is refused.
@@ -202,7 +197,7 @@ Public Class ShopTests
         Assert.Equal("对不起，该订单已支付过。不能重复支付!", Shop("DoPayMoney/SO1221", "PayDate", "2024-05-08"))
         Assert.Equal(1L, Site.Scalar("select cms_PayToUser from cms_Order where cms_id=1221"))
         Assert.Equal(money + 25.5, Site.Scalar("select cms_Money from cms_user where cms_Name='admin'"))
-        Assert.Equal("18.0|1|payout 7.5|1|payout", Rows("select cms_Money||'|'||cms_IncomeOrPayOut||'|'||cms_Remark as v from cms_LogMoney where cms_OrderID='SO1221' order by cms_id"))
+        Assert.Equal("18.0|1|payout 7.5|1|payout", Site.Column("LogMoney", "cms_Money||'|'||cms_IncomeOrPayOut||'|'||cms_Remark", "cms_OrderID='SO1221'"))
     End Sub
 
     ' Payments add up to the total at most; the stock goes down at the first payment only.
@@ -229,7 +224,7 @@ Public Class ShopTests
         Assert.Equal(Site.Alert("恭喜你！退款成功！"), Shop("DoRefundMoney/1223", "PayDate", "2024-05-11", "Money", "20.5", "Remark", "broken"))
         Assert.Equal("39.5|2", Site.Scalar("select cms_MoneyReceipt||'|'||cms_PayStatus from cms_Order where cms_id=1223"))
         Assert.Equal(21.5, Site.Scalar("select cms_Money from cms_user where cms_Name='shop_r'"))
-        Assert.Equal("Rae|20.5|1|broken", Rows("select cms_ClientName||'|'||cms_Money||'|'||cms_IncomeOrPayOut||'|'||cms_Remark as v from cms_LogMoney where cms_OrderID='SO1223'"))
+        Assert.Equal("Rae|20.5|1|broken", Site.Column("LogMoney", "cms_ClientName||'|'||cms_Money||'|'||cms_IncomeOrPayOut||'|'||cms_Remark", "cms_OrderID='SO1223'"))
     End Sub
 
     <Fact>
@@ -246,14 +241,14 @@ Public Class ShopTests
         Assert.Equal(Site.Alert("抢购任务添加成功！"), Shop("LimitBuySave", "TaskName", "shop_t", "LimitBuyBeginTime", "2024-06-01 12:00", "LimitBuyEndTime", "2024-06-01 13:00", "Status", "1", "TaskType", "1", "TemplateID", "2", "AddDate", "2024-05-01"))
         Dim id = Site.Scalar("select cms_id from cms_ShopLimitBuy where cms_TaskName='shop_t'")
         Assert.Equal(Site.Alert("抢购任务修改成功！"), Shop("LimitBuySave/" & id, "TaskName", "shop_t2", "LimitBuyBeginTime", "2024-06-02 12:00", "LimitBuyEndTime", "2024-06-02 13:00", "Status", "0", "Intro", "cheap", "TaskType", "2", "TemplateID", "3", "AddDate", "2024-05-02"))
-        Assert.Equal("shop_t2|2024-06-02 12:00|2024-06-02 13:00|0|cheap|2|3|2024-05-02", Rows("select cms_TaskName||'|'||cms_LimitBuyBeginTime||'|'||cms_LimitBuyEndTime||'|'||cms_Status||'|'||cms_Intro||'|'||cms_TaskType||'|'||cms_TemplateID||'|'||cms_AddDate as v from cms_ShopLimitBuy where cms_TaskName like 'shop_t%'"))
+        Assert.Equal("shop_t2|2024-06-02 12:00|2024-06-02 13:00|0|cheap|2|3|2024-05-02", Site.Column("ShopLimitBuy", "cms_TaskName||'|'||cms_LimitBuyBeginTime||'|'||cms_LimitBuyEndTime||'|'||cms_Status||'|'||cms_Intro||'|'||cms_TaskType||'|'||cms_TemplateID||'|'||cms_AddDate", "cms_TaskName like 'shop_t%'"))
     End Sub
 
     <Fact>
     Public Sub BatchSaveLimitBuySetsTheSaleOnEachPostedProduct()
         Site.Execute("insert into cms_product(cms_id) values (1227),(1228),(1229)")
         Assert.Equal("恭喜,批量设置抢购商品成功!", Shop("BatchSaveLimitBuy", "pre_id", "1227, 1228", "IsLimitbuy", "1", "LimitBuyTaskID1", "4", "LimitBuyPrice", "7.5", "LimitBuyAmount", "20"))
-        Assert.Equal("1|4|7.5|20 1|4|7.5|20 0|0|0.0|0", Rows("select cms_IsLimitbuy||'|'||cms_LimitBuyTaskID||'|'||cms_LimitBuyPrice||'|'||cms_LimitBuyAmount as v from cms_product where cms_id between 1227 and 1229 order by cms_id"))
+        Assert.Equal("1|4|7.5|20 1|4|7.5|20 0|0|0.0|0", Site.Column("product", "cms_IsLimitbuy||'|'||cms_LimitBuyTaskID||'|'||cms_LimitBuyPrice||'|'||cms_LimitBuyAmount", "cms_id between 1227 and 1229"))
     End Sub
 
     <Fact>

@@ -98,6 +98,16 @@ Public Class Site
     Public Shared Function Alert(Optional ByVal text As String = "") As String
         Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
     End Function
+
+    ' The values of column v of a select, joined by spaces.
+    Public Function Rows(ByVal sql As String) As String
+        Return CStr(Scalar("select group_concat(v, ' ') from (" & sql & ")"))
+    End Function
+
+    ' The values of cols for the rows of cms_<table> that match where, in id order, joined by spaces.
+    Public Function Column(ByVal table As String, ByVal cols As String, ByVal where As String) As String
+        Return Rows("select " & cols & " as v from cms_" & table & " where " & where & " order by cms_id")
+    End Function
 End Class
 
 <CollectionDefinition("site")>

@@ -50,7 +50,7 @@ Public Class SystemTests
         Assert.Equal(Site.Alert("保存成功!"), Site.Request("system", "PayMentPlatSave/902", "PlatName", "B'2", "Note", "n", "AccountID", "acc", "MD5Key", "k", "Rate", "1.5", "isdisabled", "1", "PlatReg", "http://r", "RateByUser", ""))
         Assert.Equal("B'2|n|acc|k|1.5|1|0|http://r", Site.Scalar("select cms_Name||'|'||cms_des||'|'||cms_AccountID||'|'||cms_MD5Key||'|'||cms_Rate||'|'||cms_IsDisabled||'|'||cms_RateByUser||'|'||cms_PlatReg from cms_PaymentPlat where cms_id=902"))
         Assert.Equal(Site.Alert(), Site.Request("system", "PayMentPlatDoSave", "IsDefault", "902", "OrderID901", "30", "OrderID902", "10", "OrderID903", "20", "IsDisabled903", "on"))
-        Assert.Equal("901:30:0:902 902:10:0:902 903:20:1:902", Site.Scalar("select group_concat(cms_id||':'||cms_OrderID||':'||cms_IsDisabled||':'||cms_IsDefault, ' ') from (select * from cms_PaymentPlat where cms_id>900 order by cms_id)"))
+        Assert.Equal("901:30:0:902 902:10:0:902 903:20:1:902", Site.Column("PaymentPlat", "cms_id||':'||cms_OrderID||':'||cms_IsDisabled||':'||cms_IsDefault", "cms_id>900"))
         Assert.Equal(Site.Alert("恭喜,操作成功！ "), Site.Request("system", "PayMentPlatDisabled/1/901"))
         Assert.Equal(1L, Site.Scalar("select cms_IsDisabled from cms_PaymentPlat where cms_id=901"))
     End Sub
@@ -106,7 +106,7 @@ Public Class SystemTests
         Assert.False(File.Exists(cached))
         Assert.Equal("没有权限,请先登录!", Site.Request("system", "ManagerDelAll", False, "pre_id", "912"))
         Assert.Equal(Site.Alert(), Site.Request("system", "ManagerDelAll", "pre_id", "1, 912,913"))
-        Assert.Equal("1", CStr(Site.Scalar("select group_concat(cms_id) from cms_manager where cms_id=1 or cms_id>900")))
+        Assert.Equal("1", Site.Column("manager", "cms_id", "cms_id=1 or cms_id>900"))
     End Sub
 
     <Fact>
@@ -120,7 +120,7 @@ Public Class SystemTests
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminHide", "pre_id", root & ", " & other))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminNoHide/" & other))
         Assert.Equal(Site.Alert("已经成功移动分类"), Site.Request("system", "TemplateAdminMove", "pre_id", other & "," & root, "pre_upid_to", root))
-        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Scalar("select group_concat(cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type, ' ') from (select * from cms_type where cms_enname in ('aroot','aother','anameless') order by cms_id)"))
+        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Column("type", "cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type", "cms_enname in ('aroot','aother','anameless')"))
     End Sub
 
     <Fact>
@@ -128,6 +128,6 @@ Public Class SystemTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type,cms_upid) values (921,'p',3,0),(922,'c',3,921),(923,'x',3,0)")
         Assert.Equal(Site.Alert("请先删除该分类的子类") & Site.Alert(), Site.Request("system", "TemplateAdminDel/921"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminDelAll", "pre_id", "922, 923"))
-        Assert.Equal("921", CStr(Site.Scalar("select group_concat(cms_id) from cms_type where cms_id between 921 and 923")))
+        Assert.Equal("921", Site.Column("type", "cms_id", "cms_id between 921 and 923"))
     End Sub
 End Class

@@ -20,7 +20,7 @@ Public Class TemplateTests
         Assert.Equal("<textarea>a</textarea>", File.ReadAllText(Html("saved.html")))
         Assert.Equal(Site.Alert(" 操作被禁止 "), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.vb", "content", "x"))
         Assert.False(File.Exists(Html("saved.vb")))
-        Assert.Equal("1 0", Site.Scalar("select group_concat(cms_ResultTF, ' ') from (select cms_ResultTF from cms_Log where cms_des like '%saved.%' order by cms_id)"))
+        Assert.Equal("1 0", Site.Column("Log", "cms_ResultTF", "cms_des like '%saved.%'"))
     End Sub
 
     <Fact>
@@ -52,6 +52,6 @@ Public Class TemplateTests
         Assert.Equal("自定义标签名不能为空", Site.Request("template", "SelfLabelSave/" & bye, "pre_name", "", "pre_content", "z"))
         Assert.Equal("bye2|f2|" & New MainClass.MainClass_Fun().encodeHtml("<i>B</i>"), Site.Scalar("select cms_name||'|'||cms_des||'|'||cms_content from cms_selflabel where cms_id=" & bye))
         Assert.Equal(Site.Alert(), Site.Request("template", "SelfLabelDel/" & bye))
-        Assert.Equal("hello", CStr(Site.Scalar("select group_concat(cms_name) from cms_selflabel where cms_name in ('hello','bye','bye2')")))
+        Assert.Equal("hello", Site.Column("selflabel", "cms_name", "cms_name in ('hello','bye','bye2')"))
     End Sub
 End Class

@@ -9,10 +9,6 @@ Public Class ToolTests
         Me.Site = site
     End Sub
 
-    Private Function Ids(ByVal table As String, ByVal where As String) As String
-        Return CStr(Site.Scalar("select group_concat(cms_id) from (select cms_id from " & table & " where " & where & " order by cms_id)"))
-    End Function
-
     Private Function Config(ByVal name As String) As String
         Return Path.Combine(Site.Root, "template", "default", "config", name)
     End Function
@@ -22,7 +18,7 @@ Public Class ToolTests
         Site.Execute("insert into cms_Log(cms_id,cms_name) values (901,'a'),(902,'b'),(903,'c')")
         Assert.Equal("True", Site.Request("tool", "LogDel/901, 902"))
         Assert.Equal("True", Site.Request("tool", "LogDel/903,x"))
-        Assert.Equal("903", Ids("cms_Log", "cms_id between 901 and 903"))
+        Assert.Equal("903", Site.Column("Log", "cms_id", "cms_id between 901 and 903"))
     End Sub
 
     <Fact>
@@ -35,7 +31,7 @@ Public Class ToolTests
         Assert.Equal("Weekly|0", Site.Scalar("select cms_TaskName||'|'||cms_starttype from cms_Task where cms_id=" & id))
         Site.Execute("insert into cms_Task(cms_id) values (961),(962)")
         Assert.Equal(Site.Alert(""), Site.Request("tool", "TaskAllDel", "pre_id", id & ", 961"))
-        Assert.Equal("962", Ids("cms_Task", "cms_id in (" & id & ",961,962)"))
+        Assert.Equal("962", Site.Column("Task", "cms_id", "cms_id in (" & id & ",961,962)"))
     End Sub
 
     ' Backups get the time as their name; restore copies one back over the database file, delall deletes them.
@@ -50,7 +46,7 @@ Public Class ToolTests
         Assert.Equal(2, backups.Length)
         Site.Execute("delete from cms_info where cms_id=971")
         Assert.Equal(Site.Alert("恢复成功!"), Site.Request("tool", "restore/" & backups(0)))
-        Assert.Equal("971", Ids("cms_info", "cms_id=971"))
+        Assert.Equal("971", Site.Column("info", "cms_id", "cms_id=971"))
         Assert.Equal(Site.Alert("删除完毕"), Site.Request("tool", "delall", "pre_id", String.Join(",", backups)))
         Assert.Empty(Directory.GetFiles(folder))
     End Sub
@@ -89,7 +85,7 @@ Public Class ToolTests
         Assert.Equal(Site.Alert(""), Site.Request("tool", "InfoDel/1001"))
         Assert.Equal(Site.Alert(""), Site.Request("tool", "InfoDel", "pre_id", "1002, 1003"))
         Site.Request("tool", "InfoDel", "pre_id", "1004;x")
-        Assert.Equal("1004", Ids("cms_info", "cms_id between 1001 and 1004"))
+        Assert.Equal("1004", Site.Column("info", "cms_id", "cms_id between 1001 and 1004"))
     End Sub
 
     ' SaveRepWord keeps the usable "old=new" lines and starts doReplace over the id range, which pages on to its end.

@@ -16,8 +16,6 @@ Public Class UserTests
         smtp.Take()
     End Sub
 
-    ' What Fun.alertMsg writes: the alert, if any, then back to the referring page.
-
     Private Function Value(ByVal sql As String) As String
         Return Convert.ToString(Site.Scalar(sql), Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -31,7 +29,7 @@ Public Class UserTests
     End Sub
 
     Private Function Members(ByVal cols As String) As String
-        Return Value("select group_concat(" & cols & ", ' ') from (select * from cms_user where cms_id between 7001 and 7003 order by cms_id)")
+        Return Site.Column("user", cols, "cms_id between 7001 and 7003")
     End Function
 
     ' The recipients of the mails that arrived, and each mail's text.
@@ -61,7 +59,7 @@ Public Class UserTests
         Assert.Equal(Site.Alert("操作失败!"), Site.Request("user", "RenewSave/7099", "InOrOut", "1", "Money", "5", "PayTime", "2026-03-05", "Remark", "x"))
         Assert.Equal("40.0 10.0 0.0", Members("cms_Money"))
         Assert.Equal("9.5:1:2026-03-04 00:00:00:cash:admin 20.0:2:2026-03-05 00:00:00:refund:admin",
-                     Value("select group_concat(cms_Money||':'||cms_IncomeOrPayOut||':'||cms_PayTime||':'||cms_Remark||':'||cms_Inputer, ' ') from (select * from cms_LogMoney where cms_UserName='ann' order by cms_id)"))
+                     Site.Column("LogMoney", "cms_Money||':'||cms_IncomeOrPayOut||':'||cms_PayTime||':'||cms_Remark||':'||cms_Inputer", "cms_UserName='ann'"))
     End Sub
 
     <Fact>
@@ -75,7 +73,7 @@ Public Class UserTests
                                                             "EndDate", "someday", "GroupName", "Bad", "CardType", "0"))
         Assert.Equal("3", Value("select count(distinct cms_CardNum) from cms_UserCard where cms_GroupName='Gold' and cms_CardNum glob 'VIP[0-9][0-9][0-9][0-9][0-9][0-9][0-9]'
                                  and cms_CardPass glob '[0-9][0-9][0-9][0-9][0-9][0-9]' and cms_Money=50 and cms_GroupID=2 and cms_CardType=0 and cms_IsUsed=0"))
-        Assert.Equal("||10.0|5.0|2|1,2|2030-06-30|1", Value("select group_concat(cms_CardNum||'|'||cms_CardPass||'|'||cms_Money||'|'||cms_ValidNum||'|'||cms_ValidUnit||'|'||cms_AllowGroupID||'|'||cms_EndDate||'|'||cms_CardType) from cms_UserCard where cms_GroupName in ('Web','Bad')"))
+        Assert.Equal("||10.0|5.0|2|1,2|2030-06-30|1", Site.Column("UserCard", "cms_CardNum||'|'||cms_CardPass||'|'||cms_Money||'|'||cms_ValidNum||'|'||cms_ValidUnit||'|'||cms_AllowGroupID||'|'||cms_EndDate||'|'||cms_CardType", "cms_GroupName in ('Web','Bad')"))
     End Sub
 
     <Fact>
@@ -83,7 +81,7 @@ Public Class UserTests
         Site.Execute("insert into cms_UserCard(cms_id,cms_CardNum) values (7101,'a'),(7102,'b'),(7103,'c')")
         Assert.Equal(Site.Alert(), Site.Request("user", "UserCardDel", "pre_id", "7101, 7103"))
         Assert.Equal(Site.Alert(), Site.Request("user", "UserCardDel", "pre_id", "7102;x"))
-        Assert.Equal("7102", Value("select group_concat(cms_id) from cms_UserCard where cms_id between 7101 and 7103"))
+        Assert.Equal("7102", Site.Column("UserCard", "cms_id", "cms_id between 7101 and 7103"))
     End Sub
 
     <Fact>
@@ -102,13 +100,13 @@ Public Class UserTests
         Assert.Equal(Site.Alert(), Site.Request("user", "TemplateUserAdd", "pre_name", "Gold", "pre_enname", "gold", "pre_upid", "0", "pre_sort", "2"))
         Site.Request("user", "TemplateUserAdd", "pre_name", "Silver", "pre_enname", "silver", "pre_upid", "0")
         Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("user", "TemplateUserAdd", "pre_name", "", "pre_enname", "none"))
-        Dim ids = Value("select group_concat(cms_id) from (select cms_id from cms_type where cms_type=4 order by cms_id)").Split(","c)
+        Dim ids = Site.Column("type", "cms_id", "cms_type=4").Split(" "c)
         Site.Request("user", "TemplateUserEdit", "pre_id", "0," & ids(0) & ", " & ids(1), "pre_name", "⒜Gold+⒜Silver+", "pre_enname", "⒜g⒜s", "pre_sort", "⒜5⒜6",
                      "pre_template", "⒜⒜", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜")
         Site.Request("user", "TemplateUserHide", "pre_id", ids(0) & ", " & ids(1))
         Site.Request("user", "TemplateUserNoHide/" & ids(1))
         Assert.Equal(Site.Alert("已经成功移动分类！"), Site.Request("user", "TemplateUserMove", "pre_upid_to", ids(0), "pre_id", ids(0) & "," & ids(1)))
-        Assert.Equal("Gold+:g:5:1:0 Silver+:s:6:0:" & ids(0), Value("select group_concat(cms_name||':'||cms_enname||':'||cms_sort||':'||cms_hide||':'||cms_upid, ' ') from (select * from cms_type where cms_type=4 order by cms_id)"))
+        Assert.Equal("Gold+:g:5:1:0 Silver+:s:6:0:" & ids(0), Site.Column("type", "cms_name||':'||cms_enname||':'||cms_sort||':'||cms_hide||':'||cms_upid", "cms_type=4"))
         Site.Request("user", "TemplateUserDelAll", "pre_id", ids(0))
         Assert.Equal("2", Value("select count(*) from cms_type where cms_type=4"))
         Site.Request("user", "TemplateUserDelAll", "pre_id", ids(1) & ", " & ids(0))
@@ -127,7 +125,7 @@ Public Class UserTests
         Assert.Equal("GrpA2:3 GrpB:1", Value("select group_concat(cms_Name||':'||cms_ChargeType, ' ') from (select * from cms_UserGroup where cms_id in (" & a & "," & b & ") order by cms_id)"))
         Assert.Equal(Site.Alert(), Site.Request("user", "UserGroupDel/" & b))
         Assert.Equal("<br><li>您不能删除系统用户组！</li>", Site.Request("user", "UserGroupDel/0"))
-        Assert.Equal("GrpA2", Value("select group_concat(cms_Name) from cms_UserGroup where cms_Name like 'Grp%'"))
+        Assert.Equal("GrpA2", Site.Column("UserGroup", "cms_Name", "cms_Name like 'Grp%'"))
     End Sub
 
     <Fact>
@@ -136,11 +134,11 @@ Public Class UserTests
         Assert.Equal(Site.Alert("恭喜,corp.test客户添加成功!"), Site.Request("user", "ClientSave/add", "contact", "Ann", "email", "ann@corp.test", "CompanyWeb", "corp.test", "address", "Main St"))
         Site.Request("user", "ClientSave/add", "contact", "Bo", "email", "bo@firm.test", "CompanyWeb", "firm.test")
         Site.Request("user", "ClientSave/add", "contact", "Cy", "email", "cy@shop.test", "CompanyWeb", "shop.test")
-        Dim ids = Value("select group_concat(cms_id) from (select cms_id from cms_Client order by cms_id)").Split(","c)
+        Dim ids = Site.Column("Client", "cms_id", "1=1").Split(" "c)
         Assert.Equal(Site.Alert("恭喜,firm.test客户修改成功!"), Site.Request("user", "ClientSave/edit/" & ids(1), "contact", "Bob", "email", "bob@firm.test", "CompanyWeb", "firm.test"))
         Assert.Equal(Site.Alert(), Site.Request("user", "ClientDelAll", "pre_id", ids(0) & ", " & ids(2)))
         Assert.Equal(Site.Alert(), Site.Request("user", "ClientDelAll", "pre_id", ids(1) & ";x"))
-        Assert.Equal("Bob:bob@firm.test:firm.test", Value("select group_concat(cms_contact||':'||cms_email||':'||cms_CompanyWeb) from cms_Client"))
+        Assert.Equal("Bob:bob@firm.test:firm.test", Site.Column("Client", "cms_contact||':'||cms_email||':'||cms_CompanyWeb", "1=1"))
     End Sub
 
     <Fact>
@@ -151,7 +149,7 @@ Public Class UserTests
         Assert.Equal("请输入操作原因 ", Site.Request("user", "SaveAddScore/7002", "Point", "4", "Reason", ""))
         Assert.Equal("找不到指定的用户！ ", Site.Request("user", "SaveAddScore/7099", "Point", "4", "Reason", "x"))
         Assert.Equal("18 4 0", Members("cms_Point"))
-        Assert.Equal("ann:1:15:admin:contest ben:1:4:admin:bonus", Value("select group_concat(cms_UserName||':'||cms_InOrOutFlag||':'||cms_Point||':'||cms_user||':'||cms_descript, ' ') from (select * from cms_LogPoint where cms_UserName in ('ann','ben') order by cms_id)"))
+        Assert.Equal("ann:1:15:admin:contest ben:1:4:admin:bonus", Site.Column("LogPoint", "cms_UserName||':'||cms_InOrOutFlag||':'||cms_Point||':'||cms_user||':'||cms_descript", "cms_UserName in ('ann','ben')"))
     End Sub
 
     <Fact>
@@ -163,7 +161,7 @@ Public Class UserTests
         Assert.Equal(" 该用户的可用资金不足！ ", Site.Request("user", "SaveAddMoney/7002", "Money", "1", "ChargeType", "1", "Point", "5", "Reason", "more"))
         Assert.Equal("30.0:43:35 0.0:0:7 0.0:0:0", Members("cms_Money||':'||cms_Point||':'||cms_EDays"))
         Assert.Equal("1", Value("select count(*) from cms_user where cms_id=7002 and date(cms_BeginDate)=date('now','localtime')"))
-        Assert.Equal("ann:20.5:用于兑换点券 ben:10.0:用于兑换有效天数", Value("select group_concat(cms_UserName||':'||cms_Money||':'||cms_Remark, ' ') from (select * from cms_LogMoney where cms_UserName in ('ann','ben') order by cms_id)"))
+        Assert.Equal("ann:20.5:用于兑换点券 ben:10.0:用于兑换有效天数", Site.Column("LogMoney", "cms_UserName||':'||cms_Money||':'||cms_Remark", "cms_UserName in ('ann','ben')"))
         Assert.Equal("ann:40:shop ann:5:gift ben:7:renew", Value("select group_concat(n, ' ') from (select cms_id, cms_UserName||':'||cms_Point||':'||cms_descript n from cms_LogPoint where cms_UserName in ('ann','ben')
                                                                   union all select cms_id+100000, cms_UserName||':'||cms_Edays||':'||cms_descript from cms_LogEdays where cms_UserName in ('ann','ben') order by 1)"))
     End Sub
