@@ -10,7 +10,7 @@ Public Class AccessTests
 
     Private ReadOnly Property MenuFile As String
         Get
-            Return Path.Combine(Site.Root, "template", "default", "config", "selfmenu.xml")
+            Return Site.TemplateFile("config", "selfmenu.xml")
         End Get
     End Property
 

@@ -71,8 +71,8 @@ Public Class AjaxTests
     Public Sub GetSelfLabelAndGetAdEchoTheContent()
         Site.Execute("insert into cms_selflabel(cms_id,cms_name,cms_des,cms_content) values (981,'l','d','" & New MainClass.MainClass_Fun().encodeHtml("<p>c</p>") & "')")
         Assert.Equal("&lt;p&gt;c&lt;/p&gt;", Ajax("getselflabel&id=981"))
-        Directory.CreateDirectory(Path.Combine(Site.Root, "template", "default", "ads"))
-        File.WriteAllText(Path.Combine(Site.Root, "template", "default", "ads", "side.js"), "document.write('<b>ad</b>');")
+        Directory.CreateDirectory(Site.TemplateFile("ads"))
+        File.WriteAllText(Site.TemplateFile("ads", "side.js"), "document.write('<b>ad</b>');")
         Assert.Equal("document.write(&#39;&lt;b&gt;ad&lt;/b&gt;&#39;);", Ajax("getad&path=/template/default/ads/side.js"))
     End Sub
 

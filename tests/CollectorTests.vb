@@ -15,7 +15,7 @@ Public Class CollectorTests
     Private Sub WriteSamples()
         Dim dir = Path.Combine(Site.Root, "samples")
         Directory.CreateDirectory(dir)
-        Dim list = "<ul id=""list""><li><a href=""item1.html""><img src=""t1.jpg""></a></li><li><a href=""/samples/item2.html""><img src=""t2.jpg""></a></li><li><a href=""http://127.0.0.1:" & Site.Port & "/samples/item3.html"">3</a></li></ul>"
+        Dim list = "<ul id=""list""><li><a href=""item1.html""><img src=""t1.jpg""></a></li><li><a href=""/samples/item2.html""><img src=""t2.jpg""></a></li><li><a href=""" & Site.Url("/samples/item3.html") & """>3</a></li></ul>"
         File.WriteAllText(Path.Combine(dir, "list1.html"), list)
         File.WriteAllText(Path.Combine(dir, "list2.html"), list.Replace("item1", "item4"))
         For i = 1 To 4
@@ -25,7 +25,7 @@ Public Class CollectorTests
 
     ' Saves a rule for a kind through Wizard2Save: the sample list, a title, body, author and more.
     Private Function SaveRule(ByVal kind As String, ByVal name As String, ByVal ParamArray more() As String) As String
-        Dim fields As New List(Of String) From {"itemname", "Rule " & name, "charset", "utf-8", "pageset", "0", "pageurl0", "http://127.0.0.1:" & Site.Port & "/samples/list1.html",
+        Dim fields As New List(Of String) From {"itemname", "Rule " & name, "charset", "utf-8", "pageset", "0", "pageurl0", Site.Url("/samples/list1.html"),
             "listA", "<ul id=""list"">", "listB", "</ul>", "mlinkA", "href=""", "mlinkB", """", "nameA", "<h1>", "nameB", "</h1>", "desA", "<div id=""c"">", "desB", "</div>",
             "authorA", "<b>", "authorB", "</b>", "contactA", "<b>", "contactB", "</b>", "FixedA", "<i>", "FixedB", "</i>", "PicBigA", "<img src=""", "PicBigB", """",
             "priceA", "<i>", "priceB", "</i>", "msrcA", "<li>", "msrcB", "</li>", "playfrom", "FLV", "removecode", "p", "fields", "des,author,contact,Fixed,PicBig,price"}
@@ -122,11 +122,11 @@ Public Class CollectorTests
     ' 5. The posted rule is written as one JSON object, its cache is cleared.
     <Fact>
     Public Sub Wizard2SaveWritesTheRuleFile()
-        Dim cache = Path.Combine(Site.Root, "template", "default", "collect", "cache", "news", "w.txt.json")
+        Dim cache = Site.TemplateFile("collect", "cache", "news", "w.txt.json")
         Directory.CreateDirectory(Path.GetDirectoryName(cache))
         File.WriteAllText(cache, "{}")
         Assert.Equal(Site.Alert("保存成功"), SaveRule("News", "..*..*template*default*collect*items*news*w.txt", "getpart", "1", "classid", "1101", "pageurl2", "a\nb"))
-        Dim rule = File.ReadAllText(Path.Combine(Site.Root, "template", "default", "collect", "items", "news", "w.txt"))
+        Dim rule = File.ReadAllText(Site.TemplateFile("collect", "items", "news", "w.txt"))
         For Each pair In {"""itemname"":""Rule ..*..*template*default*collect*items*news*w.txt""", """getpart"":true", """autocls"":false", """classid"":1101", """pageurl2"":""a\nb""", """authorA"":""\u003cb\u003e""", """removecode"":""p"""}
             Assert.Contains(pair, rule)
         Next
@@ -142,7 +142,7 @@ Public Class CollectorTests
         Dim page = Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*demo.txt/true")
         Assert.Contains("添加待采集文章：(3篇)", page)
         For i = 1 To 3
-            Dim url = "http://127.0.0.1:" & Site.Port & "/samples/"
+            Dim url = Site.Url("/samples/")
             Assert.Contains("来源地址:" & url & "item" & i & ".html" & vbCrLf & "标  题: Title " & i & vbCrLf & "分  类: 国内", page)
             Assert.Contains("作  者: Au " & i, page)
             Assert.Contains("正  文: Body " & i & " &lt;img src=&quot;" & url & "p" & i & ".jpg&quot;&gt;", page)
@@ -164,7 +164,7 @@ Public Class CollectorTests
             SaveRule(kind.Split(":"c)(0), "e.txt", "classid", kind.Split(":"c)(1))
             Assert.EndsWith("采集完成", Site.Request("gathersoft", "Collect" & kind.Split(":"c)(0) & "ExecesFile/e.txt/0"))
         Next
-        Dim url = "http://127.0.0.1:" & Site.Port & "/samples/item"
+        Dim url = Site.Url("/samples/item")
         Assert.Equal($"Title 1:1101:国内:Au 1:{url}1.html Title 2:1101:国内:Au 2:{url}2.html Title 3:1101:国内:Au 3:{url}3.html", Site.Rows("select cms_name||':'||cms_type||':'||cms_typename||':'||cms_author||':'||cms_fromurl v from cms_tempnews where cms_inbase=0 order by cms_id"))
         Assert.Equal("Title 1:1121:FLV$$http://v/1/a.flv##http://v/1/b.flv Title 2:1121:FLV$$http://v/2/a.flv##http://v/2/b.flv Title 3:1121:FLV$$http://v/3/a.flv##http://v/3/b.flv", Site.Rows("select cms_name||':'||cms_type||':'||cms_playdata v from cms_tempvideo order by cms_id"))
         Assert.Equal("Title 1:1151:Au 1:1 Title 2:1151:Au 2:1 Title 3:1151:Au 3:1", Site.Rows("select cms_name||':'||cms_type||':'||cms_Author||':'||(instr(cms_PhotoUrl,'/samples/p'||substr(cms_name,7)||'.jpg')>0) v from cms_TempPhoto order by cms_id"))
@@ -178,7 +178,7 @@ Public Class CollectorTests
     Public Sub PagedListsAndListPagePicturesAreGathered()
         WriteSamples()
         SaveRule("News", "paged.txt", "classid", "1101", "pageset", "1", "istart", "1", "iend", "2", "step", "1", "picmode", "1", "fields", "pic", "picA", "<img src=""", "picB", """",
-                 "pageurl1", "http://127.0.0.1:" & Site.Port & "/samples/list{$ID}.html")
+                 "pageurl1", Site.Url("/samples/list{$ID}.html"))
         Dim page = Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*paged.txt/true")
         Assert.Equal(2, Split(page, "添加待采集文章：(3篇)").Length - 1)
         For Each item In {"1:t1", "2:t2", "4:t1"}
@@ -192,7 +192,7 @@ Public Class CollectorTests
     <Fact>
     Public Sub FreeGatherAndCollectRemoveesFileClearARule()
         SaveRule("Client", "gone.txt")
-        Dim dir = Path.Combine(Site.Root, "template", "default", "collect")
+        Dim dir = Site.TemplateFile("collect")
         Dim cache = Path.Combine(dir, "cache", "client", "gone.txt")
         Directory.CreateDirectory(Path.GetDirectoryName(cache))
         File.WriteAllText(cache & ".json", "{}") : File.WriteAllText(cache & ".tmp", "")
@@ -202,6 +202,6 @@ Public Class CollectorTests
         File.WriteAllText(cache & ".json", "{}")
         Assert.Equal(Back, Site.Request("gathersoft", "CollectRemoveesFile/..*..*template*default*collect*items*client*gone.txt,..*..*inc*inc.config"))
         Assert.False(File.Exists(Path.Combine(dir, "items", "client", "gone.txt")) OrElse File.Exists(cache & ".json"))
-        Assert.True(File.Exists(Path.Combine(Site.Root, "inc", "inc.config")))
+        Assert.True(File.Exists(Site.ConfigFile))
     End Sub
 End Class

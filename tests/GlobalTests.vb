@@ -15,18 +15,14 @@ Public Class GlobalTests
         Return Split(Site.Request("/admin/globalprobe", query, names.SelectMany(Function(n) {"call", n}).ToArray()), vbLf)
     End Function
 
-    Private Function Config(ByVal ParamArray parts() As String) As String
-        Return Path.Combine({Site.Root, "template", "default"}.Concat(parts).ToArray())
-    End Function
-
     ' On files of the test's own (probe/ and a custom page, deleted again), beside those the site ships.
     <Fact>
     Public Sub TemplateFolderAndFileListsShowTheTemplateFolder()
-        Directory.CreateDirectory(Config("probe", "sub"))
-        File.WriteAllText(Config("probe", "globalself.html"), "<textarea>x</textarea>")
-        File.WriteAllText(Config("html", "自定义", "probe.html"), "")
+        Directory.CreateDirectory(Site.TemplateFile("probe", "sub"))
+        File.WriteAllText(Site.TemplateFile("probe", "globalself.html"), "<textarea>x</textarea>")
+        File.WriteAllText(Site.TemplateFile("html", "自定义", "probe.html"), "")
         Dim r = Calls("x", "TemplateFolderOption", "GetCustomList", "AreaTemplateFile|../template/default/probe/", "lastLevelPath|..*template*default*", "lastLevelPath|..*")
-        File.Delete(Config("html", "自定义", "probe.html"))
+        File.Delete(Site.TemplateFile("html", "自定义", "probe.html"))
         Assert.Equal("<option value='default' selected>default</option>", r(0))
         Assert.Contains("<option value='probe.html'>probe.html</option>", r(1))
         Assert.Matches("^globalself.html\[taldebex:1\]html\[taldebex:1\]22B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*probe\*globalself.html\[taldebex:1\]html.gif\[taldebex:1\]自定义模板\[taldebex:2\]$", r(2))
@@ -38,10 +34,10 @@ Public Class GlobalTests
     ' The backups list gives each file with the path that restore and delall take.
     <Fact>
     Public Sub BaseListsTheBackups()
-        Directory.CreateDirectory(Config("config", "databasebak"))
-        File.WriteAllText(Config("config", "databasebak", "20200101000000_bak.asp"), "12345")
+        Directory.CreateDirectory(Site.TemplateFile("config", "databasebak"))
+        File.WriteAllText(Site.TemplateFile("config", "databasebak", "20200101000000_bak.asp"), "12345")
         Dim r = Calls("x", "base")(0)
-        File.Delete(Config("config", "databasebak", "20200101000000_bak.asp"))
+        File.Delete(Site.TemplateFile("config", "databasebak", "20200101000000_bak.asp"))
         Assert.Matches("^20200101000000_bak.asp\[taldebex:1\]asp\[taldebex:1\]5B\[taldebex:1\][^\[]+\[taldebex:1\]../../template/default/config/databasebak/20200101000000_bak.asp\[taldebex:2\]$", r)
     End Sub
 
@@ -76,7 +72,7 @@ Public Class GlobalTests
     ' The menu file as 014 common's modifyMenu writes it.
     <Fact>
     Public Sub GetSelfMenuListsTheSavedMenu()
-        File.WriteAllText(Config("config", "selfmenu.xml"), "<?xml version=""1.0"" encoding=""utf-8""?><taldebex><menulist><menu><name><![CDATA[Home page]]></name><link><![CDATA[/index.html]]></link></menu>" &
+        File.WriteAllText(Site.TemplateFile("config", "selfmenu.xml"), "<?xml version=""1.0"" encoding=""utf-8""?><taldebex><menulist><menu><name><![CDATA[Home page]]></name><link><![CDATA[/index.html]]></link></menu>" &
                           "<menu><name><![CDATA[News]]></name><link><![CDATA[/news/]]></link></menu></menulist></taldebex>")
         Assert.Equal("Home&nbsp;page[taldebex:1]/index.html[taldebex:2]News[taldebex:1]/news/", Calls("x", "getSelfMenu")(0))
     End Sub
@@ -84,7 +80,7 @@ Public Class GlobalTests
     ' The segments saved through 013 tool, listed with their edit and delete links, one of them by Arr(2).
     <Fact>
     Public Sub TextSegmentsListTheSavedSegments()
-        File.WriteAllText(Config("config", "textsegment.xml"), "<?xml version=""1.0"" encoding=""utf-8"" ?><root></root>")
+        File.WriteAllText(Site.TemplateFile("config", "textsegment.xml"), "<?xml version=""1.0"" encoding=""utf-8"" ?><root></root>")
         Assert.Equal("读取数据失败,内容可能已被删除,请刷新页面", Calls("TextSegment/list/1.html", "getTextsegment")(0))
         Site.Request("tool", "SaveTextSegment", "newtxt", "first")
         Site.Request("tool", "SaveTextSegment", "newtxt", "it's second")
@@ -95,7 +91,7 @@ Public Class GlobalTests
 
     <Fact>
     Public Sub ParseStrAssemblyAndClearCacheServeThePages()
-        File.WriteAllText(Config("config", "skin.config"), "color=""dark blue"" size=3")
+        File.WriteAllText(Site.TemplateFile("config", "skin.config"), "color=""dark blue"" size=3")
         Dim r = Calls("x", "parse_str|a=1&b=&c", "Assembly|skin.config", "getAttr|color", "mListAdd|size|4", "getAttr|size",
                       "cache.setCache|Menu|m", "cache.chkCache|menu", "clearCache|MENU", "cache.chkCache|menu")
         Assert.Equal({"a=1;b=;c=;", "", "dark blue", "", "4", "", "True", "", "False"}, r.Take(9))

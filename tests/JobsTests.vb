@@ -63,7 +63,7 @@ Public Class JobsTests
         Dim script = "document.write(""<b>ad</b>"");"
         Assert.Equal(Site.Alert("添加成功！"), Site.Request("ads", "AdsAddSave", "pre_name", "Banner", "pre_enname", "banner", "pre_des", "top", "pre_content", script))
         Assert.Equal("Banner|top|" & New MainClass.MainClass_Fun().encodeHtml(script), Site.Scalar("select cms_name||'|'||cms_des||'|'||cms_content from cms_ads where cms_enname='banner'"))
-        Assert.Equal(script, File.ReadAllText(Path.Combine(Site.Root, "template", "default", "ads", "banner.js")))
+        Assert.Equal(script, File.ReadAllText(Site.TemplateFile("ads", "banner.js")))
         Assert.Equal("出错了！", Site.Request("ads", "AdsAddSave", "pre_name", "", "pre_enname", "nameless"))
         Assert.Equal("出错了！", Site.Request("ads", "AdsAddSave", "pre_name", "x", "pre_enname", "a/b"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_ads where cms_name in ('','x')"))

@@ -45,7 +45,7 @@ Public Class MakeTests
 
     ' Renders a custom page from the template given; the template is removed again, as the site chain renders every one.
     Private Function Custom(ByVal name As String, ByVal template As String) As String
-        Dim file = Path.Combine(Site.Root, "template", "default", "html", "自定义", name)
+        Dim file = Site.TemplateFile("html", "自定义", name)
         IO.File.WriteAllText(file, template)
         Try
             Return Site.Request("make", "MakeGetCustomList/" & name & ".html")
@@ -93,12 +93,12 @@ Public Class MakeTests
     <Fact>
     Public Sub MakePhotoAllArticleWritesThePagesAndThePhotosThumbnails()
         Using b As New Drawing.Bitmap(58, 43)
-            b.Save(Directory.CreateDirectory(Path.Combine(Site.Root, "template", "default", "images")).FullName & "/p2.png", Drawing.Imaging.ImageFormat.Png)
+            b.Save(Directory.CreateDirectory(Site.TemplateFile("images")).FullName & "/p2.png", Drawing.Imaging.ImageFormat.Png)
         End Using
         Site.Execute("update cms_photo set cms_pic='p2.png',cms_datetime='2024-07-01 10:00:00' where cms_id=2")
         Assert.EndsWith("已完成", Chain("MakePhotoAllArticle/1/903.html"))
         Assert.Contains("F2", Page("photo", "article", "2.html"))
-        Using thumb = Drawing.Image.FromFile(Path.Combine(Site.Root, "template", "default", "images", "photo", "202407_116x86", "2_1_1.jpg"))
+        Using thumb = Drawing.Image.FromFile(Site.TemplateFile("images", "photo", "202407_116x86", "2_1_1.jpg"))
             Assert.Equal("116x86", thumb.Width & "x" & thumb.Height)
         End Using
     End Sub
@@ -166,9 +166,7 @@ Public Class MakeTests
 
     <Fact>
     Public Sub CachedRunsGiveTheSamePages()
-        Dim config = Path.Combine(Site.Root, "inc", "inc.config")
-        Dim settings = File.ReadAllText(config)
-        File.WriteAllText(config, settings.Replace("cacheStart=0", "cacheStart=1"))
+        Dim settings = Site.SetConfig("cacheStart", "1")
         Site.Execute("insert into cms_selflabel(cms_name,cms_content) values ('cached','hi')")
         Try
             For i = 1 To 2
@@ -176,7 +174,7 @@ Public Class MakeTests
                 Assert.Equal("hiN1", Page("c", "cache.html"))
             Next
         Finally
-            File.WriteAllText(config, settings)
+            File.WriteAllText(Site.ConfigFile, settings)
         End Try
     End Sub
 

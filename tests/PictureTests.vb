@@ -28,11 +28,11 @@ Public Class PictureTests
     End Function
 
     Private Function Url(ByVal name As String) As String
-        Return "http://127.0.0.1:" & Site.Port & "/pics/" & name
+        Return Site.Url("/pics/" & name)
     End Function
 
     Private Function Images(ByVal rel As String) As String
-        Return Path.Combine(Site.Root, "template", "default", "images", rel)
+        Return Site.TemplateFile("images", rel)
     End Function
 
     Private Function SizeOf(ByVal rel As String) As String
@@ -91,12 +91,15 @@ Public Class PictureTests
 
     <Fact>
     Public Sub NewsDesPicWaterWatermarksEachPictureAndBlanksOneThatIsNone()
-        Dim config = Path.Combine(Site.Root, "inc", "inc.config")
-        File.WriteAllText(config, Regex.Replace(Regex.Replace(File.ReadAllText(config), "(?m)^waterMark=.*$", "waterMark=1"), "(?m)^waterMarkFont=.*$", "waterMarkFont=""Site"""))
         Picture("pics/black.png", 120, 90, True)
         File.WriteAllText(Path.Combine(Site.Root, "pics", "bad.jpg"), "no picture")
         Site.Execute("delete from cms_news; insert into cms_news(cms_id,cms_des,cms_datetime) values (9,'<img src=""/pics/black.png""><img src=""/pics/bad.jpg"">','2024-07-05')")
-        Assert.EndsWith(Done, Site.Request("content", "NewsDesPicWater"))
+        Dim settings = Site.SetConfig("waterMark", "1", "waterMarkFont", "Site")
+        Try
+            Assert.EndsWith(Done, Site.Request("content", "NewsDesPicWater"))
+        Finally
+            File.WriteAllText(Site.ConfigFile, settings)
+        End Try
         Assert.Equal("<img src=""/template/default/images/news/202407_water/9_1.png""><img src="""">", Site.Scalar("select cms_des from cms_news where cms_id=9"))
         Assert.Equal("120x90", SizeOf("news/202407_bak/9_1.jpg"))
         Using water As New Bitmap(Images("news/202407_water/9_1.png"))

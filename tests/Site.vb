@@ -54,10 +54,10 @@ Public Class Site
     End Function
 
     Public Function Request(ByVal m As String, ByVal query As String, ByVal login As Boolean, ByVal ParamArray fields() As String) As String
-        Dim req = CType(WebRequest.Create("http://127.0.0.1:" & Port & If(m.StartsWith("/"), m, "/admin/ajax/" & If(m = "dbprobe", m, "admin_" & m)) & ".aspx?" & query), HttpWebRequest)
+        Dim req = CType(WebRequest.Create(Url(If(m.StartsWith("/"), m, "/admin/ajax/" & If(m = "dbprobe", m, "admin_" & m)) & ".aspx?" & query)), HttpWebRequest)
         req.UserAgent = Agent
         req.Referer = "http://127.0.0.1/admin/list.html"
-        If login Then req.Headers.Add("Cookie", "pre_username=admin; check_admin=" & New MainClass.MainClass_Fun().GetMd5Hash(Agent & Random))
+        If login Then req.Headers.Add("Cookie", LoginCookie)
         If fields.Length > 0 Then
             Dim body As New List(Of String)
             For i = 0 To fields.Length - 1 Step 2
@@ -107,6 +107,36 @@ Public Class Site
     ' The values of cols for the rows of cms_<table> that match where, in id order, joined by spaces.
     Public Function Column(ByVal table As String, ByVal cols As String, ByVal where As String) As String
         Return Rows("select " & cols & " as v from cms_" & table & " where " & where & " order by cms_id")
+    End Function
+
+    ' The cookies that a manager's login would have set.
+    Public Shared ReadOnly LoginCookie As String = "pre_username=admin; check_admin=" & New MainClass.MainClass_Fun().GetMd5Hash(Agent & Random)
+
+    ' The address of a path (starting with "/") on the site.
+    Public Function Url(ByVal path As String) As String
+        Return "http://127.0.0.1:" & Port & path
+    End Function
+
+    ' A path under the default template's folder of the copy.
+    Public Function TemplateFile(ByVal ParamArray parts() As String) As String
+        Return Path.Combine({Root, "template", "default"}.Concat(parts).ToArray())
+    End Function
+
+    ' The copy's settings file.
+    Public ReadOnly Property ConfigFile As String
+        Get
+            Return Path.Combine(Root, "inc", "inc.config")
+        End Get
+    End Property
+
+    ' Sets the keys (name, value, name, value...) in the settings file; gives back what it held before.
+    Public Function SetConfig(ByVal ParamArray pairs() As String) As String
+        Dim before = File.ReadAllText(ConfigFile), text = before
+        For i = 0 To pairs.Length - 1 Step 2
+            text = Regex.Replace(text, "(?m)^" & pairs(i) & "=[^\r\n]*", pairs(i) & "=""" & pairs(i + 1) & """")
+        Next
+        File.WriteAllText(ConfigFile, text)
+        Return before
     End Function
 End Class
 

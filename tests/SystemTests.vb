@@ -16,7 +16,7 @@ Public Class SystemTests
     ' The settings form posts the site's own values; the file is put back afterwards.
     <Fact>
     Public Sub ConfigEditRewritesTheSettingsKeepsCDIRNAMEAndWritesTheRewriteRules()
-        Dim config = Path.Combine(Site.Root, "inc", "inc.config"), before = File.ReadAllText(config)
+        Dim config = Site.ConfigFile, before = File.ReadAllText(config)
         Try
             Dim form As New List(Of String) From {"sitename", "Renamed", "RunMode", "forgedStatic", "waterlocation", "3", "TablePre", "cms_", "channeldirname1", "vlist", "filesuffix", ".html"}
             For Each key In {"sitePath", "databaseType", "accessFilePath", "templateFileFolder", "defaultTemplate", "cacheStart", "cacheTime", "MakeFileSet", "newsRunMode", "adfolder", "IsCacheSearch", "CacheSearchTime"}

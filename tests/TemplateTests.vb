@@ -10,7 +10,7 @@ Public Class TemplateTests
     End Sub
 
     Private Function Html(ByVal ParamArray parts() As String) As String
-        Return Path.Combine(Site.Root, "template", "default", "html", Path.Combine(parts))
+        Return Site.TemplateFile({"html"}.Concat(parts).ToArray())
     End Function
 
     ' The admin page names files from its own folder, one level above the handler.

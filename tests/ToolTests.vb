@@ -10,7 +10,7 @@ Public Class ToolTests
     End Sub
 
     Private Function Config(ByVal name As String) As String
-        Return Path.Combine(Site.Root, "template", "default", "config", name)
+        Return Site.TemplateFile("config", name)
     End Function
 
     <Fact>

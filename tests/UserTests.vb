@@ -10,9 +10,7 @@ Public Class UserTests
     Public Sub New(ByVal site As Site, ByVal smtp As SmtpReceiver)
         Me.Site = site
         Me.Smtp = smtp
-        Dim config = Path.Combine(site.Root, "inc", "inc.config")
-        Dim text = Regex.Replace(File.ReadAllText(config), "(?m)^SMTP_server_address=[^\r\n]*", "SMTP_server_address=""127.0.0.1:" & smtp.Port & """")
-        File.WriteAllText(config, Regex.Replace(text, "(?m)^SMTP_name=[^\r\n]*", "SMTP_name=""site@localhost"""))
+        site.SetConfig("SMTP_server_address", "127.0.0.1:" & smtp.Port, "SMTP_name", "site@localhost")
         smtp.Take()
     End Sub
 
