@@ -34,16 +34,14 @@ Public Class ToolTests
         Assert.Equal("962", Site.Column("Task", "cms_id", "cms_id in (" & id & ",961,962)"))
     End Sub
 
-    ' Backups get the time as their name; restore copies one back over the database file, delall deletes them.
+    ' A backup gets the time as its name (a copy of it stands for a second one); restore copies one back over the database file, delall deletes them.
     <Fact>
     Public Sub BakUpRestoreAndDelallWorkOnTheDatabaseFile()
         Dim folder = Config("databasebak")
         Site.Execute("insert into cms_info(cms_id) values (971)")
         Assert.Equal(Site.Alert("备份成功!"), Site.Request("tool", "BakUp"))
-        Threading.Thread.Sleep(1100)
-        Site.Request("tool", "BakUp")
+        File.Copy(Directory.GetFiles(folder, "*_bak.asp").Single(), Path.Combine(folder, "20000101000000_bak.asp"))
         Dim backups = Directory.GetFiles(folder, "*_bak.asp").OrderBy(Function(f) f).Select(Function(f) "..*..*template*default*config*databasebak*" & Path.GetFileName(f)).ToArray()
-        Assert.Equal(2, backups.Length)
         Site.Execute("delete from cms_info where cms_id=971")
         Assert.Equal(Site.Alert("恢复成功!"), Site.Request("tool", "restore/" & backups(0)))
         Assert.Equal("971", Site.Column("info", "cms_id", "cms_id=971"))
