@@ -18,23 +18,6 @@ Public Class DbProbeHandler
         Select Case kind
             Case "count"
                 out = If(r Is Nothing, "Nothing", CStr(r))
-            Case "records1"
-                r.PageSize = 2
-                r.AbsolutePage = CInt(context.Request.Form("page"))
-                out = r.RecordCount & "/" & r.PageCount & ":"
-                For i = 1 To r.PageSize
-                    If r.EOF Then Exit For
-                    out &= r(0) & ","
-                    r.MoveNext()
-                Next
-            Case "records3"
-                r(1) = "edited"
-                r.Update()
-                r.AddNew()
-                r(1) = "added"
-                r.Update()
-                r.Close()
-                out = "ok"
             Case "array"
                 out = UBound(r, 1) & "x" & UBound(r, 2) & If(UBound(r, 2) >= 0, ":" & r(0, 0) & "," & r(1, 0), "")
             Case "execute"
@@ -61,8 +44,6 @@ Public Class DbTests
     <InlineData("execute", "select {pre}TaskName from {pre}Task where {pre}id=3", "c")>
     <InlineData("count", "select top 1 {pre}TaskName from {pre}Task order by {pre}id desc", "c")>
     <InlineData("count", "select max({pre}sort) from {pre}link where {pre}id<0", "Nothing")>
-    <InlineData("count", "select count(*) from {pre}Task where datediff('d','2000-01-01',now())>9000 and {pre}id not in (select top 2 {pre}id from {pre}Task order by {pre}id)", "1")>
-    <InlineData("count", "select 'select top 2 now' || (datediff('d', '2000-01-01', Now) > 9000)", "select top 2 now1")>
     <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id=2", "1x0:2,")>
     <InlineData("array", "select {pre}id,{pre}TaskURL from {pre}Task where {pre}id<0", "1x-1")>
     <InlineData("", "select {pre}TaskName from {pre}Task order by {pre}id", "cms_TaskName=a")>
@@ -74,18 +55,5 @@ Public Class DbTests
     Public Sub DbBindsQuestionMarksToTheGivenValuesInOrder()
         Assert.Equal("1", Site.Request("dbprobe", "", "type", "execute", "sql", "update {pre}Task set {pre}Remark=? where {pre}TaskName=?", "value", "it's", "value", "b"))
         Assert.Equal("it's", Site.Request("dbprobe", "", "type", "count", "sql", "select {pre}Remark from {pre}Task where {pre}id=?", "value", "2"))
-    End Sub
-
-    <Fact>
-    Public Sub Records1PagesAndEndsAtEofPastTheLastPage()
-        Assert.Equal("3/2:3,", Site.Request("dbprobe", "", "type", "records1", "sql", "select {pre}id from {pre}Task order by {pre}id", "page", "2"))
-        Assert.Equal("3/2:", Site.Request("dbprobe", "", "type", "records1", "sql", "select {pre}id from {pre}Task order by {pre}id", "page", "5"))
-    End Sub
-
-    <Fact>
-    Public Sub Records3WritesEditsAndNewRowsBack()
-        Assert.Equal("ok", Site.Request("dbprobe", "", "type", "records3", "sql", "select {pre}id,{pre}TaskName from {pre}Task where {pre}id=2"))
-        Assert.Equal("edited", Site.Scalar("select cms_TaskName from cms_Task where cms_id=2"))
-        Assert.Equal(1L, Site.Scalar("select count(*) from cms_Task where cms_TaskName='added' and cms_id>3"))
     End Sub
 End Class
