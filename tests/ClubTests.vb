@@ -124,7 +124,6 @@ Public Class ClubTests
     Public Sub TemplateClubAddAndEditCategories()
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubAdd", "pre_name", "Sports", "pre_enname", "clubsports", "pre_upid", "0", "pre_sort", "3", "pre_pic", "s.png"))
         Assert.Equal("Sports|3|列表页.html|s.png|8", Site.Scalar("select cms_name||'|'||cms_sort||'|'||cms_template||'|'||cms_pic||'|'||cms_type from cms_type where cms_enname='clubsports'"))
-        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("club", "TemplateClubAdd", "pre_name", "", "pre_enname", "clubnameless"))
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type) values (861,'e1',8),(862,'e2',8)")
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubEdit", "pre_id", "0,861, 862", "pre_name", "⒜E1⒜E2", "pre_enname", "⒜e1⒜e2", "pre_sort", "⒜4⒜5",
                                         "pre_template", "⒜⒜t.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜k⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜"))

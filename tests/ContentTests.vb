@@ -10,6 +10,7 @@ Public Class ContentTests
         Me.Site = site
     End Sub
 
+    ' Every module's category add runs admin_Global's InsertTypeAdd: its refusal of a nameless category is tried here only.
     <Fact>
     Public Sub TemplateAddStoresEachKindsCodeAndRefusesAMissingName()
         For Each kind In {"Video", "News", "Product", "Photo", "Help", "Topic", "Brand"}

@@ -14,11 +14,9 @@ Public Class JobsTests
     End Function
 
     <Fact>
-    Public Sub TemplateSpaceAddInsertsACategoryAndRefusesAnEmptyName()
+    Public Sub TemplateSpaceAddInsertsACategory()
         Assert.Equal(Site.Alert(), Site.Request("space", "TemplateSpaceAdd", "pre_name", "Hiking", "pre_enname", "hiking", "pre_upid", "0", "pre_sort", "4", "pre_description", "trails"))
         Assert.Equal("Hiking|hiking|4|列表页.html|内容页.html|trails|10", Site.Scalar("select cms_name||'|'||cms_enname||'|'||cms_sort||'|'||cms_template||'|'||cms_subtemplate||'|'||cms_des||'|'||cms_type from cms_type where cms_enname='hiking'"))
-        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("space", "TemplateSpaceAdd", "pre_name", "", "pre_enname", "nameless"))
-        Assert.Equal(0L, Site.Scalar("select count(*) from cms_type where cms_enname='nameless'"))
     End Sub
 
     <Fact>

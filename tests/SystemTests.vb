@@ -113,14 +113,13 @@ Public Class SystemTests
     Public Sub TemplateAdminJobsAddEditHideAndMoveAdminCategories()
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminAdd", "pre_name", "Root", "pre_enname", "aroot", "pre_upid", "0", "pre_sort", "2", "pre_description", "d"))
         Site.Request("system", "TemplateAdminAdd", "pre_name", "Other", "pre_enname", "aother")
-        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("system", "TemplateAdminAdd", "pre_name", "", "pre_enname", "anameless"))
         Dim root = CStr(Site.Scalar("select cms_id from cms_type where cms_enname='aroot'")), other = CStr(Site.Scalar("select cms_id from cms_type where cms_enname='aother'"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminEdit", "pre_id", "0," & root & "," & other, "pre_name", "⒜Root2⒜Other2", "pre_enname", "⒜aroot⒜aother", "pre_sort", "⒜5⒜7",
                                         "pre_template", "⒜⒜l.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜dd⒜", "pre_pic", "⒜⒜"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminHide", "pre_id", root & ", " & other))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminNoHide/" & other))
         Assert.Equal(Site.Alert("已经成功移动分类"), Site.Request("system", "TemplateAdminMove", "pre_id", other & "," & root, "pre_upid_to", root))
-        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Column("type", "cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type", "cms_enname in ('aroot','aother','anameless')"))
+        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Column("type", "cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type", "cms_enname in ('aroot','aother')"))
     End Sub
 
     <Fact>

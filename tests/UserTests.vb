@@ -97,7 +97,6 @@ Public Class UserTests
         Site.Execute("delete from cms_type where cms_type=4")
         Assert.Equal(Site.Alert(), Site.Request("user", "TemplateUserAdd", "pre_name", "Gold", "pre_enname", "gold", "pre_upid", "0", "pre_sort", "2"))
         Site.Request("user", "TemplateUserAdd", "pre_name", "Silver", "pre_enname", "silver", "pre_upid", "0")
-        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("user", "TemplateUserAdd", "pre_name", "", "pre_enname", "none"))
         Dim ids = Site.Column("type", "cms_id", "cms_type=4").Split(" "c)
         Site.Request("user", "TemplateUserEdit", "pre_id", "0," & ids(0) & ", " & ids(1), "pre_name", "⒜Gold+⒜Silver+", "pre_enname", "⒜g⒜s", "pre_sort", "⒜5⒜6",
                      "pre_template", "⒜⒜", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜")
