@@ -115,12 +115,12 @@ Public Class CollectorTests
             insert into cms_tempnews(cms_id,cms_name,cms_type) select i,'bn'||i,case when i<3 then 0 else 1101 end from n")
         Dim reply = Site.Request("gathersoft", "TempNewsImport/1"), pages = 1
         While reply <> "导入完成" AndAlso pages < 10
-            reply = Site.Request("gathersoft", Text.RegularExpressions.Regex.Match(reply, "location.href='\?([^']+)'").Groups(1).Value)
+            reply = Site.Request("gathersoft", Regex.Match(reply, "location.href='\?([^']+)'").Groups(1).Value)
             pages += 1
         End While
         Site.Execute("delete from cms_news where cms_name like 'bn%'")
         Assert.Equal("导入完成", reply)
-        Assert.Equal("1 2", Rows("select cms_id r from cms_tempnews where cms_inbase=0"))
+        Assert.Equal("1 2", Site.Column("tempnews", "cms_id", "cms_inbase=0"))
     End Sub
 
     ' 8. Collected clients not yet imported go into the client table once; DelAll empties the temp table.

@@ -192,7 +192,7 @@ Public Class MakeTests
     ' With no custom page left in the folder, the run still ends as done.
     <Fact>
     Public Sub MakeAllCustomListEndsWithAnEmptyFolder()
-        Dim about = Path.Combine(Site.Root, "template", "default", "html", "自定义", "about.html")
+        Dim about = Site.TemplateFile("html", "自定义", "about.html")
         File.Move(about, Path.Combine(Site.Root, "about.bak"))
         Try
             Assert.Equal("自定义页已全部生成完毕。", Site.Request("make", "MakeAllCustomList.html"))
