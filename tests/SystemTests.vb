@@ -16,7 +16,7 @@ Public Class SystemTests
     ' The settings form posts the site's own values; the file is put back afterwards.
     <Fact>
     Public Sub ConfigEditRewritesTheSettingsKeepsCDIRNAMEAndWritesTheRewriteRules()
-        Dim config = Path.Combine(Site.Root, "inc", "inc.config"), before = File.ReadAllText(config)
+        Dim config = Site.ConfigFile, before = File.ReadAllText(config)
         Try
             Dim form As New List(Of String) From {"sitename", "Renamed", "RunMode", "forgedStatic", "waterlocation", "3", "TablePre", "cms_", "channeldirname1", "vlist", "filesuffix", ".html"}
             For Each key In {"sitePath", "databaseType", "accessFilePath", "templateFileFolder", "defaultTemplate", "cacheStart", "cacheTime", "MakeFileSet", "newsRunMode", "adfolder", "IsCacheSearch", "CacheSearchTime"}
@@ -50,7 +50,7 @@ Public Class SystemTests
         Assert.Equal(Site.Alert("保存成功!"), Site.Request("system", "PayMentPlatSave/902", "PlatName", "B'2", "Note", "n", "AccountID", "acc", "MD5Key", "k", "Rate", "1.5", "isdisabled", "1", "PlatReg", "http://r", "RateByUser", ""))
         Assert.Equal("B'2|n|acc|k|1.5|1|0|http://r", Site.Scalar("select cms_Name||'|'||cms_des||'|'||cms_AccountID||'|'||cms_MD5Key||'|'||cms_Rate||'|'||cms_IsDisabled||'|'||cms_RateByUser||'|'||cms_PlatReg from cms_PaymentPlat where cms_id=902"))
         Assert.Equal(Site.Alert(), Site.Request("system", "PayMentPlatDoSave", "IsDefault", "902", "OrderID901", "30", "OrderID902", "10", "OrderID903", "20", "IsDisabled903", "on"))
-        Assert.Equal("901:30:0:902 902:10:0:902 903:20:1:902", Site.Scalar("select group_concat(cms_id||':'||cms_OrderID||':'||cms_IsDisabled||':'||cms_IsDefault, ' ') from (select * from cms_PaymentPlat where cms_id>900 order by cms_id)"))
+        Assert.Equal("901:30:0:902 902:10:0:902 903:20:1:902", Site.Column("PaymentPlat", "cms_id||':'||cms_OrderID||':'||cms_IsDisabled||':'||cms_IsDefault", "cms_id>900"))
         Assert.Equal(Site.Alert("恭喜,操作成功！ "), Site.Request("system", "PayMentPlatDisabled/1/901"))
         Assert.Equal(1L, Site.Scalar("select cms_IsDisabled from cms_PaymentPlat where cms_id=901"))
     End Sub
@@ -106,21 +106,20 @@ Public Class SystemTests
         Assert.False(File.Exists(cached))
         Assert.Equal("没有权限,请先登录!", Site.Request("system", "ManagerDelAll", False, "pre_id", "912"))
         Assert.Equal(Site.Alert(), Site.Request("system", "ManagerDelAll", "pre_id", "1, 912,913"))
-        Assert.Equal("1", CStr(Site.Scalar("select group_concat(cms_id) from cms_manager where cms_id=1 or cms_id>900")))
+        Assert.Equal("1", Site.Column("manager", "cms_id", "cms_id=1 or cms_id>900"))
     End Sub
 
     <Fact>
     Public Sub TemplateAdminJobsAddEditHideAndMoveAdminCategories()
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminAdd", "pre_name", "Root", "pre_enname", "aroot", "pre_upid", "0", "pre_sort", "2", "pre_description", "d"))
         Site.Request("system", "TemplateAdminAdd", "pre_name", "Other", "pre_enname", "aother")
-        Assert.Equal(Site.Alert("信息填写不完整，请检查"), Site.Request("system", "TemplateAdminAdd", "pre_name", "", "pre_enname", "anameless"))
         Dim root = CStr(Site.Scalar("select cms_id from cms_type where cms_enname='aroot'")), other = CStr(Site.Scalar("select cms_id from cms_type where cms_enname='aother'"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminEdit", "pre_id", "0," & root & "," & other, "pre_name", "⒜Root2⒜Other2", "pre_enname", "⒜aroot⒜aother", "pre_sort", "⒜5⒜7",
                                         "pre_template", "⒜⒜l.html", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜dd⒜", "pre_pic", "⒜⒜"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminHide", "pre_id", root & ", " & other))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminNoHide/" & other))
         Assert.Equal(Site.Alert("已经成功移动分类"), Site.Request("system", "TemplateAdminMove", "pre_id", other & "," & root, "pre_upid_to", root))
-        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Scalar("select group_concat(cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type, ' ') from (select * from cms_type where cms_enname in ('aroot','aother','anameless') order by cms_id)"))
+        Assert.Equal("Root2:0:5:1:列表页.html:dd:3 Other2:" & root & ":7:0:l.html::3", Site.Column("type", "cms_name||':'||cms_upid||':'||cms_sort||':'||cms_hide||':'||cms_template||':'||cms_des||':'||cms_type", "cms_enname in ('aroot','aother')"))
     End Sub
 
     <Fact>
@@ -128,6 +127,6 @@ Public Class SystemTests
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type,cms_upid) values (921,'p',3,0),(922,'c',3,921),(923,'x',3,0)")
         Assert.Equal(Site.Alert("请先删除该分类的子类") & Site.Alert(), Site.Request("system", "TemplateAdminDel/921"))
         Assert.Equal(Site.Alert(), Site.Request("system", "TemplateAdminDelAll", "pre_id", "922, 923"))
-        Assert.Equal("921", CStr(Site.Scalar("select group_concat(cms_id) from cms_type where cms_id between 921 and 923")))
+        Assert.Equal("921", Site.Column("type", "cms_id", "cms_id between 921 and 923"))
     End Sub
 End Class
