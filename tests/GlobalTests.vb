@@ -31,6 +31,17 @@ Public Class GlobalTests
         Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*probe*globalself.html.html", "TemplateEdit|")(0))
     End Sub
 
+    ' The collector's rule lists: the kinds' folders, and each rule file with the name, source and site its JSON gives.
+    <Fact>
+    Public Sub CollectRuleListsShowTheFoldersAndTheRules()
+        Directory.CreateDirectory(Site.TemplateFile("collect", "items", "probe"))
+        File.WriteAllText(Site.TemplateFile("collect", "items", "probe", "r1.txt"), "{""itemname"":""Rule one"",""playfrom"":""flv"",""siteurl"":""http://127.0.0.1/""}")
+        Dim r = Calls("x", "CollectNewsTemplateFolder|items/", "CollectNewsTemplateFile|items/probe/")
+        Directory.Delete(Site.TemplateFile("collect", "items", "probe"), True)
+        Assert.Contains("probe[taldebex:1]文件夹[taldebex:1]", r(0))
+        Assert.Matches("^r1.txt\[taldebex:1\]txt\[taldebex:1\]\d+B\[taldebex:1\][^\[]+\[taldebex:1\]../template/default/collect/items/probe/r1.txt\[taldebex:1\]Rule\[空格\]one\[taldebex:1\]flv\[taldebex:1\]http://127.0.0.1/\[taldebex:2\]$", r(1))
+    End Sub
+
     ' The backups list gives each file with the path that restore and delall take.
     <Fact>
     Public Sub BaseListsTheBackups()
