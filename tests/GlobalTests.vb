@@ -72,9 +72,14 @@ Public Class GlobalTests
         Assert.Contains("PATH[taldebex:1]" & Environment.GetEnvironmentVariable("PATH"), Rows(r(8)))
     End Sub
 
-    ' The SMS and API settings files, as 005 system's SMSSave and APISave write them, read into the page's attributes.
+    ' The SMS and API settings files and the menu, as the site ships them (empty) and as 005 system's
+    ' SMSSave and APISave write them, read into the page's attributes; appl_path is the web root.
     <Fact>
     Public Sub SmsAndApiSettingsAreReadIntoTheAttributes()
+        For Each shipped In {"inc/SMS.config", "inc/API/api.config", "template/default/config/selfmenu.xml"}
+            File.Copy(Path.Combine(Site.Repo, "web", shipped), Path.Combine(Site.Root, shipped), True)
+        Next
+        Assert.Equal({"", "", "", "", "", Site.Root & "/"}, Calls("x", "AdminReplaceSMS", "getAttr|smsid", "AdminReplaceAPI", "getAttr|api_qqappid", "getSelfMenu", "appl_path").Take(6))
         Site.Request("system", "SMSSave", "Enable", "1", "ID", "acct7", "pwd", "pw", "userReg", "0", "Paycomplete", "1")
         Site.Request("system", "APISave", "API_QQAppId", "qq42", "API_SinaKey", "s&k")
         Assert.Equal({"", "acct7", "1", "", "qq42", "s&k", ""}, Calls("x", "AdminReplaceSMS", "getAttr|smsid", "getAttr|smspaycomplete", "AdminReplaceAPI", "getAttr|api_qqappid", "getAttr|API_SinaKey", "getAttr|api_alipaykey").Take(7))

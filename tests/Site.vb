@@ -9,11 +9,11 @@ Public Class Site
     Implements IDisposable
 
     Public Const Agent As String = "AdminTests/1.0", Random As String = "r4nd0m"
-    Public ReadOnly Root As String, Port As Integer
+    Public ReadOnly Root As String, Repo As String, Port As Integer
     Private ReadOnly Server As Process
 
     Public Sub New()
-        Dim repo = AppDomain.CurrentDomain.BaseDirectory
+        repo = AppDomain.CurrentDomain.BaseDirectory
         While Not File.Exists(Path.Combine(repo, "start.sh"))
             repo = Path.GetDirectoryName(repo.TrimEnd("/"c))
         End While
