@@ -31,7 +31,7 @@ Partial Public Class make
             PassCheck = CStr(False)
             PassCheckMesg = "请输入数字。"
         End If
-        If AllCount > 0 And listModeID = 0 Then
+        If CBool(PassCheck) AndAlso (AllCount > 0 And listModeID = 0) Then
             PassCheck = CStr(False)
             PassCheckMesg = "请选择图片分类"
         End If

@@ -21,7 +21,7 @@ Partial Public Class make
         if Fun.isNum(channelArrNumb3) then channelArrNumb3=clng(channelArrNumb3) else  status=false:msg="请选择视频分类"
 		if Fun.isNul(channelArrNumb4) then channelArrNumb4 = 0
 		if Fun.isNum(channelArrNumb4) then channelArrNumb4=clng(channelArrNumb4) else status=false :msg="请输入数字。"
-		if (channelArrNumb4 > 0 and channelArrNumb3 = 0) then status=false:msg="请选择视频分类"
+		if status AndAlso (channelArrNumb4 > 0 and channelArrNumb3 = 0) then status=false:msg="请选择视频分类"
 		If status=true Then
 			If Fun.isNum(nowCount) Then nowCount=clng(nowCount) else nowCount=1
 	        If Fun.isNum(channelCount) Then channelCount=clng(channelCount) else channelCount=1

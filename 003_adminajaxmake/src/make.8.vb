@@ -38,7 +38,7 @@ Sub MakeNewsAllChannel()
     End If
 
     ' A page limit only makes sense with a chosen category, so a limit with typeids 0 is rejected.
-    If runpage > 0 And typeids = 0 Then
+    If keep AndAlso (runpage > 0 And typeids = 0) Then
         keep = False
         jumpurl = "请选择新闻分类"
     End If
