@@ -59,13 +59,13 @@ Partial Public Class content
 					Exit for
 				end if
 			next
-			finished = true
+			finished = not RS.eof
 		end if
 		RS.close
 		RS		= nothing
 
-		' Here finished means a batch was processed, so another request follows; only an empty
-		' result reaches the success message.
+		' finished means rows follow this batch, so another request follows; the last batch reaches
+		' the success message.
 		if finished then
 			conn.makeNextChannel("<br/>" & conn.getRunTime & "<br/>暂停0秒后继续下载", 0, "?" & Template.Arr(0) & ".html")
 		else
