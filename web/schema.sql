@@ -158,8 +158,7 @@ CREATE TABLE IF NOT EXISTS cms_TempPhoto (
   cms_HitsByDay INTEGER NOT NULL DEFAULT 0, cms_HitsByWeek INTEGER NOT NULL DEFAULT 0, cms_HitsByMonth INTEGER NOT NULL DEFAULT 0,
   cms_commend INTEGER NOT NULL DEFAULT 0, cms_Slide INTEGER NOT NULL DEFAULT 0, cms_score INTEGER NOT NULL DEFAULT 0,
   cms_recycle INTEGER NOT NULL DEFAULT 0, cms_inbase INTEGER NOT NULL DEFAULT 0,
-  cms_addtime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')),
-  cms_datetime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
+  cms_addtime TEXT DEFAULT (strftime('%Y-%m-%d %H:%M:%S','now','localtime')));
 CREATE TABLE IF NOT EXISTS cms_tempvideo (
   cms_id INTEGER PRIMARY KEY AUTOINCREMENT, cms_name TEXT DEFAULT '', cms_enname TEXT DEFAULT '', cms_keyword TEXT DEFAULT '', cms_color TEXT DEFAULT '',
   cms_actor TEXT DEFAULT '', cms_director TEXT DEFAULT '', cms_lang TEXT DEFAULT '', cms_cntype TEXT DEFAULT '', cms_publisharea TEXT DEFAULT '',

@@ -78,7 +78,7 @@ Dim ChannelShortName As String
 	End If
 	isupdatetime=Fun.getform("isupdatetime","post")
 	Dim sSql As String
-	sSql="{pre}letter='"&Replace(left(pEnglishName,1),"'","''")&"',{pre}keyword='"&Replace(pkeyword,"'","''")&"',{pre}Hit=" & pHit & ",{pre}name='" & Replace(pname,"'","''") & "',{pre}type=" & ptype & ",{pre}PhotoUrl='"&Replace(PhotoUrl,"'","''")&"',{pre}author='"&Replace(pauthor,"'","''")&"',{pre}PictureContent='" & Replace(pPictureContent,"'","''") & "',{pre}Origin='"&Replace(pfrom,"'","''")&"',{pre}enname='"&Replace(pEnglishName,"'","''")&"',{pre}commend=" & pcommend & ",{pre}datetime='"&Replace(pdatetime,"'","''")&"',{pre}fromUrl='"&Replace(pfromurl,"'","''")&"'"
+	sSql="{pre}letter='"&Replace(left(pEnglishName,1),"'","''")&"',{pre}keyword='"&Replace(pkeyword,"'","''")&"',{pre}Hit=" & pHit & ",{pre}name='" & Replace(pname,"'","''") & "',{pre}type=" & ptype & ",{pre}PhotoUrl='"&Replace(PhotoUrl,"'","''")&"',{pre}author='"&Replace(pauthor,"'","''")&"',{pre}PictureContent='" & Replace(pPictureContent,"'","''") & "',{pre}Origin='"&Replace(pfrom,"'","''")&"',{pre}enname='"&Replace(pEnglishName,"'","''")&"',{pre}commend=" & pcommend & ",{pre}addtime='"&Replace(pdatetime,"'","''")&"',{pre}fromUrl='"&Replace(pfromurl,"'","''")&"'"
 	sSql="update {pre}TempPhoto set " & sSql & " where {pre}id=" & id
 	conn.db(sSql,"execute")
 	admin.InsertLog(1,"采集→图片临时库→编辑→确认保存（图片ID为：" & id & "）")
