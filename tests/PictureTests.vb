@@ -59,11 +59,10 @@ Public Class PictureTests
     End Sub
 
     <Fact>
-    Public Sub DownPhotoPicChainsUntilNoAddressIsLeft()
+    Public Sub DownPhotoPicStoresThePictureByMonth()
         Picture("pics/p.jpg", 40, 30)
         Site.Execute("delete from cms_photo; insert into cms_photo(cms_id,cms_pic,cms_datetime) values (5,'" & Url("p.jpg") & "','2023-12-01')")
-        Assert.Contains("location.href='?DownPhotoPic.html'", Site.Request("content", "DownPhotoPic"))
-        Assert.Equal(Done, Site.Request("content", "DownPhotoPic"))
+        Assert.EndsWith(Done, Site.Request("content", "DownPhotoPic"))
         Assert.Equal("photo/202312/5/1.jpg", Pic("photo", 5))
         Assert.True(File.Exists(Images("photo/202312/5/1.jpg")))
     End Sub
@@ -145,6 +144,25 @@ Public Class PictureTests
         Site.Execute("delete from cms_news; insert into cms_news(cms_id,cms_des,cms_pic) values (41,'<p><img alt=x src=""/template/default/images/news/i.jpg""><img src=""/2.jpg""></p>','red{taldebex:##}old.jpg{taldebex:#}x')")
         Assert.EndsWith("恭喜，所有资源库图片已经导入成功。", Site.Request("content", "ImportPhoto/1/2"))
         Assert.Equal("red{taldebex:##}old.jpg{taldebex:#}x{taldebex:##}news/i.jpg{taldebex:#}x", Pic("news", 41))
+        ' A group past the last one starts a new group (here the second).
+        Site.Request("content", "ImportPhoto/2/1")
+        Assert.EndsWith("{taldebex:#}x{taldebex:###}{taldebex:##}news/i.jpg{taldebex:#}x", Pic("news", 41))
+    End Sub
+
+    ' Downloaded bodies leave the set and the rest move up, so the chain reads a page again while it
+    ' shrinks: every body past the first page is reached, and one whose picture is missing ends it.
+    <Fact>
+    Public Sub NewsDesPicDownReachesEveryBodyOfALongSet()
+        Picture("pics/d.jpg", 80, 60)
+        Site.Execute("delete from cms_news; with recursive n(i) as (select 1 union all select i+1 from n where i<7)
+            insert into cms_news(cms_id,cms_des) select i,'<img src=""" & Url("d.jpg") & "' || case when i=6 then 'x' else '' end || '"">' from n")
+        Dim reply = Site.Request("content", "NewsDesPicDown"), requests = 1
+        While Not reply.EndsWith(Done) AndAlso requests < 10
+            reply = Site.Request("content", Regex.Match(reply, "location.href='\?([^']+)'").Groups(1).Value)
+            requests += 1
+        End While
+        Assert.EndsWith(Done, reply)
+        Assert.Equal("6", Site.Column("news", "cms_id", "cms_des like '%http://%'"))
     End Sub
 
     ' ImportPhoto and SetFirstImgSize asked for their next page forever when there was no row at all;

@@ -108,7 +108,7 @@ Partial Class content
             pic = Join(pic_2, "{taldebex:###}")
         Else
             ' Empty groups and items pad the value before the path is appended.
-            For i = des_2 + 2 To x
+            For i = des_2 + 1 To x
                 pic = pic + "{taldebex:###}"
             Next
             picHtml = pic
@@ -140,6 +140,7 @@ Partial Class content
         Dim sql As String = "select {pre}id,{pre}name,{pre}des from {pre}news where {pre}des like '%http://%' order by {pre}addtime desc"
         rs = conn.db(sql, "records1")
         rs.pagesize = 5
+        Dim setSize As Integer = rs.recordcount
         pages = Template.Arr(2)
         If Fun.isNul(pages) Then pages = 1 Else pages = CLng(pages)
         ' Downloaded articles leave the set, so the page asked for may be past its end.
@@ -162,7 +163,10 @@ Partial Class content
         rs.close()
         rs = Nothing
         If receive = True Then
-            conn.makeNextChannel("<br/>" & conn.getRunTime() & " 暂停1秒后继续下载", 1000, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (pages + 1) & ".html")
+            ' Downloaded articles leave the set and the rest move up: the same page is read again
+            ' while a page shrinks the set, the next one once a page changes nothing.
+            If conn.db("select count(*) from {pre}news where {pre}des like '%http://%'", "count") = setSize Then pages = pages + 1
+            conn.makeNextChannel("<br/>" & conn.getRunTime() & " 暂停1秒后继续下载", 1000, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & pages & ".html")
         Else
             Fun.echo("恭喜，所有资源库图片已经成功下载到本地")
         End If
