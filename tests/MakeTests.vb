@@ -30,19 +30,6 @@ Public Class MakeTests
         Return File.ReadAllText(Path.Combine({Site.Root}.Concat(parts).ToArray()))
     End Function
 
-    ' Follows the links to the next step as the page's script would, and returns all the steps' output.
-    Private Function Chain(ByVal query As String) As String
-        Dim all As New StringBuilder
-        For i = 1 To 80
-            Dim out = Site.Request("make", query)
-            all.Append(out)
-            Dim link = Regex.Match(out, "location.href='\?([^']*)'")
-            If Not link.Success Then Exit For
-            query = link.Groups(1).Value
-        Next
-        Return all.ToString()
-    End Function
-
     ' Renders a custom page from the template given; the template is removed again, as the site chain renders every one.
     Private Function Custom(ByVal name As String, ByVal template As String) As String
         Dim file = Site.TemplateFile("html", "自定义", name)
@@ -64,7 +51,7 @@ Public Class MakeTests
 
     <Fact>
     Public Sub MakeNewsAllChannelWritesEveryPageOfEachCategory()
-        Assert.EndsWith("已完成", Chain("MakeNewsAllChannel/1/1/901.html"))
+        Assert.EndsWith("已完成", Site.Chain("make", "MakeNewsAllChannel/1/1/901.html"))
         Assert.Contains("N2", Page("news", "list", "901.html"))
         Assert.DoesNotContain("N3", Page("news", "list", "901.html"))
         Assert.Contains("N3", Page("news", "list", "901", "2.html"))
@@ -74,9 +61,9 @@ Public Class MakeTests
 
     <Fact>
     Public Sub MakeNewsAllArticleWritesTheArticlesAndTheirParts()
-        Assert.EndsWith("已完成", Chain("MakeNewsAllArticle/1/902.html"))
+        Assert.EndsWith("已完成", Site.Chain("make", "MakeNewsAllArticle/1/902.html"))
         Assert.Contains("<h1>N4</h1>", Page("news", "article", "4.html"))
-        Chain("MakeNewsAllArticle/1/901.html")
+        Site.Chain("make", "MakeNewsAllArticle/1/901.html")
         Assert.Contains("<h2>T1</h2>" & vbLf & "<div>P1</div>", Page("news", "article", "3.html"))
         Assert.Contains("<h2>T2</h2>" & vbLf & "<div>P2</div>", Page("news", "article", "3", "2.html"))
         Assert.Equal("请选择新闻分类", Site.Request("make", "MakeNewsAllArticle/1/x.html"))
@@ -96,7 +83,7 @@ Public Class MakeTests
             b.Save(Directory.CreateDirectory(Site.TemplateFile("images")).FullName & "/p2.png", Drawing.Imaging.ImageFormat.Png)
         End Using
         Site.Execute("update cms_photo set cms_pic='p2.png',cms_datetime='2024-07-01 10:00:00' where cms_id=2")
-        Assert.EndsWith("已完成", Chain("MakePhotoAllArticle/1/903.html"))
+        Assert.EndsWith("已完成", Site.Chain("make", "MakePhotoAllArticle/1/903.html"))
         Assert.Contains("F2", Page("photo", "article", "2.html"))
         Using thumb = Drawing.Image.FromFile(Site.TemplateFile("images", "photo", "202407_116x86", "2_1_1.jpg"))
             Assert.Equal("116x86", thumb.Width & "x" & thumb.Height)
@@ -116,7 +103,7 @@ Public Class MakeTests
     Public Sub MakeHelpAndTopicWriteTheCategoryPages()
         Assert.StartsWith("帮助页(/help/list/906.html)生成完毕", Site.Request("make", "MakeHelp/906.html"))
         Assert.Contains("<div>如何购物</div>", Page("help", "list", "906.html"))
-        Assert.EndsWith("已完成", Chain("MakeTopicAllChannel.html"))
+        Assert.EndsWith("已完成", Site.Chain("make", "MakeTopicAllChannel.html"))
         Assert.Contains("<h1>春节专题</h1>", Page("topic", "list", "907.html"))
     End Sub
 
@@ -129,19 +116,19 @@ Public Class MakeTests
 
     <Fact>
     Public Sub MakeGoogleWritesTheSitemapOfATable()
-        Assert.Contains("/inc/xml/google_video1.xml 生成完毕", Chain("MakeGoogle/video.html"))
+        Assert.Contains("/inc/xml/google_video1.xml 生成完毕", Site.Chain("make", "MakeGoogle/video.html"))
         Assert.Contains("<loc>http://127.0.0.1/video/article/3.html</loc>", Page("inc", "xml", "google_video1.xml"))
     End Sub
 
     ' Both chains run every step to their end message; the default-named templates render too.
     <Fact>
     Public Sub SiteAndSiteDayChainsRunToTheEnd()
-        Dim site = Chain("MakeIndex/////site.html")
+        Dim site = Me.Site.Chain("make", "MakeIndex/////site.html")
         Assert.Contains("自定义页已全部生成完毕。", site)
         Assert.Contains("全站生成已结束", site)
         Assert.Contains("<h1>F3</h1>", Page("photo", "article", "3.html"))
         Assert.Contains("<a href=""/photo/article/3.html"">F3</a>", Page("photo", "list", "908.html"))
-        Dim day = Chain("MakeIndex/////SiteDay.html")
+        Dim day = Me.Site.Chain("make", "MakeIndex/////SiteDay.html")
         Assert.Contains("?MakePhotoIndex/////SiteDay.html", day)
         Assert.EndsWith("1日内内容页，已全部生成", day)
     End Sub

@@ -156,12 +156,7 @@ Public Class PictureTests
         Picture("pics/d.jpg", 80, 60)
         Site.Execute("delete from cms_news; with recursive n(i) as (select 1 union all select i+1 from n where i<7)
             insert into cms_news(cms_id,cms_des) select i,'<img src=""" & Url("d.jpg") & "' || case when i=6 then 'x' else '' end || '"">' from n")
-        Dim reply = Site.Request("content", "NewsDesPicDown"), requests = 1
-        While Not reply.EndsWith(Done) AndAlso requests < 10
-            reply = Site.Request("content", Regex.Match(reply, "location.href='\?([^']+)'").Groups(1).Value)
-            requests += 1
-        End While
-        Assert.EndsWith(Done, reply)
+        Assert.EndsWith(Done, Site.Chain("content", "NewsDesPicDown"))
         Assert.Equal("6", Site.Column("news", "cms_id", "cms_des like '%http://%'"))
     End Sub
 

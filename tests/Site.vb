@@ -99,6 +99,19 @@ Public Class Site
         Return "<script>" & If(text = "", "", "alert('" & text & "');") & "location.href='http://127.0.0.1/admin/list.html';</script>"
     End Function
 
+    ' Follows the links to the next step as the page's script would, and returns all the steps' output.
+    Public Function Chain(ByVal m As String, ByVal query As String) As String
+        Dim all As New StringBuilder
+        For i = 1 To 80
+            Dim out = Request(m, query)
+            all.Append(out)
+            Dim link = Regex.Match(out, "location.href='\?([^']*)'")
+            If Not link.Success Then Exit For
+            query = link.Groups(1).Value
+        Next
+        Return all.ToString()
+    End Function
+
     ' The values of column v of a select, joined by spaces.
     Public Function Rows(ByVal sql As String) As String
         Return CStr(Scalar("select group_concat(v, ' ') from (" & sql & ")"))
