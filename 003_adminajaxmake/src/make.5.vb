@@ -48,7 +48,7 @@ Partial Public Class make
             End If
             Dim listModeID_Arr() As String
             Dim listModeID_Arr_UB As String
-            If (AllCount >= allPages) Or (AllCount = 0) Then
+            If (CLng(AllCount) >= CLng(allPages)) Or (AllCount = 0) Then
                 Dim PageOne As String
                 listModeID_Arr = Split(Template.getTypeIds(listModeID, 5), ",")
                 listModeID_Arr_UB = UBound(listModeID_Arr)

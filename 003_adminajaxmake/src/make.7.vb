@@ -29,7 +29,7 @@ Partial Public Class make
         If fun.isNum(PageSize) Then PageSize = CLng(PageSize) Else PageSize = 1
         ' A MaxPage of 0 means no page cap. With MaxPage 3, pages 1 to 3 are written, then it
         ' stops.
-        If MaxPage >= PageSize Or MaxPage = 0 Then
+        If CLng(MaxPage) >= CLng(PageSize) Or MaxPage = 0 Then
             ChannelList = Split(Template.getTypeIds(ChannelID, 2), ",")
             UbChannelList = UBound(ChannelList)
             ' With four entries (UBound 3), a MaxCount of 5 means every category is done.
