@@ -39,7 +39,7 @@ Partial Public Class make
             Case "MakeClubIndex"
                 indexLink = "/论坛/首页.html"
                 filePath = filePath & "club/index" & Template.fileSuffix
-                url = "?MakeClubIndex/////" & Arr & ".html"
+                url = ""
         End Select
         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & indexLink)
         Template.createTextFile(Template.Content, filePath)
@@ -47,7 +47,7 @@ Partial Public Class make
 
         Select Case Arr
             Case "site", "video", "news", "photo", "product", "SiteDay", "VideoDay", "NewsDay", "PhotoDay", "ProductDay"
-                makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, url)
+                If url <> "" Then makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, url)
         End Select
     End Sub
 
