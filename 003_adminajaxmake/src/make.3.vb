@@ -121,7 +121,7 @@ Partial Public Class make
                 End If
             Case "article"
                 If Fun.isNum(Template.Arr(1)) Then
-                    Arr = Split("kkk", ",", -1)
+                    Arr = Template.getTemplateArray(CInt(Val(Template.Arr(1))))
                     template_path = Arr(2)
                     Template.currentTypeId = Template.Arr(1)
                 Else
