@@ -47,6 +47,22 @@ Public Class MakeTests
         Assert.Contains("<a href=""/news/article/3.html"">N3</a>", Page("index.html"))
         Site.Request("make", "MakePhotoIndex.html")
         Assert.Contains("F2", Page("photo", "index.html"))
+        ' The forum index is the last step of its run: it does not load itself again.
+        Dim club = Site.Request("make", "MakeClubIndex/////site.html")
+        Assert.StartsWith("首页(/club/index.html)生成完毕", club)
+        Assert.DoesNotContain("location.href", club)
+    End Sub
+
+    ' A page limit of 10 lets the runs go on past page 1 (it was compared with the page as text).
+    <Fact>
+    Public Sub AllChannelRunsReadThePageLimitAsANumber()
+        Assert.Contains("/product/list/904/2.html'", Site.Chain("make", "MakeProductAllChannel/1/1/904/10.html"))
+        Site.Execute("insert into cms_photo(cms_id,cms_name,cms_type) values (91,'F91',903),(92,'F92',903)")
+        Try
+            Assert.Contains("/photo/list/903/2.html'", Site.Chain("make", "MakePhotoAllChannel/1/1/903/10.html"))
+        Finally
+            Site.Execute("delete from cms_photo where cms_id in (91,92)")
+        End Try
     End Sub
 
     <Fact>
