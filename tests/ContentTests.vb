@@ -64,14 +64,15 @@ Public Class ContentTests
         Assert.Equal("请选择分类", Site.Request("content", "TemplateNewsMerge", "leftSelect", "54020", "rightSelect", ""))
     End Sub
 
-    ' pic<n>/W<n>/H<n> for each posted picture group; the reader splits on [taldebex:1..3].
+    ' pic<n>/W<n>/H<n> for each posted picture group; the reader splits on [taldebex:1..3]. A number may
+    ' carry a thousands separator, in every save (it broke the SQL).
     <Fact>
     Public Sub NewsSaveAddsAndEditsAnArticle()
         Site.Execute("insert into cms_type(cms_id,cms_type,cms_hide) values (55031,1,0),(55032,1,1)")
-        Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "NewsSave/add", "pre_name", "Tom's day", "pre_content", "<p>It's</p>", "pre_type", "55031", "pre_enname", "toms",
+        Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "NewsSave/add", "pre_name", "Tom's day", "pre_content", "<p>It's</p>", "pre_type", "55031", "pre_enname", "toms", "pre_hit", "1,000",
                                                    "picid", "1,2", "pic1", "a.jpg,b.jpg", "W1", "100,200", "H1", "50,60", "pic2", "c.jpg", "W2", "3", "H2", "4", "bgcolor", "red,blue", "pre_note", "1,3"))
-        Assert.Equal("t:55031:<p>It's</p>:5:a.jpg[taldebex:1]red[taldebex:1]100[taldebex:1]50[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]200[taldebex:1]60[taldebex:2][taldebex:3]" &
-                     "c.jpg[taldebex:1]blue[taldebex:1]3[taldebex:1]4[taldebex:2][taldebex:3]", Site.Column("news", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_note||':'||cms_pic", "cms_name='Tom''s day'"))
+        Assert.Equal("1000:t:55031:<p>It's</p>:5:a.jpg[taldebex:1]red[taldebex:1]100[taldebex:1]50[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]200[taldebex:1]60[taldebex:2][taldebex:3]" &
+                     "c.jpg[taldebex:1]blue[taldebex:1]3[taldebex:1]4[taldebex:2][taldebex:3]", Site.Column("news", "cms_hit||':'||cms_letter||':'||cms_type||':'||cms_des||':'||cms_note||':'||cms_pic", "cms_name='Tom''s day'"))
         Dim id = Site.Scalar("select cms_id from cms_news where cms_name='Tom''s day'")
         ' A hidden category once made the edit throw.
         Assert.Equal(Site.Alert("保存成功"), Site.Request("content", "NewsSave/edit", "pre_id", CStr(id), "pre_name", "Ann's day", "pre_type", "55032", "picid", ""))
@@ -86,17 +87,17 @@ Public Class ContentTests
         Assert.Equal("a:1041:It's:a.jpg[taldebex:1]red[taldebex:1]10[taldebex:1]5[taldebex:2]b.jpg[taldebex:1]red[taldebex:1]20[taldebex:1]6[taldebex:2][taldebex:3]",
                      Site.Column("photo", "cms_letter||':'||cms_type||':'||cms_des||':'||cms_pic", "cms_name='Tom''s album'"))
         Dim id = CStr(Site.Scalar("select cms_id from cms_photo where cms_name='Tom''s album'"))
-        Assert.Equal(Site.Alert("保存成功"), Site.Request("content", "PhotoSave/edit", "pre_id", id, "pre_name", "Ann's album", "pre_type", "1042", "picid", "1", "pic1", "c.jpg", "W1", "1", "H1", "2", "bgcolor", ""))
-        Assert.Equal("Ann's album:1042:c.jpg[taldebex:1][taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]", Site.Column("photo", "cms_name||':'||cms_type||':'||cms_pic", "cms_id=" & id))
+        Assert.Equal(Site.Alert("保存成功"), Site.Request("content", "PhotoSave/edit", "pre_id", id, "pre_name", "Ann's album", "pre_type", "1042", "pre_hit", "2,000", "picid", "1", "pic1", "c.jpg", "W1", "1", "H1", "2", "bgcolor", ""))
+        Assert.Equal("Ann's album:1042:2000:c.jpg[taldebex:1][taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]", Site.Column("photo", "cms_name||':'||cms_type||':'||cms_hit||':'||cms_pic", "cms_id=" & id))
     End Sub
 
     ' Several sources come as one ','-joined field each; each address line becomes an episode.
     <Fact>
     Public Sub VideoSaveStoresEachPlaySourceAndTheDownloads()
-        Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "VideoSave/add", "pre_name", "Tom's film", "pre_des", "It's", "pre_type", "1043", "picid", "1", "pic1", "a.jpg", "W1", "1", "H1", "2", "bgcolor", "red",
+        Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "VideoSave/add", "pre_name", "Tom's film", "pre_des", "It's", "pre_hit", "3,000", "pre_type", "1043", "picid", "1", "pic1", "a.jpg", "W1", "1", "H1", "2", "bgcolor", "red",
                                                    "pre_playfrom", "优酷", "pre_playfrom", "FLV", "pre_playurl", "u1" & vbCrLf & "u2", "pre_playurl", "f1", "pre_downfrom", "FLV", "pre_downurl", "d1"))
-        Assert.Equal("It's:a.jpg[taldebex:1]red[taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]:优酷$$u1$youku##第1集$u1$youku##u1##u2$youku##第2集$u2$youku##u2$$$FLV$$f1$flv##第1集$f1$flv##f1:FLV$$d1",
-                     Site.Column("video", "cms_des||':'||cms_pic||':'||cms_playdata||':'||cms_downdata", "cms_name='Tom''s film'"))
+        Assert.Equal("3000:It's:a.jpg[taldebex:1]red[taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]:优酷$$u1$youku##第1集$u1$youku##u1##u2$youku##第2集$u2$youku##u2$$$FLV$$f1$flv##第1集$f1$flv##f1:FLV$$d1",
+                     Site.Column("video", "cms_hit||':'||cms_des||':'||cms_pic||':'||cms_playdata||':'||cms_downdata", "cms_name='Tom''s film'"))
         Assert.Equal("来源或者地址没有填写完整", Site.Request("content", "VideoSave/add", "pre_name", "none", "pre_type", "1043", "picid", "", "pre_playfrom", "FLV", "pre_playfrom", "SWF", "pre_playurl", "f1"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_video where cms_name='none'"))
     End Sub
@@ -104,12 +105,12 @@ Public Class ContentTests
     ' On edit, KBProList "id|price,..." updates an existing bundle link and adds a new one.
     <Fact>
     Public Sub ProductSaveAddsAndEditsAProductWithItsBundles()
-        Assert.Equal("商品添加成功！", Site.Request("content", "ProductSave/add", "pre_name", "Tom's lamp", "pre_attribute", "It's red", "pre_type", "1051", "pre_price", "9.5", "Property", "a, b", "IsLimitbuy", "2", "LimitBuyTaskID2", "8"))
-        Assert.Equal("It's red:1051:9.5:a,b:2:8", Site.Column("product", "cms_attribute||':'||cms_type||':'||cms_price||':'||cms_Property||':'||cms_IsLimitbuy||':'||cms_LimitBuyTaskID", "cms_name='Tom''s lamp'"))
+        Assert.Equal("商品添加成功！", Site.Request("content", "ProductSave/add", "pre_name", "Tom's lamp", "pre_attribute", "It's red", "pre_type", "1051", "pre_price", "9.5", "Property", "a, b", "IsLimitbuy", "2", "LimitBuyTaskID2", "8", "Price_Market", "1,200.5"))
+        Assert.Equal("It's red:1051:9.5:a,b:2:8:1200.5", Site.Column("product", "cms_attribute||':'||cms_type||':'||cms_price||':'||cms_Property||':'||cms_IsLimitbuy||':'||cms_LimitBuyTaskID||':'||cms_PriceMarket", "cms_name='Tom''s lamp'"))
         Dim id = CStr(Site.Scalar("select cms_id from cms_product where cms_name='Tom''s lamp'"))
         Site.Execute("insert into cms_ShopBundleSale(cms_ProID,cms_KBProID,cms_KBPrice) values (" & id & ",1061,1)")
-        Assert.Equal("商品修改成功！", Site.Request("content", "ProductSave/edit", "pre_id", id, "pre_name", "Ann's lamp", "pre_type", "1052", "KBProList", "1061|2.5, 1062|3"))
-        Assert.Equal("Ann's lamp:1052", Site.Column("product", "cms_name||':'||cms_type", "cms_id=" & id))
+        Assert.Equal("商品修改成功！", Site.Request("content", "ProductSave/edit", "pre_id", id, "pre_name", "Ann's lamp", "pre_type", "1052", "KBProList", "1061|2.5, 1062|3", "pre_SaleNum", "1,000"))
+        Assert.Equal("Ann's lamp:1052:1000", Site.Column("product", "cms_name||':'||cms_type||':'||cms_SaleNum", "cms_id=" & id))
         Assert.Equal("1061:2.5 1062:3.0", Site.Column("ShopBundleSale", "cms_KBProID||':'||cms_KBPrice", "cms_ProID=" & id))
         Assert.Equal("请选择分类", Site.Request("content", "ProductSave/add", "pre_name", "none", "pre_type", "x"))
     End Sub

@@ -73,16 +73,16 @@ Partial Public Class content
 
         Select Case act
             Case "edit"
-                sql = "{pre}letter='" & SqlText(Left(enname, 1)) & "',{pre}keyword='" & SqlText(keyword) & "',{pre}Hit=" & hit & ",{pre}name='" & name & "',{pre}type=" & type1 & ",{pre}pic='" & SqlText(text) & "',{pre}author='" & SqlText(authorid) & "',{pre}des='" & content & "',{pre}from='" & SqlText(From) & "',{pre}enname='" & SqlText(enname) & "',{pre}commend=" & commend & ",{pre}Addtime='" & SqlText(Addtime) & "',{pre}fromUrl='" & SqlText(PhotoFromurl) & "'"
+                sql = "{pre}letter='" & SqlText(Left(enname, 1)) & "',{pre}keyword='" & SqlText(keyword) & "',{pre}Hit=?,{pre}name='" & name & "',{pre}type=" & type1 & ",{pre}pic='" & SqlText(text) & "',{pre}author='" & SqlText(authorid) & "',{pre}des='" & content & "',{pre}from='" & SqlText(From) & "',{pre}enname='" & SqlText(enname) & "',{pre}commend=" & commend & ",{pre}Addtime='" & SqlText(Addtime) & "',{pre}fromUrl='" & SqlText(PhotoFromurl) & "'"
                 sql = "update {pre}photo set " & sql & " where {pre}id=" & id
-                conn.db(sql, "execute")
+                conn.db(sql, "execute", CDbl(hit))
 
                 admin.InsertLog(1, "数据→图片管理→编辑→确认保存（图片ID为：" & id & "）")
                 Fun.alertMsg("保存成功", Fun.getRefer())
 
             Case "add"
-                sql = "insert into {pre}photo({pre}keyword,{pre}hit,{pre}letter,{pre}name,{pre}type,{pre}pic,{pre}author,{pre}des,{pre}Addtime,{pre}from,{pre}enname,{pre}recycle,{pre}commend,{pre}fromUrl) values ('" & SqlText(keyword) & "'," & hit & ",'" & SqlText(Left(enname, 1)) & "','" & name & "'," & type1 & ",'" & SqlText(text) & "','" & SqlText(authorid) & "','" & content & "','" & SqlText(Addtime) & "','" & SqlText(From) & "','" & SqlText(enname) & "',0," & commend & ",'" & SqlText(PhotoFromurl) & "')"
-                conn.db(sql, "execute")
+                sql = "insert into {pre}photo({pre}keyword,{pre}hit,{pre}letter,{pre}name,{pre}type,{pre}pic,{pre}author,{pre}des,{pre}Addtime,{pre}from,{pre}enname,{pre}recycle,{pre}commend,{pre}fromUrl) values ('" & SqlText(keyword) & "',?,'" & SqlText(Left(enname, 1)) & "','" & name & "'," & type1 & ",'" & SqlText(text) & "','" & SqlText(authorid) & "','" & content & "','" & SqlText(Addtime) & "','" & SqlText(From) & "','" & SqlText(enname) & "',0," & commend & ",'" & SqlText(PhotoFromurl) & "')"
+                conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→图片添加")
                 Fun.alertMsg("添加成功", Fun.getRefer())
         End Select

@@ -86,17 +86,17 @@ Partial Public Class content
         Select Case action
             Case "edit"
                 Dim sl As String
-                sl = "{pre}letter='" & Left(enname, 1) & "',{pre}keyword='" & keyword & "',{pre}hit=" & hit & ",{pre}name='" & title & "',{pre}color='" & color & _
+                sl = "{pre}letter='" & Left(enname, 1) & "',{pre}keyword='" & keyword & "',{pre}hit=?,{pre}name='" & title & "',{pre}color='" & color & _
                     "',{pre}type=" & yuedu & ",{pre}pic='" & pic & "',{pre}author='" & author & "',{pre}outline='" & outline & "',{pre}des='" & des & "',{pre}from='" & [from] & _
                     "',{pre}enname='" & enname & "',{pre}commend=" & commend & ",{pre}note=" & note & ",{pre}fromUrl='" & fromurl & "',{pre}addtime='" & daxiao & "'"
                 sql = "update {pre}news set " & sl & " where {pre}id=" & id
-                conn.db(sql, "execute")
+                conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→新闻管理→编辑→确认保存（新闻ID为：" & id & "）")
                 Fun.alertMsg("保存成功", Fun.getRefer())
             Case "add"
                 sql = "insert into {pre}news({pre}keyword,{pre}hit,{pre}letter,{pre}name,{pre}color,{pre}type,{pre}pic,{pre}author,{pre}outline,{pre}des,{pre}addtime,{pre}from," & _
                     "{pre}dayhit,{pre}weekhit,{pre}monthhit,{pre}enname,{pre}datetime,{pre}recycle,{pre}commend,{pre}vid,{pre}note,{pre}score,{pre}fromUrl) values ('" & _
-                    keyword & "'," & hit & ",'" & _
+                    keyword & "',?,'" & _
                     Left(enname, 1) & "','" & _
                     title & "','" & _
                     color & "'," & _
@@ -111,7 +111,7 @@ Partial Public Class content
                     Now & "',0," & _
                     commend & "," & type & "," & _
                     note & ",0,'" & fromurl & "')"
-                conn.db(sql, "execute")
+                conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→新闻添加")
                 Fun.alertMsg("添加成功", Fun.getRefer())
         End Select

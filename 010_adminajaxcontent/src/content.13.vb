@@ -70,18 +70,18 @@ Partial Public Class content
       
         select case Action
         case "edit"
-	        sql="{pre}letter='" & sqlText(Left(enname,1)) & "',{pre}keyword='" & sqlText(keyword) & "',{pre}hit=" & hit & ",{pre}name='" & sqlText(cname) & "',{pre}color='" & sqlText(color) & "',{pre}type=" & vtype & ",{pre}pic='" & sqlText(picurl) & "',{pre}actor='" & sqlText(actor) & "',{pre}director='" & sqlText(director) & "',{pre}year=" & year & ",{pre}des='" & sqlText(des) & "',{pre}lang='" & sqlText(lang) & "',{pre}cntype='" & sqlText(cntype) & "',{pre}enname='" & sqlText(enname) & "',{pre}commend=" & commend & ",{pre}note='" & sqlText(note) & "',{pre}playdata='" & sqlText(pLink) & "',{pre}downdata='" & sqlText(fromUrl) & "',{pre}area='" & sqlText(area) & "',{pre}addtime='" & sqlText(addtime) & "',{pre}fromUrl='" & sqlText(pLink2) & "'"
+	        sql="{pre}letter='" & sqlText(Left(enname,1)) & "',{pre}keyword='" & sqlText(keyword) & "',{pre}hit=?,{pre}name='" & sqlText(cname) & "',{pre}color='" & sqlText(color) & "',{pre}type=" & vtype & ",{pre}pic='" & sqlText(picurl) & "',{pre}actor='" & sqlText(actor) & "',{pre}director='" & sqlText(director) & "',{pre}year=" & year & ",{pre}des='" & sqlText(des) & "',{pre}lang='" & sqlText(lang) & "',{pre}cntype='" & sqlText(cntype) & "',{pre}enname='" & sqlText(enname) & "',{pre}commend=" & commend & ",{pre}note='" & sqlText(note) & "',{pre}playdata='" & sqlText(pLink) & "',{pre}downdata='" & sqlText(fromUrl) & "',{pre}area='" & sqlText(area) & "',{pre}addtime='" & sqlText(addtime) & "',{pre}fromUrl='" & sqlText(pLink2) & "'"
 	        sql="update {pre}video set " & sql & " where {pre}id=" & pid
 			if Template.newsRunMode="static" then
 				if Conn.db("select {pre}hide from {pre}type where {pre}id="&vtype,"array")(0,0)=1 Then
 				end if
 			end if		
-	    	Conn.db(sql,"execute")
+	    	Conn.db(sql,"execute",CDbl(hit))
 	    	admin.InsertLog(1,"数据→视频管理→编辑→确认保存（视频ID为：" & pid & "）")
 		    fun.alertMsg("保存成功", fun.getRefer()) '保存成功跳转回来路页面 
         Case "add"
-	        sql="insert into {pre}video({pre}letter,{pre}keyword,{pre}hit,{pre}name,{pre}color,{pre}type,{pre}pic,{pre}actor,{pre}director,{pre}year,{pre}des,{pre}lang,{pre}cntype,{pre}enname,{pre}commend,{pre}note,{pre}playdata,{pre}downdata,{pre}area,{pre}addtime,{pre}fromUrl) values ('" & sqlText(Left(enname,1)) & "','" & sqlText(keyword) & "'," & hit & ",'" & sqlText(cname) & "','" & sqlText(color) & "'," & vtype & ",'" & sqlText(picurl) & "','" & sqlText(actor) & "','" & sqlText(director) & "'," & year & ",'" & sqlText(des) & "','" & sqlText(lang) & "','" & sqlText(cntype) & "','" & sqlText(enname) & "'," & commend & ",'" & sqlText(note) & "','" & sqlText(pLink) & "','" & sqlText(fromUrl) & "','" & sqlText(area) & "','" & sqlText(addtime) & "','" & sqlText(pLink2) & "')"
-	        Conn.db(sql,"execute")
+	        sql="insert into {pre}video({pre}letter,{pre}keyword,{pre}hit,{pre}name,{pre}color,{pre}type,{pre}pic,{pre}actor,{pre}director,{pre}year,{pre}des,{pre}lang,{pre}cntype,{pre}enname,{pre}commend,{pre}note,{pre}playdata,{pre}downdata,{pre}area,{pre}addtime,{pre}fromUrl) values ('" & sqlText(Left(enname,1)) & "','" & sqlText(keyword) & "',?,'" & sqlText(cname) & "','" & sqlText(color) & "'," & vtype & ",'" & sqlText(picurl) & "','" & sqlText(actor) & "','" & sqlText(director) & "'," & year & ",'" & sqlText(des) & "','" & sqlText(lang) & "','" & sqlText(cntype) & "','" & sqlText(enname) & "'," & commend & ",'" & sqlText(note) & "','" & sqlText(pLink) & "','" & sqlText(fromUrl) & "','" & sqlText(area) & "','" & sqlText(addtime) & "','" & sqlText(pLink2) & "')"
+	        Conn.db(sql,"execute",CDbl(hit))
 	    	admin.InsertLog(1,"数据→视频添加")
 		    fun.alertMsg("添加成功", fun.getRefer()) '添加成功跳转回来路页面 
         End Select
