@@ -91,12 +91,12 @@ Public Class ContentTests
         Assert.Equal("Ann's album:1042:2000:c.jpg[taldebex:1][taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]", Site.Column("photo", "cms_name||':'||cms_type||':'||cms_hit||':'||cms_pic", "cms_id=" & id))
     End Sub
 
-    ' Several sources come as one ','-joined field each; each address line becomes an episode.
+    ' Several sources come as one ','-joined field each; each address line becomes one episode (it was three).
     <Fact>
     Public Sub VideoSaveStoresEachPlaySourceAndTheDownloads()
         Assert.Equal(Site.Alert("添加成功"), Site.Request("content", "VideoSave/add", "pre_name", "Tom's film", "pre_des", "It's", "pre_hit", "3,000", "pre_type", "1043", "picid", "1", "pic1", "a.jpg", "W1", "1", "H1", "2", "bgcolor", "red",
                                                    "pre_playfrom", "优酷", "pre_playfrom", "FLV", "pre_playurl", "u1" & vbCrLf & "u2", "pre_playurl", "f1", "pre_downfrom", "FLV", "pre_downurl", "d1"))
-        Assert.Equal("3000:It's:a.jpg[taldebex:1]red[taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]:优酷$$u1$youku##第1集$u1$youku##u1##u2$youku##第2集$u2$youku##u2$$$FLV$$f1$flv##第1集$f1$flv##f1:FLV$$d1",
+        Assert.Equal("3000:It's:a.jpg[taldebex:1]red[taldebex:1]1[taldebex:1]2[taldebex:2][taldebex:3]:优酷$$第1集$u1$youku##第2集$u2$youku$$$FLV$$第1集$f1$flv:FLV$$d1",
                      Site.Column("video", "cms_hit||':'||cms_des||':'||cms_pic||':'||cms_playdata||':'||cms_downdata", "cms_name='Tom''s film'"))
         Assert.Equal("来源或者地址没有填写完整", Site.Request("content", "VideoSave/add", "pre_name", "none", "pre_type", "1043", "picid", "", "pre_playfrom", "FLV", "pre_playfrom", "SWF", "pre_playurl", "f1"))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_video where cms_name='none'"))

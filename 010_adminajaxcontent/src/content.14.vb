@@ -151,11 +151,9 @@ Partial Public Class content
         Dim i As Integer
         For i = 0 To UBound(vs)
             If Not Fun.isNul(vs(i)) Then
-                ' Each non-empty line gives three CRLF lines. For "a" with id "flv": "a$flv",
-                ' "第1集$a$flv", "a".
-                playStr = playStr & Trim(vs(i)) & "$" & formstr & Chr(13) & Chr(10)
+                ' Each non-empty line gives one CRLF line, an episode. For "a" with id "flv":
+                ' "第1集$a$flv".
                 playStr = playStr & "第" & unCount & "集" & "$" & Trim(vs(i)) & "$" & formstr & Chr(13) & Chr(10)
-                playStr = playStr & Trim(vs(i)) & Chr(13) & Chr(10)
                 ' Only non-empty lines advance the episode number.
                 unCount = unCount + 1
             End If
