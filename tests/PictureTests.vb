@@ -161,14 +161,18 @@ Public Class PictureTests
     End Sub
 
     ' ImportPhoto and SetFirstImgSize asked for their next page forever when there was no row at all;
-    ' NewsDesPicDown's set shrinks as it downloads, and it read past the end of the page it asked for.
+    ' NewsDesPicDown's set shrinks as it downloads, and it read past the end of the page it asked for,
+    ' as the other paging jobs did on a page past the end.
     <Fact>
     Public Sub ChainsEndOnAnEmptySetOrAPagePastItsEnd()
-        Site.Execute("delete from cms_news; delete from cms_video")
+        Site.Execute("delete from cms_news; delete from cms_video; delete from cms_photo")
         Assert.EndsWith("恭喜，所有资源库图片已经导入成功。", Site.Request("content", "ImportPhoto/1/1"))
         Assert.Equal("全部搞定", Site.Request("content", "SetFirstImgSize//1/80/60"))
-        Site.Execute("insert into cms_news(cms_id,cms_des) values (42,'<img src=""" & Url("none.jpg") & """>')")
+        Site.Execute("insert into cms_news(cms_id,cms_des) values (42,'<img src=""" & Url("none.jpg") & """>'),(43,''); insert into cms_video(cms_id,cms_pic) values (44,'x'); insert into cms_photo(cms_id,cms_pic) values (45,'x')")
         Assert.Equal(Done, Site.Request("content", "NewsDesPicDown//2"))
+        Assert.EndsWith("恭喜，所有资源库图片已经导入成功。", Site.Request("content", "ImportPhoto/1/1/2"))
+        Assert.Equal(Done, Site.Request("content", "NewsDesPicWater//2"))
+        Assert.Equal("全部搞定全部搞定", Site.Request("content", "SetFirstImgSize//2/80/60") & Site.Request("content", "MakeThumbnail/60/45/2"))
     End Sub
 
     <Fact>

@@ -68,8 +68,9 @@ Partial Public Class content
 			Else
 				okPages = CLng(okPages)
 			End If
+			' A page past the end leaves the set at EOF, which ends the run.
+			rs.absolutepage = okPages
 			If Not rs.eof Then
-				rs.absolutepage = okPages
 				Fun.echo("正在开始生成当天数据,当前是第<font color='red'>" & okPages & "</font>页,共<font color='red'>" & rs.pagecount & "</font>页<br/>")
 				' Handles at most one page of 30 rows per request, so this bound must match
 				' pagesize.

@@ -5,17 +5,18 @@ Partial Public Class content
 		dim iPage As String
 		dim strSql As String		:strSql		= "select {pre}id,{pre}pic,{pre}datetime,{pre}name from {pre}Photo where {pre}recycle=0 and {pre}pic not LIKE '%http://%'"
 		dim RS			:RS		= conn.db(strSql, "records3")
-		if not RS.eof then
-			RS.pagesize	= 5
+		RS.pagesize	= 5
 
-					iPage	= Template.Arr(3)
-			' A missing page segment starts at page 1.
-			if Fun.isNul(iPage) then
-				iPage	= 1
-			else
-				iPage	= clng(iPage)
-			end if
-			RS.absolutepage	= iPage
+				iPage	= Template.Arr(3)
+		' A missing page segment starts at page 1.
+		if Fun.isNul(iPage) then
+			iPage	= 1
+		else
+			iPage	= clng(iPage)
+		end if
+		' A page past the end leaves the set at EOF, which ends the run.
+		RS.absolutepage	= iPage
+		if not RS.eof then
 			Fun.echo("正在开始生成图片,当前是第<font color='red'>" & iPage & "</font>页,共<font color='red'>" & RS.pagecount & "</font>页，每页5条<hr/>")
 			for i = 1 to 5
 				Fun.echo(i & ":正在生成数据<font color=red>" & RS(3) & "</font>的图片...<br/>")

@@ -77,8 +77,9 @@ Partial Class content
         If HttpContext.Current.Session("给内容中的图片加水印") = "" Then
             HttpContext.Current.Session("给内容中的图片加水印") = RsCmd.pagecount
         End If
+        ' A page past the end leaves the set at EOF, which ends the run.
+        RsCmd.absolutepage = PageNo
         If Not RsCmd.eof Then
-            RsCmd.absolutepage = PageNo
             Fun.echo("每页10条<font color=red>共" & HttpContext.Current.Session("给内容中的图片加水印") & "页,正在开始下载第" & PageNo & "页数据的的图片</font><br/>")
             For i = 1 To 10
                 Fun.echo("<font color=red>编号：" & i & " ，标题：" & RsCmd(1) & "</font><br/>")

@@ -49,8 +49,9 @@ Partial Class content
         pages = Template.Arr(3)
         ' With no page given, the run starts at page 1.
         If Fun.isNul(pages) Then pages = 1 Else pages = CLng(pages)
+        ' A page past the end leaves the set at EOF, which ends the run.
+        rs.absolutepage = pages
         If Not rs.eof Then
-            rs.absolutepage = pages
             Fun.echo("<font color=red>每页1000条共" & rs.pagecount & "页,正在开始处理第" & pages & "数据的的图片</font><br>")
             For i = 1 To 1000
                 Fun.echo("<font color=red>编号：" & i & " ，标题：" & rs(1) & "</font><br/>")
