@@ -142,7 +142,8 @@ Public Class ContentTests
         Next
     End Sub
 
-    ' newsRunMode is "static": news, product and photo post the restored ids on to their page generator.
+    ' newsRunMode and RunMode are "static": news, product and photo post the restored ids on to their page
+    ' generator; product and photo pages follow RunMode, not the news mode.
     <Fact>
     Public Sub RestoreBringsRecordsBackAndPostsThemToTheGenerator()
         Dim form = "数据还原成功,准备重新生成....<form action=""{0}"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""{1}""><input type=""hidden"" name=""REFERER"" value=""http://127.0.0.1/admin/list.html""></form>"
@@ -155,6 +156,12 @@ Public Class ContentTests
         Assert.Equal(Site.Alert(), Site.Request("content", "VideoRestore/63302"))
         Assert.Equal("0 0 1 1 1 0 1 0 1 0 0 1", Site.Column("News", "cms_recycle", "cms_id between 63301 and 63303") & " " & Site.Column("Photo", "cms_recycle", "cms_id between 63301 and 63303") & " " &
                      Site.Column("Video", "cms_recycle", "cms_id between 63301 and 63303") & " " & Site.Column("Product", "cms_recycle", "cms_id between 63301 and 63303"))
+        Dim settings = Site.SetConfig("RunMode", "dynamic")
+        Try
+            Assert.Equal(Site.Alert() & Site.Alert(), Site.Request("content", "ProductRestore/63303") & Site.Request("content", "PhotoRestore/63301"))
+        Finally
+            File.WriteAllText(Site.ConfigFile, settings)
+        End Try
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ Public Partial Class content
 		conn.db(sqlGo, "execute")
 		admin.InsertLog(1, str)
 		'生成静态
-		If Template.newsRunMode = "static" Then
+		If Fun.getConfig("RunMode") = "static" Then
 			' The values are HTML-encoded so quotes cannot break the hidden fields. The form
 			' submits itself to rebuild static pages for the restored ids.
 			Fun.echo("数据还原成功,准备重新生成....<form action=""?ProductMakeSelected.html"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value=""" & System.Net.WebUtility.HtmlEncode(pre_id) & """>" & _

@@ -13,7 +13,7 @@ Partial Public Class content
 		End If
 		conn.db("UPDATE {pre}photo SET {pre}recycle=0 WHERE {pre}id in(" & Regex.Replace(restoreId & "", "[^0-9,]", "") & ")","execute")
 		admin.InsertLog(1,voData)
-		If Template.newsRunMode = "static" Then
+		If Fun.getConfig("RunMode") = "static" Then
 			Fun.echo("数据还原成功,准备重新生成....<form action=""admin_make.aspx?MakePhotoAllArticle.html"" id=""makehtml"" method=""post""><input type=""hidden"" name=""pre_id"" value="""& Regex.Replace(restoreId & "", "[^0-9,]", "") &"""><input type=""hidden"" name=""REFERER"" value="""&Fun.getRefer()&"""></form><script type=""text/javascript"">document.getElementById('makehtml').submit()</script>")
 		Else
 			Fun.alertMsg("",Fun.getRefer())
