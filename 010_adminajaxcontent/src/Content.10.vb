@@ -56,6 +56,7 @@ Partial Public Class content
             logTxt = "数据→新闻分类→新闻分类管理→取消隐藏（分类ID为：" & Template.Arr(1) & "）"
         End If
         admin.UpdateTypeHide(0, ID)
+        admin.ClearCache("Array_NewsType_Lists_All")
         admin.InsertLog(1, logTxt)
         Fun.alertMsg("", Fun.getRefer())
     End Sub
