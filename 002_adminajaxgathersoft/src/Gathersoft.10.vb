@@ -17,7 +17,7 @@ Partial Public Class gathersoft
 
         title = Template.Arr(1)
         ary = 0
-        id = Template.Arr(1)
+        id = Fun.getForm("pre_id", "post")
         If Not Fun.isNum(id) Then id = 0
         pre_vid = Fun.getForm("pre_vid", "post")
         If Not Fun.isNum(pre_vid) Then pre_vid = 0
