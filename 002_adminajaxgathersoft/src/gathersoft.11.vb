@@ -98,9 +98,9 @@ Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As Strin
                     ' The staging row is flagged inbase=1 and stamped with the category actually
                     ' used.
                     conn.db("UPDATE {pre}tempnews SET {pre}inbase=1,{pre}type=" & kindid & " where {pre}id=" & TempNews(0, i), "execute")
-                    Fun.echo("<font color=blue>导入成功 ID:" & TempNews(0, i) & vbTab & TempNews(4, i) & "</font><br>")
+                    Fun.echo("<font color=blue>导入成功 ID:" & TempNews(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(TempNews(4, i)) & "</font><br>")
                 Else
-                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & TempNews(0, i) & " " & TempNews(4, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & TempNews(0, i) & " " & System.Web.HttpUtility.HtmlEncode(TempNews(4, i)) & "<br>")
                 End If
                 rs.close
             Next

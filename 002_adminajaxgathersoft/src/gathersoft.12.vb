@@ -56,9 +56,9 @@ Partial Public Class gathersoft
                     ' The holding row is flagged inbase=1 only after the live write call returns.
                     conn.db(sql, "execute")
                     MainClass.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
-                    Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & tempRs(1, i) & "</font><br>")
+                    Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "</font><br>")
                 Else
-                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & tempRs(1, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "<br>")
                 End If
                 ' rs is reopened for every item, so it is closed here on both branches.
                 rs.close()
@@ -115,9 +115,9 @@ Partial Public Class gathersoft
                     ' The SqlNowString config value is placed into the SQL unquoted, so it must be
                     ' an SQL expression.
                     conn.db("update {pre}tempPhoto SET {pre}inbase=1,{pre}type=" & temp_type & ",{pre}addtime=" & Fun.getconfig("SqlNowString") & " where {pre}id=" & tempRs(0, i), "execute")
-                    Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & tempRs(3, i) & "</font><br>")
+                    Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(tempRs(3, i)) & "</font><br>")
                 Else
-                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & vbTab & tempRs(3, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(tempRs(3, i)) & "<br>")
                 End If
                 rs.close()
             Next

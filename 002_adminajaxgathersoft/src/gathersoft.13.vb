@@ -47,9 +47,9 @@ Partial Public Class gathersoft
                     End If
                     conn.db(tsql, "execute")
                     conn.db("update {pre}tempProduct SET {pre}inbase=1,{pre}type=" & ttype & ",{pre}addtime=" & Fun.getconfig("SqlNowString") & " where {pre}id=" & arrProduct(0, i), "execute")
-                    Fun.echo("<font color=blue>导入成功 ID:" & arrProduct(0, i) & vbTab & arrProduct(2, i) & "</font><br>")
+                    Fun.echo("<font color=blue>导入成功 ID:" & arrProduct(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(arrProduct(2, i)) & "</font><br>")
                 Else
-                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & arrProduct(0, i) & vbTab & arrProduct(2, i) & "<br>")
+                    Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & arrProduct(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(arrProduct(2, i)) & "<br>")
                 End If
             Next
             cdb = Nothing
