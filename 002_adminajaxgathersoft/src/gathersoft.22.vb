@@ -75,7 +75,7 @@ Partial Public Class gathersoft
             tmp = UBound(tmpPath)
             tmpx = ""
             ' Mode 1 downloads every linked page and joins their text. Any other non-zero mode
-            ' downloads only the last link.
+            ' downloads only the last link, and nothing when no link was found.
             If (gES("playgetsrc") = 1) Then
                 If tmp > -1 Then
                     Fun.echo("正在截取<font color=red>" & (tmp + 1) & "</font>页面上的影片地址，可能要花上几分钟。请稍候...<br />")
@@ -84,7 +84,7 @@ Partial Public Class gathersoft
                     Next
                 End If
             Else
-                tmpx = Collect.GetHttpTextFile(tmpPath(tmp), gES("charset"))
+                If tmp > -1 Then tmpx = Collect.GetHttpTextFile(tmpPath(tmp), gES("charset"))
             End If
         End If
         '-------------------影片集数-------------------------
