@@ -128,8 +128,8 @@ Partial Public Class gathersoft
                 '从NewsClass.asp函数获取分类名
                 newsItem("分类名") = Collect.NewsClassID2Name(tit, 1)
             Else '使用分类映射
-                ' If there is no category rule, tit still holds whatever it was last set to when
-                ' it is passed on below.
+                ' Without a category rule the category is guessed from the title, as products do.
+                tit = newsItem("标题")
                 If gES.Exists("clsA") Then
                     tit = Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("clsA"), gES("clsB")), "*")
                     newsItem("分类名") = tit

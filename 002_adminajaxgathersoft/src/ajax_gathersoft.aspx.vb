@@ -103,6 +103,8 @@ Partial Public Class gathersoft
                 MainClass_Fun("分类ID") = tmpTxt
                 MainClass_Fun("分类名") = Collect.NewsClassID2Name(tmpTxt, 5)
             Else
+                ' Without a category rule the category is guessed from the title, as products do.
+                tmpTxt = MainClass_Fun("标题")
                 If gES.Exists("clsA") Then
                     tmpTxt = Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("clsA"), gES("clsB")), "*")
                     MainClass_Fun("分类名") = tmpTxt

@@ -131,6 +131,8 @@ Partial Public Class gathersoft
                 DownAddress("分类ID") = tmp
                 DownAddress("分类名") = Collect.NewsClassID2Name(tmp, 0)
             Else
+                ' Without a category rule the category is guessed from the name, as products do.
+                tmp = DownAddress("名称")
                 If gES.Exists("clsA") Then
                     tmp = Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("clsA"), gES("clsB")), "*")
                     DownAddress("分类名") = tmp
