@@ -39,14 +39,14 @@ Public Class CollectorTests
         Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct;
             insert into cms_tempnews(cms_id,cms_name) values (1,'n'); insert into cms_tempvideo(cms_id,cms_name) values (1,'v');
             insert into cms_TempPhoto(cms_id,cms_name) values (1,'p'); insert into cms_TempProduct(cms_id,cms_name) values (1,'g')")
-        Assert.Equal(Site.Alert("修改成功"), Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "O'Neil", "pre_type", "1102", "pre_author", "me", "pre_content", "it's", "pre_note", "1,3"))
+        Assert.Equal(Site.Alert("修改成功"), Site.Request("gathersoft", "TempNewsSave/news", "pre_id", "1", "pre_title", "O'Neil", "pre_type", "1102", "pre_author", "me", "pre_content", "it's", "pre_note", "1,3"))
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "V'1", "pre_type", "1121", "pre_actor", "A", "pre_playfrom", "FLV", "pre_playurl", "http://x/1.flv", "pre_playfrom", "优酷", "pre_playurl", "http://y/2"))
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempPhotoSave", "pre_id", "1", "pre_title", "P'1", "pre_type", "1152", "pre_from", "src"))
         Assert.Equal(Site.Alert("商品修改成功！"), Site.Request("gathersoft", "TempProductSave", "pre_id", "1", "pre_title", "G'1", "pre_type", "1132", "pre_price", "12.5", "pre_attribute", "a'b"))
         Assert.Equal("O'Neil:1102:me:it's:5", Site.Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note v from cms_tempnews"))
         Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv$$$优酷$$http://y/2$youku##第1集$http://y/2$youku##http://y/2", Site.Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata v from cms_tempvideo"))
         Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Site.Rows("select cms_name||':'||cms_type||':'||cms_Origin v from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
-        Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/1", "pre_title", "x", "pre_type", ""))
+        Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/news", "pre_id", "1", "pre_title", "x", "pre_type", ""))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "x", "pre_type", "x"))
     End Sub
 
@@ -88,14 +88,14 @@ Public Class CollectorTests
     <Fact>
     Public Sub TempImportsCopyRowsIntoTheLiveTables()
         Site.Execute("delete from cms_tempnews; delete from cms_tempvideo; delete from cms_TempPhoto; delete from cms_TempProduct;
-            insert into cms_tempnews(cms_id,cms_name,cms_type,cms_author) values (1,'cn1',1101,'a'),(2,'cn2',0,'b'),(3,'cn3',1121,'c');
+            insert into cms_tempnews(cms_id,cms_name,cms_type,cms_author) values (1,'cn1',1101,'a'),(2,'cn2',0,'b'),(3,'cn3<br>',1121,'c');
             insert into cms_tempvideo(cms_id,cms_name,cms_type,cms_state,cms_addtime) values (1,'cv1',0,0,'2020-01-01'),(2,'cv2',1122,3,'2020-01-02');
             insert into cms_TempPhoto(cms_id,cms_name,cms_type) values (1,'cp1',1152); insert into cms_photo(cms_id,cms_name,cms_type) values (7001,'cp1',1151);
             insert into cms_TempProduct(cms_id,cms_name,cms_type,cms_price) values (1,'cg1',1131,9.5)")
         Dim page1 = Site.Request("gathersoft", "TempNewsImport/1")
         Assert.Contains("导入成功 ID:1" & vbTab & "cn1", page1)
         Assert.Contains("没选择分类</font> 导入失败 ID:2 cn2", page1)
-        Assert.Contains("没选择分类</font> 导入失败 ID:3 cn3", page1)
+        Assert.Contains("没选择分类</font> 导入失败 ID:3 cn3&lt;br&gt;<br>", page1)
         Assert.Contains("location.href='?TempNewsImport/1/1.html'", page1)
         Assert.Equal("导入完成", Site.Request("gathersoft", "TempNewsImport/1/2.html"))
         Assert.Contains("导入成功 ID:2" & vbTab & "cn2", Site.Request("gathersoft", "TempNewsImport", "pre_id", "2", "type", "1102"))
@@ -166,6 +166,8 @@ Public Class CollectorTests
         Assert.EndsWith("采集完成", page)
         Assert.Equal(stored, Site.Scalar("select count(*) from cms_tempnews"))
         Assert.Contains("规则不存在", Site.Request("gathersoft", "CollectNewsDemo/..*..*template*default*collect*items*news*none.txt/true"))
+        SaveRule("Video", "p2.txt", "classid", "1121", "playgetsrc", "2", "playlinkA", "<a class=""play"" href=""", "playlinkB", """")
+        Assert.Contains("忽略无效电影: Title 1 原因: 没有影片地址", Site.Request("gathersoft", "CollectVideoDemo/..*..*template*default*collect*items*video*p2.txt/true"))
     End Sub
 
     ' 7. Each kind's rule stores every item in its temp table; a list of rule files goes on to the
@@ -186,6 +188,17 @@ Public Class CollectorTests
         Assert.Equal("Title 1:1151:Au 1:1 Title 2:1151:Au 2:1 Title 3:1151:Au 3:1", Site.Rows("select cms_name||':'||cms_type||':'||cms_Author||':'||(instr(cms_PhotoUrl,'/samples/p'||substr(cms_name,7)||'.jpg')>0) v from cms_TempPhoto order by cms_id"))
         Assert.Equal("Title 1:1131:1.5 Title 2:1131:2.5 Title 3:1131:3.5 Au 1:1.5 Au 2:2.5 Au 3:3.5", Site.Rows("select cms_name||':'||cms_type||':'||cms_price v from cms_TempProduct union all select cms_contact||':'||cms_Fixed from cms_TempClient"))
         Assert.Contains("规则不存在", Site.Request("gathersoft", "CollectProductExecesFile/none.txt/0"))
+    End Sub
+
+    ' With category mapping and no category rule, an item goes to the category named as its title.
+    <Fact>
+    Public Sub MappedCategoryWithoutARuleComesFromTheTitle()
+        WriteSamples()
+        Site.Execute("delete from cms_tempnews; insert into cms_type(cms_id,cms_name,cms_type) values (1103,'Title 1',1)")
+        SaveRule("News", "ac.txt", "autocls", "1", "fields", "pic", "picA", "<img src=""", "picB", """")
+        Site.Request("gathersoft", "CollectNewsExecesFile/ac.txt/0")
+        Site.Execute("delete from cms_type where cms_id=1103")
+        Assert.Equal("Title 1:1103 Title 2:0 Title 3:0", Site.Rows("select cms_name||':'||cms_type v from cms_tempnews order by cms_id"))
     End Sub
 
     ' Paged list addresses ({$ID} from istart to iend) are each fetched once and the run ends; with
