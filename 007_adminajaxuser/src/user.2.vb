@@ -35,7 +35,8 @@ Partial Class user
                 Rs.pagesize = 5
 
                 Do While count < 5 And Not Rs.eof
-                    MailTo(Rs(0), MailTitle, "", MailContent)
+                    ' A mail that does not go out stops the run before its row is marked as sent.
+                    If MailTo(Rs(0), MailTitle, "", MailContent) <> "OK" Then Fun.die(Rs(0) & "发送失败！")
                     ' Doubling single quotes keeps the address inside the SQL string literal.
                     conn.db("update {pre}books set m_sendtime=now(),m_send=1 where m_mail='" & Replace(Rs(0) & "", "'", "''") & "'", "execute")
                     Fun.echo(Rs(0) & "已发送！<br/>")
@@ -70,12 +71,11 @@ Partial Class user
 
             SendMail = "Select {pre}eMail From {pre}User Order By {pre}ID Desc"
             Rs = conn.db(SendMail, "records1")
-            ' Only non-empty addresses are counted, so User_Position ends as the number of members
-            ' with an address.
+            ' Only mails that went out are counted, so User_Position ends as the number of members
+            ' mailed.
             Do While Not Rs.Eof
                 If Not Fun.isNul(Rs(0)) Then
-                    MailTo(Rs(0), MailTitle, senderName, MailContent, sendfile)
-                    User_Position = User_Position + 1
+                    If MailTo(Rs(0), MailTitle, senderName, MailContent, sendfile) = "OK" Then User_Position = User_Position + 1
                 End If
                  Rs.MoveNext()
             Loop
@@ -99,8 +99,7 @@ Partial Class user
 			rsR = Rs.GetRows(-1)
 			For i = 0 To UBound(rsR, 2)
 				If Not Fun.isNul(rsR(0, i)) And rsR(0, i) <> "" Then
-					MailTo(rsR(0, i), MailTitle, Fun.getForm("sendername", "post"), MailContent, Fun.getForm("sendfile", "post"))
-					Num = Num + 1
+					If MailTo(rsR(0, i), MailTitle, Fun.getForm("sendername", "post"), MailContent, Fun.getForm("sendfile", "post")) = "OK" Then Num = Num + 1
 				End If
 			Next
 		End If

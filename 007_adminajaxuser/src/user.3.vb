@@ -23,8 +23,7 @@ Partial Public Class user
             Dim Errow
             Errow = Not Values.eof
             If Errow AndAlso Not Fun.isNul(Values(0)) Then
-                MailTo(Values(0), Title, SenderName, Content, SendFile)
-                i = i + 1
+                If MailTo(Values(0), Title, SenderName, Content, SendFile) = "OK" Then i = i + 1
             End If
         Next
         Fun.alertMsg("已发送" & i & "封邮件!", Fun.getRefer())
@@ -55,7 +54,7 @@ Partial Public Class user
 
         Dim i
         For i = 0 To UBound(arr)
-            MailTo(arr(i), Title, SenderName, Content)
+            If MailTo(arr(i), Title, SenderName, Content) <> "OK" Then Fun.die("err|" & arr(i) & "发送失败！")
         Next
         Fun.echo(100)
     End Sub
@@ -87,7 +86,7 @@ Partial Public Class user
             Dim MailNum As Integer = conn.db("select count(*) from {pre}Client where {pre}sendemail=? and datediff('d',{pre}sendtime,now())=0", "count", sendemail)
             For j = 1 To rsPageSize
                 If MailNum > 490 Then Fun.die("err|490个邮件（" & sendemail & "）已发送完成，请换发送邮件！")
-                MailTo(rs1(2), SenderTitle, SenderName, SenderContent)
+                If MailTo(rs1(2), SenderTitle, SenderName, SenderContent) <> "OK" Then Fun.die("err|" & rs1(2) & "发送失败！")
                 MailNum = MailNum + 1
                 rs1(3) = Now
                 rs1(4) = sendemail

@@ -23,8 +23,8 @@ Partial Public Class user
 	End Function
 
 	Function SendMail(ByVal MailAddress As String, ByVal LoginName As String, ByVal LoginPass As String, ByVal Subject As String, ByVal Email As String, ByVal Sender As String, ByVal Content As String, ByVal Fromer As String, Optional ByVal Atta As String = "") As String
-		' Every failing step is skipped and execution continues, so "OK" is returned even when
-		' creating the object or sending fails.
+		' A failing step is skipped and execution continues; "OK" is returned only when Send answers
+		' True (silent makes a failed send answer False), so a missing object or a refused send gives "".
 		On Error Resume Next
 		Dim b As Object
 		Dim i As Integer
@@ -46,10 +46,10 @@ Partial Public Class user
 			If Trim(webatt(i)) <> "" Then b.AddAttachment(HttpContext.Current.Server.MapPath(Trim(webatt(i))))
 		Next
 		b.Priority = 1
-		b.Send(MailAddress)
+		Dim Sent As Boolean = b.Send(MailAddress)
 		b.Close()
 		b = Nothing
-		SendMail = "OK"
+		SendMail = IIf(Sent, "OK", "")
 	End Function
 
 End Class
