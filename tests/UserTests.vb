@@ -101,7 +101,11 @@ Public Class UserTests
         Site.Request("user", "TemplateUserEdit", "pre_id", "0," & ids(0) & ", " & ids(1), "pre_name", "⒜Gold+⒜Silver+", "pre_enname", "⒜g⒜s", "pre_sort", "⒜5⒜6",
                      "pre_template", "⒜⒜", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜")
         Site.Request("user", "TemplateUserHide", "pre_id", ids(0) & ", " & ids(1))
+        Dim settings = Site.SetConfig("cacheStart", "1")
+        Site.Request("/admin/globalprobe", "x", "call", "cache.setCache|Array_UserType_Lists_All|list")
         Site.Request("user", "TemplateUserNoHide/" & ids(1))
+        File.WriteAllText(Site.ConfigFile, settings)
+        Assert.Equal("False" & vbLf, Site.Request("/admin/globalprobe", "x", "call", "cache.chkCache|Array_UserType_Lists_All"))
         Assert.Equal(Site.Alert("已经成功移动分类！"), Site.Request("user", "TemplateUserMove", "pre_upid_to", ids(0), "pre_id", ids(0) & "," & ids(1)))
         Assert.Equal("Gold+:g:5:1:0 Silver+:s:6:0:" & ids(0), Site.Column("type", "cms_name||':'||cms_enname||':'||cms_sort||':'||cms_hide||':'||cms_upid", "cms_type=4"))
         Site.Request("user", "TemplateUserDelAll", "pre_id", ids(0))

@@ -43,6 +43,7 @@ Partial Class user
             Post_log = "用户→用户分类→用户分类管理→取消隐藏（分类ID为：" & [Template].Arr(1) & "）"
         End If
         [admin].UpdateTypeHide(0, post_id_hide)
+        [admin].ClearCache("Array_UserType_Lists_All")
         [admin].InsertLog(1, Post_log)
         [Fun].alertMsg("", [Fun].getRefer())
     End Sub
