@@ -69,6 +69,9 @@ Public Class UserTests
                                                            "GroupName", "Web", "CardType", "1", "AllowGroupID", "1,2"))
         Assert.Equal(Site.Alert("充值截止期限格式不正确!"), Site.Request("user", "DoAddMore", "Nums", "2", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
                                                             "EndDate", "someday", "GroupName", "Bad", "CardType", "0"))
+        Assert.Equal(Site.Alert("生成充值卡数量，必须大于0"), Site.Request("user", "DoAddMore", "Nums", "", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
+                                                             "EndDate", "2030-06-30", "GroupName", "Bad", "CardType", "0"))
+        Assert.Equal(Site.Alert("充值卡点数，必须大于0"), Site.Request("user", "DoAddMore", "money", "10", "ValidNum", "", "EndDate", "2030-06-30", "GroupName", "Bad", "CardType", "1"))
         Assert.Equal("3", Value("select count(distinct cms_CardNum) from cms_UserCard where cms_GroupName='Gold' and cms_CardNum glob 'VIP[0-9][0-9][0-9][0-9][0-9][0-9][0-9]'
                                  and cms_CardPass glob '[0-9][0-9][0-9][0-9][0-9][0-9]' and cms_Money=50 and cms_GroupID=2 and cms_CardType=0 and cms_IsUsed=0"))
         Assert.Equal("||10.0|5.0|2|1,2|2030-06-30|1", Site.Column("UserCard", "cms_CardNum||'|'||cms_CardPass||'|'||cms_Money||'|'||cms_ValidNum||'|'||cms_ValidUnit||'|'||cms_AllowGroupID||'|'||cms_EndDate||'|'||cms_CardType", "cms_GroupName in ('Web','Bad')"))

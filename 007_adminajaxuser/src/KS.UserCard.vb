@@ -26,13 +26,13 @@ Partial Class user
 			' Count and lengths are checked only for batch cards. An online card stores an
 			' empty number and password.
 			If CardType = 0 Then
-				If Nums = 0 Then
+				If Val(Nums) = 0 Then
 					Fun.alertMsg("生成充值卡数量，必须大于0", Fun.getRefer())
 					Exit Sub
-				ElseIf CardNumLen = 0 Then
+				ElseIf Val(CardNumLen) = 0 Then
 					Fun.alertMsg("充值卡号码长度，必须大于0", Fun.getRefer())
 					Exit Sub
-				ElseIf PasswordLen = 0 Then
+				ElseIf Val(PasswordLen) = 0 Then
 					Fun.alertMsg("充值卡密码长度，必须大于0", Fun.getRefer())
 					Exit Sub
 				End If
@@ -40,7 +40,7 @@ Partial Class user
 
 			If Not IsNumeric(money) OrElse money = 0 Then
 				Fun.alertMsg("充值卡面值，必须大于0", Fun.getRefer())
-			ElseIf ValidNum = 0 Then
+			ElseIf Val(ValidNum) = 0 Then
 				Fun.alertMsg("充值卡点数，必须大于0", Fun.getRefer())
 			ElseIf Not IsDate(EndDate) Then
 				Fun.alertMsg("充值截止期限格式不正确!", Fun.getRefer())
