@@ -246,6 +246,7 @@ Public Class UserTests
         Site.Execute("delete from cms_books; insert into cms_books(m_mail,m_ID,m_hide,m_send) values ('s1@mail.test',1,0,0)")
         Site.SetConfig("SMTP_server_address", "127.0.0.1:1")
         Assert.Equal(Site.Alert("已发送0封邮件!"), Site.Request("user", "SendMailSave/1", "GroupID", "71", "title", "Hello", "sendtype", "1", "Content", "x"))
+        Assert.Equal(Site.Alert("已发送0封邮件!"), Site.Request("user", "SendMailSave/2", "InceptEmail", "members", "inceptUser", "ann", "title", "Hi", "sendtype", "1", "Content", "x"))
         Assert.Equal("err|x1@mail.test发送失败！", Site.Request("user", "SendMailSave/3", "title", "Note", "content", "x", "InceptEmail", "x1@mail.test"))
         Assert.Equal("s1@mail.test发送失败！", Site.Request("user", "SendMailSave/100/1/News/a/b/c/d.html", "mailtemplate", "<p>Weekly</p>"))
         Assert.Equal("0", Value("select m_send from cms_books"))

@@ -2,7 +2,7 @@ Partial Public Class user
     Sub SaveMsg_2()
         Dim MailNum, MailContent, MailContent_Arr, MailText, SucceNum, i
         Dim rsMail, sql, Mail, MailUrl, sendemail, Sendertitle, Sendtime, SenderName, SendFile, AllMailArr, MailArr, MailArr_L
-        MailContent_Arr = "" : MailContent = "" : MailText = ""
+        MailContent_Arr = "" : MailContent = "" : MailText = "" : i = 0
         Dim Title, Content, InceptEmail, inceptUser As String
         Title = Fun.getForm("title", "post")
         Content = GetMailContent()
