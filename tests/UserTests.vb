@@ -69,6 +69,9 @@ Public Class UserTests
                                                            "GroupName", "Web", "CardType", "1", "AllowGroupID", "1,2"))
         Assert.Equal(Site.Alert("充值截止期限格式不正确!"), Site.Request("user", "DoAddMore", "Nums", "2", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
                                                             "EndDate", "someday", "GroupName", "Bad", "CardType", "0"))
+        Assert.Equal(Site.Alert("生成充值卡数量，必须大于0"), Site.Request("user", "DoAddMore", "Nums", "", "CardNumLen", "8", "PasswordLen", "8", "money", "10", "ValidNum", "5",
+                                                             "EndDate", "2030-06-30", "GroupName", "Bad", "CardType", "0"))
+        Assert.Equal(Site.Alert("充值卡点数，必须大于0"), Site.Request("user", "DoAddMore", "money", "10", "ValidNum", "", "EndDate", "2030-06-30", "GroupName", "Bad", "CardType", "1"))
         Assert.Equal("3", Value("select count(distinct cms_CardNum) from cms_UserCard where cms_GroupName='Gold' and cms_CardNum glob 'VIP[0-9][0-9][0-9][0-9][0-9][0-9][0-9]'
                                  and cms_CardPass glob '[0-9][0-9][0-9][0-9][0-9][0-9]' and cms_Money=50 and cms_GroupID=2 and cms_CardType=0 and cms_IsUsed=0"))
         Assert.Equal("||10.0|5.0|2|1,2|2030-06-30|1", Site.Column("UserCard", "cms_CardNum||'|'||cms_CardPass||'|'||cms_Money||'|'||cms_ValidNum||'|'||cms_ValidUnit||'|'||cms_AllowGroupID||'|'||cms_EndDate||'|'||cms_CardType", "cms_GroupName in ('Web','Bad')"))
@@ -101,7 +104,11 @@ Public Class UserTests
         Site.Request("user", "TemplateUserEdit", "pre_id", "0," & ids(0) & ", " & ids(1), "pre_name", "⒜Gold+⒜Silver+", "pre_enname", "⒜g⒜s", "pre_sort", "⒜5⒜6",
                      "pre_template", "⒜⒜", "pre_subtemplate", "⒜⒜", "pre_keyword", "⒜⒜", "pre_des", "⒜⒜", "pre_pic", "⒜⒜")
         Site.Request("user", "TemplateUserHide", "pre_id", ids(0) & ", " & ids(1))
+        Dim settings = Site.SetConfig("cacheStart", "1")
+        Site.Request("/admin/globalprobe", "x", "call", "cache.setCache|Array_UserType_Lists_All|list")
         Site.Request("user", "TemplateUserNoHide/" & ids(1))
+        File.WriteAllText(Site.ConfigFile, settings)
+        Assert.Equal("False" & vbLf, Site.Request("/admin/globalprobe", "x", "call", "cache.chkCache|Array_UserType_Lists_All"))
         Assert.Equal(Site.Alert("已经成功移动分类！"), Site.Request("user", "TemplateUserMove", "pre_upid_to", ids(0), "pre_id", ids(0) & "," & ids(1)))
         Assert.Equal("Gold+:g:5:1:0 Silver+:s:6:0:" & ids(0), Site.Column("type", "cms_name||':'||cms_enname||':'||cms_sort||':'||cms_hide||':'||cms_upid", "cms_type=4"))
         Site.Request("user", "TemplateUserDelAll", "pre_id", ids(0))
@@ -230,6 +237,19 @@ Public Class UserTests
             insert into cms_Client(cms_email,cms_sendtime) values ('late@mail.test','2020-01-01')")
         Assert.Equal("err|490个邮件（site@localhost）已发送完成，请换发送邮件！", Site.Request("user", "SendMailSave/4/1", "title", "Offer", "content", "Deal", "sendtime", "2020-06-01"))
         Assert.Empty(Smtp.Take())
+    End Sub
+
+    ' With no SMTP server to take them, no mail is counted as sent and no subscriber is marked as sent.
+    <Fact>
+    Public Sub SendMailTellsOfMailsThatDidNotGoOut()
+        AddMembers()
+        Site.Execute("delete from cms_books; insert into cms_books(m_mail,m_ID,m_hide,m_send) values ('s1@mail.test',1,0,0)")
+        Site.SetConfig("SMTP_server_address", "127.0.0.1:1")
+        Assert.Equal(Site.Alert("已发送0封邮件!"), Site.Request("user", "SendMailSave/1", "GroupID", "71", "title", "Hello", "sendtype", "1", "Content", "x"))
+        Assert.Equal(Site.Alert("已发送0封邮件!"), Site.Request("user", "SendMailSave/2", "InceptEmail", "members", "inceptUser", "ann", "title", "Hi", "sendtype", "1", "Content", "x"))
+        Assert.Equal("err|x1@mail.test发送失败！", Site.Request("user", "SendMailSave/3", "title", "Note", "content", "x", "InceptEmail", "x1@mail.test"))
+        Assert.Equal("s1@mail.test发送失败！", Site.Request("user", "SendMailSave/100/1/News/a/b/c/d.html", "mailtemplate", "<p>Weekly</p>"))
+        Assert.Equal("0", Value("select m_send from cms_books"))
     End Sub
 
     ' Mode 100 sends five unsent subscribers a request; the reloads (GET) reuse the content posted first.
