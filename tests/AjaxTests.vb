@@ -95,6 +95,10 @@ Public Class AjaxTests
         Site.Execute("insert into cms_tempnews(cms_name,cms_keyword,cms_recycle) values ('apple pie','',0),('apple old','',1),('pear','apple',0); insert into cms_TempPhoto(cms_name,cms_recycle) values ('sunset',0),('sun hat',0)")
         Assert.Equal("{ query:'apple',suggestions:['apple pie','pear'], data:['ai','at','LI','LT']}", Ajax("tempnewsprompt&query=apple"))
         Assert.Equal("{query:'sun',suggestions:['sunset','sun hat'], data:['ai','at','LI','LT']}", Ajax("TempPhotoPrompt&query=sun"))
+        ' A quote in the query or in a name stays inside its script string.
+        Site.Execute("insert into cms_tempnews(cms_name,cms_recycle) values ('it''s new',0); insert into cms_TempPhoto(cms_name,cms_recycle) values ('Tom''s hat',0)")
+        Assert.Equal("{ query:'it\u0027s',suggestions:['it\u0027s new'], data:['ai','at','LI','LT']}", Ajax("tempnewsprompt&query=it's"))
+        Assert.Equal("{query:'Tom\u0027s',suggestions:['Tom\u0027s hat'], data:['ai','at','LI','LT']}", Ajax("TempPhotoPrompt&query=Tom's"))
     End Sub
 
     <Fact>

@@ -73,15 +73,15 @@ Public Class Ajax
         Dim rs = conn.db(meSql, "records1")
         While Not rs.eof
             If records = "" Then
-                records = "'" & rs(0) & "'"
+                records = "'" & HttpUtility.JavaScriptStringEncode(rs(0) & "") & "'"
             Else
-                records &= ",'" & rs(0) & "'"
+                records &= ",'" & HttpUtility.JavaScriptStringEncode(rs(0) & "") & "'"
             End If
             rs.MoveNext()
         End While
         rs.Close()
         rs = Nothing
-        Fun.echo("{query:'" & query & "',suggestions:[" & records & "], data:['ai','at','LI','LT']}")
+        Fun.echo("{query:'" & HttpUtility.JavaScriptStringEncode(query) & "',suggestions:[" & records & "], data:['ai','at','LI','LT']}")
     End Sub
     '临时新闻自动提示
     Public Sub TempNewsPrompt()
@@ -93,15 +93,15 @@ Public Class Ajax
         Dim rs = conn.db(meSql, "records1")
         While Not rs.eof
             If records = "" Then
-                records = "'" & rs(0) & "'"
+                records = "'" & HttpUtility.JavaScriptStringEncode(rs(0) & "") & "'"
             Else
-                records &= ",'" & rs(0) & "'"
+                records &= ",'" & HttpUtility.JavaScriptStringEncode(rs(0) & "") & "'"
             End If
             rs.MoveNext()
         End While
         rs.Close()
         rs = Nothing
-        Fun.echo("{ query:'" & query & "',suggestions:[" & records & "], data:['ai','at','LI','LT']}")
+        Fun.echo("{ query:'" & HttpUtility.JavaScriptStringEncode(query) & "',suggestions:[" & records & "], data:['ai','at','LI','LT']}")
     End Sub
     Public Sub GenerateImages()
         Dim W As String = Fun.getForm("W", "get")
