@@ -20,6 +20,8 @@ Public Class TemplateTests
         Assert.Equal("<textarea>a</textarea>", File.ReadAllText(Html("saved.html")))
         Assert.Equal(Site.Alert(" 操作被禁止 "), Site.Request("template", "TemplateSave", "FileName", "../template/default/html/saved.vb", "content", "x"))
         Assert.False(File.Exists(Html("saved.vb")))
+        Assert.Equal(Site.Alert(" 操作被禁止 "), Site.Request("template", "TemplateSave", "FileName", "../outside.html", "content", "x"))
+        Assert.False(File.Exists(Path.Combine(Site.Root, "outside.html")))
         Assert.Equal("1 0", Site.Column("Log", "cms_ResultTF", "cms_des like '%saved.%'"))
     End Sub
 
@@ -35,6 +37,9 @@ Public Class TemplateTests
         Assert.False(File.Exists(Html("del.css")))
         Assert.False(Directory.Exists(Html("old")))
         Assert.True(File.Exists(Html("keep.css")))
+        File.WriteAllText(Path.Combine(Site.Root, "outside.css"), "c")
+        Assert.Equal(Site.Alert(" 操作被禁止 "), Site.Request("template", "TemplateDel/..*outside.css"))
+        Assert.True(File.Exists(Path.Combine(Site.Root, "outside.css")))
         Assert.Equal("没有权限,请先登录!", Site.Request("template", "TemplateDel/..*template*default*html*keep.css", False))
         Assert.True(File.Exists(Html("keep.css")))
     End Sub
