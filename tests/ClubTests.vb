@@ -134,7 +134,14 @@ Public Class ClubTests
     Public Sub TemplateClubHideNoHideAndMove()
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type) values (871,'h1',8),(872,'h2',8),(873,'h3',8)")
         Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubHide", "pre_id", "871, 872,873"))
-        Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubNoHide/872"))
+        Dim settings = Site.SetConfig("cacheStart", "1")
+        Try
+            Site.Request("/admin/globalprobe", "x", "call", "cache.setCache|Array_ClubType_Lists_All|list")
+            Assert.Equal(Site.Alert(), Site.Request("club", "TemplateClubNoHide/872"))
+            Assert.Contains("C_array_clubtype_lists_all[taldebex:1][值][taldebex:1][taldebex:2]", Site.Request("/admin/globalprobe", "x", "call", "A_Application"))
+        Finally
+            File.WriteAllText(Site.ConfigFile, settings)
+        End Try
         Assert.Equal("1 0 1", Site.Column("type", "cms_hide", "cms_id between 871 and 873"))
         Assert.Equal(Site.Alert("已经成功移动分类!"), Site.Request("club", "TemplateClubMove", "pre_upid_to", "871", "pre_id", "871, 872,873"))
         Assert.Equal("0 871 871", Site.Column("type", "cms_upid", "cms_id between 871 and 873"))

@@ -385,6 +385,7 @@ Public Class club
 			LogContent = "论坛→论坛分类→论坛分类管理→取消隐藏(分类ID为:" & Template.Arr(1) & ")"
 		End If
 		admin.UpdateTypeHide(0, ids)
+		ClearCache("Array_ClubType_Lists_All")
 		admin.InsertLog(1, LogContent)
 		Fun.alertMsg("", Fun.getRefer())
 	End Sub
