@@ -29,6 +29,8 @@ Public Class GlobalTests
         Assert.Equal({"..*template*", ""}, r.Skip(3).Take(2))
         Assert.Matches("^sub\[taldebex:1\]文件夹\[taldebex:1\]0B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*probe\*sub\*\[taldebex:2\]$", Calls("x/x/..*template*default*probe*", "AreaTemplateFolder|../template/")(0))
         Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*probe*globalself.html.html", "TemplateEdit|")(0))
+        ' The editor opens files of the template folder only.
+        Assert.Equal("操作被禁止", Calls("x/x/..*inc*inc.config.html", "TemplateEdit|")(0))
     End Sub
 
     ' The collector's rule lists: the kinds' folders, and each rule file with the name, source and site its JSON gives.

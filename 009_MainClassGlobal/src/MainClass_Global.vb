@@ -36,7 +36,8 @@ Public Class MainClass_Global
         FileName = Replace(HttpUtility.UrlDecode(Template.Arr(2)), "*", "/")
         FileExt = Mid(FileName, InStrRev(FileName, "."))
 
-        If FileExt = ".html" Or FileExt = ".htm" Or FileExt = ".js" Or FileExt = ".css" Or FileExt = ".vb" Or FileExt = ".config" Or FileExt = ".txt" Or FileExt = ".asp" Or FileExt = ".aspx" Then
+        '只读取模板目录之内的文件
+        If (FileExt = ".html" Or FileExt = ".htm" Or FileExt = ".js" Or FileExt = ".css" Or FileExt = ".vb" Or FileExt = ".config" Or FileExt = ".txt" Or FileExt = ".asp" Or FileExt = ".aspx") AndAlso Path.GetFullPath(HttpContext.Current.Server.MapPath(FileName)).StartsWith(Path.GetFullPath(HttpContext.Current.Server.MapPath("/" & Fun.getconfig("sitePath") & "template/")).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
             TxStr = Fun.LoadFile(FileName)
             If en = "en" Then
                 TxStr = TxStr
