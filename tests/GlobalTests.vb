@@ -29,8 +29,10 @@ Public Class GlobalTests
         Assert.Equal({"..*template*", ""}, r.Skip(3).Take(2))
         Assert.Matches("^sub\[taldebex:1\]文件夹\[taldebex:1\]0B\[taldebex:1\][^\[]+\[taldebex:1\]..\*template\*default\*probe\*sub\*\[taldebex:2\]$", Calls("x/x/..*template*default*probe*", "AreaTemplateFolder|../template/")(0))
         Assert.Equal("<textarea>x[/textarea]", Calls("x/x/..*template*default*probe*globalself.html.html", "TemplateEdit|")(0))
-        ' The editor opens files of the template folder only.
+        ' The editor opens files of the template folder only; a file without an extension is listed as any other file.
         Assert.Equal("操作被禁止", Calls("x/x/..*inc*inc.config.html", "TemplateEdit|")(0))
+        File.WriteAllText(Site.TemplateFile("probe", "sub", "README"), "")
+        Assert.EndsWith("[taldebex:1]file.gif[taldebex:1]其它文件[taldebex:2]", Calls("x", "AreaTemplateFile|../template/default/probe/sub/")(0))
     End Sub
 
     ' The collector's rule lists: the kinds' folders, and each rule file with the name, source and site its JSON gives.

@@ -689,7 +689,7 @@ Public Class MainClass_Global
     '结束:**************************************************************************************************************
     Public Function viewIcon(ByVal filename As String) As String
         Dim filetype As String, places As String
-        filetype = LCase(Mid(filename, InStrRev(filename, ".")))
+        filetype = LCase(Path.GetExtension(filename))
         Select Case filetype
             Case ".jpg", ".jpeg"
                 viewIcon = "jpg.gif"
