@@ -1,13 +1,13 @@
 Imports System.Web
 Class JsonCls
-    Private Inited As String
-    Private oRg As String
-    Private aRg As String
-    Private dRg As String
-    Private sRg As String
-    Private sRg2 As String
-    Private bRg As String
-    Private vRg As String
+    Private Inited As Boolean
+    Private oRg As Object
+    Private aRg As Object
+    Private dRg As Object
+    Private sRg As Object
+    Private sRg2 As Object
+    Private bRg As Object
+    Private vRg As Object
     Private fjson As String
     Dim Fun = new MainClass.MainClass_Fun
     Dim conn = new MainClass.MainClass_DB
