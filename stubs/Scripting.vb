@@ -8,6 +8,11 @@ Namespace Scripting
     <ProgId("Scripting.Dictionary")>
     Public Class Dictionary
         Inherits Generic.Dictionary(Of Object, Object)
+
+        ' Keys() gives the keys as an array, as the COM object's does.
+        Public Shadows Function Keys() As Object()
+            Return MyBase.Keys.ToArray()
+        End Function
     End Class
 
     <ProgId("Scripting.FileSystemObject")>

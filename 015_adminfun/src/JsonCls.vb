@@ -127,8 +127,8 @@ vRg = jsRegExp("/^\s*([a-zA-Z\$\_][\w\$\_]*)[,\s!=]?[\w\W]*/i")
         ' A runtime error in any branch is ignored and execution goes on with the next statement.
         On Error Resume Next
         Dim i As Integer, sKey, sItem As String
-        Dim iTmp As String()
-        If isNothing(x) Then
+        Dim iTmp As Object()
+        If TypeOf x Is IDictionary Then
             If UCase(TypeName(x)) = "DICTIONARY" Then
                 iTmp = x.keys()
                 For i = 0 To UBound(iTmp)
@@ -142,11 +142,11 @@ vRg = jsRegExp("/^\s*([a-zA-Z\$\_][\w\$\_]*)[,\s!=]?[\w\W]*/i")
                  Var2Json =  "{}"
             End If
         ElseIf isArray(x) Then
-        
+            ReDim iTmp(UBound(x))
             For i = 0 To UBound(x)
-                x(i) = Var2Json(x(i))
+                iTmp(i) = Var2Json(x(i))
             Next
-            Var2Json = "[" & Join(x,",") & "]"
+            Var2Json = "[" & Join(iTmp,",") & "]"
         ElseIf isBool(x) Then
             Var2Json = IIf(x=true,"true","false")
         ElseIf IsNumeric(x) Then
@@ -155,7 +155,7 @@ vRg = jsRegExp("/^\s*([a-zA-Z\$\_][\w\$\_]*)[,\s!=]?[\w\W]*/i")
             Var2Json = "'" & EnJsonString(x) & "'"
         End If
     End Function
-  Public Function isBool(ByVal Val As String) As Boolean
+  Public Function isBool(ByVal Val As Object) As Boolean
         isBool = TypeName(Val)="Boolean" 
    End Function
   '将字符串转化为json字串
