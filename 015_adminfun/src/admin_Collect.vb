@@ -24,7 +24,7 @@ Public Function paseAbsURI(ByVal Links() As String, ByVal currUrl As String) As 
 
 	On Error Resume Next
 	currUrl = Fun.RegReplace(Trim(currUrl), "/\\([\\\/])/ig", "/")
-	strA = Fun.RegReplace(currUrl, "/(https?\:\/\/)((\w+)(\.\w+)*(:\d+)?)\/.*/i", "$1$2")
+	strA = Fun.RegReplace(currUrl, "/(https?\:\/\/)(([\w-]+)(\.[\w-]+)*(:\d+)?)\/.*/i", "$1$2")
 	currUrl = Replace(currUrl, strA, "")
 
 	For i = 0 To UBound(Links)
