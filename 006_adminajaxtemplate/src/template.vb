@@ -117,7 +117,7 @@ Public Class template
         FileName = HttpUtility.UrlDecode(TemplateObj.Arr(1))
         FileName = "../" & Fun.replaceStr(FileName, "*", "/")
         PathName = Mid(FileName, 1, InStrRev(FileName, "/"))
-        If Not InTemplateFolder(FileName) Then Fun.alertMsg(" 操作被禁止 ", Fun.getRefer) : Exit Sub
+        If Not adminFun.InTemplateFolder(FileName) Then Fun.alertMsg(" 操作被禁止 ", Fun.getRefer) : Exit Sub
         If FileName = PathName Then
             PathName = HttpContext.Current.Server.MapPath(PathName)
             If IO.Directory.Exists(PathName) Then IO.Directory.Delete(PathName, True)
@@ -135,7 +135,7 @@ Public Class template
         FileName = "../" & Fun.getForm("FileName", "post")
         FileType = Mid(FileName, InStrRev(FileName, "."))
         PathName = Mid(FileName, 1, InStrRev(FileName, "/"))
-      If (FileType = ".html" Or FileType = ".js" Or FileType = ".css" Or FileType = ".txt" Or FileType = ".asp") And InTemplateFolder(FileName) Then
+      If (FileType = ".html" Or FileType = ".js" Or FileType = ".css" Or FileType = ".txt" Or FileType = ".asp") And adminFun.InTemplateFolder(FileName) Then
         TemplateObj.createTextFile(FileContent, FileName)
         O = 1
         LogMsg = "模板→模板管理→编辑→修改模板(文件名为:[" & FileName & "])"
@@ -149,13 +149,4 @@ Public Class template
         admin.InsertLog(O, LogMsg)
         Fun.alertMsg(Msg, Fun.getRefer)
     End Sub
-    '文件或文件夹须在模板文件夹(template/)内
-    Function InTemplateFolder(ByVal FileName As String) As Boolean
-        Try
-            Dim root As String = IO.Path.GetFullPath(HttpContext.Current.Server.MapPath("/" & TemplateObj.sitePath & "template/")).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
-            Return IO.Path.GetFullPath(HttpContext.Current.Server.MapPath(FileName)).TrimEnd(IO.Path.DirectorySeparatorChar).StartsWith(root, StringComparison.OrdinalIgnoreCase)
-        Catch
-            Return False
-        End Try
-    End Function
 End Class

@@ -37,7 +37,7 @@ Public Class MainClass_Global
         FileExt = Mid(FileName, InStrRev(FileName, "."))
 
         '只读取模板目录之内的文件
-        If (FileExt = ".html" Or FileExt = ".htm" Or FileExt = ".js" Or FileExt = ".css" Or FileExt = ".vb" Or FileExt = ".config" Or FileExt = ".txt" Or FileExt = ".asp" Or FileExt = ".aspx") AndAlso Path.GetFullPath(HttpContext.Current.Server.MapPath(FileName)).StartsWith(Path.GetFullPath(HttpContext.Current.Server.MapPath("/" & Fun.getconfig("sitePath") & "template/")).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+        If (FileExt = ".html" Or FileExt = ".htm" Or FileExt = ".js" Or FileExt = ".css" Or FileExt = ".vb" Or FileExt = ".config" Or FileExt = ".txt" Or FileExt = ".asp" Or FileExt = ".aspx") AndAlso InTemplateFolder(FileName) Then
             TxStr = Fun.LoadFile(FileName)
             If en = "en" Then
                 TxStr = TxStr
@@ -48,6 +48,15 @@ Public Class MainClass_Global
         Else
             TemplateEdit = "操作被禁止"
         End If
+    End Function
+    '文件或文件夹须在模板文件夹(template/)内
+    Public Function InTemplateFolder(ByVal FileName As String) As Boolean
+        Try
+            Dim root As String = Path.GetFullPath(HttpContext.Current.Server.MapPath("/" & Fun.getconfig("sitePath") & "template/")).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Return Path.GetFullPath(HttpContext.Current.Server.MapPath(FileName)).TrimEnd(Path.DirectorySeparatorChar).StartsWith(root, StringComparison.OrdinalIgnoreCase)
+        Catch
+            Return False
+        End Try
     End Function
     '结束**************************************************************************************************************
     '函数名：parse_str
