@@ -35,13 +35,13 @@ Public Class SystemTests
     End Sub
 
     <Fact>
-    Public Sub ClearSearchEmptiesTheCacheFolder()
+    Public Sub ClearSearchRemovesTheCacheFolder()
         Dim cached = Path.Combine(Site.Root, "admin", "admin", "系统_基本配置.html")
         Directory.CreateDirectory(Path.GetDirectoryName(cached))
         File.WriteAllText(cached, "old")
         File.WriteAllText(Path.Combine(Site.Root, "admin", "search.html"), "old")
         Assert.Equal(Site.Alert("清空缓存目录成功"), Site.Request("system", "ClearSearch"))
-        Assert.Empty(Directory.GetFiles(Path.Combine(Site.Root, "admin"), "*", SearchOption.AllDirectories))
+        Assert.False(Directory.Exists(Path.Combine(Site.Root, "admin")))
     End Sub
 
     <Fact>

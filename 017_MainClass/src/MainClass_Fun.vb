@@ -209,6 +209,8 @@ Public Class MainClass_Fun
                 End If
 
             Next
+            '再删除已清空的文件夹本身
+            Directory.Delete(aimPath)
         Catch ex As Exception '异常处理  
         End Try
     End Sub
