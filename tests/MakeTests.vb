@@ -145,10 +145,14 @@ Public Class MakeTests
 
     <Fact>
     Public Sub ConditionsAndSelfLabelsAreEvaluated()
-        Site.Execute("insert into cms_selflabel(cms_name,cms_content) values ('greet','hello')")
-        Custom("c_if.html", "{if:1+1==3}a{elseif:""{taldebex:val(siteName)}""==""Site""}b{else}c{end if}{self:greet}")
+        Site.Execute("insert into cms_selflabel(cms_name,cms_content) values ('greet','hello'),('mark','<i>&</i>')")
+        Custom("c_if.html", "{if:1+1==3}a{elseif:""{taldebex:val(siteName)}""==""Site""}b{else}c{end if}{self:greet}{if:1==2}c{elseif:1==3}d{end if}{if:1==2}e{elseif:1==3{end if}")
         Assert.Equal("bhello", Page("c", "if.html"))
         Assert.Equal("运算JS字符串出错：1+", Custom("c_bad.html", "{if:1+}a{end if}"))
+        ' A prefixed (2if:) in a list's attribute, and a field with code="en".
+        Custom("c_attr.html", "{taldebex:newslist size=""1"" where="" where {pre}id=(2if:1==2)2(2end if)(if:1==1)(if:2==2)1(end if)(end if)""}[newslist:name]{/taldebex:newslist}" &
+            "{taldebex:selflabellist size=""1"" where="" where {pre}name='mark'""}[selflabellist:content code=""en""]{/taldebex:selflabellist}")
+        Assert.Equal("N1&lt;i&gt;&amp;&lt;/i&gt;", Page("c", "attr.html"))
     End Sub
 
     <Fact>
@@ -168,6 +172,10 @@ Public Class MakeTests
     <Fact>
     Public Sub MissingTemplatesAreReported()
         Assert.Contains("模板不存在：/template/default/html/none.html", Custom("c_load.html", "{rendie:load none.html}") & Page("c", "load.html"))
+        ' A load tag without "}" and a template that loads itself stay as text.
+        Custom("c_open.html", "x{rendie:load none.html")
+        Custom("c_self.html", "{rendie:load 自定义/c_self.html}")
+        Assert.Equal("x{rendie:load none.html {rendie:load 自定义/c_self.html}", Page("c", "open.html") & " " & Page("c", "self.html"))
         Site.Execute("insert into cms_type(cms_id,cms_name,cms_type,cms_template) values (990,'x',2,'none.html')")
         Try
             Assert.Contains("加载文件不存在", Site.Request("make", "MakeProductAllChannel/1/1/990.html"))

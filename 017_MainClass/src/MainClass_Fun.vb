@@ -257,11 +257,12 @@ Public Class MainClass_Fun
 
     Public Function encodeHtml(ByVal str As String) As String
         If isNul(str) Then encodeHtml = "" : Exit Function
-        str = Replace(str, "<", " & lt;")
-        str = Replace(str, ">", " & gt;")
-        str = Replace(str, """", " & quot;")
-        str = Replace(str, " & hellip;", "…")
-        str = Replace(str, " & middot;", ".")
+        str = Replace(str, "&", "&amp;")
+        str = Replace(str, "<", "&lt;")
+        str = Replace(str, ">", "&gt;")
+        str = Replace(str, """", "&quot;")
+        str = Replace(str, "&amp;hellip;", "…")
+        str = Replace(str, "&amp;middot;", ".")
         encodeHtml = str
     End Function
     Public Function decodeHtml(ByVal str As String) As String
@@ -269,10 +270,11 @@ Public Class MainClass_Fun
             decodeHtml = ""
             Exit Function
         End If
-        str = Replace(str, " & lt;", "<")
-        str = Replace(str, " & gt;", ">")
-        str = Replace(str, " & quot;", """")
-        str = Replace(str, " & apos;", "'")
+        str = Replace(str, "&lt;", "<")
+        str = Replace(str, "&gt;", ">")
+        str = Replace(str, "&quot;", """")
+        str = Replace(str, "&apos;", "'")
+        str = Replace(str, "&amp;", "&")
         decodeHtml = str
     End Function
     ' style's yyyy, mm (month), dd, hh, nn (minute) and ss become the parts of the date Times, two
@@ -300,6 +302,7 @@ Public Class MainClass_Fun
                 i = InStr(str, startStr) + Len(startStr)
                 h = InStr(i, str, endStr)
         End Select
+        If h = 0 Then h = Len(str) + 1 '没有结束标记时取到末尾
         getSubStrByFromAndEnd = Mid(str, i, h - i)
     End Function
     Public Function StrSlice(ByVal stxt As String, ByVal s As String, ByVal e As String) As String

@@ -33,6 +33,7 @@ Partial Public Class MainClass_Template
 
         For Each m In mc
             labelYes = False
+            label = ""
             mGroups = m.Groups
             resuStr = mGroups(1).Value
             getcontent = mGroups(2).Value

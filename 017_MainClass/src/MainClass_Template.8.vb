@@ -13,7 +13,7 @@ Partial Public Class MainClass_Template
 
 
     '模板解析
-    Public Sub parseTopAndFoot()
+    Public Sub parseTopAndFoot(Optional ByVal depth As Integer = 0)
         Dim tempPath As String
         tempPath = "/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/"
         '先判断是后台调用还是前台调用
@@ -39,9 +39,10 @@ Partial Public Class MainClass_Template
                 End If
             Next
 
-            ' Loaded templates can contain their own load tags, so the scan repeats until none
-            ' remain.
-            parseTopAndFoot()
+            ' Loaded templates can contain their own load tags, so the scan repeats while a tag
+            ' was replaced, down to 10 levels: a tag without "}" or a template that loads itself
+            ' stays as text instead of repeating forever.
+            If Matches.Count > 0 And depth < 10 Then parseTopAndFoot(depth + 1)
         End If
     End Sub
 

@@ -240,9 +240,9 @@ Partial Public Class MainClass_Template
                 isStartTag = True
                 If InStr(listarr(i), "(if:") = 0 Then
                     iftable = StrSliceE(listarr(i), "(", "if:")
-                    ' The depth before the prefix is saved so it can be restored after this
-                    ' segment is written.
-                    EndInttmp = n
+                    ' The depth after this tag, without its prefix, is saved so it can be restored
+                    ' after this segment is written.
+                    EndInttmp = n + 1
                     n = n + iftable
                     listarr(i) = Replace(listarr(i), "(" & iftable & "if:", "(if:", 1, 1)
 
@@ -281,6 +281,7 @@ Partial Public Class MainClass_Template
             If EndInttmp <> "" Then
 
                 n = EndInttmp
+                EndInttmp = ""
             End If
 
             If isEndTag = True Then
