@@ -89,9 +89,10 @@ Public Class MainClass_Cache
         Dim key, i, num As String
         num = getCacheNum - cacheNum
         i = 0
-        ' Keys are removed in AllKeys order regardless of age, and Application keys not written by
-        ' this class are removed too.
+        ' Keys are removed in AllKeys order regardless of age; only the keys this class writes
+        ' (those starting with cacheFlag) are removed.
         For Each key In HttpContext.Current.Application.AllKeys
+            If Not key.StartsWith(vcacheFlag) Then Continue For
             HttpContext.Current.Application.Lock()
             HttpContext.Current.Application.Contents.Remove(key)
             HttpContext.Current.Application.UnLock()

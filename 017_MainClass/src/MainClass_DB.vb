@@ -24,7 +24,7 @@ Public Class MainClass_DB
     End Function
 
     Public Sub connect()
-        If Not IsNothing(dbConn) Or isConnect = False Then
+        If IsNothing(dbConn) Or isConnect = False Then
             Try
                 dbConn = New OleDbConnection
                 dbConn.ConnectionString = getConnStr(Fun.getConfig("databaseType"))

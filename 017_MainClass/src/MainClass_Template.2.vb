@@ -14,12 +14,12 @@ Partial Public Class MainClass_Template
     Function ClubTemplatePath() As String
         Dim fileName As String = "",
             sArr As Array, theId As String, templatePath As String
-        sArr = fileName.Split(",")
+        sArr = getTemplateArray(CInt(Val(rArr(1))))
     
         Select Case rArr(0)
             Case "list"
                 templatePath = sArr(1)
-                currentTypeId = sArr(2)
+                currentTypeId = sArr(0)
                 
                 If (sArr(0) = "") Then
                     templatePath = "错误404.html"
@@ -27,12 +27,14 @@ Partial Public Class MainClass_Template
                 
             Case "article"
                 If Fun.isNum(rArr(1)) Then
-                    Dim ArticleRs As String = conn.db("select {pre}BoardID from {pre}GuestBook where {pre}DelTf=0 and {pre}id=" & rArr(1), "records1")
+                    Dim ArticleRs As String = conn.db("select {pre}BoardID from {pre}GuestBook where {pre}DelTf=0 and {pre}id=" & rArr(1), "count")
 
                     templatePath = "论坛/错误404.html" '列表模板必须是有栏目名的
-                    theId = ArticleRs(0)
-                    templatePath = sArr(4)
-                    currentTypeId = theId
+                    If Not Fun.isNul(ArticleRs) Then
+                        theId = ArticleRs
+                        templatePath = getTemplateArray(CInt(theId))(2)
+                        currentTypeId = theId
+                    End If
                 Else
                     templatePath = "论坛/错误404.html"
                 End If

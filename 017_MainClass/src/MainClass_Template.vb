@@ -53,7 +53,7 @@ Partial Public Class MainClass_Template
         templateArr = str.Split(","c)
         Select Case rArr(1)
             Case "search"
-                key = Fun.replacestr(Fun.Unescape(rArr(1)), "*", "/")
+                key = Fun.replacestr(Fun.Unescape(rArr(2)), "*", "/")
                 key = Replace(key, "'", "''")
                 sql = "select top 1 {pre}id from {pre}news where {pre}recycle=0  and ({pre}name like '%" & key & "%' or {pre}keyword like '%" & key & "%')"
                 rs = conn.db(sql, "records1")
