@@ -44,7 +44,7 @@ Public Class CollectorTests
         Assert.Equal(Site.Alert("保存成功"), Site.Request("gathersoft", "TempPhotoSave", "pre_id", "1", "pre_title", "P'1", "pre_type", "1152", "pre_from", "src"))
         Assert.Equal(Site.Alert("商品修改成功！"), Site.Request("gathersoft", "TempProductSave", "pre_id", "1", "pre_title", "G'1", "pre_type", "1132", "pre_price", "12.5", "pre_attribute", "a'b"))
         Assert.Equal("O'Neil:1102:me:it's:5", Site.Rows("select cms_name||':'||cms_type||':'||cms_author||':'||cms_des||':'||cms_note v from cms_tempnews"))
-        Assert.Equal("V'1:1121:A:FLV$$http://x/1.flv$flv##第1集$http://x/1.flv$flv##http://x/1.flv$$$优酷$$http://y/2$youku##第1集$http://y/2$youku##http://y/2", Site.Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata v from cms_tempvideo"))
+        Assert.Equal("V'1:1121:A:FLV$$第1集$http://x/1.flv$flv$$$优酷$$第1集$http://y/2$youku", Site.Rows("select cms_name||':'||cms_type||':'||cms_actor||':'||cms_playdata v from cms_tempvideo"))
         Assert.Equal("P'1:1152:src G'1:1132:12.5:a'b", Site.Rows("select cms_name||':'||cms_type||':'||cms_Origin v from cms_TempPhoto union all select cms_name||':'||cms_type||':'||cms_price||':'||cms_attribute from cms_TempProduct"))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempNewsSave/news", "pre_id", "1", "pre_title", "x", "pre_type", ""))
         Assert.Equal("请选择分类", Site.Request("gathersoft", "TempVideoSave", "pre_id", "1", "pre_name", "x", "pre_type", "x"))

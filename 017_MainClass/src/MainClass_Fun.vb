@@ -628,13 +628,13 @@ Public Class MainClass_Fun
         Return ips
 
     End Function
-    '播放地址(每行一个)整理为播放列表, formstr 为播放器ID: 每行给出 "地址$ID"、"第N集$地址$ID"、"地址" 三行
+    '播放地址(每行一个)整理为播放列表, formstr 为播放器ID: 每行给出一集 "第N集$地址$ID"
     Public Function repairStr(ByVal vstr As String, ByVal formstr As String) As String
         Dim n As Integer = 1
         repairStr = ""
         For Each v As String In Split(Replace("" & vstr, Chr(10), ""), Chr(13))
             If Not isNul(v) Then
-                repairStr = repairStr & Trim(v) & "$" & formstr & vbCrLf & "第" & n & "集$" & Trim(v) & "$" & formstr & vbCrLf & Trim(v) & vbCrLf
+                repairStr = repairStr & "第" & n & "集$" & Trim(v) & "$" & formstr & vbCrLf
                 n = n + 1
             End If
         Next
