@@ -63,6 +63,9 @@ Public Class ShopTests
                                   "ExpressID" & ids(0), "7", "Order" & ids(0), "3", "ToCity" & ids(0), "ShopA", "carriage" & ids(0), "4", "fweight" & ids(0), "1", "cFee" & ids(0), "1", "wFee" & ids(0), "1", "DefaultCity" & ids(0), "IT",
                                   "ExpressID" & ids(1), "8", "Order" & ids(1), "4", "ToCity" & ids(1), "ShopB", "carriage" & ids(1), "9", "fweight" & ids(1), "2", "cFee" & ids(1), "3", "wFee" & ids(1), "0", "DefaultCity" & ids(1), "DE"))
         Assert.Equal("ShopA|7|3|4.0|IT|0 ShopB|8|4|9.0|DE|1", Site.Column("Delivery", "cms_ToCity||'|'||cms_ExpressID||'|'||cms_orderid||'|'||cms_carriage||'|'||cms_DefaultCity||'|'||cms_isDefault", "cms_ToCity like 'Shop%'"))
+        ' An edit that posts no default keeps the current one.
+        Assert.Equal(Site.Alert(), Shop("DeliveryUpdate/edit", "pre_id", ids(0), "ExpressID" & ids(0), "7", "Order" & ids(0), "3", "ToCity" & ids(0), "ShopC", "carriage" & ids(0), "4", "fweight" & ids(0), "1", "cFee" & ids(0), "1", "wFee" & ids(0), "1", "DefaultCity" & ids(0), "IT"))
+        Assert.Equal("ShopC|0 ShopB|1", Site.Column("Delivery", "cms_ToCity||'|'||cms_isDefault", "cms_ToCity like 'Shop%'"))
         Assert.Equal(Site.Alert("删除成功！"), Shop("DeliveryUpdate/del/" & ids(0)))
         Assert.Equal("ShopB", Site.Column("Delivery", "cms_ToCity", "cms_ToCity like 'Shop%'"))
     End Sub
@@ -76,6 +79,8 @@ Public Class ShopTests
         Shop("DeliveryType/edit", "pre_id", ids(0) & "," & ids(1), "isDefault", ids(0), "Name" & ids(0), "ShopMail", "orderid" & ids(0), "7", "enname" & ids(0), "mail",
              "Name" & ids(1), "ShopBoat", "orderid" & ids(1), "8", "enname" & ids(1), "boat")
         Assert.Equal("ShopMail|mail|7|1 ShopBoat|boat|8|0", Site.Column("DeliveryType", "cms_name||'|'||cms_enname||'|'||cms_orderid||'|'||cms_isDefault", "cms_name like 'Shop%'"))
+        Assert.Equal(Site.Alert(), Shop("DeliveryType/edit", "pre_id", ids(1), "Name" & ids(1), "ShopBoat", "orderid" & ids(1), "8", "enname" & ids(1), "raft"))
+        Assert.Equal("mail|1 raft|0", Site.Column("DeliveryType", "cms_enname||'|'||cms_isDefault", "cms_name like 'Shop%'"))
         Assert.Equal(Site.Alert(), Shop("DeliveryType/del", "pre_id", ids(0)))
         Assert.Equal("ShopBoat", Site.Column("DeliveryType", "cms_name", "cms_name like 'Shop%'"))
     End Sub
@@ -89,6 +94,8 @@ Public Class ShopTests
         Shop("PaymentType/edit", "pre_id", ids(0) & "," & ids(1), "isDefault", ids(1), "Name" & ids(0), "ShopWire", "Discount" & ids(0), "0.5", "OrderID" & ids(0), "4",
              "Name" & ids(1), "ShopCredit", "Discount" & ids(1), "2", "OrderID" & ids(1), "5")
         Assert.Equal("ShopWire|0.5|4|0 ShopCredit|2.0|5|1", Site.Column("PaymentType", "cms_Name||'|'||cms_Discount||'|'||cms_orderid||'|'||cms_isDefault", "cms_Name like 'Shop%'"))
+        Assert.Equal(Site.Alert(), Shop("PaymentType/edit", "pre_id", ids(0), "Name" & ids(0), "ShopCheque", "Discount" & ids(0), "0.5", "OrderID" & ids(0), "4"))
+        Assert.Equal("ShopCheque|0 ShopCredit|1", Site.Column("PaymentType", "cms_Name||'|'||cms_isDefault", "cms_Name like 'Shop%'"))
         Assert.Equal(Site.Alert(), Shop("PaymentType/del/" & ids(0) & "," & ids(1)))
         Assert.Equal(0L, Site.Scalar("select count(*) from cms_PaymentType where cms_Name like 'Shop%'"))
     End Sub

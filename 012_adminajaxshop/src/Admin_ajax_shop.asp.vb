@@ -130,9 +130,12 @@ Partial Class shop
                 End While
                 rs.close() : rs = Nothing
                 ' Clearing every default before setting the chosen one leaves at most one default
-                ' row. Reversing these two statements would wipe out the new default.
-                conn.db("update {pre}DeliveryType Set {pre}isDefault=0", "execute")
-                conn.db("update {pre}DeliveryType Set {pre}IsDefault=1 Where {pre}ID=" & SafeSqlIds(Fun.getForm("isDefault", "post")), "execute")
+                ' row. Reversing these two statements would wipe out the new default. With no
+                ' isDefault posted the current default stays.
+                If SafeSqlIds(Fun.getForm("isDefault", "post")) <> "" Then
+                    conn.db("update {pre}DeliveryType Set {pre}isDefault=0", "execute")
+                    conn.db("update {pre}DeliveryType Set {pre}IsDefault=1 Where {pre}ID=" & SafeSqlIds(Fun.getForm("isDefault", "post")), "execute")
+                End If
             Case "add" '添加
                 Dim name, enname, orderid As String
                 name = HttpContext.Current.Request.Form("name")

@@ -19,9 +19,12 @@ Partial Public Class shop
                 Loop
                 rs.close : rs = Nothing
                 ' Clears every default flag before setting the posted one, so at most one row
-                ' stays default; if isDefault matches no id, none is default.
-                conn.db("update {pre}PaymentType Set {pre}isDefault=0", "execute")
-                conn.db("update {pre}PaymentType Set {pre}IsDefault=1 Where {pre}ID=" & SafeSqlNumbers(Fun.getForm("isDefault", "post")), "execute")
+                ' stays default; if isDefault matches no id, none is default. With no isDefault
+                ' posted the current default stays.
+                If SafeSqlNumbers(Fun.getForm("isDefault", "post")) <> "" Then
+                    conn.db("update {pre}PaymentType Set {pre}isDefault=0", "execute")
+                    conn.db("update {pre}PaymentType Set {pre}IsDefault=1 Where {pre}ID=" & SafeSqlNumbers(Fun.getForm("isDefault", "post")), "execute")
+                End If
             Case "add"
                 Dim tName, discount, OrderID As String
                 tName = HttpContext.Current.Request.Form("TypeName")

@@ -24,9 +24,12 @@ Partial Class shop
 				Rs.close
 				Rs = Nothing
 				' Clears every row first so only the row posted as isDefault keeps IsDefault=1;
-				' swapping these two statements would leave no default.
-				conn.db("update {pre}Delivery Set {pre}isDefault=0", "execute")
-				conn.db("update {pre}Delivery Set {pre}IsDefault=1 Where {pre}ID=" & SqlNumbers(Fun.getForm("isDefault", "post")), "execute")
+				' swapping these two statements would leave no default. With no isDefault posted
+				' the current default stays.
+				If SqlNumbers(Fun.getForm("isDefault", "post")) <> "" Then
+					conn.db("update {pre}Delivery Set {pre}isDefault=0", "execute")
+					conn.db("update {pre}Delivery Set {pre}IsDefault=1 Where {pre}ID=" & SqlNumbers(Fun.getForm("isDefault", "post")), "execute")
+				End If
 				admin.InsertLog(1,"商城→送货方式→批量修改选中")
 				Fun.alertMsg("",Fun.getRefer())
 			Case "add"
