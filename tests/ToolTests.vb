@@ -156,7 +156,7 @@ Public Class ToolTests
         Assert.Equal("second", items())
     End Sub
 
-    ' Step2 lists the source file's columns in the import page; Step3 imports each row's title into the chosen model's table.
+    ' Step2 lists the source file's columns in the import page; Step3 imports each row's title into the chosen model's table, and says so when the source or its table does not open.
     <Fact>
     Public Sub Step2ListsTheSourceColumnsAndStep3ImportsTheTitles()
         Dim source = Path.Combine(Site.Root, "data", "source.mdb")
@@ -170,6 +170,8 @@ Public Class ToolTests
         Assert.Contains("恭喜！总<font color=red>4</font>条，成功导入 <font color=red>2</font> 条数据！出错 <font color=blue>2</font> 条", page)
         Assert.Equal("First story|Second story", Site.Scalar("select group_concat(cms_name,'|') from (select cms_name from cms_photo where cms_name like '% story' order by cms_id)"))
         Assert.Equal("名称选项必须选择!", Site.Request("tool", "Step3", form.Concat({"Title", "0"}).ToArray()))
+        Assert.Equal("数据表打开失败,请检查数据表名!", Site.Request("tool", "Step3", form.Concat({"Title", "headline", "TableName", "none"}).ToArray()))
+        Assert.Equal("数据源连接失败,请检查数据库连接!", Site.Request("tool", "Step3", "ChannelID", "5", "datasourcetype", "acc", "datasourcestr", "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=/none/x.mdb", "Title", "headline", "TableName", "articles"))
         Assert.Equal("请选择要导入的模型!", Site.Request("tool", "Step2", "ChannelID", ""))
         Assert.Equal("请输入连接字符串!", Site.Request("tool", "Step2", "ChannelID", "1", "datasourcetype", "acc", "datasourcestr", "source.mdb"))
         Assert.Equal("数据源连接失败,请检查数据库连接!", Site.Request("tool", "Step2", "ChannelID", "1", "datasourcetype", "acc", "datasourcestr", "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=/none/x.mdb"))

@@ -707,11 +707,19 @@ Public Class tool
             On Error Resume Next
             dbConn = CreateObject("ADODB.Connection")
             dbConn.open(datasource)
+            If Err.Number <> 0 Then
+                On Error GoTo 0 '错误处理关闭后 die 才结束请求
+                Fun.die("数据源连接失败,请检查数据库连接!")
+            End If
         End If
         no_title = ""
         Rs = CreateObject("ADODB.RECORDSET")
         TableName = Fun.getForm("TableName")
         Rs.Open("Select * From [" & TableName & "]", dbConn, 1, 1)
+        If Err.Number <> 0 Then
+            On Error GoTo 0
+            Fun.die("数据表打开失败,请检查数据表名!")
+        End If
         all_Record = Rs.RecordCount
         If all_Record <= 0 Then all_Record = dbConn.Execute("Select count(*) From [" & TableName & "]")(0)
         num_finish = 0
