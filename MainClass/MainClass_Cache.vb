@@ -5,7 +5,6 @@ Public Class MainClass_Cache
     Private cacheData As Object
     Private vcacheFlag As String
     Private continueTime As Integer
-    Private vcacheFla As Object
     Private getCacheNum As Object
     Private cacheNum As Object
 

@@ -36,11 +36,10 @@ Public Class MainClass_Fun
     End Function
     Public Function regExpReplace(ByVal contentstr As String, ByVal patternstr As String, ByVal replacestr As String) As String
         Dim r As New Regex(patternstr)
-        Dim a As String = r.Replace(contentstr, replacestr)
-        Return a
+        Return r.Replace(contentstr, replacestr)
     End Function
     Public Function parseAttr(ByVal attr As String)
-        Dim dic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase), mattr
+        Dim dic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim regex As New Regex("[\""](.*?)[\""]")
         Dim collection As MatchCollection = regex.Matches(attr)
         Dim groups As GroupCollection
@@ -74,16 +73,13 @@ Public Class MainClass_Fun
                 End If
             End If
         Next
-        mattr = dic
-        Return mattr
+        Return dic
     End Function
 
     Public Function Assembly(ByVal FileName As String)
 
 
-        Dim ats
-        ats = parseAttr(LoadFile(FileName))
-        Return ats
+        Return parseAttr(LoadFile(FileName))
     End Function
     Public Function GetRndPassword(ByVal PasswordLen As Integer) As String
         Dim tPassword As String
@@ -113,9 +109,7 @@ Public Class MainClass_Fun
         Return CSng((BitConverter.ToUInt32(bytes, 0) >> 8) / 16777216)
     End Function
     Public Function getRunTime() As String
-        Dim getStr As String
-        getStr = "页面执行时间:" & (Date.Now.Ticks - starttime.Ticks) / 10000000 & "秒&nbsp;次数据查询"
-        Return getStr
+        Return "页面执行时间:" & (Date.Now.Ticks - starttime.Ticks) / 10000000 & "秒&nbsp;次数据查询"
     End Function
     Public Sub alertMsg(ByVal str As String, ByVal url As String)
         If url <> "" Then url = "location.href='" & HttpUtility.JavaScriptStringEncode(url) & "';"
@@ -135,10 +129,9 @@ Public Class MainClass_Fun
     End Function
 
     Public Function GetDateTime() As String
-        Dim getStr, now_s As String
+        Dim now_s As String
         now_s = Now()
-        getStr = Year(now_s) & Right("0" & Month(now_s), 2) & Right("0" & Day(now_s), 2) & Right("0" & Hour(now_s), 2) & Right("0" & Minute(now_s), 2) & Right("0" & Second(now_s), 2)
-        Return getStr
+        Return Year(now_s) & Right("0" & Month(now_s), 2) & Right("0" & Day(now_s), 2) & Right("0" & Hour(now_s), 2) & Right("0" & Minute(now_s), 2) & Right("0" & Second(now_s), 2)
     End Function
 
     Public Function getStrByLen(ByVal str As String, ByVal strlen As Integer) As String
@@ -175,15 +168,12 @@ Public Class MainClass_Fun
 
     End Sub
     Public Function replaceSpecial(ByVal str As String) As String
-        Dim getStr As String
-        getStr = replacestr(str, "'", "''")
-        Return getStr
+        Return replacestr(str, "'", "''")
     End Function
 
     Public Function LoadFile(ByVal FileName As String) As String
         If FileName = "" Then LoadFile = "" : Exit Function
         FileName = HttpContext.Current.Server.MapPath(FileName)
-        Dim getStr As String, bt As Byte()
         If System.IO.File.Exists(FileName) = True Then
             Return System.IO.File.ReadAllText(FileName, System.Text.Encoding.UTF8)
         Else
@@ -583,9 +573,7 @@ Public Class MainClass_Fun
         SystemWin = getStr
     End Function
     Public Function getAgent() As String
-        Dim getStr As String
-        getStr = HttpContext.Current.Request.ServerVariables("HTTP_USER_AGENT")
-        getAgent = getStr
+        getAgent = HttpContext.Current.Request.ServerVariables("HTTP_USER_AGENT")
     End Function
     Public Sub CheckBanIP(ByVal ip As String)
         If "" & getBanIPS() = "" Then
@@ -623,9 +611,7 @@ Public Class MainClass_Fun
 
     End Sub
     Public Function getBanIPS() As String
-        Dim ips As String = getConfig("banIPS")
-
-        Return ips
+        Return getConfig("banIPS")
 
     End Function
     '播放地址(每行一个)整理为播放列表, formstr 为播放器ID: 每行给出一集 "第N集$地址$ID"

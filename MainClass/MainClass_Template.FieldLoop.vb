@@ -124,7 +124,7 @@ Partial Public Class MainClass_Template
 	End Function
 
 	Public Function StrSliceE2(ByVal e As String, ByVal a As String, ByVal b As String) As String
-		Dim prefix As String, startPos As String, slice As String, endPos As String
+		Dim prefix As String, startPos As String, endPos As String
 		e = LCase(Replace(e, "{pre}", Fun.getConfig("TABLE_PRE")))
 		b = LCase(b)
 
@@ -133,9 +133,7 @@ Partial Public Class MainClass_Template
 		endPos = InStr(e, b) - 1
 		prefix = Left(e, endPos)
 		startPos = InStrRev(prefix, a) + Len(a)
-		slice = Mid(prefix, startPos, endPos)
-
-		Return slice
+		Return Mid(prefix, startPos, endPos)
 	End Function
 
 	Public Function getLink(ByVal typeId As String, ByVal linkType As String, ByVal border As String) As String

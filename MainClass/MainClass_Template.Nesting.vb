@@ -139,9 +139,8 @@ Partial Public Class MainClass_Template
 	Public Function RemoveDuplicate(fieldAttr As String) As String
 		Dim temp1 As Array
 		Dim result As String = ""
-		Dim ivalue As String = fieldAttr
 		Dim i As Integer
-		temp1 = ivalue.Split(","c)
+		temp1 = fieldAttr.Split(","c)
 		For i = 0 To UBound(temp1)
 			If temp1(i) <> "" Then
 				' Keeps the first of each value in order and drops empty ones: "a,,b,a" gives
