@@ -361,7 +361,6 @@ Partial Public Class MainClass_Template
         ByVal pageline As Integer, ByVal maxpage As Integer, _
         ByVal loopstr As String, ByVal vpage As String) As String
 
-        curPage = CLng(curPage)
         Dim r As String = ""
         Dim startC As String
         Dim endC As String
@@ -386,10 +385,10 @@ Partial Public Class MainClass_Template
 
         ' For example, curPage 10, pageline 10 and maxpage 20 give pages 5 to 14. A curPage of 18
         ' overruns and shifts the window to 11 to 20.
-        If CInt(curPage) - halfC < 1 Then
+        If curPage - halfC < 1 Then
             startC = 1
             endC = pageline
-        ElseIf CInt(curPage) - halfC + pageline > maxpage Then
+        ElseIf curPage - halfC + pageline > maxpage Then
             startC = maxpage - pageline + 1
             endC = maxpage
         Else

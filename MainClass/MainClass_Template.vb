@@ -180,7 +180,7 @@ Partial Public Class MainClass_Template
             Case ""
                 templateFile = "商品/首页.html"
             Case Else
-                If isTemplateName(CStr(Arr(0))) AndAlso Fun.isExistFile("/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/" & Fun.getConfig("templateFileFolder") & "/商品/自定义/" & Arr(0) & ".html") Then
+                If isTemplateName(Arr(0)) AndAlso Fun.isExistFile("/" & Fun.getConfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/" & Fun.getConfig("templateFileFolder") & "/商品/自定义/" & Arr(0) & ".html") Then
                     templateFile = "商品/自定义/" & Arr(0) & ".html"
                 Else
                     templateFile = "商品/错误404.html"
