@@ -55,7 +55,7 @@ Partial Public Class MainClass_Template
     End Function
     '获取根分类的名称
     Public Function ClassID3Name(ByVal iClsID As Integer) As String
-        Dim rs As Object, LinkStr, sql, tempIDs As String
+        Dim rs As Object, typeName, sql, typePath As String
         Dim id As String
         ' Zero stops here without touching the database.
         If iClsID = 0 Then
@@ -63,7 +63,7 @@ Partial Public Class MainClass_Template
             Exit Function
         End If
         id = iClsID
-        tempIDs = ""
+        typePath = ""
         If id = "" Then id = 0
         ' Walks up through upid until a root with upid 0. Each level is put in front, so the
         ' result reads from the root down to iClsID.
@@ -71,16 +71,16 @@ Partial Public Class MainClass_Template
             sql = "select {pre}upid,{pre}name from {pre}type where {pre}id=" & id
             rs = conn.db(sql, "")
             If rs.read() Then
-                LinkStr = rs(1).ToString()
-                tempIDs = LinkStr & "[taldebex:1]" & id & "[taldebex:2]" & tempIDs
+                typeName = rs(1).ToString()
+                typePath = typeName & "[taldebex:1]" & id & "[taldebex:2]" & typePath
                 id = rs(0).ToString()
             Else
                 id = 0
-                tempIDs = 0
+                typePath = 0
                 rs = Nothing
             End If
         End While
-        ClassID3Name = tempIDs
+        ClassID3Name = typePath
     End Function
     Public Function getTypeIds(ByVal id As String, ByVal m_type As String) As String
         Dim rs As Object, sql, ids As String
