@@ -98,7 +98,7 @@ Partial Public Class MainClass_Template
         NewsTemplatePath = templateFile
     End Function
     Public Function PhotoTemplatePath() As String
-        Dim rs, key, sql, templateFile, templateFilePath, str As String
+        Dim rs, key, sql, templateFile, typeId, str As String
         Dim templateArr As Array
         str = ""
         templateArr = str.Split(","c)
@@ -123,9 +123,9 @@ Partial Public Class MainClass_Template
                     rs = conn.db("select {pre}type from {pre}photo where {pre}recycle=0 and {pre}id=" & rArr(1), "count")
                     templateFile = "图片/错误404.html"
                     If Not Fun.isNul(rs) Then
-                        templateFilePath = rs
+                        typeId = rs
                         templateFile = getTemplateArray(CInt(rs))(2)
-                        currentTypeId = templateFilePath
+                        currentTypeId = typeId
                     End If
                 Else
                     templateFile = "图片/错误404.html"
@@ -143,7 +143,7 @@ Partial Public Class MainClass_Template
     End Function
     Public Function ProductTemplatePath() As String
         Dim rs As Object
-        Dim sql, templateFile, templateFilePath As String
+        Dim sql, templateFile, typeId As String
         Dim key As String
         Dim templateArr() As String
         templateFile = ""
@@ -169,10 +169,10 @@ Partial Public Class MainClass_Template
                     If Not rs.read Then
                         templateFile = "商品/错误404.html"
                     Else
-                        templateFilePath = rs(0).ToString
-                        templateArr = getTemplateArray(CInt(templateFilePath))
+                        typeId = rs(0).ToString
+                        templateArr = getTemplateArray(CInt(typeId))
                         templateFile = templateArr(2)
-                        currentTypeId = templateFilePath
+                        currentTypeId = typeId
                     End If
                 Else
                     templateFile = "商品/错误404.html"
@@ -213,14 +213,14 @@ Partial Public Class MainClass_Template
     End Function
     Public Function getTemplateArray(ByVal id As Integer) As String()
         Dim rs As Object
-        Dim templateFilePath As String
+        Dim typeRow As String
         rs = conn.db("select top 1 {pre}upid,{pre}template,{pre}subtemplate from {pre}type where  {pre}id=" & id, "")
         If rs.read Then
-            templateFilePath = rs(0).ToString & "," & rs(1).ToString & "," & rs(2).ToString
+            typeRow = rs(0).ToString & "," & rs(1).ToString & "," & rs(2).ToString
         Else
-            templateFilePath = ",,"
+            typeRow = ",,"
         End If
-        getTemplateArray = templateFilePath.Split(","c)
+        getTemplateArray = typeRow.Split(","c)
     End Function
     Private Function isTemplateName(ByVal name As String) As Boolean
         If name Is Nothing Then Return False
