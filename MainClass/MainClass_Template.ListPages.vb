@@ -8,8 +8,8 @@ Partial Public Class MainClass_Template
 
         sql = sql.ToLower
         Dim pat As String
-        Dim colls, m
-        Dim match As GroupCollection
+        Dim reg, m
+        Dim groups As GroupCollection
         Dim matches As MatchCollection
         Dim paginationStr As String
         Dim nums As String
@@ -41,13 +41,13 @@ Partial Public Class MainClass_Template
         allPages = IIf(PageCount < 1, 1, PageCount)
 
         If InStr(Content, "{/taldebex:pagenumber}") > 0 Then
-            colls = New System.Text.RegularExpressions.Regex(pat)
+            reg = New System.Text.RegularExpressions.Regex(pat)
 
-            matches = colls.Matches(Content)
+            matches = reg.Matches(Content)
             For Each m In matches
-                match = m.Groups
-                nums = Fun.parseAttr(match(1).Value)("len")
-                paginationStr = match(2).Value
+                groups = m.Groups
+                nums = Fun.parseAttr(groups(1).Value)("len")
+                paginationStr = groups(2).Value
 
 
                 If Fun.isNul(nums) Then
