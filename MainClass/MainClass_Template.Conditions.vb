@@ -6,11 +6,11 @@ Partial Public Class MainClass_Template
     'IF语句解析，增加Else语句开始解析
     Function parseandIf(num As Integer, des As String, a As String, b As String) As String
         Dim label As String = ""
-        Dim fileList As Array
+        Dim branches As Array
         Dim curNum As Integer
         Dim labelYes As Boolean
         Dim i As Integer
-        Dim fileList2 As Array
+        Dim elseParts As Array
         Dim strHTML As String
         Dim lastflag As String
         Dim temp As String
@@ -19,7 +19,7 @@ Partial Public Class MainClass_Template
         Dim mGroups As GroupCollection
         Dim ifCondition As String
         Dim ifContent As String
-        Dim resuStr As String
+        Dim condition As String
         Dim elseflag As String
         Dim getcontent As String
 
@@ -35,19 +35,19 @@ Partial Public Class MainClass_Template
             labelYes = False
             label = ""
             mGroups = m.Groups
-            resuStr = mGroups(1).Value
+            condition = mGroups(1).Value
             getcontent = mGroups(2).Value
 
             '有无匹配的Elseif，有就提取
             If InStr(getcontent, elseflag) > 0 Then
-                fileList = Regex.Split(getcontent, elseflag)
-                curNum = UBound(fileList, 1)
+                branches = Regex.Split(getcontent, elseflag)
+                curNum = UBound(branches, 1)
 
                 For i = 1 To curNum
 
-                    ifCondition = Fun.getSubStrByFromAndEnd(fileList(i), ":", b, "")
+                    ifCondition = Fun.getSubStrByFromAndEnd(branches(i), ":", b, "")
 
-                    ifContent = Fun.getSubStrByFromAndEnd(fileList(i), b, "", "start")
+                    ifContent = Fun.getSubStrByFromAndEnd(branches(i), b, "", "start")
 
                     '如果有符合条件的返回true
                     If JSeval(ifCondition) Then
@@ -57,30 +57,30 @@ Partial Public Class MainClass_Template
                     End If
                 Next i
 
-                If JSeval(resuStr) Then
-                    label = Split(fileList(0), elseflag)(0)
+                If JSeval(condition) Then
+                    label = Split(branches(0), elseflag)(0)
                 Else
                     '如果没有符合条件的elseif，取else部分
                     If labelYes = False Then
-                        If InStr(fileList(curNum), lastflag) Then
-                            label = Split(fileList(curNum), lastflag)(1)
+                        If InStr(branches(curNum), lastflag) Then
+                            label = Split(branches(curNum), lastflag)(1)
                         End If
                         labelYes = False
                     End If
-                    If InStr(label, lastflag) Then fileList2 = Split(label, lastflag) : label = fileList2(0)
+                    If InStr(label, lastflag) Then elseParts = Split(label, lastflag) : label = elseParts(0)
                 End If
                 des = Replace(des, m.Value, label)
                 '没有elseif，则进行判断
             ElseIf InStr(getcontent, lastflag) Then
                 strHTML = Split(getcontent, lastflag)(0)
                 temp = Split(getcontent, lastflag)(1)
-                If JSeval(resuStr) Then
+                If JSeval(condition) Then
                     des = Replace(des, m.Value, strHTML)
                 Else
                     des = Replace(des, m.Value, temp)
                 End If
             Else
-                If JSeval(resuStr) Then
+                If JSeval(condition) Then
                     des = Replace(des, m.Value, getcontent)
                 Else
                     des = Replace(des, m.Value, "")
