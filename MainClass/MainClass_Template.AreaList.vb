@@ -7,9 +7,9 @@ Partial Public Class MainClass_Template
         Dim objRegex As Object, Matches As MatchCollection, Match As Object, Groups As GroupCollection
         Dim subMatches As MatchCollection, subMatch As Object, subGroups As GroupCollection
         Dim tNum1 As Integer, tNum_area As Integer
-        Dim tStr As String, tStr1 As String, tStr2 As String, tStr3 As String, tStr4 As String, tStr5 As String
+        Dim blockHtml As String, tagName As String, itemHtml As String, tagText As String, tagAttr As String, tagData As String
         Dim tNum2 As String, tLevel As String
-        Dim tArr As Array, tArr1 As Array, tArr2 As Array
+        Dim items As Array, parts As Array, indexes As Array
         Dim tAttr As String, tAttr1 As Object, tEscape As String
         Dim arr1Regex As String
         Dim arr2Regex As String
@@ -24,7 +24,7 @@ Partial Public Class MainClass_Template
 
         arr2Regex = "\[arealist:(.+?)\]" & nbsp & vbCrLf
 
-        tStr = ""
+        blockHtml = ""
         tNum_area = 0
 
         objRegex = New Regex(arr1Regex)
@@ -34,56 +34,56 @@ Partial Public Class MainClass_Template
             tAttr = Groups(1).Value
             ArrHead = Groups(2).Value
 
-            tStr5 = Fun.parseAttr(tAttr)("tag")
+            tagData = Fun.parseAttr(tAttr)("tag")
             tLevel = 0
             '用于取得arealist的层数, 第二种算法
             Do
                 tLevel = tLevel + 1
-                If InStr(tStr5, "[taldebex:" & tLevel & "]") = 0 Then
+                If InStr(tagData, "[taldebex:" & tLevel & "]") = 0 Then
                     Exit Do
                 End If
             Loop
             tLevel = tLevel - 1
 
-            If tStr5 <> "" Then
-                tArr = Regex.Split(tStr5, "\[taldebex:" & tLevel & "\]")
+            If tagData <> "" Then
+                items = Regex.Split(tagData, "\[taldebex:" & tLevel & "\]")
                 ' Holds the last index, not the count. The page's {arealist:num} gets the value
                 ' from the last block with a non-empty tag.
-                tNum_area = UBound(tArr)
+                tNum_area = UBound(items)
 
                 For tNum1 = 0 To tNum_area
                     ' The first empty item ends this block, so a trailing marker adds no item.
-                    If tArr(tNum1) = "" Then
+                    If items(tNum1) = "" Then
                         Exit For
                     End If
-                    tStr2 = ArrHead
+                    itemHtml = ArrHead
                     objRegex = New Regex(arr2Regex)
                     subMatches = objRegex.Matches(ArrHead)
                     For Each subMatch In subMatches
                         subGroups = subMatch.Groups
                         ' Whitespace is collapsed so that the first word names the placeholder
                         ' kind and the rest is its attribute text.
-                        tStr3 = Fun.regExpReplace(subGroups(1).Value, "[\s]+", " "c)
-                        tNum2 = InStr(tStr3, " ")
+                        tagText = Fun.regExpReplace(subGroups(1).Value, "[\s]+", " "c)
+                        tNum2 = InStr(tagText, " ")
                         If tNum2 > 0 Then
-                            tStr1 = Fun.GotTopic(tStr3, tNum2 - 1)
-                            tStr4 = Right(tStr3, Len(tStr3) - tNum2)
+                            tagName = Fun.GotTopic(tagText, tNum2 - 1)
+                            tagAttr = Right(tagText, Len(tagText) - tNum2)
                         Else
-                            tStr1 = tStr3
-                            tStr4 = ""
+                            tagName = tagText
+                            tagAttr = ""
                         End If
-                        Select Case tStr1
+                        Select Case tagName
                             ' i is 1-based and j is 0-based. The third item gives i=3 and j=2.
                             Case "i"
-                                tStr2 = Fun.replacestr(tStr2, subMatch.Value, tNum1 + 1)
+                                itemHtml = Fun.replacestr(itemHtml, subMatch.Value, tNum1 + 1)
                             Case "j"
-                                tStr2 = Fun.replacestr(tStr2, subMatch.Value, tNum1)
+                                itemHtml = Fun.replacestr(itemHtml, subMatch.Value, tNum1)
                             Case "name"
-                                If tStr4 = "" Then
-                                    tEscape = tArr(tNum1)
+                                If tagAttr = "" Then
+                                    tEscape = items(tNum1)
                                 Else
-                                    tAttr1 = Fun.parseAttr(tStr4)
-                                    tEscape = Fun.replacestr(tArr(tNum1), "[空格]", " ")
+                                    tAttr1 = Fun.parseAttr(tagAttr)
+                                    tEscape = Fun.replacestr(items(tNum1), "[空格]", " ")
                                     tEscape = Fun.replacestr(tEscape, "[等于号]", "=")
                                     tEscape = Fun.replacestr(tEscape, "[右大括号]", "}")
 
@@ -91,19 +91,19 @@ Partial Public Class MainClass_Template
                                     ' part of that split at level-2. Both indexes are 1-based.
                                     ' Past the end, the fixed marker text is written instead.
                                     If tAttr1.ContainsKey("tag") And tEscape <> "" Then
-                                        tArr1 = Split(tEscape, "[taldebex:" & tLevel - 1 & "]")
-                                        tArr2 = Split(tAttr1("tag"), "-")
-                                        If tArr2(0) - 1 > UBound(tArr1) Then
+                                        parts = Split(tEscape, "[taldebex:" & tLevel - 1 & "]")
+                                        indexes = Split(tAttr1("tag"), "-")
+                                        If indexes(0) - 1 > UBound(parts) Then
                                             tEscape = "下标越界"
                                         Else
-                                            tEscape = tArr1(tArr2(0) - 1)
+                                            tEscape = parts(indexes(0) - 1)
 
-                                            If UBound(tArr2) > 0 Then
-                                                tArr1 = Split(tEscape, "[taldebex:" & tLevel - 2 & "]")
-                                                If tArr2(1) - 1 > UBound(tArr1) Then
+                                            If UBound(indexes) > 0 Then
+                                                parts = Split(tEscape, "[taldebex:" & tLevel - 2 & "]")
+                                                If indexes(1) - 1 > UBound(parts) Then
                                                     tEscape = "下标越界"
                                                 Else
-                                                    tEscape = tArr1(tArr2(1) - 1)
+                                                    tEscape = parts(indexes(1) - 1)
                                                 End If
                                             End If
                                         End If
@@ -114,18 +114,18 @@ Partial Public Class MainClass_Template
                                     End If
                                     tAttr1 = Nothing
                                 End If
-                                tStr2 = Fun.replacestr(tStr2, subMatch.Value, tEscape)
+                                itemHtml = Fun.replacestr(itemHtml, subMatch.Value, tEscape)
 
                         End Select
                     Next
-                    tStr = tStr + tStr2
+                    blockHtml = blockHtml + itemHtml
                 Next
             End If
 
             ' The whole block, including its trailing nbsp and line break, is replaced by the
             ' expanded items.
-            Content = Fun.replacestr(Content, Match.Value, tStr)
-            tStr = ""
+            Content = Fun.replacestr(Content, Match.Value, blockHtml)
+            blockHtml = ""
         Next
         If tNum_area = -1 Then tNum_area = 0
         Content = Fun.replacestr(Content, "{arealist:num}", tNum_area)
