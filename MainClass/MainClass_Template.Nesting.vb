@@ -16,7 +16,7 @@ Partial Public Class MainClass_Template
 		Dim temp_tables As String
 		Dim i As Integer
 		Dim k As Integer
-		Dim j2, j3 As Integer
+		Dim offset, foundRow As Integer
 		Dim re As Object
 		Dim ttables As Array
 		Dim temp_allitems As String
@@ -28,8 +28,8 @@ Partial Public Class MainClass_Template
 		outStr = ""
 		For i = 0 To UBound(v)
 			temp_items = v(i)
-			j2 = 0
-			j3 = 0
+			offset = 0
+			foundRow = 0
 			r = TopC
 			temp_allitems = tables
 
@@ -42,7 +42,7 @@ Partial Public Class MainClass_Template
 					If InStr(temp_tables, "-", CompareMethod.Binary) <> 0 Then
 						' A "-n" suffix on the list name is an offset subtracted from the found
 						' row, and it is cut from the text so the tag reads as the bare name.
-						j2 = Split(temp_tables, "-")(1)
+						offset = Split(temp_tables, "-")(1)
 						temp_items = Replace(temp_items, temp_tables, Split(temp_tables, "-")(0), 1, 1)
 						temp_tables = Split(temp_tables, "-")(0)
 					End If
@@ -60,17 +60,17 @@ Partial Public Class MainClass_Template
 						' "3+a" matching "13+a". Only rows up to TopC are found, and the result
 						' falls back to 1.
 						If InStr("," & temp_allitems & ",", "," & k & "+" & temp_tables & ",") > 0 Then
-							j3 = k
+							foundRow = k
 							Exit For
 						Else
 							If k = 1 Then
-								j3 = 1
+								foundRow = 1
 							End If
 						End If
 					Next
-					' Example: tables "3+a,7+a", TopC 10 and tag "[a-2list:" give j3 = 7 and r =
+					' Example: tables "3+a,7+a", TopC 10 and tag "[a-2list:" give foundRow = 7 and r =
 					' 5.
-					r = j3 - j2
+					r = foundRow - offset
 				End If
 
 			End If
@@ -93,7 +93,7 @@ Partial Public Class MainClass_Template
 		Dim aa As Array
 		Dim outStr As String
 		Dim i As Integer
-		Dim temp1 As String
+		Dim digits As String
 		Dim re As Object
 		re = New Regex("((\" & lable1 & "[\d]*else\" & lable2 & ")|(\" & lable1 & "[\d]*elseif))")
 
@@ -106,18 +106,18 @@ Partial Public Class MainClass_Template
 				re = New Regex("\" & lable1 & "[\d]*else\" & lable2 & "")
 				If re.ismatch(aa(i)) Then
 					If InStr(aa(i), "{else}") = 0 Then
-						temp1 = StrSliceE(aa(i), lable1, "else" & lable2)
+						digits = StrSliceE(aa(i), lable1, "else" & lable2)
 						' Drops the digits from the tag, e.g. "{3else}" becomes "{else}" when
 						' lable1 is "{" and lable2 is "}".
-						aa(i) = Replace(aa(i), lable1 & temp1 & "else" & lable2, lable1 & "else" & lable2, 1, 1)
+						aa(i) = Replace(aa(i), lable1 & digits & "else" & lable2, lable1 & "else" & lable2, 1, 1)
 					End If
 				End If
 
 				re = New Regex("\" & lable1 & "[\d]*elseif")
 				If re.ismatch(aa(i)) Then
 					If InStr(aa(i), "{elseif") = 0 Then
-						temp1 = StrSliceE(aa(i), lable1, "elseif")
-						aa(i) = Replace(aa(i), lable1 & temp1 & "elseif", lable1 & "elseif", 1, 1)
+						digits = StrSliceE(aa(i), lable1, "elseif")
+						aa(i) = Replace(aa(i), lable1 & digits & "elseif", lable1 & "elseif", 1, 1)
 					End If
 				End If
 				If i = UBound(aa) Then
@@ -137,20 +137,20 @@ Partial Public Class MainClass_Template
 	'参  数：fieldAttr:字段组
 	'*********************************************
 	Public Function RemoveDuplicate(fieldAttr As String) As String
-		Dim temp1 As Array
+		Dim values As Array
 		Dim result As String = ""
 		Dim i As Integer
-		temp1 = fieldAttr.Split(","c)
-		For i = 0 To UBound(temp1)
-			If temp1(i) <> "" Then
+		values = fieldAttr.Split(","c)
+		For i = 0 To UBound(values)
+			If values(i) <> "" Then
 				' Keeps the first of each value in order and drops empty ones: "a,,b,a" gives
 				' "a,b".
-				If InStr("," & result & ",", "," & temp1(i) & ",") <> 0 Then
+				If InStr("," & result & ",", "," & values(i) & ",") <> 0 Then
 					result = result
 				ElseIf Len(result) = 0 Then
-					result = temp1(i)
+					result = values(i)
 				Else
-					result = result & "," & temp1(i)
+					result = result & "," & values(i)
 				End If
 			End If
 		Next
