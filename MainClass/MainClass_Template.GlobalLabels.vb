@@ -70,9 +70,9 @@ Partial Public Class MainClass_Template
 
     Sub parseSelf()
         If Not Fun.isExistStr(Content, "{self:") Then Exit Sub
-        Dim selfSQL As String, selfSQLMath As String, selfArray As Array, i As Integer, mxTag As Integer, selfArrayTemp As String, selfRd As String
+        Dim selfSQL As String, selfPattern As String, selfArray As Array, i As Integer, mxTag As Integer, selfName As String, selfContent As String
         selfSQL = "select {pre}name,{pre}content from {pre}selflabel"
-        selfSQLMath = "{self:([\s\S]+?)}"
+        selfPattern = "{self:([\s\S]+?)}"
         If cacheStart = 1 Then
             If Not cache.chkCache("array_allselflabel_name_content") Then
                 selfArray = conn.db(selfSQL, "array")
@@ -85,20 +85,20 @@ Partial Public Class MainClass_Template
         End If
         If IsArray(selfArray) Then
             For i = 0 To UBound(selfArray, 2)
-                selfArrayTemp = selfArray(0, i)
-                selfRd = Fun.decodeHtml(selfArray(1, i))
-                mxTag = UBound(Split(selfRd, "$$$"), 1)
+                selfName = selfArray(0, i)
+                selfContent = Fun.decodeHtml(selfArray(1, i))
+                mxTag = UBound(Split(selfContent, "$$$"), 1)
                 Randomize()
                 Dim selfR As Integer : selfR = CLng(mxTag * Rnd())
                 If mxTag > 0 Then
-                    selfRd = Split(selfRd, "$$$")(selfR)
+                    selfContent = Split(selfContent, "$$$")(selfR)
                 End If
-                Content = Replace(Content, "{self:" & selfArrayTemp & "}", selfRd)
+                Content = Replace(Content, "{self:" & selfName & "}", selfContent)
             Next
         End If
 
         Dim Matchstr As Regex, Matches As MatchCollection, match As Match, groups As GroupCollection
-        Matchstr = New Regex(selfSQLMath)
+        Matchstr = New Regex(selfPattern)
         Matches = (Matchstr.Matches(Content))
         For Each match In Matches
             groups = match.Groups
