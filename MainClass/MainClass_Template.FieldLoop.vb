@@ -6,16 +6,16 @@ Imports System.Math
 Partial Public Class MainClass_Template
 
 	Public Function pageListTypeLoop(ByVal pageListType As String, ByVal str As String, ByVal fieldVal As String, ByVal rsObj As Object, ByVal fieldAttr As String, ByVal i As Integer, ByVal attr As Object, ByVal n As Integer, ByVal sql As String) As String
-		Dim newtag As String, newvalue As String, attr2 As Object
+		Dim spacePos As String, newvalue As String, attr2 As Object
 		Dim attrName As String : attrName = fieldAttr
 
 		' Whitespace is collapsed so the first space reliably ends the field name; attrName keeps
 		' the full tag text for parseAttr.
 		fieldAttr = Fun.trimOuter(Fun.regExpReplace(fieldAttr, "[\s]+", " "c))
 
-		newtag = InStr(fieldAttr, " ")
-		If newtag > 0 Then
-			fieldAttr = Left(fieldAttr, newtag - 1)
+		spacePos = InStr(fieldAttr, " ")
+		If spacePos > 0 Then
+			fieldAttr = Left(fieldAttr, spacePos - 1)
 			newvalue = ArrayOrObject(rsObj, i, fieldAttr)
 
 			attr2 = Fun.parseAttr(attrName)
