@@ -183,9 +183,9 @@ Partial Public Class MainClass_Template
                 ' Each entry must contain a "+". Index 1 picks the handler and index 0 is passed
                 ' to it.
                 arr_of_curr_element = curr_element.Split("+")
-                Dim ACN As String = arr_of_curr_element(1)
+                Dim listName As String = arr_of_curr_element(1)
 
-                Select Case ACN
+                Select Case listName
                 Case "area"
 
 
