@@ -59,15 +59,7 @@ Partial Public Class MainClass_Template
                     iftable = StrSliceE(newLine, "{taldebex:", "list")
 
 
-                    '---------------------------------------------
-                    '   Enhancement start section
-                    '   4 Sep
-
                     tablelist = tablesAdd(tablelist, iftable, CStr(n + 1))
-
-
-                    '   Enhancement end section
-                    '-----------------------------------------
 
 
                 End If
@@ -89,13 +81,7 @@ Partial Public Class MainClass_Template
                         iftable = "if"
 
 
-                        '---------------------------------------------
-                        '   Enhancement start section
-                        '   4 Sep
                         tablelist = tablesAdd(tablelist, iftable, CStr(n + 1 + CDbl(tmpif)))
-
-                        '   Enhancement end section
-                        '-----------------------------------------------
                     End If
                 End If
 
