@@ -38,7 +38,7 @@ Public Class MainClass_DB
 
     End Sub
 
-	' values: the ? parameters of an "execute", "count" or reader statement, in order (new SQL passes its values this way).
+	' values: the ? parameters of an "execute", "count" or reader statement, in order.
 	Public Function db(ByVal sqlStr As String, ByVal sqltype As String, ByVal ParamArray values() As Object) As Object
 		If isConnect = False Then
 			connect()
@@ -234,7 +234,7 @@ Public Class MainClass_DB
 		End Try
 	End Function
 
-	' What the AspJPEG component did here: the picture source is kept as a JPEG copy at bak and, W x H
+	' The AspJPEG component's job: the picture source is kept as a JPEG copy at bak and, W x H
 	' when they are numbers, watermarked as a PNG at water. All paths are virtual.
 	Public Function AspJPEG(ByVal source As String, ByVal water As String, ByVal bak As String, ByVal W As String, ByVal H As String) As Boolean
 		Return SavePic(source, bak, 0, 0, False) AndAlso SavePic(source, water, Val(W), Val(H), True)
