@@ -17,10 +17,10 @@ Partial Public Class MainClass_Template
             Content = Fun.replacestr(Content, "{taldebex:unarr(" & k & ")}", HttpUtility.HtmlEncode(CStr(Fun.replacestr(HttpUtility.UrlDecode(Arr(k)), "*", "/"))))
             Content = Fun.replacestr(Content, "{taldebex:arr(" & k & ")}", Arr(k))
         Next
-        Dim Matchstr As Object, Matches As MatchCollection, match As Match, groups As GroupCollection, theresult As String
+        Dim reg As Object, Matches As MatchCollection, match As Match, groups As GroupCollection, theresult As String
         If InStr(Content, "{taldebex:getTypeIds(") <> 0 Then
-            Matchstr = New Regex("\{taldebex:getTypeIds\((\d*)\)\}")
-            Matches = (Matchstr.Matches(Content))
+            reg = New Regex("\{taldebex:getTypeIds\((\d*)\)\}")
+            Matches = (reg.Matches(Content))
             For Each match In Matches
                 groups = match.Groups
                 theresult = Trim(groups(1).Value)
@@ -28,8 +28,8 @@ Partial Public Class MainClass_Template
             Next
         End If
         If InStr(Content, "{taldebex:ClassID3Name(") <> 0 Then
-            Matchstr = New Regex("\{taldebex:ClassID3Name\((\d+)\)\}")
-            Matches = (Matchstr.Matches(Content))
+            reg = New Regex("\{taldebex:ClassID3Name\((\d+)\)\}")
+            Matches = (reg.Matches(Content))
             For Each match In Matches
                 groups = match.Groups
                 theresult = Trim(groups(1).Value)
@@ -37,8 +37,8 @@ Partial Public Class MainClass_Template
             Next
         End If
         If InStr(Content, "{taldebex:val(") <> 0 Then
-            Matchstr = New Regex("\{taldebex:val\(([\S\s]*?)\)\}")
-            Matches = (Matchstr.Matches(Content))
+            reg = New Regex("\{taldebex:val\(([\S\s]*?)\)\}")
+            Matches = (reg.Matches(Content))
             For Each match In Matches
                 groups = match.Groups
                 theresult = Trim(groups(1).Value)
@@ -97,9 +97,9 @@ Partial Public Class MainClass_Template
             Next
         End If
 
-        Dim Matchstr As Regex, Matches As MatchCollection, match As Match, groups As GroupCollection
-        Matchstr = New Regex(selfPattern)
-        Matches = (Matchstr.Matches(Content))
+        Dim reg As Regex, Matches As MatchCollection, match As Match, groups As GroupCollection
+        reg = New Regex(selfPattern)
+        Matches = (reg.Matches(Content))
         For Each match In Matches
             groups = match.Groups
             Dim selfLabel As String : selfLabel = Trim(groups(1).Value)

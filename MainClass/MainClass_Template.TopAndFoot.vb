@@ -24,10 +24,10 @@ Partial Public Class MainClass_Template
             regEx = New Regex("{rendie:load([\s\S]+?)}")
             Matches = regEx.Matches(Content)
             For Each Match In Matches
-                Dim ssr_mg As GroupCollection  '声明变量 
-                ssr_mg = Match.Groups '创建分组 
+                Dim groups As GroupCollection  '声明变量 
+                groups = Match.Groups '创建分组 
                 Dim tfile As String  '声明变量 
-                tfile = Trim(ssr_mg(1).Value) '获取第一个分组之值 
+                tfile = Trim(groups(1).Value) '获取第一个分组之值 
                 If Fun.isExistFile(tempPath & tfile) Then
                     ' Replace swaps every copy of this tag at once, so later identical matches
                     ' find nothing left to replace.
@@ -92,14 +92,14 @@ Partial Public Class MainClass_Template
 
 
     Public Sub parseSubpage(ByVal rsObj As Object, ByVal pageListType As String, ByVal j As Integer)
-        Dim page, rd, rev, fen, sTemp, tempstr, subm As String
+        Dim page, rd, pattern, fen, sTemp, tempstr, subm As String
         tempstr = ""
         subm = ",,"
         Dim t_rec As Array = subm.Split(",") '分页数-1, 标题, 内容
 
-        Dim rev_va As Array
+        Dim subPages As Array
 
-        rev = "\{list:pagenumber([\s\S]*?)\}([\s\S]*?){/list:pagenumber}"
+        pattern = "\{list:pagenumber([\s\S]*?)\}([\s\S]*?){/list:pagenumber}"
         ' A missing or non-numeric page number falls back to page 1.
         If (Not Fun.isNum(rArr(3))) Then page = 1 Else page = rArr(3)
         Select Case pageListType
@@ -108,17 +108,17 @@ Partial Public Class MainClass_Template
         End Select
 
 
-        rev_va = Split(tempstr, "#p#")
-        t_rec(0) = UBound(rev_va)
+        subPages = Split(tempstr, "#p#")
+        t_rec(0) = UBound(subPages)
 
         ' rd is the zero-based index of the requested sub-page.
         rd = page - 1
 
         If rd > -1 And t_rec(0) >= rd Then
-            If Not Fun.isExistStr(rev_va(rd), "#e#") Then rev_va(rd) = "#e#" & rev_va(rd)
-            Dim fenxiao() As String = Split(rev_va(rd), "#e#")
-            t_rec(1) = fenxiao(0)
-            t_rec(2) = fenxiao(1)
+            If Not Fun.isExistStr(subPages(rd), "#e#") Then subPages(rd) = "#e#" & subPages(rd)
+            Dim subPage() As String = Split(subPages(rd), "#e#")
+            t_rec(1) = subPage(0)
+            t_rec(2) = subPage(1)
         End If
 
         t_rec(0) = t_rec(0) + 1
@@ -132,13 +132,13 @@ Partial Public Class MainClass_Template
         allPages = IIf(CDbl(fen) = 0, 1, fen)
 
         If InStr(Content, "{/list:pagenumber}") > 0 Then
-            Dim regEx As Regex, Match As Object, Matches As MatchCollection, ssr_mg As GroupCollection, len_str As String
-            regEx = New Regex(rev)
+            Dim regEx As Regex, Match As Object, Matches As MatchCollection, groups As GroupCollection, len_str As String
+            regEx = New Regex(pattern)
             Matches = regEx.Matches(Content)
             For Each Match In Matches
-                ssr_mg = Match.Groups '创建分组 
-                len_str = Fun.parseAttr(ssr_mg(1).Value)("len") '获取第一个分组之值，如果是match对象，就是创建的局部的几组，references是调用match的分组
-                sTemp = ssr_mg(2).Value
+                groups = Match.Groups '创建分组 
+                len_str = Fun.parseAttr(groups(1).Value)("len") '获取第一个分组之值，如果是match对象，就是创建的局部的几组，references是调用match的分组
+                sTemp = groups(2).Value
                 ' Without a len attribute, 10 page numbers are listed.
                 If Fun.isNul(len_str) Then len_str = 10 Else len_str = CLng(len_str)
                 sTemp = makePagenumberLoop(page, len_str, allPages, sTemp, 3)
