@@ -6,16 +6,16 @@ Imports System.Math
 Partial Public Class MainClass_Template
 
 	Public Function pageListTypeLoop(ByVal pageListType As String, ByVal str As String, ByVal fieldVal As String, ByVal rsObj As Object, ByVal fieldAttr As String, ByVal i As Integer, ByVal attr As Object, ByVal n As Integer, ByVal sql As String) As String
-		Dim newtag As String, newvalue As String, attr2 As Object
+		Dim spacePos As String, newvalue As String, attr2 As Object
 		Dim attrName As String : attrName = fieldAttr
 
 		' Whitespace is collapsed so the first space reliably ends the field name; attrName keeps
 		' the full tag text for parseAttr.
 		fieldAttr = Fun.trimOuter(Fun.regExpReplace(fieldAttr, "[\s]+", " "c))
 
-		newtag = InStr(fieldAttr, " ")
-		If newtag > 0 Then
-			fieldAttr = Left(fieldAttr, newtag - 1)
+		spacePos = InStr(fieldAttr, " ")
+		If spacePos > 0 Then
+			fieldAttr = Left(fieldAttr, spacePos - 1)
 			newvalue = ArrayOrObject(rsObj, i, fieldAttr)
 
 			attr2 = Fun.parseAttr(attrName)
@@ -124,7 +124,7 @@ Partial Public Class MainClass_Template
 	End Function
 
 	Public Function StrSliceE2(ByVal e As String, ByVal a As String, ByVal b As String) As String
-		Dim prefix As String, startPos As String, slice As String, endPos As String
+		Dim prefix As String, startPos As String, endPos As String
 		e = LCase(Replace(e, "{pre}", Fun.getConfig("TABLE_PRE")))
 		b = LCase(b)
 
@@ -133,9 +133,7 @@ Partial Public Class MainClass_Template
 		endPos = InStr(e, b) - 1
 		prefix = Left(e, endPos)
 		startPos = InStrRev(prefix, a) + Len(a)
-		slice = Mid(prefix, startPos, endPos)
-
-		Return slice
+		Return Mid(prefix, startPos, endPos)
 	End Function
 
 	Public Function getLink(ByVal typeId As String, ByVal linkType As String, ByVal border As String) As String

@@ -59,15 +59,7 @@ Partial Public Class MainClass_Template
                     iftable = StrSliceE(newLine, "{taldebex:", "list")
 
 
-                    '---------------------------------------------
-                    '   Enhancement start section
-                    '   4 Sep
-
                     tablelist = tablesAdd(tablelist, iftable, CStr(n + 1))
-
-
-                    '   Enhancement end section
-                    '-----------------------------------------
 
 
                 End If
@@ -89,13 +81,7 @@ Partial Public Class MainClass_Template
                         iftable = "if"
 
 
-                        '---------------------------------------------
-                        '   Enhancement start section
-                        '   4 Sep
                         tablelist = tablesAdd(tablelist, iftable, CStr(n + 1 + CDbl(tmpif)))
-
-                        '   Enhancement end section
-                        '-----------------------------------------------
                     End If
                 End If
 
@@ -183,9 +169,9 @@ Partial Public Class MainClass_Template
                 ' Each entry must contain a "+". Index 1 picks the handler and index 0 is passed
                 ' to it.
                 arr_of_curr_element = curr_element.Split("+")
-                Dim ACN As String = arr_of_curr_element(1)
+                Dim listName As String = arr_of_curr_element(1)
 
-                Select Case ACN
+                Select Case listName
                 Case "area"
 
 
@@ -361,7 +347,6 @@ Partial Public Class MainClass_Template
         ByVal pageline As Integer, ByVal maxpage As Integer, _
         ByVal loopstr As String, ByVal vpage As String) As String
 
-        curPage = CLng(curPage)
         Dim r As String = ""
         Dim startC As String
         Dim endC As String
@@ -386,10 +371,10 @@ Partial Public Class MainClass_Template
 
         ' For example, curPage 10, pageline 10 and maxpage 20 give pages 5 to 14. A curPage of 18
         ' overruns and shifts the window to 11 to 20.
-        If CInt(curPage) - halfC < 1 Then
+        If curPage - halfC < 1 Then
             startC = 1
             endC = pageline
-        ElseIf CInt(curPage) - halfC + pageline > maxpage Then
+        ElseIf curPage - halfC + pageline > maxpage Then
             startC = maxpage - pageline + 1
             endC = maxpage
         Else
