@@ -16,35 +16,35 @@ Public Function paseAbsURI(ByVal Links() As String, ByVal currUrl As String) As 
 	Dim tmpL As String
 	Dim reg As Object, reg2 As String
 	Dim jReg As Object, jReg2 As String
-	Dim tmpA As String
-	Dim strot() As String
-	Dim strA As String, strB As Integer
+	Dim partCount As String
+	Dim pathParts() As String
+	Dim siteRoot As String, strB As Integer
 
 	Links = IIf(IsArray(Links), Links, Links)
 
 	On Error Resume Next
 	currUrl = Fun.RegReplace(Trim(currUrl), "/\\([\\\/])/ig", "/")
-	strA = Fun.RegReplace(currUrl, "/(https?\:\/\/)(([\w-]+)(\.[\w-]+)*(:\d+)?)\/.*/i", "$1$2")
-	currUrl = Replace(currUrl, strA, "")
+	siteRoot = Fun.RegReplace(currUrl, "/(https?\:\/\/)(([\w-]+)(\.[\w-]+)*(:\d+)?)\/.*/i", "$1$2")
+	currUrl = Replace(currUrl, siteRoot, "")
 
 	For i = 0 To UBound(Links)
 		tmpL = Links(i)
 		If Not Regex.IsMatch(tmpL, "^https?://", RegexOptions.IgnoreCase) Then
 
 			If Regex.IsMatch(tmpL, "^\s*[/\\]") Then
-				Links(i) = strA & tmpL
+				Links(i) = siteRoot & tmpL
 			Else '相对URL
 				' The count is one more than the number of "../" parts. For page path
 				' "/news/2010/page.html" (4 parts), "a.html" keeps "/news/2010" and "../../a.html"
 				' keeps only the root.
 				strB = UBound(Split(tmpL, "../")) + 1
-				strot = Split(currUrl, "/")
-				tmpA = UBound(strot) + 1
-				strB = IIf(strB < tmpA, tmpA - strB, 0) - 1
+				pathParts = Split(currUrl, "/")
+				partCount = UBound(pathParts) + 1
+				strB = IIf(strB < partCount, partCount - strB, 0) - 1
 				' With more "../" than folders the bound is -1, which leaves an empty array, so
 				' the link falls back to the site root.
-				ReDim Preserve strot(strB)
-				Links(i) = strA & Join(strot, "/") & "/" & Fun.RegReplace(tmpL, "/([\.]{2}\/)/g", "")
+				ReDim Preserve pathParts(strB)
+				Links(i) = siteRoot & Join(pathParts, "/") & "/" & Fun.RegReplace(tmpL, "/([\.]{2}\/)/g", "")
 			End If
 
 		End If
@@ -109,8 +109,8 @@ End Function
 '按开始至结束分割
 Public Function StrSplits(ByVal Str As String, ByVal sStr As String, ByVal eStr As String) As String()
 
-	Dim tmpisTr, tmpieTr, tmpisL, tmpieL As Integer
-	Dim TempArr() As String, g As String
+	Dim ePos, sPos, sLen, eLen As Integer
+	Dim TempArr() As String, lStr As String
 	'定义变量类型
 	StrSplits = New String() {}
 	If eStr = "" Or Str = "" Then Exit Function
@@ -118,40 +118,40 @@ Public Function StrSplits(ByVal Str As String, ByVal sStr As String, ByVal eStr 
 	TempArr = New String() {}
 	' Searching runs on a lowercase copy while pieces are cut from the original text, so matching
 	' ignores case but output keeps it.
-	g = LCase(Str)
+	lStr = LCase(Str)
 	sStr = LCase(sStr)
 	eStr = LCase(eStr)
-	tmpisL = Len(sStr)
-	tmpieL = Len(eStr)
+	sLen = Len(sStr)
+	eLen = Len(eStr)
 
 	Do
-		tmpieTr = Fun.JsIndexOf(g, sStr)
+		sPos = Fun.JsIndexOf(lStr, sStr)
 		''响应开始遍历
-		If tmpieTr = -1 Then Exit Do
-		tmpieTr = IIf(tmpisL > 0, tmpieTr + tmpisL, 1)
-		g = jsSlice(g, tmpieTr - 1, 0)
+		If sPos = -1 Then Exit Do
+		sPos = IIf(sLen > 0, sPos + sLen, 1)
+		lStr = jsSlice(lStr, sPos - 1, 0)
 
-		tmpisTr = Fun.JsIndexOf(g, eStr)
-		If tmpisTr = -1 Then Exit Do
+		ePos = Fun.JsIndexOf(lStr, eStr)
+		If ePos = -1 Then Exit Do
 
-		Call Push(TempArr, jsSubstr(Str, tmpieTr - 1, tmpisTr - 1))
-		g = jsSlice(g, tmpisTr + tmpieL - 1, 0)
+		Call Push(TempArr, jsSubstr(Str, sPos - 1, ePos - 1))
+		lStr = jsSlice(lStr, ePos + eLen - 1, 0)
 		' The original text is cut by the sum of both cuts made to the lowercase copy, so
 		' positions in the two stay aligned.
-		Str = jsSlice(Str, tmpieTr + tmpisTr + tmpieL - 2, 0)
+		Str = jsSlice(Str, sPos + ePos + eLen - 2, 0)
 	Loop
 
 	StrSplits = TempArr
 
 End Function
 Public Function StrSliceB(ByVal Str As String, ByVal sStr As String, ByVal eStr As String) As String
-	Dim i As Integer, n As Integer, g As String
+	Dim i As Integer, n As Integer, lStr As String
 
 	If sStr & eStr = "" Then StrSliceB = Str : Exit Function
 
-	g = LCase(Str)
+	lStr = LCase(Str)
 
-	i = Fun.JsIndexOf(g, LCase(sStr))
+	i = Fun.JsIndexOf(lStr, LCase(sStr))
 	n = Len(sStr)
 
 	StrSliceB = ""
@@ -164,10 +164,10 @@ Public Function StrSliceB(ByVal Str As String, ByVal sStr As String, ByVal eStr 
 	If eStr = "" Then
 		StrSliceB = jsSlice(Str, i - 1, 0)
 	Else
-		g = jsSlice(g, i, 0)
+		lStr = jsSlice(lStr, i, 0)
 		' InStrRev finds the last end marker, so the slice runs to the last occurrence, not the
 		' first.
-		StrSliceB = jsSubstr(Str, i - 1, InStrRev(g, LCase(eStr)))
+		StrSliceB = jsSubstr(Str, i - 1, InStrRev(lStr, LCase(eStr)))
 	End If
 
 End Function
@@ -237,21 +237,21 @@ End Function
 '修复下载地址信息
 '===============================================================
 Public Function repairDownUrl(ByVal vstr As String, ByVal formstr As String) As String
-	Dim tmpL, tmpU, i As Integer
+	Dim vMax, formMax, i As Integer
 	Dim formArr() As String, vArr() As String
 
 	repairDownUrl = ""
 	vArr = Split(Fun.trimOuterStr(vstr, ","), ",")
-	tmpL = UBound(vArr)
+	vMax = UBound(vArr)
 
 	formArr = Split(Fun.trimOuterStr(formstr, ","), ",")
-	tmpU = UBound(formArr)
+	formMax = UBound(formArr)
 
 	' Both lists must have the same number of items.
-	If Not tmpL = tmpU Then
+	If Not vMax = formMax Then
 		Fun.die("未为每个下载项选择数据来源")
 	Else
-		For i = 0 To tmpL
+		For i = 0 To vMax
 			If Not Trim(vArr(i)) = "" Then
 				repairDownUrl = repairDownUrl & Fun.repairStr(vArr(i), "down") & ","
 			Else
