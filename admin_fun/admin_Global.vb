@@ -68,18 +68,18 @@ End Function
 
 '修复采集来源
 Function repairUrlForm(vstr As String,formstr As String) As String
-dim i As Integer,vurlparma As String,formurlparma As String,enumstr As String
+dim i As Integer,vMax As String,formMax As String,enumstr As String
 dim varr() As String,formarr() As String
 enumstr=""
 varr=Split(Fun.trimOuterStr(vstr,","),",")
-vurlparma=ubound(varr)
+vMax=ubound(varr)
 formarr=Split(Fun.trimOuterStr(formstr,","),",")
-formurlparma=ubound(formarr)
+formMax=ubound(formarr)
 
-If vurlparma<>formurlparma Then
+If vMax<>formMax Then
 Fun.die("未为每个数据选择数据来源")
 else
-	for i=0 to vurlparma
+	for i=0 to vMax
 		if trim(varr(i))<>"" then
 			enumstr=enumstr & Fun.repairStr(varr(i),getReferedId(formarr(i))) & ","
 		else
@@ -223,11 +223,11 @@ Sub UpdateTypeMove(ids As String,topid As String)
 	if fun.isNul(ids)  Then
 		Fun.die("请选择需要移动的分类")
 	end if
-	Dim array1() As String
-	array1= Split(ids,",")
-        For i = 0 To UBound(array1)
-            If Not fun.isExistStr("," & array1(i) & ",", "," & topid & ",") Then
-				conn.db("update {pre}type set {pre}upid=" & Val(topid) & " where {pre}id=" & Val(array1(i)),"execute")
+	Dim idArr() As String
+	idArr= Split(ids,",")
+        For i = 0 To UBound(idArr)
+            If Not fun.isExistStr("," & idArr(i) & ",", "," & topid & ",") Then
+				conn.db("update {pre}type set {pre}upid=" & Val(topid) & " where {pre}id=" & Val(idArr(i)),"execute")
             end if
 		next
 End sub
@@ -254,15 +254,15 @@ End Sub
 
 '删除分类
 Sub DeleteTypeDelall(ids As String)
-	Dim array1() As String
+	Dim idArr() As String
 	Dim i As Integer,a As Integer
-	array1= Split(ids,",")
-	a=ubound(array1)
+	idArr= Split(ids,",")
+	a=ubound(idArr)
     For i = 0 To a
-		if isExistSub(array1(i), "type") then
+		if isExistSub(idArr(i), "type") then
 			Fun.alertMsg("请先删除该分类的子类", Fun.getRefer)
 		else
-			conn.db("delete from {pre}type where {pre}id=" & Val(array1(i)),"execute")
+			conn.db("delete from {pre}type where {pre}id=" & Val(idArr(i)),"execute")
         End If
 	next
 End sub
@@ -288,7 +288,7 @@ Select Case operFlag
 End Function
 '修改分类
 Sub UpdateTypeEdit(ttype As String,ids As String)
-	Dim array1() As String
+	Dim idArr() As String
 Dim pre_name() As String
 Dim pre_enname() As String
 Dim pre_sort() As String
@@ -306,7 +306,7 @@ Dim pre_keyword1 As String
 Dim pre_des1 As String
 Dim pre_pic1 As String
 Dim sql As String
-	array1= Split(ids,",")
+	idArr= Split(ids,",")
 	pre_name= Split(Fun.getForm("pre_name","post"),"⒜")
 pre_enname= Split(Fun.getForm("pre_enname","post"),"⒜")
 pre_sort= Split(Fun.getForm("pre_sort","post"),"⒜")
@@ -316,7 +316,7 @@ pre_keyword= Split(Fun.getForm("pre_keyword","post"),"⒜")
 pre_des= Split(Fun.getForm("pre_des","post"),"⒜")
 pre_pic= Split(Fun.getForm("pre_pic","post"),"⒜")
 dim i As Integer
-for i=1 to ubound(array1)
+for i=1 to ubound(idArr)
 pre_name1=pre_name(i)
 pre_enname1=pre_enname(i)
 pre_sort1=pre_sort(i)
@@ -328,11 +328,11 @@ If Fun.isNul(pre_subtemplate1) Then pre_subtemplate1="内容页.html"
 pre_keyword1=Fun.getStrByLen(pre_keyword(i),255)
 pre_des1=Fun.getStrByLen(pre_des(i),255)
 pre_pic1=Fun.getStrByLen(pre_pic(i),255)
-if Fun.isNul(array1(i)) or Fun.isNul(pre_name1) then
+if Fun.isNul(idArr(i)) or Fun.isNul(pre_name1) then
 	Fun.alertMsg("信息填写不完整，请检查", Fun.getRefer)
 	Fun.die("")
 End If
-	sql="update {pre}type set {pre}name='" & Replace(pre_name1,"'","''") & "',{pre}enname='" & Replace(pre_enname1,"'","''") & "',{pre}sort=" & Val(pre_sort1) & ",{pre}template='" & Replace(pre_template1,"'","''") & "',{pre}subtemplate='" & Replace(pre_subtemplate1,"'","''") & "',{pre}keyword='" & Replace(pre_keyword1,"'","''") & "',{pre}des='" & Replace(pre_des1,"'","''") & "',{pre}pic='" & Replace(pre_pic1,"'","''") & "',{pre}type=" & Val(ttype) & " where {pre}id=" & Val(array1(i))
+	sql="update {pre}type set {pre}name='" & Replace(pre_name1,"'","''") & "',{pre}enname='" & Replace(pre_enname1,"'","''") & "',{pre}sort=" & Val(pre_sort1) & ",{pre}template='" & Replace(pre_template1,"'","''") & "',{pre}subtemplate='" & Replace(pre_subtemplate1,"'","''") & "',{pre}keyword='" & Replace(pre_keyword1,"'","''") & "',{pre}des='" & Replace(pre_des1,"'","''") & "',{pre}pic='" & Replace(pre_pic1,"'","''") & "',{pre}type=" & Val(ttype) & " where {pre}id=" & Val(idArr(i))
 	conn.db(sql,"execute")
 next
 End Sub
@@ -368,11 +368,11 @@ pre_des=Fun.getStrByLen(Fun.getForm("pre_description","post"),255)
 End Sub
 '隐藏与显示分类
 Sub UpdateTypeHide(hide As String,ids As String)
-	Dim array1() As String
+	Dim idArr() As String
 	Dim i As Integer
-	array1= Split(ids,",")
-	for i = 0 To UBound(array1)
-		conn.db("update {pre}type set {pre}hide=" & Val(hide) & " where {pre}id=" & Val(array1(i)),"execute")
+	idArr= Split(ids,",")
+	for i = 0 To UBound(idArr)
+		conn.db("update {pre}type set {pre}hide=" & Val(hide) & " where {pre}id=" & Val(idArr(i)),"execute")
 	next
 End Sub
 '删除文件
