@@ -465,7 +465,7 @@ Public Class MainClass_Global
     '返回值：自定义菜单列表
     Public Function getSelfMenu() As String
         Dim xmlDom As New XmlDocument
-        Dim strFolder As String, strItem As String, strLink As String, objItemList As Object, intItemCount As Integer, i As Integer, tempFilePath As String
+        Dim strName As String, strItem As String, strLink As String, objItemList As Object, intItemCount As Integer, i As Integer, tempFilePath As String
         '读取数据节点
         tempFilePath = HttpContext.Current.Server.MapPath("/" & Fun.getconfig("sitePath") & "template/" & Fun.getConfig("defaultTemplate") & "/config/selfmenu.xml")
         getSelfMenu = ""
@@ -475,12 +475,12 @@ Public Class MainClass_Global
             objItemList = tempNode.SelectNodes("menu")
             intItemCount = objItemList.count
             For i = 0 To intItemCount - 1
-                strFolder = objItemList(i).selectNodes("name")(0).InnerText
+                strName = objItemList(i).selectNodes("name")(0).InnerText
                 strLink = objItemList(i).selectNodes("link")(0).InnerText
                 If i = 0 Then
-                    getSelfMenu = strFolder & "[taldebex:1]" & strLink
+                    getSelfMenu = strName & "[taldebex:1]" & strLink
                 Else
-                    getSelfMenu = getSelfMenu & "[taldebex:2]" & strFolder & "[taldebex:1]" & strLink
+                    getSelfMenu = getSelfMenu & "[taldebex:2]" & strName & "[taldebex:1]" & strLink
                 End If
             Next
         End If
@@ -629,13 +629,13 @@ Public Class MainClass_Global
     '返回值：文本段落数组
     '结束:**************************************************************************************************************
     Public Function getTextsegments() As String()
-        Dim RS As Object, i As Integer
+        Dim objNodeList As Object, i As Integer
         Dim xmlDom As New XmlDocument
         i = 0
         Dim Arr() As String = {}
         xmlDom.Load(HttpContext.Current.Server.MapPath("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/textsegment.xml"))
-        RS = xmlDom.SelectNodes("/root/item")
-        For Each objNode As Object In RS
+        objNodeList = xmlDom.SelectNodes("/root/item")
+        For Each objNode As Object In objNodeList
             ReDim Preserve Arr(i)
             Arr(i) = objNode.InnerText
             i = i + 1
@@ -806,7 +806,7 @@ Public Class MainClass_Global
     '结束:**************************************************************************************************************
     Public Function CollectNewsTemplateFolder(ByVal ESCDIR As String) As String
         Dim TxStr As String = ""
-        Dim i As Integer, FileInfo As String, max As String, list() As String, Attr() As String
+        Dim i As Integer, FileInfo As String, max As String, list() As String, tempList() As String
         Dim newsEnginDir As String = Fun.RegReplace(ENGINEDIR & ESCDIR, "/([\\|\/]+$)/ig", "")
         If Not (Fun.isExistFolder(newsEnginDir)) Then
             Fun.createFolder(newsEnginDir)
@@ -821,8 +821,8 @@ Public Class MainClass_Global
         End If
         max = UBound(list)
         For i = 0 To max
-            Attr = Split(list(i), ",")
-            TxStr = TxStr & Attr(0) & "[taldebex:1]" & Attr(1) & "[taldebex:1]" & Attr(2) & "[taldebex:1]" & Attr(3) & "[taldebex:1]" & Replace(Attr(4), "/", "*") & "[taldebex:1]" & Attr(5) + "[taldebex:2]"
+            tempList = Split(list(i), ",")
+            TxStr = TxStr & tempList(0) & "[taldebex:1]" & tempList(1) & "[taldebex:1]" & tempList(2) & "[taldebex:1]" & tempList(3) & "[taldebex:1]" & Replace(tempList(4), "/", "*") & "[taldebex:1]" & tempList(5) + "[taldebex:2]"
         Next
         TxStr = Replace(TxStr, " ", "[空格]")
         TxStr = Replace(TxStr, "=", "[等于号]")
