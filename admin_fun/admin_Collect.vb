@@ -58,8 +58,7 @@ Public Function paseAbsURI(ByVal Links() As String, ByVal currUrl As String) As 
 End Function
 
 Public Function jsRegExp(ByVal Pattern As String) As Object
-	Dim regex As Object = New TMappingFile()
-	jsRegExp = regex
+	jsRegExp = New TMappingFile()
 End Function
 
 Public Function SpecialLinks(ByVal aLinks() As String, ByVal fLink As String, ByVal rLink As String) As String()
