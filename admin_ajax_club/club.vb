@@ -60,17 +60,17 @@ Public Class club
 		HttpContext.Current.Server.ScriptTimeout = 99999
 		Select Case CStr(Fun.getForm("UserType", "post"))
 			Case "0"
-				SaveMsg_0()
+				SaveMedal_0()
 			Case "1"
-				SaveMsg_1()
+				SaveMedal_1()
 			Case "2"
-				SaveMsg_2()
+				SaveMedal_2()
 			Case Else
 				Fun.die("请选择勋章的用户类别!")
 		End Select
 	End Sub
 	
-	Public Sub SaveMsg_0()
+	Public Sub SaveMedal_0()
 		Dim medalid As String = Replace(Fun.getForm("medalid", "post"), " ", "")
 		If medalid = "" Then Fun.die("对不起,您没有选择勋章!")
 		' There is no where clause, so every user's medal is replaced.
@@ -78,7 +78,7 @@ Public Class club
 		Fun.alertMsg("操作成功!", Fun.getRefer())
 	End Sub
 		
-	Public Sub SaveMsg_1()
+	Public Sub SaveMedal_1()
 		Dim medalid As String = Replace(Fun.getForm("medalid", "post"), " ", "")
 		If medalid = "" Then Fun.die("对不起,您没有选择勋章!")
 		Dim UserName As String = Fun.getForm("UserName", "post")
@@ -94,7 +94,7 @@ Public Class club
 		Fun.alertMsg("操作成功!本次颁发" & Number + 1 & "个用户.", Fun.getRefer())
 	End Sub
 	
-	Public Sub SaveMsg_2()
+	Public Sub SaveMedal_2()
 		Dim medalid As String = Replace(Fun.getForm("medalid", "post"), " ", "")
 		If medalid = "" Then Fun.die("对不起,您没有选择勋章!")
 		Dim GroupID As String = Replace(Fun.getForm("GroupID", "post"), " ", "")
