@@ -106,7 +106,7 @@ Public Class club
 		
 		' Passed as the interval argument of Datediff below, so LoginTime and RegTime are measured
 		' in days.
-		Dim WhereStr As String = "'d'"	'查询范围.
+		Dim DiffInterval As String = "'d'"	'查询范围.
 		Dim Where_ As String
 		If InStr(GroupID, ",") > 0 Then
 			Where_ = "{pre}GroupID in (" & GroupID & ")"
@@ -134,14 +134,14 @@ Public Class club
 		Dim LoginTime As String
 		LoginTime = Fun.getForm("LoginTime", "post")
 		If Not LoginTime = "" And IsNumeric(LoginTime) Then
-			Where_ = GetSearchString(LoginTime, Where_, Fun.getForm("LoginTimeType", "post"), "Datediff(" & WhereStr & ",{pre}LastLoginTime," & Fun.getconfig("SqlNowString") & ")")
+			Where_ = GetSearchString(LoginTime, Where_, Fun.getForm("LoginTimeType", "post"), "Datediff(" & DiffInterval & ",{pre}LastLoginTime," & Fun.getconfig("SqlNowString") & ")")
 		End If
 		
 		'注册时间.
 		Dim RegTime As String
 		RegTime = Fun.getForm("RegTime", "post")
 		If Not RegTime = "" And IsNumeric(RegTime) Then
-			Where_ = GetSearchString(RegTime, Where_, Fun.getForm("RegTimeType", "post"), "Datediff(" & WhereStr & ",{pre}JoinDate," & Fun.getconfig("SqlNowString") & ")")
+			Where_ = GetSearchString(RegTime, Where_, Fun.getForm("RegTimeType", "post"), "Datediff(" & DiffInterval & ",{pre}JoinDate," & Fun.getconfig("SqlNowString") & ")")
 		End If
 		
 		'赋值处理.
@@ -153,20 +153,20 @@ Public Class club
 
 
 	Sub ModifySave()
-		Dim FDL, UserTitle, Score, Ico, Descript, lqfs, Expression, ID, sql As String
+		Dim GradeID, MedalName, Status, Ico, Descript, lqfs, Expression, ID, sql As String
 		ID = Fun.Str2Num(Template.Arr(1))
 		' A zero ID is rejected before any update runs.
 		If ID = 0 Then Fun.die("参数传递出错啦!")
 		
 		Expression = Replace(Fun.getForm("FDL", "post"), " ", "")
-		UserTitle = Fun.getForm("MedalName", "post")
-		Score = Fun.Str2Num(Fun.getForm("Status", "post"))
+		MedalName = Fun.getForm("MedalName", "post")
+		Status = Fun.Str2Num(Fun.getForm("Status", "post"))
 		Ico = Fun.getForm("ICO", "post")
 		Descript = Fun.getForm("Descript", "post")
 		lqfs = Fun.Str2Num(Fun.getForm("lqfs", "post"))
-		FDL = Replace(Fun.getForm("GradeID", "post"), " ", "")
+		GradeID = Replace(Fun.getForm("GradeID", "post"), " ", "")
 		
-		sql = "Update {pre}GuestMedal Set {pre}Name='" & EscapeSql(UserTitle) & "',{pre}status=" & Score & ",{pre}ico='" & EscapeSql(Ico) & "',{pre}Descript='" & EscapeSql(Descript) & "',{pre}lqfs=" & lqfs & ",{pre}Expression='" & EscapeSql(Expression) & "',{pre}gradeid='" & EscapeSql(FDL) & "' "
+		sql = "Update {pre}GuestMedal Set {pre}Name='" & EscapeSql(MedalName) & "',{pre}status=" & Status & ",{pre}ico='" & EscapeSql(Ico) & "',{pre}Descript='" & EscapeSql(Descript) & "',{pre}lqfs=" & lqfs & ",{pre}Expression='" & EscapeSql(Expression) & "',{pre}gradeid='" & EscapeSql(GradeID) & "' "
 			sql = sql & "Where {pre}ID=" & ID
 		conn.db(sql, "execute")
 		Fun.alertMsg("恭喜,勋章详情修改成功!", Fun.getRefer())
@@ -215,15 +215,15 @@ Public Class club
 	'保存勋章信息.
 	Sub GuestMedalSave()
 		Dim MedalID As String() = Split(Replace(Fun.getForm("MedalID", "post"), " ", ""), ",")
-		Dim i As Integer, UserTitle, Ico, Status, Score, edit_str As String
+		Dim i As Integer, MedalName, Ico, Status, Score, edit_str As String
 		For i = 0 To UBound(MedalID)
-			UserTitle = Replace(Fun.getForm("MedalName" & MedalID(i), "post"), "'", "") '勋章名称
+			MedalName = Replace(Fun.getForm("MedalName" & MedalID(i), "post"), "'", "") '勋章名称
 			Score = Fun.getForm("Score" & MedalID(i), "post")
 			If Score = "" Then Score = 0
 			Ico = Fun.getForm("Ico" & MedalID(i), "post")	'勋章头像
 			Status = Fun.getForm("Status" & MedalID(i), "post")
 			If Status = "" Then Status = 0
-			edit_str = "UPDATE {pre}GuestMedal SET {pre}Ico='" & EscapeSql(Ico) & "',{pre}Name='" & UserTitle & "',{pre}Status=" & ToSqlNumber(Status) & " WHERE {pre}ID=" & ToSqlNumber(MedalID(i))
+			edit_str = "UPDATE {pre}GuestMedal SET {pre}Ico='" & EscapeSql(Ico) & "',{pre}Name='" & MedalName & "',{pre}Status=" & ToSqlNumber(Status) & " WHERE {pre}ID=" & ToSqlNumber(MedalID(i))
 			conn.db(edit_str, "execute")
 		Next
 		Fun.alertMsg("恭喜您!批量更新勋章成功!", Fun.getRefer())		
@@ -237,15 +237,15 @@ Public Class club
 	
 	'添加勋章
 	Sub GuestMedalAdd()
-		Dim Ico, UserTitle, Status, edit_str As String
-		UserTitle = Fun.getForm("MedalName", "post") '勋章名称
-		If UserTitle = "" Then Fun.die("请输入勋章名称!")
+		Dim Ico, MedalName, Status, edit_str As String
+		MedalName = Fun.getForm("MedalName", "post") '勋章名称
+		If MedalName = "" Then Fun.die("请输入勋章名称!")
 		Status = Fun.getForm("Status", "post")
 		If Status = "" Then Status = 0
 
 		Ico = Fun.getForm("ico", "post")	'勋章头像
 		' A new medal starts with LQFS 0 and eight comma-separated zeros in Expression.
-		edit_str = "Insert into {pre}GuestMedal({pre}Name,{pre}Status,{pre}ICO,{pre}LQFS,{pre}Expression) values('" & EscapeSql(UserTitle) & "'," & ToSqlNumber(Status) & ",'" & _
+		edit_str = "Insert into {pre}GuestMedal({pre}Name,{pre}Status,{pre}ICO,{pre}LQFS,{pre}Expression) values('" & EscapeSql(MedalName) & "'," & ToSqlNumber(Status) & ",'" & _
 				   EscapeSql(Ico) & "',0,'0,0,0,0,0,0,0,0')"
 		conn.db(edit_str, "execute")
 		Fun.alertMsg("恭喜,勋章添加成功!", Fun.getRefer())
@@ -440,13 +440,13 @@ Public Class club
             ' it.
             Case "recycle"
 				If ids <> "" Then
-					Dim num As String() = Split(ids, ",")
+					Dim idArr As String() = Split(ids, ",")
 					Dim i As Integer
-					For i = 0 To UBound(num)
+					For i = 0 To UBound(idArr)
 		                ' CLng throws on a non-numeric id. Ids earlier in the list have already
 		                ' been updated by then.
-		                Dim ac As String = CLng(num(i))
-		                Dim p_sqlstr As String = "update {pre}GuestBook Set {pre}DelTF=1 WHERE {pre}ID=" & ac
+		                Dim id As String = CLng(idArr(i))
+		                Dim p_sqlstr As String = "update {pre}GuestBook Set {pre}DelTF=1 WHERE {pre}ID=" & id
 						conn.db(p_sqlstr, "execute")				
 	                Next
 					Fun.alertMsg("", Fun.getRefer())
@@ -455,11 +455,11 @@ Public Class club
 				End If
             Case "unrecycle"
 				If ids <> "" Then				
-					Dim num As String() = Split(ids, ",")
+					Dim idArr As String() = Split(ids, ",")
 					Dim i As Integer
-					For i = 0 To UBound(num)
-		                Dim ac As String = CLng(num(i))
-		                Dim p_sqlstr As String = "update {pre}GuestBook Set {pre}DelTF=0 WHERE {pre}ID=" & ac
+					For i = 0 To UBound(idArr)
+		                Dim id As String = CLng(idArr(i))
+		                Dim p_sqlstr As String = "update {pre}GuestBook Set {pre}DelTF=0 WHERE {pre}ID=" & id
 						conn.db(p_sqlstr, "execute")				
 	                Next
 					Fun.alertMsg("", Fun.getRefer())
