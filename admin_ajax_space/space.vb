@@ -26,13 +26,13 @@ Public Class space
         Fun.alertMsg("",Fun.getRefer())
     End Sub
     Sub TemplateSpaceMove
-        Dim post,pre_upid_to As String
+        Dim ids,pre_upid_to As String
         pre_upid_to = Fun.getForm( "pre_upid_to", "post")
         ' Spaces are stripped from the posted ID list, so "3, 5" is passed on as "3,5".
-        post = Fun.replaceStr(Fun.getForm( "pre_id", "post")," ","")
-        admin.UpdateTypeMove(post, pre_upid_to)
+        ids = Fun.replaceStr(Fun.getForm( "pre_id", "post")," ","")
+        admin.UpdateTypeMove(ids, pre_upid_to)
         admin.ClearCache("Array_SpaceType_Lists_All")
-        admin.InsertLog(1, " 空间→空间分类→空间分类管理→空间移动分类(将ID为: " & post & " 移动到ID为 " & pre_upid_to & ") ")
+        admin.InsertLog(1, " 空间→空间分类→空间分类管理→空间移动分类(将ID为: " & ids & " 移动到ID为 " & pre_upid_to & ") ")
         Fun.alertMsg("已经成功移动分类!", Fun.getRefer())
     End Sub
     Sub TemplateSpaceEdit
