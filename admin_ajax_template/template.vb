@@ -24,21 +24,21 @@ Public Class template
     Sub DownloadPic()
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
-        Dim pre_Code, Start_Ar, PicArrInUrl, PicPost, DownLoadUrl, DownLoadUrl_New As String
+        Dim pre_Code, PicEnd, PicArrInUrl, PicStart, DownLoadUrl, DownLoadUrl_New As String
         Dim i As Integer
         Dim PostCode_Ar As String()
         pre_Code = Fun.getForm("pre_Code", "post")
-        PicPost = Fun.getForm("picA", "post")
-        Start_Ar = Fun.getForm("picB", "post")
+        PicStart = Fun.getForm("picA", "post")
+        PicEnd = Fun.getForm("picB", "post")
         PicArrInUrl = Fun.getForm("condition", "post")
         DownLoadUrl = Fun.getForm("DownloadURL", "post")
         DownLoadUrl_New = Fun.getForm("ReplaceURL", "post")
 
-        PostCode_Ar = New admin_fun.admin_Collect().StrSplits(pre_Code, PicPost, Start_Ar)
+        PostCode_Ar = New admin_fun.admin_Collect().StrSplits(pre_Code, PicStart, PicEnd)
 
         For i = 0 To UBound(PostCode_Ar)
             If InStr(PostCode_Ar(i), PicArrInUrl) Then
-                Dim URL_strLen, NewDownLoadUrl, code, saveCode, picContent As String
+                Dim URL_strLen, NewDownLoadUrl, picLength, saveCode, picContent As String
                 URL_strLen = InStr(PostCode_Ar(i), "?")
                 If URL_strLen Then
                     PostCode_Ar(i) = Left(PostCode_Ar(i), URL_strLen - 1)
@@ -53,8 +53,8 @@ Public Class template
                     NewDownLoadUrl = "/" & TemplateObj.sitePath & "template/" & TemplateObj.defaultTemplate & "/images/" & NewDownLoadUrl
                     conn.echo("<a target='_blank' href='" & PostCode_Ar(i) & "'>链接</a>：<a target='_blank 'href='" & NewDownLoadUrl & "'>" & NewDownLoadUrl & "</a>")
                     picContent = conn.getRemoteContent(PostCode_Ar(i), "body")
-                    code = Len(picContent)
-                    If code = 0 Then
+                    picLength = Len(picContent)
+                    If picLength = 0 Then
                         conn.echo("<br/>链接为：<a target='_blank' href='" & PostCode_Ar(i) & "'>" & PostCode_Ar(i) & "</a> 的图片地址无效<br/>")
                     Else
 
@@ -62,7 +62,7 @@ Public Class template
                         If Not CBool(saveCode) Then
                             conn.die("保存图片错误!")
                         Else
-                            conn.echo("图片下载成功,大小为<font color=red>" & FormatNumber(code / 1024, 2) & "</font>KB<br/>")
+                            conn.echo("图片下载成功,大小为<font color=red>" & FormatNumber(picLength / 1024, 2) & "</font>KB<br/>")
                         End If
                     End If
 
@@ -129,7 +129,7 @@ Public Class template
         Fun.alertMsg("", Fun.getRefer)
     End Sub
     Sub TemplateSave()
-        Dim FileContent, Msg, FileName, FileType, PathName, LogMsg, O As String
+        Dim FileContent, Msg, FileName, FileType, PathName, LogMsg, ResultTF As String
         FileContent = Fun.getForm("content", "post")
         FileContent = Fun.replaceStr(FileContent, "[/textarea]", "</textarea>")
         FileName = "../" & Fun.getForm("FileName", "post")
@@ -137,16 +137,16 @@ Public Class template
         PathName = Mid(FileName, 1, InStrRev(FileName, "/"))
       If (FileType = ".html" Or FileType = ".js" Or FileType = ".css" Or FileType = ".txt" Or FileType = ".asp") And adminFun.InTemplateFolder(FileName) Then
         TemplateObj.createTextFile(FileContent, FileName)
-        O = 1
+        ResultTF = 1
         LogMsg = "模板→模板管理→编辑→修改模板(文件名为:[" & FileName & "])"
         Msg = "操作成功"
         Fun.clearAll()
       Else
-        O = 0
+        ResultTF = 0
         Msg = " 操作被禁止 "
         LogMsg = "模板→模板管理→编辑→修改模板（操作被禁止！文件名为：[" & FileName & "])"
       End If
-        admin.InsertLog(O, LogMsg)
+        admin.InsertLog(ResultTF, LogMsg)
         Fun.alertMsg(Msg, Fun.getRefer)
     End Sub
 End Class
