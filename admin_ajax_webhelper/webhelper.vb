@@ -9,8 +9,8 @@ Public Class webhelper
     Sub init()
         ' The permission check runs before any delete is dispatched.
         Call New MainClass_Global.MainClass_Global().checkPower()
-        Dim Arr As String = Template.Arr(0)
-        Select Case Arr
+        Dim Action As String = Template.Arr(0)
+        Select Case Action
         Case "GbookDel"
             call GbookDel()
         Case "CommentDelProduct","CommentDelNews","CommentDelVideo"
@@ -35,25 +35,25 @@ Public Class webhelper
     End Sub
     Sub CommentDel()
         Dim wheresql As String = ""
-        Dim Arr As String = Template.Arr(1)
-        Dim Arr1 As String = Template.Arr(0)
-        Select Case Arr1
+        Dim id As String = Template.Arr(1)
+        Dim Action As String = Template.Arr(0)
+        Select Case Action
         ' Product, news and video reviews share one table and differ only by type 2, 1 and 0.
         Case "CommentDelProduct" :wheresql = " and {pre}type=2"
         Case "CommentDelNews" :wheresql = " and {pre}type=1"
         Case "CommentDelVideo" :wheresql = " and {pre}type=0"
         End Select
-        If Fun.isNum(Arr) Then
-            conn.db("delete from {pre}review where {pre}id="&Arr & wheresql,"execute")
+        If Fun.isNum(id) Then
+            conn.db("delete from {pre}review where {pre}id="&id & wheresql,"execute")
         Else
-            if Arr = "all" then 
+            if id = "all" then 
                 ' The 1=1 gives wheresql's leading " and" something to follow, so "all" only
                 ' clears reviews of the chosen type.
                 conn.db("delete from {pre}review where 1=1 "&wheresql,"execute")
             Else
-                Arr = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
-                Arr = SafeIdList(Arr)
-				conn.db("delete from {pre}review where {pre}id in(" & Arr & ")"&wheresql,"execute")
+                id = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+                id = SafeIdList(id)
+				conn.db("delete from {pre}review where {pre}id in(" & id & ")"&wheresql,"execute")
 			End If
 		End If
 		Fun.alertMsg("",Fun.getRefer())
