@@ -37,9 +37,9 @@ Public Class common
         Dim curMenu As String
         Dim menuConfigFile As String
         Dim strTempArry As String()
-        Dim SiteTemplatePath As String
+        Dim menuConfigPath As String
         '------------------------
-        SiteTemplatePath = "/" & Fun.getconfig("sitePath") & "template/" & Fun.getconfig("defaultTemplate") & "/config/selfmenu.xml"
+        menuConfigPath = "/" & Fun.getconfig("sitePath") & "template/" & Fun.getconfig("defaultTemplate") & "/config/selfmenu.xml"
         menuStr = Fun.getForm("menustr", "post")
         ' Entries are separated by "|". An empty post still yields one blank entry.
         menuStrList = Split(menuStr, "|")
@@ -69,7 +69,7 @@ Public Class common
         menuConfigFile = menuConfigFile & "</taldebex>" & vbCrLf
 
         ' The whole menu file is rewritten on every save.
-        Template.createTextFile(menuConfigFile, SiteTemplatePath)
+        Template.createTextFile(menuConfigFile, menuConfigPath)
 
         admin.InsertLog(1, "首页→快捷菜单→修改")
         Fun.echo(True)
