@@ -8,32 +8,32 @@ Public Sub TempProductImport()
 	Dim ID() As String
 	ID = New String() {}
 	Dim Page As Integer
-	Dim LinkStr, rCount, pCount, typename, ids, tStr, Str As String
-	Dim ID_Arr() As String
-	ID_Arr = New String() {}
+	Dim vtype, rCount, pCount, typename, WhereStr, tStr, fields As String
+	Dim WhereArr() As String
+	WhereArr = New String() {}
 	Dim cNum As Integer
 	tStr = Template.Arr(1)
-	LinkStr = Fun.Str2Num(Fun.getForm("type","post"))
+	vtype = Fun.Str2Num(Fun.getForm("type","post"))
 	rCount = Fun.Str2Num(Fun.getForm("rCount","post"))
 	pCount = Fun.Str2Num(Fun.getForm("pCount","post"))
 	typename = Fun.getForm("typename","post")
-	Str = Fun.replaceStr(Fun.getForm("fields","post")," ","")
-	Str = "," & Str & ","
+	fields = Fun.replaceStr(Fun.getForm("fields","post")," ","")
+	fields = "," & fields & ","
 	If tStr<>"" Then
 		Page = Fun.Str2Num(Template.Arr(2))
 		If Page < 1 Then Page = 1
 		If Not(tStr="all") Then
-			Collect.Push(ID_Arr,"{pre}inbase=0")
+			Collect.Push(WhereArr,"{pre}inbase=0")
 		End If
 		If Not(Fun.isNul(typename)) Then
 			' Doubling single quotes keeps typename inside the SQL string literal.
-			Collect.Push(ID_Arr,"{pre}typename='"&Replace(typename,"'","''")&"'")
+			Collect.Push(WhereArr,"{pre}typename='"&Replace(typename,"'","''")&"'")
 		End If
-		ids = Join(ID_Arr," AND ")
+		WhereStr = Join(WhereArr," AND ")
 		' WHERE is only added when there is a condition, so an empty filter selects every row.
-		ids = IIf(Not(ids="")," WHERE ","") & ids
+		WhereStr = IIf(Not(WhereStr="")," WHERE ","") & WhereStr
 		Dim records
-		records = conn.db("SELECT {pre}id FROM {pre}tempProduct"&ids,"records1")
+		records = conn.db("SELECT {pre}id FROM {pre}tempProduct"&WhereStr,"records1")
 		records.pageSize = pageSize
 		Dim setSize As Integer = records.recordcount
 		' Totals posted by the previous page are reused, so they are only counted from the
@@ -53,16 +53,16 @@ Public Sub TempProductImport()
 		' An empty page means no rows remain, which ends the redirect chain.
 		IF UBound(ID)<>-1 Then
 			Fun.echo("正在导入数据,当前是第<font color='red'>"&Page &"</font>页,共<font color='red'>"&pCount &"</font>页,共<font color='red'>"&rCount &"</font>条数据<hr/>")
-			ImportTempProduct(ID,LinkStr,Str)
+			ImportTempProduct(ID,vtype,fields)
 			' Loads the next page after a 3000 ms pause.
-			conn.makeNextChannel("<br/>"&conn.getRunTime &" 暂停3秒后继续导入",3000,"?"&Template.Arr(0)&"/"&Template.Arr(1)&"/"&NextImportPage("tempProduct",ids,setSize,Page)&".html")
+			conn.makeNextChannel("<br/>"&conn.getRunTime &" 暂停3秒后继续导入",3000,"?"&Template.Arr(0)&"/"&Template.Arr(1)&"/"&NextImportPage("tempProduct",WhereStr,setSize,Page)&".html")
 		Else
 			Fun.echo("导入完成")
 		End If
 	Else
 		tStr = Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
 		If Fun.isNul(tStr) Then Fun.die("请选择数据")
-		ImportTempProduct(Split(tStr,","),LinkStr,Str)
+		ImportTempProduct(Split(tStr,","),vtype,fields)
 		admin.InsertLog(1,"采集→商品采集数据库→导入"&(UBound(Split(tStr,","))+1)&"个选中数据（商品ID为："&tStr &"）")
 		Fun.alertMsg("",Fun.getRefer)
 	End If
