@@ -6,7 +6,7 @@ Partial Public Class gathersoft
     Private TK1 As Object
 
     Public Sub ImportTempProduct(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim tempType As String = TypeIdList(2)
+        Dim typeIds As String = TypeIdList(2)
         Dim i As Integer
         Dim csql, cdbSql, ttype, sql As String
         Dim cdb As Object
@@ -32,7 +32,7 @@ Partial Public Class gathersoft
                 If Not cdb.eof Then
                     ttype = IIf(ttype <> 0, ttype, cdb(1))
                 End If
-                If InStr(tempType, "," & ttype & ",") = 0 Then
+                If InStr(typeIds, "," & ttype & ",") = 0 Then
                     ttype = 0
                 Else
                     If Fun.isNul(ttype) Then ttype = 0

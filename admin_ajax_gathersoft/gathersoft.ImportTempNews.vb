@@ -1,11 +1,11 @@
 Partial Public Class gathersoft
 Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As String)
-    Dim i As Integer, sql, s, m As String
+    Dim i As Integer, sql, s, newsName As String
 	Dim rs As Object, kindid As String
-	Dim selclassid As String
-	Dim dbts As String
+	Dim typeIds As String
+	Dim whereStr As String
 	Dim vname As String
-	selclassid = TypeIdList(1)
+	typeIds = TypeIdList(1)
     Dim arr() As String
         Dim TempNews As String(,)
         Dim idList As String = JoinIds(idsArray)
@@ -19,24 +19,24 @@ Public Sub ImportTempNews(idsArray As String(), vtype As String, fields As Strin
                 " WHERE {pre}id IN (" & idList & ") ORDER BY {pre}addtime ASC", "array")
             ' Rows come oldest first (addtime ascending), so older staged items are written first.
             For i = 0 To UBound(TempNews, 2)
-                dbts = ""
+                whereStr = ""
                 sql = ""
                 arr = New String() {}
-                m = TempNews(4, i)
+                newsName = TempNews(4, i)
 				' A positive vtype overrides the staged category for every item.
 				kindid = IIf(vtype > 0, vtype, TempNews(6, i))
-                dbts = dbts & " or {pre}name ='" & SqlText(m) & "' "
-                dbts = Fun.trimOuterStr(dbts, " or")
+                whereStr = whereStr & " or {pre}name ='" & SqlText(newsName) & "' "
+                whereStr = Fun.trimOuterStr(whereStr, " or")
                 vname = ""
                 ' An existing item is matched only by exact name. The first match is the one
                 ' updated.
-                s = "select top 1 {pre}id,{pre}type,{pre}pic from {pre}news where " & dbts
+                s = "select top 1 {pre}id,{pre}type,{pre}pic from {pre}news where " & whereStr
                 rs = conn.db(s, "execute")
                 If Not rs.eof Then
                     ' The live row's category is used only when no category was chosen or staged.
                     kindid = IIf(kindid <> 0, kindid, rs(1))
                 End If
-                If InStr(selclassid, "," & kindid & ",") = 0 Then kindid = 0 Else If Fun.isNul(kindid) Then kindid = 0
+                If InStr(typeIds, "," & kindid & ",") = 0 Then kindid = 0 Else If Fun.isNul(kindid) Then kindid = 0
                 If kindid > 0 Then
                     ' Name is cut to 255 and author to 80 before either insert or update.
                     TempNews(4, i) = Fun.getStrByLen(TempNews(4, i), 255)

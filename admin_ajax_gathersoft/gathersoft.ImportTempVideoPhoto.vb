@@ -1,7 +1,7 @@
 Partial Public Class gathersoft
     Sub ImportTempVideo(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = TypeIdList(0)
-        Dim sql, sql2, tpath, Reurl As String
+        Dim typeIds As String = TypeIdList(0)
+        Dim sql, sql2, tpath, itemName As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
@@ -22,12 +22,12 @@ Partial Public Class gathersoft
             For i = 0 To UBound(tempRs, 2)
                 fieldvalue = ""
                 sql = ""
-                Reurl = tempRs(1, i)
+                itemName = tempRs(1, i)
                 ' A vtype above 0 overrides the category stored on every selected row.
                 temp_type = IIf(vtype > 0, vtype, tempRs(2, i))
                 ' Entries are matched on name only; the first live row with the same name is the
                 ' one updated.
-                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(Reurl) & "' "
+                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(itemName) & "' "
                 fieldvalue = Fun.trimOuterStr(fieldvalue, " or")
                 tpath = ""
                 sql = "select top 1 {pre}id,{pre}type,{pre}pic from {pre}video where " & fieldvalue
@@ -37,7 +37,7 @@ Partial Public Class gathersoft
                     ' or the holding row.
                     temp_type = IIf(temp_type <> 0, temp_type, rs(1))
                 End If
-                If InStr(v_piclist, "," & temp_type & ",") = 0 Then
+                If InStr(typeIds, "," & temp_type & ",") = 0 Then
                     temp_type = 0
                 Else
                     If Fun.isNul(temp_type) Then temp_type = 0
@@ -67,8 +67,8 @@ Partial Public Class gathersoft
         End If
     End Sub
     Sub ImportTempPhoto(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = TypeIdList(5)
-        Dim sql, sql2, tpath, Reurl As String
+        Dim typeIds As String = TypeIdList(5)
+        Dim sql, sql2, tpath, itemName As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
@@ -83,9 +83,9 @@ Partial Public Class gathersoft
             For i = 0 To UBound(tempRs, 2)
                 fieldvalue = ""
                 sql = ""
-                Reurl = tempRs(3, i)
+                itemName = tempRs(3, i)
                 temp_type = IIf(vtype > 0, vtype, tempRs(1, i))
-                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(Reurl) & "' "
+                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(itemName) & "' "
                 fieldvalue = Fun.trimOuterStr(fieldvalue, " or")
                 tpath = ""
                 sql = "select top 1 {pre}id,{pre}type,{pre}name from {pre}photo where " & fieldvalue
@@ -93,7 +93,7 @@ Partial Public Class gathersoft
                 If Not rs.eof Then
                     temp_type = IIf(temp_type <> 0, temp_type, rs(1))
                 End If
-                If InStr(v_piclist, "," & temp_type & ",") = 0 Then
+                If InStr(typeIds, "," & temp_type & ",") = 0 Then
                     temp_type = 0
                 Else
                     If Fun.isNul(temp_type) Then temp_type = 0
