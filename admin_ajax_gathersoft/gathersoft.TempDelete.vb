@@ -43,15 +43,15 @@ Partial Public Class gathersoft
 		Call Fun.alertMsg("",Fun.getRefer())
 	End sub
 	Public Sub TempPhotoSetType(Optional ByVal tbl As String = "TempPhoto")
-		Dim pre_id As String:pre_id=Fun.getForm("movetype","post")'分类ID
+		Dim moveType As String:moveType=Fun.getForm("movetype","post")'分类ID
 		Dim ID As String:ID=Fun.replaceStr(Fun.getForm("pre_id","post")," ","")
 		if Fun.isNul(ID) Then Fun.die("请选择需要移动分类的数据")
 		' Both values are joined into the SQL text, so only digit lists get through; the category
 		' must be one ID.
-		If IsIdList(pre_id) AndAlso Not pre_id.Contains(",") AndAlso IsIdList(ID) Then
-			conn.db("update {pre}" & tbl & " set {pre}type="&pre_id &" where {pre}id in("&ID &")","execute")
+		If IsIdList(moveType) AndAlso Not moveType.Contains(",") AndAlso IsIdList(ID) Then
+			conn.db("update {pre}" & tbl & " set {pre}type="&moveType &" where {pre}id in("&ID &")","execute")
 		End If
-		call admin.InsertLog(1,"采集→图片临时库→批量移动（将图片ID为:["&ID &"]的图片移动到分类ID为:["&pre_id &"]下）")
+		call admin.InsertLog(1,"采集→图片临时库→批量移动（将图片ID为:["&ID &"]的图片移动到分类ID为:["&moveType &"]下）")
 		Call Fun.alertMsg("",Fun.getRefer())
 	end sub
 

@@ -2,27 +2,27 @@ Partial Class gathersoft
     Sub TempPhotoSave()
 Dim ChannelShortName As String
  ChannelShortName=Template.Arr(1)
-	Dim pChannelID As String
-	Dim bgcolor As String, bgcolorArr() As String, modelIdArr() As String, modelid As String
+	Dim pVid As String
+	Dim bgcolor As String, bgcolorArr() As String, hArr() As String, h As String
 	Dim i As Integer
-	Dim ClassID As String
+	Dim w As String
 	Dim id As String
-	Dim PhotoUrl As String, PhotoUrlArr() As String
+	Dim PhotoUrl As String, picIdArr() As String
 	Dim j As Integer
-	Dim PicOrWordArr() As String
-	Dim WordArr() As String
-	Dim LoopAttributes As String
-	Dim pkeyword As String, pHit As String, pname As String, ptype As String, pauthor As String, pPictureContent As String, pOrigin As String, pEnglishName As String, pcommend As String, pdatetime As String, pfromurl As String
+	Dim picArr() As String
+	Dim wArr() As String
+	Dim picItems As String
+	Dim pkeyword As String, pHit As String, pname As String, ptype As String, pauthor As String, pPictureContent As String, pOutline As String, pEnglishName As String, pcommend As String, pdatetime As String, pfromurl As String
 	Dim pcolor As String, pfrom As String, isupdatetime As String
-	Dim ishtml As String, isnewstime As String
-	ishtml=0
+	Dim noteBits As String, isuppingyin As String
+	noteBits=0
 	id=Fun.getform("pre_id","post")
 	If Not Fun.isNum(id) Then id=0
-	pChannelID=Fun.getform("pre_vid","post")
-	If Not Fun.isNum(pChannelID) Then pChannelID=0
+	pVid=Fun.getform("pre_vid","post")
+	If Not Fun.isNum(pVid) Then pVid=0
 	pname=Fun.getform("pre_title","post")
 	pkeyword=replace(replace(Fun.getform("keyword","post"),vbCr,""),vbLf,"")
-	isnewstime = Fun.getform("isuppingyin","post")="1"
+	isuppingyin = Fun.getform("isuppingyin","post")="1"
 	pEnglishName=Fun.getform("pre_enname","post")
 	pHit=Fun.getform("pre_hit","post")
 	If Not Fun.IsNum(pHit) Then pHit=0
@@ -33,41 +33,41 @@ Dim ChannelShortName As String
 	bgcolor = Fun.getform("bgcolor","post")
 	bgcolorArr = Split(" " & bgcolor,",")
 	PhotoUrl = Fun.getform("picid","post")''每张图片index
-	PhotoUrlArr=Split(PhotoUrl,",")
+	picIdArr=Split(PhotoUrl,",")
 	PhotoUrl=""
-	For j = 0 to Ubound(PhotoUrlArr)
+	For j = 0 to Ubound(picIdArr)
 		'每张图片有几行文字
-		PicOrWordArr = Split(Fun.getform("pic"& Trim(PhotoUrlArr(j)),"post"),",")
-		WordArr = Split(" " & Fun.getform("W"& Trim(PhotoUrlArr(j)),"post"),",")
-		modelIdArr = Split(" " & Fun.getform("H"& Trim(PhotoUrlArr(j)),"post"),",")
-		LoopAttributes = ""
-		For i = 0 To UBound(PicOrWordArr)
-			ClassID = Trim(WordArr(i))
-			modelid = Trim(modelIdArr(i))
-			LoopAttributes = LoopAttributes & "{taldebex:##}" & Trim(PicOrWordArr(i)) & "{taldebex:#}" & ClassID & "x" & modelid
+		picArr = Split(Fun.getform("pic"& Trim(picIdArr(j)),"post"),",")
+		wArr = Split(" " & Fun.getform("W"& Trim(picIdArr(j)),"post"),",")
+		hArr = Split(" " & Fun.getform("H"& Trim(picIdArr(j)),"post"),",")
+		picItems = ""
+		For i = 0 To UBound(picArr)
+			w = Trim(wArr(i))
+			h = Trim(hArr(i))
+			picItems = picItems & "{taldebex:##}" & Trim(picArr(i)) & "{taldebex:#}" & w & "x" & h
 		Next
 		If j = 0 Then
-			PhotoUrl = Trim(bgcolorArr(0)) & "" & LoopAttributes
+			PhotoUrl = Trim(bgcolorArr(0)) & "" & picItems
 		Else
-			PhotoUrl = PhotoUrl & "{taldebex:###}" & Trim(bgcolorArr(j)) & LoopAttributes
+			PhotoUrl = PhotoUrl & "{taldebex:###}" & Trim(bgcolorArr(j)) & picItems
 		End If
 	Next
 	pauthor = Fun.getform("pre_author","post")
-	pOrigin=Fun.getform("pre_outline","post")
+	pOutline=Fun.getform("pre_outline","post")
 	pPictureContent=Fun.getform("pre_content","post")
 	pdatetime=Fun.getform("pre_addtime","post")
 	pdatetime=Iif(Fun.IsNul(pdatetime),Now(),pdatetime)
 	Dim tempnote As String
 	tempnote="#"&Fun.replaceStr(Fun.getform("pre_note","post")," ","")
-	If Instr(tempnote,"8")>0 Then ishtml=ishtml Or 128
-	If Instr(tempnote,"7")>0 Then ishtml=ishtml Or 64
-	If Instr(tempnote,"6")>0 Then ishtml=ishtml Or 32
-	If Instr(tempnote,"5")>0 Then ishtml=ishtml Or 16
-	If Instr(tempnote,"4")>0 Then ishtml=ishtml Or 8
-	If Instr(tempnote,"3")>0 Then ishtml=ishtml Or 4
-	If Instr(tempnote,"2")>0 Then ishtml=ishtml Or 2
-	If Instr(tempnote,"1")>0 Then ishtml=ishtml Or 1
-	tempnote = ishtml
+	If Instr(tempnote,"8")>0 Then noteBits=noteBits Or 128
+	If Instr(tempnote,"7")>0 Then noteBits=noteBits Or 64
+	If Instr(tempnote,"6")>0 Then noteBits=noteBits Or 32
+	If Instr(tempnote,"5")>0 Then noteBits=noteBits Or 16
+	If Instr(tempnote,"4")>0 Then noteBits=noteBits Or 8
+	If Instr(tempnote,"3")>0 Then noteBits=noteBits Or 4
+	If Instr(tempnote,"2")>0 Then noteBits=noteBits Or 2
+	If Instr(tempnote,"1")>0 Then noteBits=noteBits Or 1
+	tempnote = noteBits
 	pfrom=Fun.getform("pre_from","post")
 	pfromurl=Fun.getform("pre_fromUrl","post")
 	pcommend=Fun.getform("pre_commend","post")

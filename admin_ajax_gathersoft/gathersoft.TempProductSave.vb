@@ -6,7 +6,7 @@ Partial Public Class gathersoft
         Dim AlarmNum, BgColorStr, EndDate As String
         Dim BgColor() As String
         Dim PicId As String
-        Dim PW() As String
+        Dim PicIdArr() As String
         Dim j, i As Integer
         Dim Content, Name, [Type], pic, Downdata, Attribute, Note, KeyWord, Price, Amount, Hit, Commend, AttributeCart, Unit, Discount, Weight, ScoreSend, Score, PriceMarket, SellOut, Sql, ID, Letter, StartDate, brand, fromUrl As String
         ID = Fun.getForm("pre_id", "post")
@@ -22,15 +22,15 @@ Partial Public Class gathersoft
         BgColor = Split(" " & BgColorStr, ",")
 
         PicId = Fun.getForm("picid", "post")
-        PW = Split(PicId, ",")
+        PicIdArr = Split(PicId, ",")
         pic = ""
         ' Group j takes colour BgColor(j), so bgcolor must list at least as many entries as picid,
         ' or the index throws.
-        For j = 0 To UBound(PW)
+        For j = 0 To UBound(PicIdArr)
             Dim AttributePic(), AttributeW(), AttributeH() As String
-            AttributePic = Split(Fun.getForm("pic" & Trim(PW(j)), "post"), ",")
-            AttributeW = Split(" " & Fun.getForm("W" & Trim(PW(j)), "post"), ",")
-            AttributeH = Split(" " & Fun.getForm("H" & Trim(PW(j)), "post"), ",")
+            AttributePic = Split(Fun.getForm("pic" & Trim(PicIdArr(j)), "post"), ",")
+            AttributeW = Split(" " & Fun.getForm("W" & Trim(PicIdArr(j)), "post"), ",")
+            AttributeH = Split(" " & Fun.getForm("H" & Trim(PicIdArr(j)), "post"), ",")
             Dim StrList As String = ""
             ' The W and H lists need at least as many entries as the picture list, because they
             ' are indexed by the same i.

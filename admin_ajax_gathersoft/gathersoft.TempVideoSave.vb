@@ -15,12 +15,12 @@ Partial Public Class gathersoft
         Dim sql As String
         Dim fromUrl As String
         Dim FormTempVideo_id As String
-        Dim FormTempVideo_keyWord, Keyword, FormTempVideo_hit, FormTempVideo_name, FormTempVideo_color, FormTempVideo_type, FormTempVideo_actor, FormTempVideo_director, FormTempVideo_publishyear, FormTempVideo_des, FormTempVideo_lang, FormTempVideo_cntype, FormTempVideo_enname, FormTempVideo_commend, FormTempVideo_note, FormTempVideo_playdata, _
+        Dim FormTempVideo_vid, Keyword, FormTempVideo_hit, FormTempVideo_name, FormTempVideo_color, FormTempVideo_type, FormTempVideo_actor, FormTempVideo_director, FormTempVideo_publishyear, FormTempVideo_des, FormTempVideo_lang, FormTempVideo_cntype, FormTempVideo_enname, FormTempVideo_commend, FormTempVideo_note, FormTempVideo_playdata, _
         FormTempVideo_publisharea, FormTempVideo_addtime As String
         Dim FormTempVideo_playfrom, FormTempVideo_playurl, FormTempVideo_downfrom, FormTempVideo_downurl, FormTempVideo_downdata As String
 
         FormTempVideo_id = Fun.getForm("pre_id", "post") : If Not Fun.isNum(FormTempVideo_id) Then FormTempVideo_id = 0
-        FormTempVideo_keyWord = Fun.getForm("pre_vid", "post") : If Not Fun.isNum(FormTempVideo_keyWord) Then FormTempVideo_keyWord = 0
+        FormTempVideo_vid = Fun.getForm("pre_vid", "post") : If Not Fun.isNum(FormTempVideo_vid) Then FormTempVideo_vid = 0
         FormTempVideo_name = Fun.getForm("pre_name", "post")
         Keyword = Replace(Replace(Fun.getForm("keyword", "post"), vbCr, ""), vbLf, "")
         IsuppingYin = (Fun.getForm("isuppingyin", "post") = "1")
