@@ -61,27 +61,27 @@ Partial Public Class gathersoft
         ESCDIR = "items/client/"
         ESCACHEDIR = "cache/client/"
         '以下五行Demo专用
-        Dim Collect_url As String
+        Dim filename As String
         Dim i As Integer
         Dim Arr As String()
-        Dim Arr_SnapURL As String
-        Collect_url = Fun.getForm("filename", "post")
-        If Collect_url = "" Then
-            Collect_url = Template.Arr(1)
+        Dim itemNames As String
+        filename = Fun.getForm("filename", "post")
+        If filename = "" Then
+            filename = Template.Arr(1)
         End If
         '采集规则转换
-        Collect_url = Replace(Collect_url, "*", "/")
-        Arr = Split(Fun.replaceStr(Collect_url, " ", ""), ",")
+        filename = Replace(filename, "*", "/")
+        Arr = Split(Fun.replaceStr(filename, " ", ""), ",")
         If IsArray(Arr) Then
             For i = 0 To UBound(Arr)
                 Arr(i) = Collect.ParseJsonFile(Arr(i))("itemname")
             Next
-            Arr_SnapURL = Join(Arr, ",")
+            itemNames = Join(Arr, ",")
         Else
-            Arr_SnapURL = Collect_url
+            itemNames = filename
         End If
-        Collect_url = Fun.replaceStr(Collect_url, ENGINEDIR & ESCDIR, "")
-        Call ClientCollect(Collect_url, 0)
+        filename = Fun.replaceStr(filename, ENGINEDIR & ESCDIR, "")
+        Call ClientCollect(filename, 0)
     End Sub
 
     '采集客户端

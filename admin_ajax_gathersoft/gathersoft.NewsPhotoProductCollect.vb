@@ -12,7 +12,7 @@ Partial Public Class gathersoft
     Sub NewsCollect(ByVal sfile As String, ByVal Mode As String)
         Dim ESdir As String = ENGINEDIR & ESCDIR
         ' The cache paths are the rule file name plus ".json" or ".tmp".
-        Dim ESChcheDir = ENGINEDIR & ESCACHEDIR & sfile
+        Dim cacheFile = ENGINEDIR & ESCACHEDIR & sfile
         If Not conn.isExistFile(ESdir & sfile) Then
             Fun.alertMsg("规则不存在:\n" & ESdir & sfile, "")
         Else
@@ -20,8 +20,8 @@ Partial Public Class gathersoft
             ' so both tests always run. Old results are cleared only when Arr(2) is "true" or Mode
             ' is 0.
             If Template.Arr(2) = "true" Or Mode = 0 Then
-                If conn.isExistFile(ESChcheDir & ".json") Then Fun.delFile(ESChcheDir & ".json")
-                If conn.isExistFile(ESChcheDir & ".tmp") Then Fun.delFile(ESChcheDir & ".tmp")
+                If conn.isExistFile(cacheFile & ".json") Then Fun.delFile(cacheFile & ".json")
+                If conn.isExistFile(cacheFile & ".tmp") Then Fun.delFile(cacheFile & ".tmp")
                 ' This clearing runs before the rule is loaded below, so keep it first.
                 If Template.cacheStart = 1 Then conn.clearCache("json://" & ESdir & sfile) ''删除缓存
             End If
@@ -70,13 +70,13 @@ Partial Public Class gathersoft
     ''''*************************************
     Sub PhotoCollect(ByVal sfile As String, ByVal Mode As String)
         Dim ESdir As String = ENGINEDIR & ESCDIR
-        Dim ESChcheDir = ENGINEDIR & ESCACHEDIR & sfile
+        Dim cacheFile = ENGINEDIR & ESCACHEDIR & sfile
         If Not conn.isExistFile(ESdir & sfile) Then
             Fun.alertMsg("规则不存在:\n" & ESdir & sfile, "")
         Else
             If Template.Arr(2) = "true" Or Mode = 0 Then
-                If conn.isExistFile(ESChcheDir & ".json") Then Fun.delFile(ESChcheDir & ".json")
-                If conn.isExistFile(ESChcheDir & ".tmp") Then Fun.delFile(ESChcheDir & ".tmp")
+                If conn.isExistFile(cacheFile & ".json") Then Fun.delFile(cacheFile & ".json")
+                If conn.isExistFile(cacheFile & ".tmp") Then Fun.delFile(cacheFile & ".tmp")
                 If Template.cacheStart = 1 Then conn.clearCache("json://" & ESdir & sfile) ''删除缓存
             End If
             gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板
@@ -101,13 +101,13 @@ Partial Public Class gathersoft
     '''*************************************
     Sub ProductCollect(ByVal sfile As String, ByVal Mode As String)
         Dim ESdir As String = ENGINEDIR & ESCDIR
-        Dim ESChcheDir = ENGINEDIR & ESCACHEDIR & sfile
+        Dim cacheFile = ENGINEDIR & ESCACHEDIR & sfile
         If Not conn.isExistFile(ESdir & sfile) Then
             Fun.alertMsg("规则不存在:\n" & ESdir & sfile, "")
         Else
             If Template.Arr(2) = "true" Or Mode = 0 Then
-                If conn.isExistFile(ESChcheDir & ".json") Then Fun.delFile(ESChcheDir & ".json")
-                If conn.isExistFile(ESChcheDir & ".tmp") Then Fun.delFile(ESChcheDir & ".tmp")
+                If conn.isExistFile(cacheFile & ".json") Then Fun.delFile(cacheFile & ".json")
+                If conn.isExistFile(cacheFile & ".tmp") Then Fun.delFile(cacheFile & ".tmp")
                 If Template.cacheStart = 1 Then conn.clearCache("json://" & ESdir & sfile) ''删除缓存
             End If
             gES = Collect.ParseJson(admin.loadFileOnCache("json://", ESdir & sfile)) ''加载模板

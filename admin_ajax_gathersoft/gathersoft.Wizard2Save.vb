@@ -4,38 +4,38 @@ Partial Public Class gathersoft
     Public Sub CollectWizard2Save(ByVal ESCDIR As String)
         HttpContext.Current.Response.AddHeader("Content-Type", "text/plain")
         ESCACHEDIR = Replace(ESCDIR, "items/", "cache/")
-        Dim ft() As String
-        Dim ftemplink, filename As String
+        Dim flagFields() As String
+        Dim cacheFile, filename As String
         Dim i As Integer
-        Dim fr() As String
+        Dim numFields() As String
         Dim p As Object = New Dictionary(Of String, Object)
-        ft = Split("autocls,reverse,isspecialmlink,splay,isspecial,getpart", ",")
-        fr = Split("into,pageset,classid,istart,iend,step,picmode,keysmode,playgetsrc,getherday", ",")
+        flagFields = Split("autocls,reverse,isspecialmlink,splay,isspecial,getpart", ",")
+        numFields = Split("into,pageset,classid,istart,iend,step,picmode,keysmode,playgetsrc,getherday", ",")
         Dim filedir As String
-        Dim fields1() As String = Split("pageurl2,pageurl3,listA,listB,mlinkA,mlinkB,mlinkRF,mlinkRR,nameA,nameB,picvar,plistA,plistB,plinkA,plinkB,playlinkA,playlinkB,linkRF,linkRR,msrcA,msrcB,partA,partB,ReplaceDesLink", ",")
-        Dim f2() As String
-        Dim ft2() As String = Split("itemname,siteurl,charset,playfrom,pageurl0,pageurl1", ",")
-        Dim templatefiles As String
-        f2 = Split(Collect.trimall(HttpContext.Current.Request.Form("fields")), ",")
-        For i = 0 To UBound(f2)
-            Collect.Push(fields1, f2(i) & "A")
-            Collect.Push(fields1, f2(i) & "B")
+        Dim textFields() As String = Split("pageurl2,pageurl3,listA,listB,mlinkA,mlinkB,mlinkRF,mlinkRR,nameA,nameB,picvar,plistA,plistB,plinkA,plinkB,playlinkA,playlinkB,linkRF,linkRR,msrcA,msrcB,partA,partB,ReplaceDesLink", ",")
+        Dim customFields() As String
+        Dim plainFields() As String = Split("itemname,siteurl,charset,playfrom,pageurl0,pageurl1", ",")
+        Dim ruleJson As String
+        customFields = Split(Collect.trimall(HttpContext.Current.Request.Form("fields")), ",")
+        For i = 0 To UBound(customFields)
+            Collect.Push(textFields, customFields(i) & "A")
+            Collect.Push(textFields, customFields(i) & "B")
         Next
-        For i = 0 To UBound(ft)
-            p(ft(i)) = IIf(HttpContext.Current.Request.Form(ft(i)) = "1", True, False)
+        For i = 0 To UBound(flagFields)
+            p(flagFields(i)) = IIf(HttpContext.Current.Request.Form(flagFields(i)) = "1", True, False)
         Next
-        For i = 0 To UBound(fr)
-            p(fr(i)) = Fun.Str2Num(HttpContext.Current.Request.Form(fr(i)))
+        For i = 0 To UBound(numFields)
+            p(numFields(i)) = Fun.Str2Num(HttpContext.Current.Request.Form(numFields(i)))
         Next
-        For i = 0 To UBound(fields1)
-            p(fields1(i)) = Collect.DeCrlf(HttpContext.Current.Request.Form(fields1(i)))
+        For i = 0 To UBound(textFields)
+            p(textFields(i)) = Collect.DeCrlf(HttpContext.Current.Request.Form(textFields(i)))
         Next
-        For i = 0 To UBound(ft2)
-            p(ft2(i)) = Trim(HttpContext.Current.Request.Form(ft2(i)))
+        For i = 0 To UBound(plainFields)
+            p(plainFields(i)) = Trim(HttpContext.Current.Request.Form(plainFields(i)))
         Next
         p("pageurl2") = Collect.DeCrlf(Trim(HttpContext.Current.Request.Form("pageurl2")))
         p("removecode") = Replace(Collect.trimAll(HttpContext.Current.Request.Form("removecode")), ",", "|")
-        templatefiles = New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(p)
+        ruleJson = New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(p)
 
         p = Nothing
 
@@ -46,14 +46,14 @@ Partial Public Class gathersoft
 
         filename = Fun.replaceStr(filename, ENGINEDIR + ESCDIR, "")
         'json相对路径
-        ftemplink = ENGINEDIR + ESCACHEDIR + filename
+        cacheFile = ENGINEDIR + ESCACHEDIR + filename
         '如果主列表已采集过，也就是已存在了json文件，那么新的采集不管是否跟老的一至，只要是采集了，都把老的json文件清掉吧
-        If conn.isExistFile(ftemplink + ".json") Then admin.delFile(ftemplink + ".json")
+        If conn.isExistFile(cacheFile + ".json") Then admin.delFile(cacheFile + ".json")
         '再把可能没有采集完的tmp文件清掉
-        If conn.isExistFile(ftemplink + ".tmp") Then admin.delFile(ftemplink + ".tmp")
+        If conn.isExistFile(cacheFile + ".tmp") Then admin.delFile(cacheFile + ".tmp")
         '清楚缓存
         If Template.cacheStart = 1 Then conn.clearCache("json://" + ESCDIR + filename)
-        Template.createTextFile(templatefiles, filedir + filename, "utf-8")
+        Template.createTextFile(ruleJson, filedir + filename, "utf-8")
         admin.InsertLog(1, "采集→新闻采集列表→编辑→保存")
         Fun.alertMsg("保存成功", Fun.getRefer)
     End Sub
@@ -77,15 +77,15 @@ Partial Public Class gathersoft
         ThisFile = Fun.getForm("filename", "post")
         If ThisFile = "" Then ThisFile = Template.Arr(1)
         ThisFile = Replace(ThisFile, "*", "/")
-        Dim pagenews() As String : pagenews = Split(Fun.replaceStr(ThisFile, " ", ""), ",")
-        Dim ip As Integer, jsonSave As String
-        If IsArray(pagenews) Then
-            For ip = 0 To UBound(pagenews)
-                pagenews(ip) = Collect.ParseJsonFile(pagenews(ip))("itemname")
+        Dim filenames() As String : filenames = Split(Fun.replaceStr(ThisFile, " ", ""), ",")
+        Dim ip As Integer, itemNames As String
+        If IsArray(filenames) Then
+            For ip = 0 To UBound(filenames)
+                filenames(ip) = Collect.ParseJsonFile(filenames(ip))("itemname")
             Next
-            jsonSave = Join(pagenews, ",")
+            itemNames = Join(filenames, ",")
         Else
-            jsonSave = ThisFile
+            itemNames = ThisFile
         End If
 
         ThisFile = Fun.replaceStr(ThisFile, ENGINEDIR + ESCDIR, "")
