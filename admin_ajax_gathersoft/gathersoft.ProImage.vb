@@ -12,34 +12,34 @@ Partial Public Class gathersoft
     End Sub
     '获取图片
     Public Function ProImage(ByVal txt As String) As String()
-        Dim a, b As String, c As Integer, s As String, v() As String, ss, tx As String '替换标记
+        Dim picA, picB As String, c As Integer, s As String, pics() As String, ss, picVar As String '替换标记
 
-        a = gES("picA")
-        b = gES("picB")
-        tx = gES("picvar") '是否替换标记
+        picA = gES("picA")
+        picB = gES("picB")
+        picVar = gES("picvar") '是否替换标记
         ' The variable token is removed from both markers, so only their literal text bounds each
         ' extracted address.
-        v = Collect.StrSplits(txt, Fun.replaceStr(a, "[变量]", ""), Fun.replaceStr(b, "[变量]", ""))
+        pics = Collect.StrSplits(txt, Fun.replaceStr(picA, "[变量]", ""), Fun.replaceStr(picB, "[变量]", ""))
 
 
-        If tx <> "" Then '是否替换标记
-            s = UBound(v)
+        If picVar <> "" Then '是否替换标记
+            s = UBound(pics)
             For c = 0 To s
-                ss = v(c)
+                ss = pics(c)
                 If ss <> "" Then
-                    ' tx is put in front when the start marker holds the variable token, and after
+                    ' picVar is put in front when the start marker holds the variable token, and after
                     ' when the end marker does. Empty entries stay empty.
-                    If Fun.JsIndexOf(a, "[变量]") <> -1 Then
-                        ss = tx & ss
+                    If Fun.JsIndexOf(picA, "[变量]") <> -1 Then
+                        ss = picVar & ss
                     End If
-                    If Fun.JsIndexOf(b, "[变量]") <> -1 Then
-                        ss = ss & tx
+                    If Fun.JsIndexOf(picB, "[变量]") <> -1 Then
+                        ss = ss & picVar
                     End If
                 End If
-                v(c) = ss
+                pics(c) = ss
             Next
         End If
-        ProImage = v
+        ProImage = pics
     End Function
 
     Public Function s2time(ByVal s As String) As String

@@ -4,7 +4,7 @@ Partial Public Class gathersoft
 
 
     Public Sub ProductTK2Success(ByVal txt As String, ByVal url As String)
-        Dim xmName As String, sucess As String
+        Dim xmName As String, report As String
         Dim product As Object = New Hashtable()
         product("来自") = url
 
@@ -27,7 +27,7 @@ Partial Public Class gathersoft
 
         ' Scraped values are HTML-encoded because the report is written into a pre block in the
         ' page.
-        sucess = "<pre>来源地址: " & HttpContext.Current.Server.HtmlEncode(url) & vbCrLf
+        report = "<pre>来源地址: " & HttpContext.Current.Server.HtmlEncode(url) & vbCrLf
         ' Only a page with a non-empty title is saved and reported in full; otherwise just the
         ' ignore message is echoed.
         If product("标题") <> "" Then
@@ -70,20 +70,20 @@ Partial Public Class gathersoft
 
             Collect.ProductStorage(product, 0, GP.mode)
 
-            sucess = sucess & "标  题: " & HttpContext.Current.Server.HtmlEncode(product("标题")) & vbCrLf
-            sucess = sucess & "分  类: " & HttpContext.Current.Server.HtmlEncode(product("分类名")) & vbCrLf
-            sucess = sucess & "图  片: " & HttpContext.Current.Server.HtmlEncode(product("图片")) & vbCrLf
-            sucess = sucess & "关键词: " & HttpContext.Current.Server.HtmlEncode(product("关键字")) & vbCrLf
-            sucess = sucess & "价  格: " & HttpContext.Current.Server.HtmlEncode(product("价格")) & vbCrLf
-            sucess = sucess & "简  述: " & HttpContext.Current.Server.HtmlEncode(product("简述")) & vbCrLf
-            sucess = sucess & "商品属性: " & HttpContext.Current.Server.HtmlEncode(product("商品属性")) & vbCrLf
-            sucess = sucess & "正  文: " & HttpContext.Current.Server.HtmlEncode(product("正文")) & vbCrLf
+            report = report & "标  题: " & HttpContext.Current.Server.HtmlEncode(product("标题")) & vbCrLf
+            report = report & "分  类: " & HttpContext.Current.Server.HtmlEncode(product("分类名")) & vbCrLf
+            report = report & "图  片: " & HttpContext.Current.Server.HtmlEncode(product("图片")) & vbCrLf
+            report = report & "关键词: " & HttpContext.Current.Server.HtmlEncode(product("关键字")) & vbCrLf
+            report = report & "价  格: " & HttpContext.Current.Server.HtmlEncode(product("价格")) & vbCrLf
+            report = report & "简  述: " & HttpContext.Current.Server.HtmlEncode(product("简述")) & vbCrLf
+            report = report & "商品属性: " & HttpContext.Current.Server.HtmlEncode(product("商品属性")) & vbCrLf
+            report = report & "正  文: " & HttpContext.Current.Server.HtmlEncode(product("正文")) & vbCrLf
 
         Else
-            sucess = sucess & "忽略无效文章: " & product("标题") & " 原因: " & IIf(Collect.trimall(product("标题")) = "", "没有标题", "没有文章正文")
+            report = report & "忽略无效文章: " & product("标题") & " 原因: " & IIf(Collect.trimall(product("标题")) = "", "没有标题", "没有文章正文")
         End If
 
-        Fun.echo(sucess & "</pre>")
+        Fun.echo(report & "</pre>")
     End Sub
 
 

@@ -1,10 +1,10 @@
 Partial Public Class gathersoft
 	Sub TK1Success(ByVal txt As String, ByVal url As String)
 		Dim i, MaxNUM As Integer
-		Dim fromURL As Object, toURL() As String
+		Dim mapping As Object, toURL() As String
 		Dim listHtml, itemCount As String
 		Dim lists() As String
-		Dim Ai As String
+		Dim lastIndex As String
 		listHtml=Collect.StrSliceB(txt,gES("listA"),gES("listB"))
 		lists=Collect.StrSplits(listHtml,gES("mlinkA"),gES("mlinkB"))
 		
@@ -14,35 +14,35 @@ Partial Public Class gathersoft
 		' URLs, paired by position.
 		lists=Collect.paseAbsURI(lists,url)
 		lists=Collect.array_unique(lists)
-		Ai=UBound(lists)
+		lastIndex=UBound(lists)
 		If gES("picmode")=1 And gES.Exists("picA") Then
-			fromURL=Collect.CreateMappingFile(GP.ID)
+			mapping=Collect.CreateMappingFile(GP.ID)
 			toURL=ProImage(listHtml)
 			toURL=Collect.paseAbsURI(toURL,url)
 			MaxNUM=UBound(toURL)
 			' Clamp to the smaller upper bound so both arrays stay in range; e.g. 5 images for 3
 			' links maps indexes 0 to 2.
-			MaxNUM=IIf(MaxNUM<Ai,MaxNUM,Ai)
+			MaxNUM=IIf(MaxNUM<lastIndex,MaxNUM,lastIndex)
 			
 			For i=0 To MaxNUM
-				fromURL(lists(i))=toURL(i)
+				mapping(lists(i))=toURL(i)
 			Next
-			fromURL=Nothing
+			mapping=Nothing
 		End If
 				
 		If gES("keysmode")=1 And gES.Exists("keysA") Then
-			fromURL=Collect.CreateMappingFile(GP.ID)
+			mapping=Collect.CreateMappingFile(GP.ID)
 			toURL=Collect.StrSplits(listHtml,gES("keysA"),gES("keysB"))
 			MaxNUM=UBound(toURL)
-			MaxNUM=IIf(MaxNUM<Ai,MaxNUM,Ai)
+			MaxNUM=IIf(MaxNUM<lastIndex,MaxNUM,lastIndex)
 				
 			For i=0 To MaxNUM		
-				fromURL("keys_"&lists(i))=toURL(i)
+				mapping("keys_"&lists(i))=toURL(i)
 			Next
-			fromURL=Nothing	
+			mapping=Nothing	
 		End If
 		
-		itemCount=Ai +1
+		itemCount=lastIndex +1
 		GP.itemsize=itemCount
 		
 		Fun.echo("<pre>")

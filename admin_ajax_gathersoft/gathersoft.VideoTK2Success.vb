@@ -8,48 +8,48 @@ Partial Public Class gathersoft
         Dim quPath As String
         Dim tmpPath() As String
         Dim tmpSep As String
-        Dim GetUrlArr As Object
-        Dim DownAddress As Object = New Hashtable
+        Dim mapping As Object
+        Dim videoItem As Object = New Hashtable
         '来自单页采集
-        DownAddress("来自") = url
+        videoItem("来自") = url
         '预设文章来源
-        DownAddress("来源") = gES("playfrom")
+        videoItem("来源") = gES("playfrom")
         tmp = Collect.StrSlice(txt, gES("nameA"), gES("nameB"))
         tmp = Collect.filterWord(tmp, 0)
         tmp = Collect.RemoveHTMLCode(tmp, "*")
         ' An empty name here makes the record skipped at the final check.
-        DownAddress("名称") = Trim(tmp)
+        videoItem("名称") = Trim(tmp)
 
         '图片采集
         If (gES.Exists("picB")) Then
             tmp = ""
             If (gES("picmode") = 1) Then
-                GetUrlArr = Collect.CreateMappingFile(GP.ID)
-                tmp = GetUrlArr(url)
+                mapping = Collect.CreateMappingFile(GP.ID)
+                tmp = mapping(url)
                 ' The mapping entry for this URL is removed once it has been read.
-                GetUrlArr.Remove(url)
-                GetUrlArr = Nothing
+                mapping.Remove(url)
+                mapping = Nothing
             Else
                 tmpPath = ProImage(txt)
                 tmpPath = Collect.paseAbsURI(tmpPath, url)
                 tmp = Collect.Pop(tmpPath)
             End If
-            DownAddress("图片") = "颜色{taldebex:##}" & Collect.RemoveHTMLCode(tmp, "*") & "{taldebex:#}宽x高"
+            videoItem("图片") = "颜色{taldebex:##}" & Collect.RemoveHTMLCode(tmp, "*") & "{taldebex:#}宽x高"
         End If
 
         '关键词采集
         If (gES.Exists("keysB")) Then
             tmp = ""
             If (gES("keysmode") = 1) Then
-                GetUrlArr = Collect.CreateMappingFile(GP.ID)
+                mapping = Collect.CreateMappingFile(GP.ID)
                 ' Keywords share the same mapping as pictures, under a "keys_"-prefixed key.
-                tmp = GetUrlArr("keys_" & url)
-                GetUrlArr.Remove("keys_" & url)
-                GetUrlArr = Nothing
+                tmp = mapping("keys_" & url)
+                mapping.Remove("keys_" & url)
+                mapping = Nothing
             Else
                 tmp = Collect.StrSlice(txt, gES("keysA"), gES("keysB"))
             End If
-            DownAddress("关键词") = Trim(Collect.RemoveHTMLCode(tmp, "*"))
+            videoItem("关键词") = Trim(Collect.RemoveHTMLCode(tmp, "*"))
         End If
 
         ' When splay is set, the search is limited to the region between plistA and plistB.
@@ -90,7 +90,7 @@ Partial Public Class gathersoft
         '-------------------影片集数-------------------------
         If (gES("getpart") = True) Then
             tmpPath = Collect.StrSplits(tmpx, gES("partA"), gES("partB"))
-            DownAddress("影片集名") = tmpPath
+            videoItem("影片集名") = tmpPath
         End If
         If (InStr(gES("msrcA"), "[变量]") > 0) Then
             tmpArr = Split(gES("msrcA"), "[变量]")
@@ -119,25 +119,25 @@ Partial Public Class gathersoft
             Next
         End If
 
-        DownAddress("影片地址") = tmpPath
+        videoItem("影片地址") = tmpPath
         ' Every scraped value is HTML-encoded because the report is echoed into the page.
         tmpx = "<pre>来源地址: " & System.Web.HttpContext.Current.Server.HtmlEncode(url) & vbCrLf
         ' tmp still holds the upper bound of the play-address list, so -1 means no address was
         ' found. A record is stored only when it has both a name and at least one address.
         ' Otherwise the skip reason is reported.
-        If (DownAddress("名称") <> "" And tmp <> -1) Then
+        If (videoItem("名称") <> "" And tmp <> -1) Then
             If (gES("autocls") = False) Then
                 tmp = gES("classid")
-                DownAddress("分类ID") = tmp
-                DownAddress("分类名") = Collect.NewsClassID2Name(tmp, 0)
+                videoItem("分类ID") = tmp
+                videoItem("分类名") = Collect.NewsClassID2Name(tmp, 0)
             Else
                 ' Without a category rule the category is guessed from the name, as products do.
-                tmp = DownAddress("名称")
+                tmp = videoItem("名称")
                 If gES.Exists("clsA") Then
                     tmp = Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("clsA"), gES("clsB")), "*")
-                    DownAddress("分类名") = tmp
+                    videoItem("分类名") = tmp
                 End If
-                DownAddress("分类ID") = Collect.smartGeneralize(tmp, DownAddress("名称"))
+                videoItem("分类ID") = Collect.smartGeneralize(tmp, videoItem("名称"))
             End If
             '添加日期
             If gES.Exists("dateA") Then
@@ -145,73 +145,73 @@ Partial Public Class gathersoft
                 ' A date that does not parse falls back to the current time, so the field is never
                 ' left empty.
                 If IsDate(tmp) Then
-                    DownAddress("日期") = tmp
+                    videoItem("日期") = tmp
                 Else
-                    DownAddress("日期") = Now()
+                    videoItem("日期") = Now()
                 End If
             Else
-                DownAddress("日期") = Now()
+                videoItem("日期") = Now()
             End If
 
             '过滤多余的空格和|
             If gES.Exists("actorA") Then
-                DownAddress("演员") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("actorA"), gES("actorB")), "*"), "/(\s+)|[\|\/]/g", " ")
+                videoItem("演员") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("actorA"), gES("actorB")), "*"), "/(\s+)|[\|\/]/g", " ")
             End If
 
             '过滤多余的空格和|
-            If gES.Exists("cntypeA") Then DownAddress("中文分类") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("cntypeA"), gES("cntypeB")), "*"), "/(\s+)|[\|\/]/g", " ")
+            If gES.Exists("cntypeA") Then videoItem("中文分类") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("cntypeA"), gES("cntypeB")), "*"), "/(\s+)|[\|\/]/g", " ")
 
             '过滤多余的空格和|
-            If gES.Exists("directorA") Then DownAddress("导演") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("directorA"), gES("directorB")), "*"), "/(\s+)|[\|\/]/g", " ")
+            If gES.Exists("directorA") Then videoItem("导演") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("directorA"), gES("directorB")), "*"), "/(\s+)|[\|\/]/g", " ")
 
-            If gES.Exists("langA") Then DownAddress("语言") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("langA"), gES("langB")), "*"), "/(\s+)|[\|\/]/g", " ")
+            If gES.Exists("langA") Then videoItem("语言") = Fun.RegReplace(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("langA"), gES("langB")), "*"), "/(\s+)|[\|\/]/g", " ")
 
-            If gES.Exists("areaA") Then DownAddress("地区") = Trim(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("areaA"), gES("areaB")), "*"))
+            If gES.Exists("areaA") Then videoItem("地区") = Trim(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("areaA"), gES("areaB")), "*"))
             If gES.Exists("yearA") Then
                 quState = Trim(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("yearA"), gES("yearB")), "*"))
                 ' A value that parses as a full date is not used as the year. Otherwise the
                 ' extracted number is kept only if it is not later than the current year.
                 If IsDate(quState) = False Then
                     quState = Fun.Str2Num(Fun.RegReplace(quState, "/[^\d]*(\d+).*/i", "$1"))
-                    If quState <= Year(Now) Then DownAddress("年份") = quState
+                    If quState <= Year(Now) Then videoItem("年份") = quState
                 End If
             End If
             If gES.Exists("stateA") Then
                 tmp = Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("stateA"), gES("stateB")), "*")
-                tmp = Replace(tmp, DownAddress("名称"), "")
+                tmp = Replace(tmp, videoItem("名称"), "")
                 tmp = Replace(Replace(Replace(Replace(Replace(Replace(Replace(tmp, "连载", ""), "集", ""), "全", ""), "至", ""), "话", ""), "季", ""), "级", "")
                 tmp = Replace(tmp, "共", "")
                 ' After the name and the marker words are stripped, only the number should remain.
                 ' "更新至第12集" becomes "12", which is 12. A result of 0 or less is not stored.
                 tmp = Fun.Str2Num(Replace(Replace(Replace(Replace(Replace(Replace(Replace(tmp, "[", ""), "]", ""), "第", ""), "更新", ""), "结局", ""), "完", ""), "_", ""))
-                If (tmp > 0) Then DownAddress("连载状态") = tmp
+                If (tmp > 0) Then videoItem("连载状态") = tmp
             End If
-            If gES.Exists("noteB") Then DownAddress("备注") = Trim(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("noteA"), gES("noteB")), "*"))
+            If gES.Exists("noteB") Then videoItem("备注") = Trim(Collect.RemoveHTMLCode(Collect.StrSlice(txt, gES("noteA"), gES("noteB")), "*"))
             If gES.Exists("desB") Then
-                DownAddress("介绍") = Collect.RemoveHTMLCode(Collect.filterWord(Collect.StrSlice(txt, gES("desA"), gES("desB")), 1), gES("removecode"))
+                videoItem("介绍") = Collect.RemoveHTMLCode(Collect.filterWord(Collect.StrSlice(txt, gES("desA"), gES("desB")), 1), gES("removecode"))
             End If
 
-            Collect.movieStorage(DownAddress, 1, GP.mode)
-            tmpx = tmpx & "视频名称: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("名称")) & vbCrLf
-            tmpx = tmpx & "视频分类: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("分类名")) & vbCrLf
-            tmpx = tmpx & "中文分类: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("中文分类")) & vbCrLf
-            tmpx = tmpx & "演员列表: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("演员")) & vbCrLf
-            tmpx = tmpx & "导演列表: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("导演")) & vbCrLf
-            tmpx = tmpx & "视频连载: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("连载状态")) & vbCrLf
-            tmpx = tmpx & "视频备注: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("备注")) & vbCrLf
-            tmpx = tmpx & "关 键 词: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("关键词")) & vbCrLf
-            tmpx = tmpx & "视频年份: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("年份")) & vbCrLf
-            tmpx = tmpx & "视频语言: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("语言")) & vbCrLf
-            tmpx = tmpx & "视频地区: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("地区")) & vbCrLf
-            tmpx = tmpx & "视频日期: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("日期")) & vbCrLf
-            tmpx = tmpx & "视频图片: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("图片")) & vbCrLf
-            tmpx = tmpx & "视频地址: " & vbCrLf & System.Web.HttpContext.Current.Server.HtmlEncode(Join(DownAddress("影片地址"), vbCrLf)) & vbCrLf & vbCrLf
-            quState = DownAddress("影片集名")
+            Collect.movieStorage(videoItem, 1, GP.mode)
+            tmpx = tmpx & "视频名称: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("名称")) & vbCrLf
+            tmpx = tmpx & "视频分类: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("分类名")) & vbCrLf
+            tmpx = tmpx & "中文分类: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("中文分类")) & vbCrLf
+            tmpx = tmpx & "演员列表: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("演员")) & vbCrLf
+            tmpx = tmpx & "导演列表: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("导演")) & vbCrLf
+            tmpx = tmpx & "视频连载: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("连载状态")) & vbCrLf
+            tmpx = tmpx & "视频备注: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("备注")) & vbCrLf
+            tmpx = tmpx & "关 键 词: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("关键词")) & vbCrLf
+            tmpx = tmpx & "视频年份: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("年份")) & vbCrLf
+            tmpx = tmpx & "视频语言: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("语言")) & vbCrLf
+            tmpx = tmpx & "视频地区: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("地区")) & vbCrLf
+            tmpx = tmpx & "视频日期: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("日期")) & vbCrLf
+            tmpx = tmpx & "视频图片: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("图片")) & vbCrLf
+            tmpx = tmpx & "视频地址: " & vbCrLf & System.Web.HttpContext.Current.Server.HtmlEncode(Join(videoItem("影片地址"), vbCrLf)) & vbCrLf & vbCrLf
+            quState = videoItem("影片集名")
             If IsArray(quState) Then
             End If
-            tmpx = tmpx & "影片介绍: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("介绍")) & vbCrLf
+            tmpx = tmpx & "影片介绍: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("介绍")) & vbCrLf
         Else
-            tmpx = tmpx & "忽略无效电影: " & System.Web.HttpContext.Current.Server.HtmlEncode(DownAddress("名称")) & " 原因: " & IIf(Collect.trimall(DownAddress("名称")) = "", "没有影片名称", "没有影片地址")
+            tmpx = tmpx & "忽略无效电影: " & System.Web.HttpContext.Current.Server.HtmlEncode(videoItem("名称")) & " 原因: " & IIf(Collect.trimall(videoItem("名称")) = "", "没有影片名称", "没有影片地址")
         End If
         Fun.echo(tmpx & "</pre>")
     End Sub
