@@ -7,7 +7,6 @@ Partial Public Class gathersoft
         Dim temp_type As String
         Dim temp_array() As String = New String() {}
         Dim tempsql, fieldvalue As String
-        Dim MainClass As Object = conn
         Dim tempRs(,) As String
         If UBound(idsArray) <> -1 Then
             ' Join puts {pre} before every column but the first, and the next line adds the first
@@ -18,7 +17,7 @@ Partial Public Class gathersoft
 
             ' The result is indexed (column, row), so the loop runs over dimension 2, oldest
             ' addtime first.
-            tempRs = MainClass.db(tempsql & " WHERE {pre}id IN (" & SqlIdList(idsArray) & ") ORDER BY {pre}addtime ASC", "array")
+            tempRs = conn.db(tempsql & " WHERE {pre}id IN (" & SqlIdList(idsArray) & ") ORDER BY {pre}addtime ASC", "array")
             For i = 0 To UBound(tempRs, 2)
                 fieldvalue = ""
                 sql = ""
@@ -55,7 +54,7 @@ Partial Public Class gathersoft
                     End If
                     ' The holding row is flagged inbase=1 only after the live write call returns.
                     conn.db(sql, "execute")
-                    MainClass.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
+                    conn.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
                     Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "</font><br>")
                 Else
                     Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "<br>")

@@ -33,8 +33,8 @@ Partial Public Class gathersoft
  End Sub
 
  Private Function IsItemPath(ByVal name As String) As Boolean
-  Dim rel As String = Replace(CStr(name), "\", "/")
-  Dim baseDir As String = Replace(CStr(ENGINEDIR) & CStr(ESCDIR), "\", "/")
+  Dim rel As String = Replace(name, "\", "/")
+  Dim baseDir As String = Replace(ENGINEDIR & ESCDIR, "\", "/")
   If baseDir <> "" AndAlso rel.StartsWith(baseDir) Then rel = rel.Substring(baseDir.Length)
   If rel.StartsWith("/") OrElse rel.Contains(":") Then Return False
   For Each part As String In rel.Split("/"c)

@@ -1,13 +1,13 @@
 Partial Public Class gathersoft
 
 
-    Public Sub GInit(ByVal [G])
+    Public Sub GInit(ByVal G)
         '初始化
         If gES("picmode") = 1 Then '采集至本地
             ' Mapping files are cleared for this job's ID only in local image mode (picmode 1).
-            Collect.FreeMappingFile([G].ID)
+            Collect.FreeMappingFile(G.ID)
         End If
-        [G].startTime = Now()
+        G.startTime = Now()
         InitTask()
     End Sub
     '获取图片
