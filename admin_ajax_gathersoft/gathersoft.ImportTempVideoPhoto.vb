@@ -1,13 +1,12 @@
 Partial Public Class gathersoft
     Sub ImportTempVideo(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = TypeIdList(0)
-        Dim sql, sql2, tpath, Reurl As String
+        Dim typeIds As String = TypeIdList(0)
+        Dim sql, sql2, tpath, itemName As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
         Dim temp_array() As String = New String() {}
         Dim tempsql, fieldvalue As String
-        Dim MainClass As Object = conn
         Dim tempRs(,) As String
         If UBound(idsArray) <> -1 Then
             ' Join puts {pre} before every column but the first, and the next line adds the first
@@ -18,16 +17,16 @@ Partial Public Class gathersoft
 
             ' The result is indexed (column, row), so the loop runs over dimension 2, oldest
             ' addtime first.
-            tempRs = MainClass.db(tempsql & " WHERE {pre}id IN (" & SqlIdList(idsArray) & ") ORDER BY {pre}addtime ASC", "array")
+            tempRs = conn.db(tempsql & " WHERE {pre}id IN (" & SqlIdList(idsArray) & ") ORDER BY {pre}addtime ASC", "array")
             For i = 0 To UBound(tempRs, 2)
                 fieldvalue = ""
                 sql = ""
-                Reurl = tempRs(1, i)
+                itemName = tempRs(1, i)
                 ' A vtype above 0 overrides the category stored on every selected row.
                 temp_type = IIf(vtype > 0, vtype, tempRs(2, i))
                 ' Entries are matched on name only; the first live row with the same name is the
                 ' one updated.
-                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(Reurl) & "' "
+                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(itemName) & "' "
                 fieldvalue = Fun.trimOuterStr(fieldvalue, " or")
                 tpath = ""
                 sql = "select top 1 {pre}id,{pre}type,{pre}pic from {pre}video where " & fieldvalue
@@ -37,7 +36,7 @@ Partial Public Class gathersoft
                     ' or the holding row.
                     temp_type = IIf(temp_type <> 0, temp_type, rs(1))
                 End If
-                If InStr(v_piclist, "," & temp_type & ",") = 0 Then
+                If InStr(typeIds, "," & temp_type & ",") = 0 Then
                     temp_type = 0
                 Else
                     If Fun.isNul(temp_type) Then temp_type = 0
@@ -55,7 +54,7 @@ Partial Public Class gathersoft
                     End If
                     ' The holding row is flagged inbase=1 only after the live write call returns.
                     conn.db(sql, "execute")
-                    MainClass.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
+                    conn.db("UPDATE {pre}tempvideo SET {pre}inbase=1,{pre}type=" & temp_type & " where {pre}id=" & tempRs(0, i), "execute")
                     Fun.echo("<font color=blue>导入成功 ID:" & tempRs(0, i) & vbTab & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "</font><br>")
                 Else
                     Fun.echo("<font color=red>没选择分类</font> 导入失败 ID:" & tempRs(0, i) & " " & System.Web.HttpUtility.HtmlEncode(tempRs(1, i)) & "<br>")
@@ -67,8 +66,8 @@ Partial Public Class gathersoft
         End If
     End Sub
     Sub ImportTempPhoto(ByVal idsArray() As String, ByVal vtype As String, ByVal fields As String)
-        Dim v_piclist As String = TypeIdList(5)
-        Dim sql, sql2, tpath, Reurl As String
+        Dim typeIds As String = TypeIdList(5)
+        Dim sql, sql2, tpath, itemName As String
         Dim rs
         Dim i As Integer
         Dim temp_type As String
@@ -83,9 +82,9 @@ Partial Public Class gathersoft
             For i = 0 To UBound(tempRs, 2)
                 fieldvalue = ""
                 sql = ""
-                Reurl = tempRs(3, i)
+                itemName = tempRs(3, i)
                 temp_type = IIf(vtype > 0, vtype, tempRs(1, i))
-                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(Reurl) & "' "
+                fieldvalue = fieldvalue & " or {pre}name ='" & QuoteSqlText(itemName) & "' "
                 fieldvalue = Fun.trimOuterStr(fieldvalue, " or")
                 tpath = ""
                 sql = "select top 1 {pre}id,{pre}type,{pre}name from {pre}photo where " & fieldvalue
@@ -93,7 +92,7 @@ Partial Public Class gathersoft
                 If Not rs.eof Then
                     temp_type = IIf(temp_type <> 0, temp_type, rs(1))
                 End If
-                If InStr(v_piclist, "," & temp_type & ",") = 0 Then
+                If InStr(typeIds, "," & temp_type & ",") = 0 Then
                     temp_type = 0
                 Else
                     If Fun.isNul(temp_type) Then temp_type = 0
