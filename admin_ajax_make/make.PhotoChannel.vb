@@ -8,51 +8,51 @@ Partial Public Class make
         HttpContext.Current.Server.ScriptTimeout = 99999
         Dim PassCheck As String = CStr(True)
         Dim PassCheckMesg As String = ""
-        Dim Page_channelPage As String = Template.Arr(1)
-        Dim allPages As String = Template.Arr(2)
-        Dim listModeID As String = Template.Arr(3)
-        Dim AllCount As String = Template.Arr(4)
+        Dim channelIndex As String = Template.Arr(1)
+        Dim pageNo As String = Template.Arr(2)
+        Dim typeId As String = Template.Arr(3)
+        Dim maxPage As String = Template.Arr(4)
         Dim MakeType As String = Template.Arr(5)
-        If Fun.isNul(listModeID) Then
-            listModeID = 0
+        If Fun.isNul(typeId) Then
+            typeId = 0
         End If
-        If Fun.isNum(listModeID) Then
-            listModeID = CLng(listModeID)
+        If Fun.isNum(typeId) Then
+            typeId = CLng(typeId)
         Else
             PassCheck = CStr(False)
             PassCheckMesg = "请选择图片分类"
         End If
-        If Fun.isNul(AllCount) Then
-            AllCount = 0
+        If Fun.isNul(maxPage) Then
+            maxPage = 0
         End If
-        If Fun.isNum(AllCount) Then
-            AllCount = CLng(AllCount)
+        If Fun.isNum(maxPage) Then
+            maxPage = CLng(maxPage)
         Else
             PassCheck = CStr(False)
             PassCheckMesg = "请输入数字。"
         End If
-        If CBool(PassCheck) AndAlso (AllCount > 0 And listModeID = 0) Then
+        If CBool(PassCheck) AndAlso (maxPage > 0 And typeId = 0) Then
             PassCheck = CStr(False)
             PassCheckMesg = "请选择图片分类"
         End If
         If CBool(PassCheck) Then
-            If Fun.isNum(Page_channelPage) Then
-                Page_channelPage = CLng(Page_channelPage)
+            If Fun.isNum(channelIndex) Then
+                channelIndex = CLng(channelIndex)
             Else
-                Page_channelPage = 1
+                channelIndex = 1
             End If
-            If Fun.isNum(allPages) Then
-                allPages = CLng(allPages)
+            If Fun.isNum(pageNo) Then
+                pageNo = CLng(pageNo)
             Else
-                allPages = 1
+                pageNo = 1
             End If
-            Dim listModeID_Arr() As String
-            Dim listModeID_Arr_UB As String
-            If (CLng(AllCount) >= CLng(allPages)) Or (AllCount = 0) Then
-                Dim PageOne As String
-                listModeID_Arr = Split(Template.getTypeIds(listModeID, 5), ",")
-                listModeID_Arr_UB = UBound(listModeID_Arr)
-                If CLng(Page_channelPage - 1) > CLng(listModeID_Arr_UB) Then
+            Dim classIds() As String
+            Dim maxIndex As String
+            If (CLng(maxPage) >= CLng(pageNo)) Or (maxPage = 0) Then
+                Dim classId As String
+                classIds = Split(Template.getTypeIds(typeId, 5), ",")
+                maxIndex = UBound(classIds)
+                If CLng(channelIndex - 1) > CLng(maxIndex) Then
                     Fun.echo("已完成")
                     If MakeType = "site" Or MakeType = "photo" Then
                         makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakePhotoAllArticle/////" & MakeType & ".html")
@@ -61,25 +61,25 @@ Partial Public Class make
                         makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakePhotoDaysView/1////" & MakeType & ".html")
                     End If
                 Else
-                    PageOne = listModeID_Arr(Page_channelPage - 1)
-                    If Fun.isNul(PageOne) Then
+                    classId = classIds(channelIndex - 1)
+                    If Fun.isNul(classId) Then
                         Fun.echo("分类丢失")
                     Else
                         Dim channelPage As String
-                        If allPages = 1 Then
-                            channelPage = "/" & Template.sitePath & "photo/list/" & PageOne & ".html"
+                        If pageNo = 1 Then
+                            channelPage = "/" & Template.sitePath & "photo/list/" & classId & ".html"
                         Else
-                            channelPage = "/" & Template.sitePath & "photo/list/" & PageOne & "/" & allPages & ".html"
+                            channelPage = "/" & Template.sitePath & "photo/list/" & classId & "/" & pageNo & ".html"
                         End If
-                        Template.requestArrey("list/" & PageOne & "/" & allPages)
+                        Template.requestArrey("list/" & classId & "/" & pageNo)
                         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.PhotoTemplatePath)
                         Dim made As String
-                        If allPages >= Template.allPages Then
-                            Page_channelPage = Page_channelPage + 1
-                            allPages = 1
+                        If pageNo >= Template.allPages Then
+                            channelIndex = channelIndex + 1
+                            pageNo = 1
 
                         Else
-                            allPages = allPages + 1
+                            pageNo = pageNo + 1
                         End If
                         If Template.MakeFileSet = 1 Then
                             made = True
@@ -97,7 +97,7 @@ Partial Public Class make
                             Fun.echo("跳过栏目页：<a href=""" & channelPage & """ target=""_blank"">" & channelPage & "</a><br/>")
                         End If
                         Template.requestArrey("")
-                        makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 0, "?" & Template.Arr(0) & "/" & Page_channelPage & "/" & allPages & "/" & Template.Arr(3) & "/" & Template.Arr(4) & "/" & MakeType & ".html")
+                        makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 0, "?" & Template.Arr(0) & "/" & channelIndex & "/" & pageNo & "/" & Template.Arr(3) & "/" & Template.Arr(4) & "/" & MakeType & ".html")
                     End If
                 End If
             Else
