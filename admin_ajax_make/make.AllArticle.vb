@@ -16,16 +16,16 @@ Partial Public Class make
     '批量生成全部产品: kind 的内容页每页3条, 逐页接续; 全站生成(site)完成后转到 nextIndex
     Sub MakeAllArticle(ByVal kind As String, ByVal kindName As String, ByVal nextIndex As String)
         Dim i As Integer
-        Dim ChannelID, Sql, ToF As String
-        Dim recordset1 As Object
+        Dim makeType, Sql, isDone As String
+        Dim rs As Object
         Dim pagenum As String
         Dim typeArg As String = Template.Arr(2), action As String = Template.Arr(0)
         '获取传递过来的page
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
-        ToF = false
+        isDone = false
 
-        ChannelID = Template.Arr(5)
+        makeType = Template.Arr(5)
         Template.Arr(5) = ""
 
         If Template.Arr(1) = "" Then
@@ -43,34 +43,34 @@ Partial Public Class make
             End If
         End If
 
-        recordset1 = conn.db(Sql,"records1")
-        recordset1.PageSize = 3
-        Fun.echo("<div class=""container"">正在生成页面,每页3条,当前是第<font color='red'>" & pagenum & "</font>页,共<font color='red'>" & recordset1.pagecount & "</font>页。<hr style=""border:1px solid #DEEFFA""/>")
+        rs = conn.db(Sql,"records1")
+        rs.PageSize = 3
+        Fun.echo("<div class=""container"">正在生成页面,每页3条,当前是第<font color='red'>" & pagenum & "</font>页,共<font color='red'>" & rs.pagecount & "</font>页。<hr style=""border:1px solid #DEEFFA""/>")
 
-        If Not recordset1.EOF Then
-            recordset1.absolutepage = pagenum
+        If Not rs.EOF Then
+            rs.absolutepage = pagenum
             For i = 0 To 2
-                Call CallByName(Me, kind & "Article", CallType.Method, recordset1(0))
-                recordset1.movenext()
-                If recordset1.EOF Then
-                    ToF = True
+                Call CallByName(Me, kind & "Article", CallType.Method, rs(0))
+                rs.movenext()
+                If rs.EOF Then
+                    isDone = True
                     Exit For
                 End If
             Next
 
         Else
-            ToF = True
+            isDone = True
         End If
-        recordset1.Close()
-        recordset1 = Nothing
+        rs.Close()
+        rs = Nothing
 
-        If ToF = True Then
+        If isDone = True Then
             Fun.echo("已完成")
-            If ChannelID = "site" Then
-                Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?" & nextIndex & "/////" & ChannelID & ".html")
+            If makeType = "site" Then
+                Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?" & nextIndex & "/////" & makeType & ".html")
             End If
         Else
-            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 100, "?" & action & "/" & CStr(pagenum + 1) & "/" & typeArg & "///" & ChannelID & ".html")
+            Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 100, "?" & action & "/" & CStr(pagenum + 1) & "/" & typeArg & "///" & makeType & ".html")
         End If
     End Sub
     '生成全部内容页
@@ -100,18 +100,18 @@ Partial Public Class make
         End If
     End Sub
     Public Sub NewsArticle(id As String, des As String)
-        Dim fn, istrue As String
+        Dim fn, isMake As String
         fn = "/" & Template.sitePath & "news/article/" & id & ".html"
         If Template.getAttr("MakeFileSet") = "1" Then
-            istrue = true
+            isMake = true
         Else
             If Fun.isExistFile(fn) Then
-                istrue = false
+                isMake = false
             Else
-                istrue = true
+                isMake = true
             End If
         End If
-        If istrue = true Then
+        If isMake = true Then
             Dim Arr1Value, Arr2Value As String
             Arr1Value = Template.Arr(1)
             Arr2Value = Template.Arr(2)

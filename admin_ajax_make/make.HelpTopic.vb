@@ -13,14 +13,14 @@ Partial Public Class make
             If stype = "site" Then makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeAllCustomList/////" & stype & ".html")
             Exit Sub
         End If
-        Dim classid As String, nextlink As String
+        Dim classid As String, filePath As String
         classid = Arr(id)
         Template.requestArrey("list/" & classid)
         Dim tPath As String = BrandTemplatePath("帮助/")
         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & tPath)
-        nextlink = "/" & Template.sitePath & "help/list/" & classid & ".html"
-        Template.createTextFile(Template.Content, nextlink, "")
-        Fun.echo("已生成：<a href='" & nextlink & "' target=""_blank"">" & nextlink & "</a><br/>")
+        filePath = "/" & Template.sitePath & "help/list/" & classid & ".html"
+        Template.createTextFile(Template.Content, filePath, "")
+        Fun.echo("已生成：<a href='" & filePath & "' target=""_blank"">" & filePath & "</a><br/>")
         ' The next request carries id + 1, with + applied before &, so id "2" gives "/3/". The
         ' 1000 passed here is the pause before it.
         makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>暂停1秒后继续生成", 1000, "?MakeHelpAllChannel/" & Template.Arr(1) & "/" & id + 1 & "///" & stype & ".html")
@@ -33,20 +33,20 @@ Partial Public Class make
             If stype = "site" Then makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeHelpIndex/////" & stype & ".html")
             Exit Sub
         End If
-        Dim classid As String, nextlink As String
+        Dim classid As String, filePath As String
         classid = Arr(id)
         Template.requestArrey("list/" & classid)
         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.BrandTemplatePath("专题/"))
-        nextlink = "/" & Template.sitePath & "topic/list/" & classid & ".html"
-        Template.createTextFile(Template.content, nextlink, "") '生成分类页
+        filePath = "/" & Template.sitePath & "topic/list/" & classid & ".html"
+        Template.createTextFile(Template.content, filePath, "") '生成分类页
         ' Arr(1) is reset to the value read on entry, so the next link carries the same path
         ' segment.
         Template.Arr(1) = ArrPath
-        Fun.echo("已生成：<a href='" & nextlink & "' target=""_blank"">" & nextlink & "</a><br/>")
+        Fun.echo("已生成：<a href='" & filePath & "' target=""_blank"">" & filePath & "</a><br/>")
         makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakeTopicAllChannel/" & Template.Arr(1) & "/" & id + 1 & "///" & stype & ".html")
     End Sub
     Sub MakeTopic()
-        Dim classid As String = Template.Arr(1), tmpFile As String
+        Dim classid As String = Template.Arr(1), filePath As String
         If Fun.isNul(classid) Then
             Fun.echo("请选择分类")
             Exit Sub
@@ -58,9 +58,9 @@ Partial Public Class make
         End If
         Template.Arr(0) = "list"
         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.BrandTemplatePath("专题/"))
-        tmpFile = "/" & Template.sitePath & "topic/list/" & classid & ".html"
-        Template.createTextFile(Template.content, tmpFile, "")
-        Fun.echo("专题页(" & tmpFile & ")生成完毕 <a target='_blank' href='" & tmpFile & "'><font color=red>浏览专题页</font></a><br/>")
+        filePath = "/" & Template.sitePath & "topic/list/" & classid & ".html"
+        Template.createTextFile(Template.content, filePath, "")
+        Fun.echo("专题页(" & filePath & ")生成完毕 <a target='_blank' href='" & filePath & "'><font color=red>浏览专题页</font></a><br/>")
     End Sub
 
  End Class

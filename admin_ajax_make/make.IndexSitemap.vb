@@ -2,8 +2,8 @@ Partial Public Class make
 
     Public Sub MakeIndex(ByVal action As String)
 
-        Dim Arr, url, filePath, indexLink As String
-        Arr = Template.Arr(5)
+        Dim makeType, url, filePath, indexLink As String
+        makeType = Template.Arr(5)
         filePath = "/" & Template.sitePath
         url = ""
         indexLink = ""
@@ -11,31 +11,31 @@ Partial Public Class make
             Case "MakeIndex"
                 indexLink = "/首页.html"
                 filePath = filePath & "index" & Template.fileSuffix
-                url = "?MakeVideoIndex/////" & Arr & ".html"
+                url = "?MakeVideoIndex/////" & makeType & ".html"
             Case "MakeVideoIndex"
                 indexLink = "/视频/首页.html"
                 filePath = filePath & "video/index" & Template.fileSuffix
-                url = "?MakeVideoAllChannel/////" & Arr & ".html"
+                url = "?MakeVideoAllChannel/////" & makeType & ".html"
             Case "MakeNewsIndex"
                 indexLink = "/新闻/首页.html"
                 filePath = filePath & "news/index" & Template.fileSuffix
-                url = "?MakeNewsAllChannel/////" & Arr & ".html"
+                url = "?MakeNewsAllChannel/////" & makeType & ".html"
             Case "MakePhotoIndex"
                 indexLink = "/图片/首页.html"
                 filePath = filePath & "photo/index" & Template.fileSuffix
-                url = "?MakePhotoAllChannel/////" & Arr & ".html"
+                url = "?MakePhotoAllChannel/////" & makeType & ".html"
             Case "MakeProductIndex"
                 indexLink = "/商品/首页.html"
                 filePath = filePath & "product/index" & Template.fileSuffix
-                url = "?MakeProductAllChannel/////" & Arr & ".html"
+                url = "?MakeProductAllChannel/////" & makeType & ".html"
             Case "MakeTopicIndex"
                 indexLink = "/专题/首页.html"
                 filePath = filePath & "topic/index" & Template.fileSuffix
-                url = "?MakeTopicAllChannel/////" & Arr & ".html"
+                url = "?MakeTopicAllChannel/////" & makeType & ".html"
             Case "MakeHelpIndex"
                 indexLink = "/帮助/首页.html"
                 filePath = filePath & "help/index" & Template.fileSuffix
-                url = "?MakeHelpAllChannel/////" & Arr & ".html"
+                url = "?MakeHelpAllChannel/////" & makeType & ".html"
             Case "MakeClubIndex"
                 indexLink = "/论坛/首页.html"
                 filePath = filePath & "club/index" & Template.fileSuffix
@@ -45,7 +45,7 @@ Partial Public Class make
         Template.createTextFile(Template.Content, filePath)
         Fun.echo("首页(" & filePath & ")生成完毕 <a target='_blank' href='" & filePath & "'><font color=red>浏览首页</font></a>")
 
-        Select Case Arr
+        Select Case makeType
             Case "site", "video", "news", "photo", "product", "SiteDay", "VideoDay", "NewsDay", "PhotoDay", "ProductDay"
                 If url <> "" Then makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, url)
         End Select

@@ -3,13 +3,13 @@ Imports System.Web
 Partial Public Class make
     '所有新闻
     Public Sub MakeNewsAllArticle()
-        Dim sTypeId As String, sTypeIdSql As String, sCount As Integer
+        Dim makeType As String, sql As String, sCount As Integer
         Dim toPage As Integer, page As String
-        Dim n As Object
+        Dim rs As Object
         Dim isMake As Boolean = True
         Dim makeMsg As String = ""
         Dim typeArg As String = Template.Arr(2), i As Integer
-        sTypeId = Template.Arr(5)
+        makeType = Template.Arr(5)
         ' Batch generation runs long, so the response is not cached and the script timeout is
         ' raised.
         HttpContext.Current.Response.CacheControl = "no-cache"
@@ -21,9 +21,9 @@ Partial Public Class make
             page = CLng(Template.Arr(1))
         End If
         If page = 1 Then
-            sTypeIdSql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0"
+            sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0"
         Else
-            sTypeIdSql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0"
+            sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0"
         End If
         ' Only articles not in the recycle bin are counted for the page total.
         sCount = conn.db("select count(*) from {pre}news where {pre}recycle=0", "count")
@@ -32,7 +32,7 @@ Partial Public Class make
                 makeMsg = "请选择新闻分类"
                 isMake = False
             Else
-                sTypeIdSql = sTypeIdSql & " and {pre}type in(" & Template.getTypeIds(typeArg, "") & ")"
+                sql = sql & " and {pre}type in(" & Template.getTypeIds(typeArg, "") & ")"
             End If
         End If
         If Not isMake Then Fun.die(makeMsg)
@@ -42,22 +42,22 @@ Partial Public Class make
         ' A page past the last one means the run is finished, so nothing is generated and it
         ' reports done.
         If page <= toPage Then
-            n = conn.db(sTypeIdSql, "records1")
-            n.PageSize = 5
-            n.AbsolutePage = page
+            rs = conn.db(sql, "records1")
+            rs.PageSize = 5
+            rs.AbsolutePage = page
             Fun.echo("<div class=""container"">共" & sCount & "条,正在生成页面,每页生成5条,当前是第<font color='red'>" & page & "</font>页,共<font color='red'>" & toPage & "</font>页。<hr style=""border:1px solid #DEEFFA""/>")
             For i = 1 To 5
-                If n.EOF Then Exit For
-                Call NewsArticle(n(0), n(1))
-                n.MoveNext()
+                If rs.EOF Then Exit For
+                Call NewsArticle(rs(0), rs(1))
+                rs.MoveNext()
             Next
-            n = Nothing
-            Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 1000, "?MakeNewsAllArticle/" & (page + 1) & "/" & typeArg & "///" & sTypeId & ".html")
+            rs = Nothing
+            Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>暂停1秒后继续生成", 1000, "?MakeNewsAllArticle/" & (page + 1) & "/" & typeArg & "///" & makeType & ".html")
         Else
             Fun.echo("已完成")
             ' Only a whole-site run ("site") goes on to the photo index channel.
-            If sTypeId = "site" Then
-                Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakePhotoIndex/////" & sTypeId & ".html")
+            If makeType = "site" Then
+                Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, "?MakePhotoIndex/////" & makeType & ".html")
             End If
         End If
 
@@ -65,27 +65,27 @@ Partial Public Class make
     Public Sub VideoMakeSelected()
         Dim i As Integer
         Dim KeyID As String
-        Dim a As String, aItem() As String, UaItem As String, p As String
+        Dim idList As String, ids() As String, lastIndex As String, savePath As String
         ' Spaces are removed first so an id list like "3, 7" still splits into clean ids.
-        a = Fun.replacestr(Fun.getForm("pre_id", "post"), " ", "")
-        aItem = Split(a, ",")
-        UaItem = UBound(aItem)
-        For i = 0 To UaItem
+        idList = Fun.replacestr(Fun.getForm("pre_id", "post"), " ", "")
+        ids = Split(idList, ",")
+        lastIndex = UBound(ids)
+        For i = 0 To lastIndex
             ' Entries that are not numbers are skipped rather than aborting the batch.
-            If Not Fun.isNum(aItem(i)) Then
+            If Not Fun.isNum(ids(i)) Then
                 Continue For
             End If
-            p = "/" & Template.sitePath & "video/article/" & aItem(i) & ".html"
+            savePath = "/" & Template.sitePath & "video/article/" & ids(i) & ".html"
 
             ' The template's request array must point at this article before parsing, since the
             ' page content is built from it.
-            Call Template.requestArrey("article/" & aItem(i))
+            Call Template.requestArrey("article/" & ids(i))
             Template.Arr(0) = "article"
-            Template.Arr(1) = aItem(i)
-            KeyID = aItem(i)
+            Template.Arr(1) = ids(i)
+            KeyID = ids(i)
             Call Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.VideoTemplatePath)
-            Call Template.createTextFile(Template.content, p, "")
-            Fun.echo("<a href='" & p & "' target=""_blank"">" & p & "</a>已生成。<br/>")
+            Call Template.createTextFile(Template.content, savePath, "")
+            Fun.echo("<a href='" & savePath & "' target=""_blank"">" & savePath & "</a>已生成。<br/>")
             ' The player page is generated after each article page.
             VideoPlay(KeyID, "")
         Next

@@ -50,7 +50,7 @@ Partial Public Class make
 
     Public Sub MakeAllCustomList()
 
-        Dim ArrNum As String = Template.Arr(5)
+        Dim makeType As String = Template.Arr(5)
         Dim CustomArr() As String = MG.getFileList("../../template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/自定义/")
         Dim ArrLen As String = UBound(CustomArr)
         Dim CustomTypeDir, CustomPath As String
@@ -64,7 +64,7 @@ Partial Public Class make
             Fun.echo("自定义页(" & CustomPath & ")生成完毕。<a target='_blank' href='" & CustomPath & "'><font color=red>浏览自定义页</font></a><br/>")
         Next
         Fun.echo("自定义页已全部生成完毕。")
-        If ArrNum = "site" Then
+        If makeType = "site" Then
             Template.load("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/模板/模板/生成选项_自动生成.html")
             Fun.echo(Template.content)
         End If
