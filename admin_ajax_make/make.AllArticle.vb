@@ -112,10 +112,6 @@ Partial Public Class make
             End If
         End If
         If isMake = true Then
-            Dim Arr1Value, Arr2Value As String
-            Arr1Value = Template.Arr(1)
-            Arr2Value = Template.Arr(2)
-
             Template.requestArrey("news/article/" & id)
             Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.NewsTemplatePath)
             Template.createTextFile(Template.content,fn)

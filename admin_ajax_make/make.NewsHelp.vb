@@ -131,8 +131,7 @@ Partial Public Class make
                 template_path = pre_name & "首页.html"
             Case Else
                 If Fun.isExistFile("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & pre_name & "自定义/" & Template.Arr(0) & ".html") Then
-                    Dim TemplatePathStr As String = pre_name & "自定义/"
-                    template_path = TemplatePathStr & Template.Arr(0) & ".html"
+                    template_path = pre_name & "自定义/" & Template.Arr(0) & ".html"
                 Else
                     template_path = pre_name & "错误404.html"
                 End If

@@ -10,8 +10,6 @@ Partial Public Class make
 		HttpContext.Current.Response.CacheControl="no-cache"
         HttpContext.Current.Server.ScriptTimeout=99999
 		
-		Dim tmp_echo As String
-		tmp_echo=""
         Dim channelIndex, pageNo, makeType, ChannelID, MaxPage, classId, filePath As String
         Dim ChannelList() As String
         Dim UbChannelList As String

@@ -100,9 +100,7 @@ Partial Public Class make
         If make Then
             Call PhotoMakePhoto(CInt(id))
             Call Template.requestArrey("article/" & id)
-            Dim url As String
-            url = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.PhotoTemplatePath
-            Call Template.parseIndex(url)
+            Call Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.PhotoTemplatePath)
             Call Template.createTextFile(Template.Content, filePath, "")
             Call Fun.echo("已生成内容页：<a href=""" & filePath & """ target=""_blank"">" & filePath & "</a><br/>")
         Else
