@@ -80,7 +80,7 @@ Partial Public Class system
 	
 	
 	Public Sub SMSSave()
-		Dim Enable,ID,Paycomplete,pwd,userReg,stry As String
+		Dim Enable,ID,Paycomplete,pwd,userReg,configXml As String
 
 		Enable=Fun.getForm("Enable","post")
 		ID=Fun.getForm("ID","post")
@@ -88,8 +88,8 @@ Partial Public Class system
 		userReg=Fun.getForm("userReg","post")
 		Paycomplete=Fun.getForm("Paycomplete","post")
 
-		stry = RowsetXml("Enable=""" & SecurityElement.Escape(Enable) & """ ID=""" & SecurityElement.Escape(ID) & """ pwd=""" & SecurityElement.Escape(pwd) & """ userReg=""" & SecurityElement.Escape(userReg) & """ Paycomplete=""" & SecurityElement.Escape(Paycomplete) & """")
-		Template.createTextFile(stry,"../../inc/SMS.config")
+		configXml = RowsetXml("Enable=""" & SecurityElement.Escape(Enable) & """ ID=""" & SecurityElement.Escape(ID) & """ pwd=""" & SecurityElement.Escape(pwd) & """ userReg=""" & SecurityElement.Escape(userReg) & """ Paycomplete=""" & SecurityElement.Escape(Paycomplete) & """")
+		Template.createTextFile(configXml,"../../inc/SMS.config")
 		Fun.alertMsg("保存成功",Fun.getRefer())
 	End Sub
 
@@ -145,21 +145,21 @@ Partial Public Class system
     End Sub
 
     Public Sub ManagerDelAll()
-        Dim id As String, idarr() As String, i, j As Integer, k As String
+        Dim idList As String, idarr() As String, i, j As Integer, username As String
         ' Spaces are removed first so "3, 5" splits into "3" and "5".
-        id = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")'提交id
-        idarr = Split (id,",")
+        idList = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")'提交id
+        idarr = Split (idList,",")
         j=ubound(idarr)
         For i=0 To j
-             k=conn.db("select {pre}username from {pre}manager where {pre}id=" & Val(idarr(i)),"execute")(0)
+             username=conn.db("select {pre}username from {pre}manager where {pre}id=" & Val(idarr(i)),"execute")(0)
              ' The caller's own account is skipped without a message, and the rest of the list is
              ' still deleted.
-             If k <> Fun.rCookie("pre_username") Then
+             If username <> Fun.rCookie("pre_username") Then
                  conn.db("delete from {pre}manager where {pre}id=" & Val(idarr(i)),"execute")
              End If
         Next
         ' The log records the whole submitted id list, including any id that was skipped.
-        admin.InsertLog(1, "糸统→糸统账号管理→ 批量删除（用户ID为：" & id & ")")
+        admin.InsertLog(1, "糸统→糸统账号管理→ 批量删除（用户ID为：" & idList & ")")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
