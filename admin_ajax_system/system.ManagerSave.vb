@@ -1,7 +1,7 @@
 Imports System.Web
 Partial Public Class system
     Public Sub ManagerSave()
-        Dim sysname As String = "", SQL As String, rsL, RS, rsstr As Object, n As String, AdminID, olevel, opwd, opwd2, comstate As String, i As Integer, LogStr As String
+        Dim SQL As String, rsL As Object, n As String, AdminID, olevel, opwd, opwd2, comstate As String, LogStr As String
         Dim AdminName As String = Fun.getForm("pre_username", "post")
         AdminID = Fun.getForm("pre_id", "post")
         olevel = Fun.replaceStr(Fun.getForm("pre_level", "post"), " ", "")
@@ -45,14 +45,14 @@ Partial Public Class system
         Fun.alertMsg("", Fun.getRefer())
     End Sub
     Public Sub TemplateAdminDelAll()
-        Dim AdminIDAll As String, i As Integer
+        Dim AdminIDAll As String
         AdminIDAll = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
         admin.DeleteTypeDelall(AdminIDAll)
         admin.ClearCache("Array_AdminType_Lists_All")
         Fun.alertMsg("", Fun.getRefer())
     End Sub
     Public Sub TemplateAdminMove()
-        Dim AdminIDAll, NewClassID As String, i As Integer
+        Dim AdminIDAll, NewClassID As String
         NewClassID = Fun.getForm("pre_upid_to", "post")
         AdminIDAll = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
         admin.UpdateTypeMove(AdminIDAll, NewClassID)
