@@ -78,13 +78,13 @@ Partial Public Class make
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
 
-        Dim Day As String
+        Dim days As String
         Dim rs As Object
         Dim Sql As String
-        Dim keep As String = Template.Arr(5)
-        Day = Template.Arr(1)
+        Dim makeType As String = Template.Arr(5)
+        days = Template.Arr(1)
 
-        Sql = "SELECT {pre}id,{pre}des FROM {pre}news where {pre}recycle=0 AND datediff('d',{pre}datetime,"&Fun.getconfig("SqlNowString")&")<"&Day+1
+        Sql = "SELECT {pre}id,{pre}des FROM {pre}news where {pre}recycle=0 AND datediff('d',{pre}datetime,"&Fun.getconfig("SqlNowString")&")<"&days+1
 
         rs = conn.db(Sql,"records1")
         Do While Not rs.EOF
@@ -94,8 +94,8 @@ Partial Public Class make
         rs.Close()
         rs = Nothing
 
-        Fun.echo(Day & "日内内容页，已全部生成")
-        If keep = "SiteDay" Then
+        Fun.echo(days & "日内内容页，已全部生成")
+        If makeType = "SiteDay" Then
             Call makeNextChannel("<br/>" & Fun.getRunTime() & "<br/>", 0, "?MakePhotoIndex/////SiteDay.html")
         End If
     End Sub

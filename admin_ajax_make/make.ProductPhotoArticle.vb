@@ -64,11 +64,11 @@ Partial Public Class make
 
     'kind 在 Arr(1) 日内的内容页; 每日生成(SiteDay)完成后转到 nextLink (空为结束)
     Sub MakeDaysView(ByVal kind As String, ByVal nextLink As String)
-        Dim days As String, keep As String, sql As String, records
+        Dim days As String, makeType As String, sql As String, records
         HttpContext.Current.Response.CacheControl = "no-cache"
         HttpContext.Current.Server.ScriptTimeout = 99999
         days = Template.Arr(1)
-        keep = Template.Arr(5)
+        makeType = Template.Arr(5)
         sql = "SELECT {pre}id FROM {pre}" & kind & " where {pre}recycle=0 AND datediff('d',{pre}datetime," & Fun.getconfig("SqlNowString") & ")<" & (days + 1)
         records = conn.db(sql, "records1")
         Do While Not records.EOF
@@ -78,7 +78,7 @@ Partial Public Class make
         records.Close
         records = Nothing
         Call Fun.echo(days & "日内内容页，已全部生成")
-        If keep = "SiteDay" And nextLink <> "" Then
+        If makeType = "SiteDay" And nextLink <> "" Then
             Call makeNextChannel("<br/>" & Fun.getRunTime & "<br/>", 0, nextLink)
         End If
     End Sub
