@@ -14,16 +14,16 @@ Partial Public Class user
         inceptUser = Fun.getForm("inceptUser", "post")
         If inceptUser = "" Then Fun.die("请填写目标用户名，注意区分大小写。")
         inceptUser = Replace(inceptUser, "'", "")
-        Dim arr, UserArr, Account
+        Dim arr, UserArr, n
         arr = Split(inceptUser, ",")
-        For Account = 0 To UBound(arr)
-            Sql = "Select {pre}eMail From {pre}User Where {pre}Name='" & arr(Account) & "'"
-            Dim Values
-            Values = conn.db(Sql, "records1")
+        For n = 0 To UBound(arr)
+            Sql = "Select {pre}eMail From {pre}User Where {pre}Name='" & arr(n) & "'"
+            Dim rs
+            rs = conn.db(Sql, "records1")
             Dim Errow
-            Errow = Not Values.eof
-            If Errow AndAlso Not Fun.isNul(Values(0)) Then
-                If MailTo(Values(0), Title, SenderName, Content, SendFile) = "OK" Then i = i + 1
+            Errow = Not rs.eof
+            If Errow AndAlso Not Fun.isNul(rs(0)) Then
+                If MailTo(rs(0), Title, SenderName, Content, SendFile) = "OK" Then i = i + 1
             End If
         Next
         Fun.alertMsg("已发送" & i & "封邮件!", Fun.getRefer())
@@ -72,13 +72,13 @@ Partial Public Class user
         sql = "select top 490 {pre}id,{pre}CompanyWeb,{pre}email,{pre}sendtime,{pre}sendemail from {pre}Client where datediff(""d"", """ & CDate(sendtime).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & """, {pre}sendtime)<=0"
         Dim rs1
         rs1 = conn.db(sql, "records3")
-        Dim rsEOF, rsPageSize As String
+        Dim rsCount, rsPageSize As String
 
         ClientArr_i = 2
         rsPageSize = ClientArr_i
         rs1.PageSize = rsPageSize
         If Not rs1.EOF Then                 '如果读取到数据
-            rsEOF = rs1.recordcount         '记录总数
+            rsCount = rs1.recordcount         '记录总数
             ' Sent clients leave the set (their sendtime becomes today), so the next batch is always
             ' the first page.
             Dim j As Integer
@@ -96,7 +96,7 @@ Partial Public Class user
             Next
             ' Clients done in this run against those done plus those left.
             If j > rsPageSize Then j = rsPageSize
-            Rateofprogress = Math.Round(((SendNum - 1) * rsPageSize + j) / ((SendNum - 1) * rsPageSize + rsEOF) * 100)
+            Rateofprogress = Math.Round(((SendNum - 1) * rsPageSize + j) / ((SendNum - 1) * rsPageSize + rsCount) * 100)
             If Rateofprogress > 100 Then Rateofprogress = 100
             Fun.echo(Rateofprogress)
         Else

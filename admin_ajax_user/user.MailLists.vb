@@ -4,7 +4,7 @@ Partial Class user
 
         Sub SaveMsg_100()
             Dim Rs As Object
-            Dim SendMail As String, MailTitle As String, MailContent As String, mailtemplate As String, PageNo As String, count As Integer
+            Dim SQL As String, MailTitle As String, MailContent As String, mailtemplate As String, PageNo As String, count As Integer
             Dim urlContent As String, sentNum As Integer
             Dim chkRS As String : chkRS = False
             count = 0
@@ -27,8 +27,8 @@ Partial Class user
 			  Fun.alertMsg("", "?SendMail.html")
 				Fun.die("请填写邮件的主题和内容!")
 			End If
-            SendMail = "Select m_mail From {pre}books Where m_hide=0 and m_send=0 Order By m_ID Desc"
-            Rs = conn.db(SendMail, "records1")
+            SQL = "Select m_mail From {pre}books Where m_hide=0 and m_send=0 Order By m_ID Desc"
+            Rs = conn.db(SQL, "records1")
             If Not Rs.eof Then
                 ' Each run handles five unsent addresses: the ones sent before are no longer in the
                 ' set, so they are always its first page.
@@ -61,7 +61,7 @@ Partial Class user
           Rs.Close() : Rs = Nothing
         End Sub
         Sub SaveMsg_0()
-            Dim Rs As Object, SendMail As String, MailTitle As String, MailContent As String, User_Position As Integer, sendfile As String, senderName As String
+            Dim Rs As Object, SQL As String, MailTitle As String, MailContent As String, Num As Integer, sendfile As String, senderName As String
             MailTitle = Fun.getForm("title", "post")
             MailContent = GetMailContent()
 
@@ -69,18 +69,18 @@ Partial Class user
             sendfile = Fun.getForm("sendfile", "post")
             If MailTitle = "" Or MailContent = "" Then Fun.die("请填写邮件的主题和内容!")
 
-            SendMail = "Select {pre}eMail From {pre}User Order By {pre}ID Desc"
-            Rs = conn.db(SendMail, "records1")
-            ' Only mails that went out are counted, so User_Position ends as the number of members
+            SQL = "Select {pre}eMail From {pre}User Order By {pre}ID Desc"
+            Rs = conn.db(SQL, "records1")
+            ' Only mails that went out are counted, so Num ends as the number of members
             ' mailed.
             Do While Not Rs.Eof
                 If Not Fun.isNul(Rs(0)) Then
-                    If MailTo(Rs(0), MailTitle, senderName, MailContent, sendfile) = "OK" Then User_Position = User_Position + 1
+                    If MailTo(Rs(0), MailTitle, senderName, MailContent, sendfile) = "OK" Then Num = Num + 1
                 End If
                  Rs.MoveNext()
             Loop
             Rs = Nothing
-            Fun.alertMsg("已发送" & User_Position & "封邮件!", Fun.getRefer())
+            Fun.alertMsg("已发送" & Num & "封邮件!", Fun.getRefer())
         End Sub
         Sub SaveMsg_1()
         Dim GroupID As String, Rs As Object, SQL As String, i As Integer, rsR As Object, E As String, MailTitle As String, MailContent As String, Num As Integer

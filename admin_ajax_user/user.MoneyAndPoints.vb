@@ -64,10 +64,10 @@ Sub SaveAddMoney()
 				else
 					' The money itself is taken by MoneyInOrOut below.
 					If ChargeType <> 1 Then   '如果是兑换天数的话
-						Dim e, c As String
-						e = rs(1)
-						c = e - DateDiff("D",rs(2),Now)
-						If c > 0 Then
+						Dim OldEdays, DaysLeft As String
+						OldEdays = rs(1)
+						DaysLeft = OldEdays - DateDiff("D",rs(2),Now)
+						If DaysLeft > 0 Then
 							rs(1) = rs(1) + Edays
 						Else   '如果之前的已经到期
 							rs(2) = Now

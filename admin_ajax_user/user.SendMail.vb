@@ -26,29 +26,29 @@ Partial Public Class user
 		' A failing step is skipped and execution continues; "OK" is returned only when Send answers
 		' True (silent makes a failed send answer False), so a missing object or a refused send gives "".
 		On Error Resume Next
-		Dim b As Object
+		Dim JMail As Object
 		Dim i As Integer
-		b = CreateObject("JMAIL.Message")
-		b.silent = True
-		b.Charset = "GB2312"
-		If Atta = "" Then b.ContentType = "text/html"
-		b.AddRecipient(Email)
-		b.From = Fromer
-		b.FromName = Sender
+		JMail = CreateObject("JMAIL.Message")
+		JMail.silent = True
+		JMail.Charset = "GB2312"
+		If Atta = "" Then JMail.ContentType = "text/html"
+		JMail.AddRecipient(Email)
+		JMail.From = Fromer
+		JMail.FromName = Sender
 		' Server login is set only when both name and password are non-empty.
-		If LoginName <> "" And LoginPass <> "" Then b.MailServerUserName = LoginName : b.MailServerPassword = LoginPass
-		b.Subject = Subject
-		b.Body = Content
-		b.HTMLBody = Content
+		If LoginName <> "" And LoginPass <> "" Then JMail.MailServerUserName = LoginName : JMail.MailServerPassword = LoginPass
+		JMail.Subject = Subject
+		JMail.Body = Content
+		JMail.HTMLBody = Content
 		Dim webatt As String()
 		webatt = Split(Atta, ",")
 		For i = 0 To UBound(webatt)
-			If Trim(webatt(i)) <> "" Then b.AddAttachment(HttpContext.Current.Server.MapPath(Trim(webatt(i))))
+			If Trim(webatt(i)) <> "" Then JMail.AddAttachment(HttpContext.Current.Server.MapPath(Trim(webatt(i))))
 		Next
-		b.Priority = 1
-		Dim Sent As Boolean = b.Send(MailAddress)
-		b.Close()
-		b = Nothing
+		JMail.Priority = 1
+		Dim Sent As Boolean = JMail.Send(MailAddress)
+		JMail.Close()
+		JMail = Nothing
 		SendMail = IIf(Sent, "OK", "")
 	End Function
 

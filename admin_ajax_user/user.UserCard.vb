@@ -83,14 +83,14 @@ Partial Class user
 	End Sub
 
 	Public Sub UserCardDel()
-		Dim UserInfoID As String
-		UserInfoID = Fun.getForm("pre_id", "post")
-		UserInfoID = Fun.replaceStr(UserInfoID, " ", "")
+		Dim CardIDs As String
+		CardIDs = Fun.getForm("pre_id", "post")
+		CardIDs = Fun.replaceStr(CardIDs, " ", "")
 		' The delete and the log entry run only if the ID list passes isNum after spaces are
 		' removed.
-		If Fun.isNum(UserInfoID) Then
-			conn.db("DELETE FROM {pre}usercard WHERE {pre}ID in(" & UserInfoID & ")", "execute")
-			MG.InsertLog(1, "用户→充值卡管理→批量删除(充值卡ID为:" & UserInfoID & ") ")
+		If Fun.isNum(CardIDs) Then
+			conn.db("DELETE FROM {pre}usercard WHERE {pre}ID in(" & CardIDs & ")", "execute")
+			MG.InsertLog(1, "用户→充值卡管理→批量删除(充值卡ID为:" & CardIDs & ") ")
 		End If
 		Fun.alertMsg("", Fun.getRefer())
 	End Sub

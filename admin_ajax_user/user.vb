@@ -61,37 +61,37 @@ Partial Public Class user
 
 
     Sub ClientSave()
-        Dim ConStr As String
-        Dim AggStr, ContractArr(6) As String
-        ContractArr(0) = Fun.getForm("contact", "post")
-        ContractArr(1) = Fun.getForm("email", "post")
-        ContractArr(2) = Fun.getForm("Fixed", "post")
-        ContractArr(3) = Fun.getForm("mobile", "post")
-        ContractArr(4) = Fun.getForm("CompanyWeb", "post")
-        ContractArr(5) = Fun.getForm("fromurl", "post")
-        ContractArr(6) = Fun.getForm("address", "post")
+        Dim SQL As String
+        Dim DoType, ContactArr(6) As String
+        ContactArr(0) = Fun.getForm("contact", "post")
+        ContactArr(1) = Fun.getForm("email", "post")
+        ContactArr(2) = Fun.getForm("Fixed", "post")
+        ContactArr(3) = Fun.getForm("mobile", "post")
+        ContactArr(4) = Fun.getForm("CompanyWeb", "post")
+        ContactArr(5) = Fun.getForm("fromurl", "post")
+        ContactArr(6) = Fun.getForm("address", "post")
         For i As Integer = 0 To 6
             ' Doubling each single quote keeps the value inside its quoted SQL literal; all seven
             ' fields, indexes 0 to 6, pass through here.
-            ContractArr(i) = Replace(ContractArr(i), "'", "''")
+            ContactArr(i) = Replace(ContactArr(i), "'", "''")
         Next
 
-        AggStr = Template.Arr(1)
+        DoType = Template.Arr(1)
         ' Any value other than "add" or "edit" writes nothing.
-        Select Case AggStr
+        Select Case DoType
             '添加
             Case "add"
-                ConStr = "insert into {pre}Client({pre}contact,{pre}email,{pre}Fixed,{pre}mobile,{pre}CompanyWeb,{pre}fromurl,{pre}address) values ('" & ContractArr(0) & "','" & ContractArr(1) & "','" & ContractArr(2) & "','" & ContractArr(3) & "','" & ContractArr(4) & "','" & ContractArr(5) & "','" & ContractArr(6) & "')"
-                conn.db(ConStr, "execute")
+                SQL = "insert into {pre}Client({pre}contact,{pre}email,{pre}Fixed,{pre}mobile,{pre}CompanyWeb,{pre}fromurl,{pre}address) values ('" & ContactArr(0) & "','" & ContactArr(1) & "','" & ContactArr(2) & "','" & ContactArr(3) & "','" & ContactArr(4) & "','" & ContactArr(5) & "','" & ContactArr(6) & "')"
+                conn.db(SQL, "execute")
                 ' The message names the company web field, index 4, not the contact.
-                Fun.alertMsg("恭喜," & ContractArr(4) & "客户添加成功!", Fun.getRefer)
+                Fun.alertMsg("恭喜," & ContactArr(4) & "客户添加成功!", Fun.getRefer)
                 '修改
             Case "edit"
-                ConStr = "{pre}contact='" & ContractArr(0) & "',{pre}Email='" & ContractArr(1) & "',{pre}Fixed='" & ContractArr(2) & "',{pre}mobile='" & ContractArr(3) & "',{pre}CompanyWeb='" & ContractArr(4) & "',{pre}fromurl='" & ContractArr(5) & "',{pre}address='" & ContractArr(6) & "'"
+                SQL = "{pre}contact='" & ContactArr(0) & "',{pre}Email='" & ContactArr(1) & "',{pre}Fixed='" & ContactArr(2) & "',{pre}mobile='" & ContactArr(3) & "',{pre}CompanyWeb='" & ContactArr(4) & "',{pre}fromurl='" & ContactArr(5) & "',{pre}address='" & ContactArr(6) & "'"
 
                 ' The id keeps only its digits, so "12a" updates row 12.
-                conn.db(("update {pre}Client set " & ConStr) & " where {pre}id=" & Regex.Replace(CStr(Template.Arr(2) & ""), "[^0-9]", ""), "execute")
-                Fun.alertMsg("恭喜," & ContractArr(4) & "客户修改成功!", Fun.getRefer)
+                conn.db(("update {pre}Client set " & SQL) & " where {pre}id=" & Regex.Replace(CStr(Template.Arr(2) & ""), "[^0-9]", ""), "execute")
+                Fun.alertMsg("恭喜," & ContactArr(4) & "客户修改成功!", Fun.getRefer)
         End Select
 
     End Sub
@@ -107,50 +107,50 @@ Partial Public Class user
     End Sub
 
     Sub DelUser()
-        Dim ConStr, ID As String
+        Dim SQL, ID As String
         ID = Template.Arr(1)
         ' Only digits and commas remain; a comma selects the IN form, so "3,5x" deletes ids 3 and
         ' 5.
         ID = Regex.Replace(ID & "", "[^0-9,]", "")
         If InStr(ID, ",") > 0 Then
-            ConStr = "delete from {pre}User where {pre}ID in (" & ID & ")"
+            SQL = "delete from {pre}User where {pre}ID in (" & ID & ")"
         Else
-            ConStr = "delete from {pre}User where {pre}ID=" & ID
+            SQL = "delete from {pre}User where {pre}ID=" & ID
         End If
-        conn.db(ConStr, "execute")
+        conn.db(SQL, "execute")
         ' An empty message just returns to the referring page.
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
 
     Sub locked()
-        Dim ConStr, ID As String
+        Dim SQL, ID As String
         ID = Template.Arr(1)
         ' Spaces survive this filter and are removed only when building the list, so "3, 5"
         ' becomes "3,5".
         ID = Regex.Replace(ID & "", "[^0-9, ]", "")
         If InStr(ID, ",") > 0 Then
             ID = Replace(ID, " ", "")
-            ConStr = "Update {pre}User set {pre}locked=1 where {pre}ID in (" & ID & ")"
+            SQL = "Update {pre}User set {pre}locked=1 where {pre}ID in (" & ID & ")"
         Else
-            ConStr = "Update {pre}User set {pre}locked=1 where {pre}ID=" & ID
+            SQL = "Update {pre}User set {pre}locked=1 where {pre}ID=" & ID
         End If
-        conn.db(ConStr, "execute")
+        conn.db(SQL, "execute")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
     Sub Unlocked()
-        Dim ConStr, ID As String
+        Dim SQL, ID As String
         ID = Template.Arr(1)
         ' Same filtering as locking; only the locked flag value differs.
         ID = Regex.Replace(ID & "", "[^0-9, ]", "")
         If InStr(ID, ",") > 0 Then
             ID = Replace(ID, " ", "")
-            ConStr = "Update {pre}User set {pre}locked=0 where {pre}ID in (" & ID & ")"
+            SQL = "Update {pre}User set {pre}locked=0 where {pre}ID in (" & ID & ")"
         Else
-            ConStr = "Update {pre}User set {pre}locked=0 where {pre}ID=" & ID
+            SQL = "Update {pre}User set {pre}locked=0 where {pre}ID=" & ID
         End If
-        conn.db(ConStr, "execute")
+        conn.db(SQL, "execute")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
