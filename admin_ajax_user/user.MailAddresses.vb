@@ -20,9 +20,7 @@ Partial Public Class user
             Sql = "Select {pre}eMail From {pre}User Where {pre}Name='" & arr(n) & "'"
             Dim rs
             rs = conn.db(Sql, "records1")
-            Dim Errow
-            Errow = Not rs.eof
-            If Errow AndAlso Not Fun.isNul(rs(0)) Then
+            If Not rs.eof AndAlso Not Fun.isNul(rs(0)) Then
                 If MailTo(rs(0), Title, SenderName, Content, SendFile) = "OK" Then i = i + 1
             End If
         Next
@@ -59,7 +57,7 @@ Partial Public Class user
         Fun.echo(100)
     End Sub
     Sub SaveMsg_4()
-        Dim i, ClientArr_i, sendemail, rs
+        Dim i, sendemail, rs
         Dim SendNum, SenderTitle, SenderContent, SenderName, sendtime, sql As String
         Dim Rateofprogress As String
         SendNum = Template.Arr(2) : If SendNum = "" Then : SendNum = 1 : Else : SendNum = CLng(Template.Arr(2)) : End If
@@ -74,8 +72,7 @@ Partial Public Class user
         rs1 = conn.db(sql, "records3")
         Dim rsCount, rsPageSize As String
 
-        ClientArr_i = 2
-        rsPageSize = ClientArr_i
+        rsPageSize = 2
         rs1.PageSize = rsPageSize
         If Not rs1.EOF Then                 '如果读取到数据
             rsCount = rs1.recordcount         '记录总数
