@@ -2,8 +2,8 @@ Partial Class shop
 
     Sub DoBankPay()
         Dim rs, rs1, rs2 As Object
-        Dim TotalMoney, PayOrderStatus, Title, Msg As String
-        Dim ID, PayMoney, ThisPayMoney, PayDate, PayRemark, temp As String
+        Dim OldStatus, OldMoneyReceipt, Email, Msg As String
+        Dim ID, PayMoney, ThisPayMoney, PayDate, PayRemark, ContactMan As String
         Dim SendMessageToUser, SendMailToUser As String
         Dim IdValue As Long
         ID = Template.Arr(1)
@@ -34,7 +34,7 @@ Partial Class shop
                 PayRemark = "支付订单费用，订单号：" & rs(0)
             End If
             ' Holds the amount received before this payment, for the check below.
-            PayOrderStatus = rs(1)
+            OldMoneyReceipt = rs(1)
             ' Caps the received amount at the order total. For example, 80 received plus 50 paid
             ' against a total of 100 stores 100.
             If Math.Round(CDbl(rs(1)) + PayMoney, 2) > Math.Round(CDbl(rs(2)), 2) Then
@@ -42,13 +42,13 @@ Partial Class shop
             Else
                 rs(1) = CDbl(rs(1)) + PayMoney
             End If
-            ' TotalMoney keeps the order's Status from before this payment: stock goes down only once.
-            TotalMoney = CStr(CLng(rs(3)))
+            ' OldStatus keeps the order's Status from before this payment: stock goes down only once.
+            OldStatus = CStr(CLng(rs(3)))
             rs(3) = 1
             rs(4) = Now
             rs.Update()
-            Title = rs(5)
-            If CLng(rs(1)) >= CLng(rs(2)) And CLng(PayOrderStatus) = 0 Then
+            Email = rs(5)
+            If CLng(rs(1)) >= CLng(rs(2)) And CLng(OldMoneyReceipt) = 0 Then
                 ThisPayMoney = rs(2)
             Else
                 ThisPayMoney = PayMoney
@@ -65,17 +65,17 @@ Partial Class shop
                 End If
             End If
             rs.Update()
-            temp = rs(7)
+            ContactMan = rs(7)
             If SendMessageToUser = "1" And rs(8) <> "游客" Then
             End If
-            If SendMailToUser = "1" And Title <> "" Then
+            If SendMailToUser = "1" And Email <> "" Then
             End If
             Msg = "恭喜你！保存汇款信息成功！"
             rs1 = conn.db("select {pre}id,{pre}name from {pre}product where {pre}id in(select {pre}proid from {pre}OrderItem where {pre}orderid=" & rs(9) & ")", "records1")
             Do While Not rs1.eof
                 rs2 = conn.db("select {pre}amount,{pre}attrid from {pre}orderitem where {pre}orderid=" & rs(9) & " and {pre}proid=" & rs1(0), "records1")
                 If Not rs2.eof Then
-                    If TotalMoney <> 1 Then
+                    If OldStatus <> 1 Then
                         ' A non-zero attrid sends the reduction to the specification row instead
                         ' of the product total.
                         If rs2(1) <> 0 Then

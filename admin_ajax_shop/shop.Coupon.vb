@@ -1,6 +1,6 @@
 partial Public Class shop
 	Public Sub PubByUserSave()
-		Dim i As Integer, Sql, CouponID, UserList As String
+		Dim i As Integer, Sql, FaceValue, UserList As String
 		UserList = Fun.getForm("user","post")
 		' Spaces are removed first, so "a, b" splits cleanly and an all-space list counts as
 		' empty.
@@ -9,12 +9,12 @@ partial Public Class shop
 			Fun.die("对不起,您没有选择用户")
 		Else
 			Dim arrUserList As String() : arrUserList = Split(UserList, ",")
-			Dim TargetID As String : TargetID = Int(Template.Arr(1))
-			CouponID = conn.db("Select top 1 {pre}FaceValue From {pre}ShopCoupon Where {pre}ID=" & TargetID, "execute")(0)
+			Dim CouponID As String : CouponID = Int(Template.Arr(1))
+			FaceValue = conn.db("Select top 1 {pre}FaceValue From {pre}ShopCoupon Where {pre}ID=" & CouponID, "execute")(0)
 			For i = 0 To UBound(arrUserList)
 				' Each user gets a fresh code, and AvailableMoney starts at the coupon's face
 				' value.
-				Sql = "insert into {pre}ShopCouponUser({pre}CouponID,{pre}CouponNum,{pre}UserName,{pre}UseFlag,{pre}AddDate,{pre}AvailableMoney) values (" & TargetID & ",'" & GetCouponNum() & "','" & Replace(arrUserList(i), "'", "''") & "',0," & Fun.getconfig("SqlNowString") & "," & CouponID & ")"
+				Sql = "insert into {pre}ShopCouponUser({pre}CouponID,{pre}CouponNum,{pre}UserName,{pre}UseFlag,{pre}AddDate,{pre}AvailableMoney) values (" & CouponID & ",'" & GetCouponNum() & "','" & Replace(arrUserList(i), "'", "''") & "',0," & Fun.getconfig("SqlNowString") & "," & FaceValue & ")"
 				conn.db(Sql, "execute")
 			Next
 			' After the loop i is UBound + 1, the number of users; three names give 3.

@@ -6,7 +6,7 @@ Partial Class shop
     ''' the order row is read or changed.
     ''' </summary>
     Public Sub DoSaveInvoice()
-        Dim strOrderID, strClientName, strHandlerName, RID, strInvoiceType, strInvoiceContent, strInvoiceDate, strInvoiceNum, strMoneyTotal, strInvoiceTitle, strInvoiceCode, strInvoiceAddress, strInvoiceTel, strInvoiceBank, strInvoiceBankCard, strSendMail As String
+        Dim strContactMan, strEmail, strHandlerName, RID, strInvoiceType, strInvoiceContent, strInvoiceDate, strInvoiceNum, strMoneyTotal, strInvoiceTitle, strInvoiceCode, strInvoiceAddress, strInvoiceTel, strInvoiceBank, strInvoiceBankCard, strSendMail As String
         Dim rs, rsInvoice As Object
         Dim SendMailState, SendMsgState, strSuccMsg As String
 
@@ -51,8 +51,8 @@ Partial Class shop
             ' update.
             rs(0) = 1
             rs.update()
-            strClientName = rs(1)
-            strOrderID = rs(2)
+            strEmail = rs(1)
+            strContactMan = rs(2)
             ' This query is opened only to append a row. Indexes 0 to 15 follow its column list.
             rsInvoice = conn.db("Select top 1 {pre}UserName,{pre}ClientName,{pre}OrderID,{pre}InvoiceType,{pre}InvoiceNum,{pre}InvoiceContent,{pre}InvoiceDate,{pre}InputTime,{pre}MoneyTotal,{pre}Inputer,{pre}HandlerName,{pre}InvoiceCode,{pre}InvoiceAddress,{pre}InvoiceTel,{pre}InvoiceBank,{pre}InvoiceBankCard From {pre}LogInvoice", "records3")
             rsInvoice.AddNew()
@@ -85,7 +85,7 @@ Partial Class shop
             IF SendMsgState = 1 And Trim(rs(3)) <> "游览" THEN
 
             End If
-            IF SendMailState = 1 And strClientName <> "" THEN
+            IF SendMailState = 1 And strEmail <> "" THEN
 
             End If
             strSendMail = ""
@@ -95,7 +95,7 @@ Partial Class shop
                 strSuccMsg = strSuccMsg & "已经向" & rs(3) & "会员发送了一条站内短信，通知他已经开发票！"
             End If
             If strSendMail = "OK" Then
-                strSuccMsg = strSuccMsg & "已经向" & strClientName & "发送了一封邮件通知，通知他已经开发票！"
+                strSuccMsg = strSuccMsg & "已经向" & strEmail & "发送了一封邮件通知，通知他已经开发票！"
             End If
             ' rs is kept open until here because rs(3) is still read for the message.
             rs.Close()

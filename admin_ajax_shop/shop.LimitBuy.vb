@@ -5,10 +5,10 @@ Partial Public Class shop
 
     ''保存抢购任务
     Public Sub LimitBuySave()
-        Dim className, TemplateID, Intro, LimitBuyBeginTime, LimitBuyEndTime, LimitBuyPayTime, TaskType, Status, ID, AddDate As String '定义一个保存需要的变量
+        Dim TaskName, TemplateID, Intro, LimitBuyBeginTime, LimitBuyEndTime, LimitBuyPayTime, TaskType, Status, ID, AddDate As String '定义一个保存需要的变量
         Dim rs As Object
 
-        className = Fun.getForm("TaskName", "post") '定义一个变量 获取form表单中请求的TaskName的数据  
+        TaskName = Fun.getForm("TaskName", "post") '定义一个变量 获取form表单中请求的TaskName的数据  
 
         LimitBuyBeginTime = Fun.getForm("LimitBuyBeginTime", "post")
 
@@ -35,13 +35,13 @@ Partial Public Class shop
         If Not IsDate(AddDate) Then AddDate = Now()
 
 
-        If Fun.IsNul(className) Then conn.die("请输入任务名称!")
+        If Fun.IsNul(TaskName) Then conn.die("请输入任务名称!")
 
         Dim sql As String = "Select top 1 {pre}TaskName,{pre}LimitBuyBeginTime,{pre}LimitBuyEndTime,{pre}LimitBuyPayTime,{pre}TaskType,{pre}Intro,{pre}Status,{pre}AddDate,{pre}TemplateID,{pre}ID From {pre}ShopLimitBuy Where {pre}ID=" & ID
         rs = conn.db(sql, "records3") '执行查询记录 
 
         If rs.Eof Then rs.AddNEW() '如果记录集的指针Eof 向记录集添加新数据
-        rs(0) = className '设置记录集第一列的值为 className
+        rs(0) = TaskName '设置记录集第一列的值为 TaskName
         rs(1) = LimitBuyBeginTime
         rs(2) = LimitBuyEndTime
         rs(3) = LimitBuyPayTime

@@ -4,7 +4,7 @@ Partial Public Class shop
 
     '将选中的商品加入到订单
     Sub ProAddToOrder()
-        Dim Art As String = Template.Arr(1), Proids As String = Template.Arr(2)
+        Dim OrderID As String = Template.Arr(1), Proids As String = Template.Arr(2)
         If Proids = "" Then conn.die("对不起，您没有选择商品!")
         ' Only comma-separated whole numbers (spaces allowed, e.g. "3, 12,7") get past this check,
         ' because the list is put straight into the IN clause of the query.
@@ -16,11 +16,11 @@ Partial Public Class shop
         While Not rs.eof
 
             ' A new line is written only when this order has no order item row for this product.
-            sql1 = "select top 1 {pre}orderid,{pre}proid,{pre}PriceOriginal,{pre}Price,{pre}IsChangedBuy,{pre}LimitBuyTaskID,{pre}IsLimitBuy,{pre}RealPrice,{pre}Amount,{pre}AttributeCart,{pre}TotalPrice,{pre}BeginDate,{pre}ServiceTerm,{pre}PackID,{pre}BundleSaleProID from {pre}orderitem where {pre}proid=" & rs(0) & " and {pre}orderid=" & Fun.ChkClng(Art)
+            sql1 = "select top 1 {pre}orderid,{pre}proid,{pre}PriceOriginal,{pre}Price,{pre}IsChangedBuy,{pre}LimitBuyTaskID,{pre}IsLimitBuy,{pre}RealPrice,{pre}Amount,{pre}AttributeCart,{pre}TotalPrice,{pre}BeginDate,{pre}ServiceTerm,{pre}PackID,{pre}BundleSaleProID from {pre}orderitem where {pre}proid=" & rs(0) & " and {pre}orderid=" & Fun.ChkClng(OrderID)
             rs1 = conn.db(sql1, "records3")
             If rs1.eof Then
                 rs1.addnew()
-                rs1(0) = Art
+                rs1(0) = OrderID
                 rs1(1) = rs(0)
                 rs1(2) = rs(1)
                 ' Price, RealPrice and TotalPrice all take the member price. With Amount fixed at

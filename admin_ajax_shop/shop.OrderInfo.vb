@@ -42,7 +42,7 @@ Partial Class shop
     End Sub
 
     Sub DoPayMoney()
-        Dim f_user, f_FromMoney, f_ToMoney, PayDate, OrderID, Remark, SendMailToUser, SendMessageToUser As String
+        Dim f_TotalPrice, f_FromMoney, f_ToMoney, PayDate, OrderID, Remark, SendMailToUser, SendMessageToUser As String
         Dim rs, rs_cart As Object
         OrderID = Template.Arr(1)
         ' An empty order id becomes 0 so the later queries still get a value.
@@ -63,9 +63,9 @@ Partial Class shop
         While Not rs_cart.eof
             rs = conn.db("select top 1 {pre}Name,{pre}RealName from {pre}user where {pre}name='admin'", "records1")
             If Not rs.eof Then
-                f_user = rs_cart(0)
-                f_FromMoney = f_user * 100 / 100
-                f_ToMoney = f_user - f_FromMoney
+                f_TotalPrice = rs_cart(0)
+                f_FromMoney = f_TotalPrice * 100 / 100
+                f_ToMoney = f_TotalPrice - f_FromMoney
                 admin.MoneyInOrOut(rs(0), rs(1), f_FromMoney, 4, 1, PayDate, OrderID, Fun.rCookie("pre_username"), Remark, 0, 0, 0)
             End If
             rs.close()
@@ -86,15 +86,15 @@ Partial Class shop
     Sub DoModifyInfoSave()
         Dim ArrField() As String
         Dim n As Integer
-        Dim Province, ValuestrInt, ValueInt As String
-        Dim Valuestr As String = ""
-        ValuestrInt = ""
+        Dim Province, Valuestr, ValueInt As String
+        Dim ValuestrInt As String = ""
+        Valuestr = ""
         ArrField = Split("ContactMan,Address,Zip,Mobile,Email,QQ,Phone,ToCity,InvoiceContent,InvoiceCode,InvoiceAddress,InvoiceTel,InvoiceBank,InvoiceBankCard,Remark", ",")
         For n = 0 To UBound(ArrField)
             If n = 0 Then
-                ValuestrInt = "{pre}" & ArrField(n) & "='" & SafeSqlText(HttpContext.Current.Request.Form(ArrField(n))) & "'"
+                Valuestr = "{pre}" & ArrField(n) & "='" & SafeSqlText(HttpContext.Current.Request.Form(ArrField(n))) & "'"
             Else
-                ValuestrInt = ValuestrInt & ",{pre}" & ArrField(n) & "='" & SafeSqlText(HttpContext.Current.Request.Form(ArrField(n))) & "'"
+                Valuestr = Valuestr & ",{pre}" & ArrField(n) & "='" & SafeSqlText(HttpContext.Current.Request.Form(ArrField(n))) & "'"
             End If
         Next
         ' These columns are numeric and go in unquoted, so they are filtered to digits, and an
@@ -104,11 +104,11 @@ Partial Class shop
         For n = 0 To UBound(ArrField)
             ValueInt = SafeSqlIds(HttpContext.Current.Request.Form(ArrField(n)))
             If ValueInt = "" Then ValueInt = 0
-            Valuestr = Valuestr & ",{pre}" & ArrField(n) & "=" & ValueInt
+            ValuestrInt = ValuestrInt & ",{pre}" & ArrField(n) & "=" & ValueInt
         Next
         Province = HttpContext.Current.Request.Form("prov") & "[taldebex:1]" & HttpContext.Current.Request.Form("town") & "[taldebex:1]" & HttpContext.Current.Request.Form("city")
 
-        conn.db("update {pre}Order set " & ValuestrInt & Valuestr & ",{pre}province='" & SafeSqlText(Province) & "' where {pre}id=" & SafeSqlIds(Template.Arr(1)), "execute")
+        conn.db("update {pre}Order set " & Valuestr & ValuestrInt & ",{pre}province='" & SafeSqlText(Province) & "' where {pre}id=" & SafeSqlIds(Template.Arr(1)), "execute")
 
         Fun.alertMsg("恭喜，信息修改成功！", Fun.getRefer)
     End Sub
@@ -116,9 +116,9 @@ Partial Class shop
     Sub DeliveryType() '发货方式名称
         Select Case Template.Arr(1).ToString
             Case "edit" '修改
-                Dim rs As Object, idall As String
-                idall = "select {pre}id,{pre}name,{pre}orderid,{pre}enname from {pre}DeliveryType where {pre}ID in(" & SafeSqlIds(Fun.getForm("pre_id", "post")) & ")"
-                rs = conn.db(idall, "records3")
+                Dim rs As Object, sql As String
+                sql = "select {pre}id,{pre}name,{pre}orderid,{pre}enname from {pre}DeliveryType where {pre}ID in(" & SafeSqlIds(Fun.getForm("pre_id", "post")) & ")"
+                rs = conn.db(sql, "records3")
                 While Not rs.eof
                     ' Posted field names carry the row id as a suffix, e.g. Name5 and orderid5 for
                     ' row 5.

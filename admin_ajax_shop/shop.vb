@@ -48,7 +48,7 @@ Partial Public Class shop
 	End Sub
 
 Sub PubByxx()
-	Dim CouponID As String, [Type] As String, CouponNum As String, rs As Object
+	Dim CouponID As String, FaceValue As String, CouponNum As String, rs As Object
 	CouponID = Fun.ChkClng(Template.Arr(1))
 	CouponNum = Fun.ChkClng(Fun.getForm("Num","post"))
 	' A count of 0 stops here, before any coupon row is written.
@@ -58,7 +58,7 @@ Sub PubByxx()
 	If rs.Eof And rs.Bof Then
 		rs.Close() : rs = Nothing
 	Else
-		[Type] = rs(0)
+		FaceValue = rs(0)
 		rs.Close()
 		Dim i As Integer
 		' Each pass opens an empty recordset (Where 1=0) only to append one new row.
@@ -72,7 +72,7 @@ Sub PubByxx()
 			rs(4) = 0
 			rs(5) = Now
 			' Every generated coupon starts with the coupon's face value as its available money.
-			rs(6) = [Type]
+			rs(6) = FaceValue
 			rs.Update()
 			rs.Close()
 		Next
@@ -120,7 +120,7 @@ Sub ClientSignUp()
 End Sub
 
 Sub PubByUserGroupSave()
-	Dim CouponID As String, GroupID As String, n As Integer, CouponNum As String, rs As Object, rs2 As Object, sql2 As String
+	Dim CouponID As String, GroupID As String, n As Integer, FaceValue As String, rs As Object, rs2 As Object, sql2 As String
 	CouponID = Fun.ChkClng(Template.Arr(1))
 	GroupID = Fun.getForm("GroupID","post")
 	' Only comma-separated whole numbers, such as "3, 5,7", reach the IN list.
@@ -130,12 +130,12 @@ Sub PubByUserGroupSave()
 		rs2 = conn.db("Select {pre}Name From {pre}User Where {pre}GroupID in(" & GroupID & ")","records1")
 		rs = conn.db("Select top 1 {pre}FaceValue From {pre}ShopCoupon Where {pre}ID=" & CouponID,"records1")
 		If rs.eof Then rs.Close() : rs = Nothing : Exit Sub
-		CouponNum = rs(0)
+		FaceValue = rs(0)
 		rs.Close()
 		Do While Not rs2.eof
 			n = n + 1
 			' Single quotes in the user name are doubled to fit the quoted SQL string.
-			sql2 = "insert into {pre}ShopCouponUser({pre}CouponID,{pre}CouponNum,{pre}UserName,{pre}UseFlag,{pre}AddDate,{pre}AvailableMoney) values (" & CouponID & ",'" & GetCouponNum() & "','" & Replace(rs2(0) & "", "'", "''") & "',0," & Fun.getconfig("SqlNowString") & "," & CouponNum & ")"
+			sql2 = "insert into {pre}ShopCouponUser({pre}CouponID,{pre}CouponNum,{pre}UserName,{pre}UseFlag,{pre}AddDate,{pre}AvailableMoney) values (" & CouponID & ",'" & GetCouponNum() & "','" & Replace(rs2(0) & "", "'", "''") & "',0," & Fun.getconfig("SqlNowString") & "," & FaceValue & ")"
 			Call conn.db(sql2,"execute") : rs2.MoveNext()
 		Loop
 		rs2.Close() : rs2 = Nothing
