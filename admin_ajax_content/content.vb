@@ -1,106 +1,219 @@
-Imports System.Web
+Imports system.Data.SqlClient
 Partial Public Class content
-
-    '专题分类
-    Public Sub TemplateTopicMove()
-        Dim pre_id As String = Fun.getForm("pre_upid_to", "post")
-        ' Spaces are stripped from the posted ID list, but the target ID in pre_upid_to is
-        ' used as posted.
-        Dim name As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-
-        admin.UpdateTypeMove(name, pre_id)
-
-        ' Clear the cache only after the update, so the next read rebuilds from the changed
-        ' rows rather than the old list.
-        admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, "数据→专题助分类→专题分类管理→批量移动分类（将ID为：" & name & "移动到ID为" & pre_id & "）")
-        Fun.alertMsg("已经成功移动分类！", Fun.getRefer)
+    Sub New()
+        Template = New MainClass.MainClass_Template
+        Fun = New MainClass.MainClass_Fun
+        conn = New MainClass.MainClass_DB
+        admin = New admin_fun.admin_Global
+        Call init()
     End Sub
+    Sub init()
+        Template.requestArrey("")
+        Call New MainClass_Global.MainClass_Global().checkPower()
+        Select Case Template.Arr(0).ToString
+            Case "TemplateBrandAdd"
+                Call TemplateBrandAdd()
+            Case "TemplateBrandEdit"
+                Call TemplateBrandEdit()
+            Case "TemplateBrandHide"
+                Call TemplateBrandHide()
+            Case "TemplateBrandNoHide"
+                Call TemplateBrandNoHide()
+            Case "TemplateBrandMove"
+                Call TemplateBrandMove()
+            Case "TemplateBrandDelAll"
+                Call TemplateBrandDelAll()
+            Case "TemplateVideoAdd"
+                Call TemplateVideoAdd()
+            Case "TemplateVideoEdit"
+                Call TemplateVideoEdit()
+            Case "TemplateVideoHide"
+                Call TemplateVideoHide()
+            Case "TemplateVideoNoHide"
+                Call TemplateVideoNoHide()
+            Case "TemplateVideoMove"
+                Call TemplateVideoMove()
+            Case "TemplateVideoDelAll"
+                Call TemplateVideoDelAll()
+            Case "TemplateVideoDel"
+                Call TemplateVideoDel()
+            Case "TemplateVideoMerge"
+                Call TemplateVideoMerge()
+            Case "VideoRestore"
+                Call VideoRestore()
+            Case "VideoRecycle"
+                Call VideoDelAll("recycle")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "VideoDel"
+                Call VideoDelAll("del")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "VideoSetType"
+                Call VideoSetType()
+            Case "VideoSave"
+                Call VideoSave()
+            Case "DownVideoPic"
+                Call DownVideoPic()
+            Case "SetFirstImgSize"
+                Call SetFirstImgSize()
 
-    '批量取消隐藏
-    Public Sub TemplateTopicNoHide()
-        Dim Act As String, pre_id As String
-        ' An empty second route segment means a batch request, so the IDs come from the posted
-        ' pre_id list. Otherwise only that one routed ID is unhidden.
-        If Template.Arr(1) = "" Then
-            pre_id = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-            Act = "数据→专题分类→专题分类管理→批量取消隐藏（分类ID为：" & pre_id & "）"
-        Else
-            pre_id = Template.Arr(1)
-            Act = "数据→专题分类→专题分类管理→取消隐藏（分类ID为：" & pre_id & "）"
-        End If
-        ' The 0 here pairs with the 1 passed in TemplateTopicHide.
-        admin.UpdateTypeHide(0, pre_id)
-        admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, Act)
-        Fun.alertMsg("", Fun.getRefer)
+            Case "TemplateProductAdd"
+                Call TemplateProductAdd()
+            Case "TemplateProductEdit"
+                Call TemplateProductEdit()
+            Case "TemplateProductHide"
+                Call TemplateProductHide()
+            Case "TemplateProductNohide"
+                Call TemplateProductNohide()
+            Case "TemplateProductMove"
+                Call TemplateProductMove()
+            Case "TemplateProductDelall"
+                Call TemplateProductDelall()
+            Case "TemplateProductDel"
+                Call TemplateProductDel()
+            Case "TemplateProductMerge"
+                Call TemplateProductMerge()
+            Case "ProductRestore"
+                Call ProductRestore()
+            Case "ProductMakeSelected"
+                Template.runMode2 = True
+                Call ProductMakeSelected()
+            Case "ProductRecycle"
+                Call ProductDelAll("")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "ProductDelAll"
+                Call ProductDelAll("recycle")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "ProductMakeRadio"
+                Template.runMode2 = True
+                Call ProductMakeRadio()
+            Case "ProductSetType"
+                Call ProductSetType()
+            Case "ProductSave"
+                Call ProductSave()
+            Case "kbprice"
+                Call kbprice()
+            Case "TemplateNewsAdd"
+                Call TemplateNewsAdd()
+            Case "TemplateNewsEdit"
+                Call TemplateNewsEdit()
+            Case "TemplateNewsHide"
+                Call TemplateNewsHide()
+            Case "TemplateNewsNoHide"
+                Call TemplateNewsNoHide()
+            Case "TemplateNewsMove"
+                Call TemplateNewsMove()
+            Case "TemplateNewsDelAll"
+                Call TemplateNewsDelAll()
+            Case "TemplateNewsMerge"
+                Call TemplateNewsMerge()
+            Case "NewsSave"
+                Call NewsSave()
+            Case "NewsSetType"
+                Call NewsSetType()
+            Case "NewsRestore"
+                Call NewsRestore()
+            Case "NewsMakeSelected"
+                Template.runMode2 = True
+                Call NewsMakeSelected()
+            Case "NewsMakeRadio"
+                Template.runMode2 = True
+                Call NewsMakeRadio()
+            Case "NewsRecycle"
+                Call NewsDelAll("recycle")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "NewsDelAll"
+                Call NewsDelAll("del")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "NewsDesPicDown"
+                Call NewsDesPicDown()
+            Case "ImportPhoto"
+                Call ImportPhoto()
+            Case "NewsDesPicWater"
+                Call NewsDesPicWater()
+            Case "DownNewsPic"
+                Call DownNewsPic()
+            Case "TemplatePhotoAdd"
+                Call TemplatePhotoAdd()
+            Case "TemplatePhotoEdit"
+                Call TemplatePhotoEdit()
+            Case "TemplatePhotoHide"
+                Call TemplatePhotoHide()
+            Case "TemplatePhotoNoHide"
+                Call TemplatePhotoNoHide()
+            Case "TemplatePhotoMove"
+                Call TemplatePhotoMove()
+            Case "TemplatePhotoDelAll"
+                Call TemplatePhotoDelAll()
+            Case "TemplatePhotoDel"
+                Call TemplatePhotoDel()
+            Case "TemplatePhotoMerge"
+                Call TemplatePhotoMerge()
+            Case "PhotoRestore"
+                Call PhotoRestore()
+            Case "PhotoSave"
+                Call PhotoSave()
+            Case "PhotoSetType"
+                Call PhotoSetType()
+            Case "PhotoRecycle"
+                Call PhotoDelAll("recycle")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "PhotoDel"
+                Call PhotoDelAll("del")
+                Fun.alertMsg("", Fun.getRefer)
+            Case "PhotoPicWater"
+                Call PhotoPicWater()
+            Case "DownPhotoPic"
+                Call DownPhotoPic()
+            Case "MakeThumbnail"
+                Call MakeThumbnail()
+            Case "BatchAddImages"
+                Call BatchAddImages()
+
+            Case "TemplateHelpAdd"
+                Call TemplateHelpAdd()
+            Case "TemplateHelpEdit"
+                Call TemplateHelpEdit()
+            Case "TemplateHelpHide"
+                Call TemplateHelpHide()
+            Case "TemplateHelpNoHide"
+                Call TemplateHelpNoHide()
+            Case "TemplateHelpMove"
+                Call TemplateHelpMove()
+            Case "TemplateHelpDelAll"
+                Call TemplateHelpDelAll()
+            Case "TemplateHelpDel"
+                Call TemplateHelpDel()
+            Case "TemplateTopicAdd"
+                Call TemplateTopicAdd()
+            Case "TemplateTopicEdit"
+                Call TemplateTopicEdit()
+            Case "TemplateTopicHide"
+                Call TemplateTopicHide()
+            Case "TemplateTopicNoHide"
+                Call TemplateTopicNoHide()
+            Case "TemplateTopicMove"
+                Call TemplateTopicMove()
+            Case "TemplateTopicDelAll"
+                Call TemplateTopicDelAll()
+            Case "TemplateTopicDel"
+                Call TemplateTopicDel()
+        End Select
     End Sub
-
-    '批量隐藏
-    Public Sub TemplateTopicHide()
-        Dim Act As String, pre_id As String
-        ' This follows the same split as above: an empty route segment hides the posted batch,
-        ' and otherwise only the single routed ID is hidden.
-        If Template.Arr(1) = "" Then
-            pre_id = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-            Act = "数据→专题分类→专题分类管理→批量隐藏（分类ID为：" & pre_id & "）"
-        Else
-            pre_id = Template.Arr(1)
-            Act = "数据→专题分类→专题分类管理→隐藏（分类ID为：" & pre_id & "）"
-        End If
-        admin.UpdateTypeHide(1, pre_id)
-        admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, Act)
-        Fun.alertMsg("", Fun.getRefer)
-    End Sub
-
-    '专题点击修改
-    Public Sub TemplateTopicEdit()
-        '将空格全部替换为空
-        Dim taemp As String = Replace(Fun.getForm("pre_id", "post"), " ", "")
-        admin.UpdateTypeEdit(7, taemp)
-        admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, "数据→专题分类→专题分类管理→批量修改选中分类（分类ID为：" & taemp & "）")
-        Fun.alertMsg("", Fun.getRefer)
-    End Sub
-    '专题分类添加
-    Public Sub TemplateTopicAdd()
-        admin.InsertTypeAdd(7)
-        admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, "数据→专题分类→添加分类→添加")
-        Fun.alertMsg("", Fun.getRefer)
-    End Sub
-
-
-    '帮助单个删除
-    Public Sub TemplateHelpDel()
-        ' DeleteTypeDelall is a member of this partial class, not of admin.
+    Sub TemplateTopicDel()
         DeleteTypeDelall(Template.Arr(1))
-        admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→删除（分类ID为：" & Template.Arr(1) & "）")
+
+        admin.ClearCache("Array_TopicType_Lists_All")
+        admin.InsertLog(1, "数据→专题分类→专题分类管理→删除（分类ID为：" & Template.Arr(1) & "）")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
-    '帮助批量删除
-    Public Sub TemplateHelpDelAll()
-        Dim TopicDelID As String
-        TopicDelID = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-        DeleteTypeDelall(TopicDelID)
-        admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量删除（分类ID为：" & TopicDelID & "）")
-        Fun.alertMsg("", Fun.getRefer)
-    End Sub
+    Sub TemplateTopicDelAll()
+        Dim s As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+        DeleteTypeDelall(s)
 
-    '帮助批量移动
-    Public Sub TemplateHelpMove()
-        Dim pre_id As String = Fun.getForm("pre_upid_to", "post")
-        Dim name As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-        ' This shares UpdateTypeMove with topic moves. Only the cache key and the log text
-        ' tell help categories apart.
-        admin.UpdateTypeMove(name, pre_id)
-        admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量移动分类（将ID为：" & name & "移动到ID为" & pre_id & "）")
-        Fun.alertMsg("已经成功移动分类！", Fun.getRefer)
+        admin.ClearCache("Array_TopicType_Lists_All")
+        admin.InsertLog(1, "数据→专题分类→专题分类管理→批量删除（分类ID为：" & s & "）")
+        Fun.alertMsg("", Fun.getRefer)
     End Sub
 
 End Class
