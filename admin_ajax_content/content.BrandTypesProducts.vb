@@ -3,16 +3,16 @@ Imports System.Web
 Partial Public Class content
 
     Public Sub TemplateBrandNoHide()
-        Dim msg As String, TempID As String
+        Dim msg As String, ids As String
         ' An empty Template.Arr(1) means a batch action; posted ids such as "3, 5" become "3,5".
         If Template.Arr(1) = "" Then
-            TempID = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
-            msg = "数据→品牌分类→品牌分类管理→批量取消隐藏（分类ID为：" & TempID & "）"
+            ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+            msg = "数据→品牌分类→品牌分类管理→批量取消隐藏（分类ID为：" & ids & "）"
         Else
-            TempID = Template.Arr(1)
+            ids = Template.Arr(1)
             msg = "数据→品牌分类→品牌分类管理→取消隐藏（分类ID为：" & Template.Arr(1) & "）"
         End If
-        call admin.UpdateTypeHide(0, TempID)
+        call admin.UpdateTypeHide(0, ids)
         ' The cached brand list is cleared after the update so it is rebuilt with the new state.
         call admin.ClearCache("Array_BrandType_Lists_All")
         call admin.InsertLog(1, msg)
@@ -21,15 +21,15 @@ Partial Public Class content
 
 
     Public Sub TemplateBrandHide()
-        Dim msg As String, TempID As String
+        Dim msg As String, ids As String
         If Template.Arr(1) = "" Then
-            TempID = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
-            msg = "数据→品牌分类→品牌分类管理→批量隐藏（分类ID为：" & TempID & "）"
+            ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+            msg = "数据→品牌分类→品牌分类管理→批量隐藏（分类ID为：" & ids & "）"
         Else
-            TempID = Template.Arr(1)
-            msg = "数据→品牌分类→品牌分类管理→隐藏（分类ID为：" & TempID & "）"
+            ids = Template.Arr(1)
+            msg = "数据→品牌分类→品牌分类管理→隐藏（分类ID为：" & ids & "）"
         End If
-        call admin.UpdateTypeHide(1, TempID)
+        call admin.UpdateTypeHide(1, ids)
         call admin.ClearCache("array_BrandType_lists_all")
         call admin.InsertLog(1, msg)
         call Fun.alertMsg("", Fun.getRefer)

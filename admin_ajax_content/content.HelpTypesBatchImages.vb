@@ -48,12 +48,12 @@ Partial Public Class content
     '批量修改
     Sub TemplateHelpEdit()
 
-        Dim postArray As String
-        postArray = Replace(Fun.getForm("pre_id", "post")," ","")
+        Dim ids As String
+        ids = Replace(Fun.getForm("pre_id", "post")," ","")
 
-        admin.UpdateTypeEdit(6, postArray)
+        admin.UpdateTypeEdit(6, ids)
         admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量修改选中分类（分类ID为：" & postArray & "）")
+        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量修改选中分类（分类ID为：" & ids & "）")
         Fun.alertMsg("", Fun.getRefer())
 
     End Sub

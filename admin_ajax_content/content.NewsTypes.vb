@@ -3,22 +3,22 @@ Imports admin_fun
 Imports MainClass
 Partial Public Class content
     Public Sub TemplateNewsMerge()
-        Dim get1 As String = Fun.getForm("leftSelect", "post")
-        If Fun.isNul(get1) Then
+        Dim leftType As String = Fun.getForm("leftSelect", "post")
+        If Fun.isNul(leftType) Then
             Fun.die("请选择分类")
         End If
-        Dim get2 As String = Fun.getForm("rightSelect", "post")
-        If Fun.isNul(get2) Then
+        Dim rightType As String = Fun.getForm("rightSelect", "post")
+        If Fun.isNul(rightType) Then
             Fun.die("请选择分类")
         End If
-        Dim old_path As String = getTypePath(get1, "news")
-        ' Moves every article in category get1 into category get2; get1 itself stays. Val reads
+        Dim old_path As String = getTypePath(leftType, "news")
+        ' Moves every article in category leftType into category rightType; leftType itself stays. Val reads
         ' only leading digits, so "12abc" becomes 12 and non-numeric text becomes 0.
-        conn.db("update {pre}news set {pre}type=" & CLng(Val(get2)) & " where {pre}type=" & CLng(Val(get1)), "execute") '清空旧目录下的文章
+        conn.db("update {pre}news set {pre}type=" & CLng(Val(rightType)) & " where {pre}type=" & CLng(Val(leftType)), "execute") '清空旧目录下的文章
         ' Runs after the update so the next read rebuilds the cached category list from the new
         ' data.
         admin.ClearCache("Array_NewsType_Lists_All")
-        admin.InsertLog(1, "数据→新闻分类→合并分类→确认合并（将分类ID为：[" & get1 & "]的数据合并到分类ID为：[" & get2 & "]的分类中）")
+        admin.InsertLog(1, "数据→新闻分类→合并分类→确认合并（将分类ID为：[" & leftType & "]的数据合并到分类ID为：[" & rightType & "]的分类中）")
         Fun.alertMsg("", Fun.getRefer())
     End Sub
     '删除分类
@@ -77,10 +77,10 @@ Partial Public Class content
     End Sub
     Public Sub TemplateNewsEdit()
         ' Spaces are stripped so "3, 5" is passed on as "3,5".
-        Dim get1 As String = Replace(Fun.getForm("pre_id", "post"), " ", "")
-        admin.UpdateTypeEdit(1, get1)
+        Dim ids As String = Replace(Fun.getForm("pre_id", "post"), " ", "")
+        admin.UpdateTypeEdit(1, ids)
         admin.ClearCache("Array_NewsType_Lists_All")
-        admin.InsertLog(1, "数据→新闻分类→新闻分类管理→批量修改选中分类（分类ID为：" & get1 & "）")
+        admin.InsertLog(1, "数据→新闻分类→新闻分类管理→批量修改选中分类（分类ID为：" & ids & "）")
         Fun.alertMsg("", Fun.getRefer())
     End Sub
     Public Sub TemplateNewsAdd()

@@ -3,17 +3,17 @@ Partial Public Class content
 
     '专题分类
     Public Sub TemplateTopicMove()
-        Dim pre_id As String = Fun.getForm("pre_upid_to", "post")
+        Dim upid As String = Fun.getForm("pre_upid_to", "post")
         ' Spaces are stripped from the posted ID list, but the target ID in pre_upid_to is
         ' used as posted.
-        Dim name As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
+        Dim ids As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
 
-        admin.UpdateTypeMove(name, pre_id)
+        admin.UpdateTypeMove(ids, upid)
 
         ' Clear the cache only after the update, so the next read rebuilds from the changed
         ' rows rather than the old list.
         admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, "数据→专题助分类→专题分类管理→批量移动分类（将ID为：" & name & "移动到ID为" & pre_id & "）")
+        admin.InsertLog(1, "数据→专题助分类→专题分类管理→批量移动分类（将ID为：" & ids & "移动到ID为" & upid & "）")
         Fun.alertMsg("已经成功移动分类！", Fun.getRefer)
     End Sub
 
@@ -57,10 +57,10 @@ Partial Public Class content
     '专题点击修改
     Public Sub TemplateTopicEdit()
         '将空格全部替换为空
-        Dim taemp As String = Replace(Fun.getForm("pre_id", "post"), " ", "")
-        admin.UpdateTypeEdit(7, taemp)
+        Dim ids As String = Replace(Fun.getForm("pre_id", "post"), " ", "")
+        admin.UpdateTypeEdit(7, ids)
         admin.ClearCache("Array_TopicType_Lists_All")
-        admin.InsertLog(1, "数据→专题分类→专题分类管理→批量修改选中分类（分类ID为：" & taemp & "）")
+        admin.InsertLog(1, "数据→专题分类→专题分类管理→批量修改选中分类（分类ID为：" & ids & "）")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
     '专题分类添加
@@ -83,23 +83,23 @@ Partial Public Class content
 
     '帮助批量删除
     Public Sub TemplateHelpDelAll()
-        Dim TopicDelID As String
-        TopicDelID = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
-        DeleteTypeDelall(TopicDelID)
+        Dim ids As String
+        ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
+        DeleteTypeDelall(ids)
         admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量删除（分类ID为：" & TopicDelID & "）")
+        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量删除（分类ID为：" & ids & "）")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
     '帮助批量移动
     Public Sub TemplateHelpMove()
-        Dim pre_id As String = Fun.getForm("pre_upid_to", "post")
-        Dim name As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
+        Dim upid As String = Fun.getForm("pre_upid_to", "post")
+        Dim ids As String = Fun.replaceStr(Fun.getForm("pre_id", "post"), Chr(32), "")
         ' This shares UpdateTypeMove with topic moves. Only the cache key and the log text
         ' tell help categories apart.
-        admin.UpdateTypeMove(name, pre_id)
+        admin.UpdateTypeMove(ids, upid)
         admin.ClearCache("Array_HelpType_Lists_All")
-        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量移动分类（将ID为：" & name & "移动到ID为" & pre_id & "）")
+        admin.InsertLog(1, "数据→帮助分类→帮助分类管理→批量移动分类（将ID为：" & ids & "移动到ID为" & upid & "）")
         Fun.alertMsg("已经成功移动分类！", Fun.getRefer)
     End Sub
 

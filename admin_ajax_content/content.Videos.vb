@@ -45,17 +45,17 @@ Partial Class content
     End Sub
 
     Sub TemplateVideoMerge()
-        Dim id1, id2, path As String
-        id1 = Fun.getForm("leftSelect" ,"post")
-        If Fun.isNul(id1) Then Fun.die("请选择分类")
-        id2 = Fun.getForm("rightSelect" ,"post")
-        If Fun.isNul(id2) Then Fun.die("请选择分类")
+        Dim leftType, rightType, path As String
+        leftType = Fun.getForm("leftSelect" ,"post")
+        If Fun.isNul(leftType) Then Fun.die("请选择分类")
+        rightType = Fun.getForm("rightSelect" ,"post")
+        If Fun.isNul(rightType) Then Fun.die("请选择分类")
         ' Non-digits are stripped, so input with no digit left makes CInt fail.
-        id1 = Regex.Replace(id1 & "", "[^0-9]", "")
-        id2 = Regex.Replace(id2 & "", "[^0-9]", "")
-        path = getTypePath(CInt(id1) ,"video")
-        conn.db("update {pre}video set {pre}type=" & id2 & " where {pre}type=" & id1, "execute")
-        admin.InsertLog(1,"数据→视频分类→合并分类→确认合并（将分类ID为：[" & id1 & "]的数据合并到分类ID为：[" & id2 & "]的分类中）")
+        leftType = Regex.Replace(leftType & "", "[^0-9]", "")
+        rightType = Regex.Replace(rightType & "", "[^0-9]", "")
+        path = getTypePath(CInt(leftType) ,"video")
+        conn.db("update {pre}video set {pre}type=" & rightType & " where {pre}type=" & leftType, "execute")
+        admin.InsertLog(1,"数据→视频分类→合并分类→确认合并（将分类ID为：[" & leftType & "]的数据合并到分类ID为：[" & rightType & "]的分类中）")
         ' Cleared after the update so cached category lists are rebuilt from the changed data.
         admin.ClearCache("Array_VideoType_Lists_All")
         Fun.alertMsg("" ,Fun.getRefer())
@@ -66,12 +66,12 @@ Partial Class content
     ''' child "b" gives "a/b/"; an unknown id gives "".
     ''' </summary>
     Function getTypePath(id As Integer, by As String) As String
-        Dim i, id_id, id_do, id_en As Integer
+        Dim i, idIndex, upidIndex, ennameIndex As Integer
         Dim str As String
         Dim arr As String(,)
-        id_id = Fun.getTypeindex("{pre}id")
-        id_do = Fun.getTypeindex("{pre}upid")
-        id_en = Fun.getTypeindex("{pre}enname")
+        idIndex = Fun.getTypeindex("{pre}id")
+        upidIndex = Fun.getTypeindex("{pre}upid")
+        ennameIndex = Fun.getTypeindex("{pre}enname")
         str = ""
         id  = CLng(id)
         Select Case by
@@ -83,13 +83,13 @@ Partial Class content
             Case Else      : arr = conn.getVideoTypeLists()
         End Select
         For i= 0 to Ubound(arr,2)
-            If CLng(arr(id_id,i)) = id Then
+            If CLng(arr(idIndex,i)) = id Then
                 ' A upid of 0 marks a root and ends the recursion.
-                If CLng(arr(id_do,i))=0 Then
-                    str = arr(id_en,i) & "/"
+                If CLng(arr(upidIndex,i))=0 Then
+                    str = arr(ennameIndex,i) & "/"
                     Exit For
                 Else
-                    str = getTypePath(CInt(arr(id_do,i)) ,by) & arr(id_en,i) & "/"
+                    str = getTypePath(CInt(arr(upidIndex,i)) ,by) & arr(ennameIndex,i) & "/"
                 End If
             End If
         Next
@@ -113,12 +113,12 @@ Partial Class content
     End Sub
 
     Sub TemplateVideoMove()
-        Dim id1, id2 As String
-        id2 = Fun.getForm("pre_upid_to" ,"post")
-        id1 = Fun.replaceStr(Fun.getForm("pre_id" ,"post") ," ","")
-        admin.UpdateTypeMove(id1,id2)
+        Dim ids, upid As String
+        upid = Fun.getForm("pre_upid_to" ,"post")
+        ids = Fun.replaceStr(Fun.getForm("pre_id" ,"post") ," ","")
+        admin.UpdateTypeMove(ids,upid)
         admin.ClearCache("Array_VideoType_Lists_All")
-        admin.InsertLog(1,"数据→视频分类→视频分类管理→批量移动分类（将ID为："& id1 &"移动到ID为"& id2 &"）")
+        admin.InsertLog(1,"数据→视频分类→视频分类管理→批量移动分类（将ID为："& ids &"移动到ID为"& upid &"）")
         Fun.alertMsg("已经成功移动分类！" ,Fun.getRefer())
     End Sub
 
