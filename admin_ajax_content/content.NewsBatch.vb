@@ -4,40 +4,40 @@ Imports System.Text.RegularExpressions
 Partial Public Class content
 
     Public Sub downSingleDesPic(ByVal des As String, ByVal id As String)
-        Dim SaveUrl As String
+        Dim saved As String
         Dim i As Integer
-        Dim CompDes As String
+        Dim body As String
         Dim imgMatch, imgs
-        Dim StrImagesPatch As String
-        Dim pics As String = ""
-        Dim getend As String
+        Dim imgUrl As String
+        Dim localPath As String = ""
+        Dim size As String
 		i = 1
         ' Captures a quoted src value of at least four characters from each img tag, matching
         ' across line breaks.
         imgs = Regex.Matches(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>", RegexOptions.IgnoreCase)
         If imgs.Count > 0 Then
             For Each imgMatch In imgs
-                StrImagesPatch = imgMatch.Groups(1).Value
-                If InStr(StrImagesPatch, "http://") > 0 Then
-                    CompDes = conn.getRemoteContent(StrImagesPatch, "body")
-                    getend = CStr(Len(CompDes))
+                imgUrl = imgMatch.Groups(1).Value
+                If InStr(imgUrl, "http://") > 0 Then
+                    body = conn.getRemoteContent(imgUrl, "body")
+                    size = CStr(Len(body))
                     ' Responses shorter than 2048 characters are reported as an invalid image
                     ' address and are not saved.
-                    If getend < 2048 Then
-                        Fun.echo("图片（<a target='_blank' href='" & HttpUtility.HtmlAttributeEncode(StrImagesPatch) & "'>" & HttpUtility.HtmlEncode(StrImagesPatch) & "</a>）地址无效！<br/>")
+                    If size < 2048 Then
+                        Fun.echo("图片（<a target='_blank' href='" & HttpUtility.HtmlAttributeEncode(imgUrl) & "'>" & HttpUtility.HtmlEncode(imgUrl) & "</a>）地址无效！<br/>")
                     Else
                         ' Files are named des_{id}_{i}.jpg, where i counts every matched img tag
                         ' from 1, not only downloaded ones. For example, the third image of
                         ' article 15 becomes des_15_3.jpg.
-                        pics = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/news/des_" & id & "_" & i & ".jpg"
-                        SaveUrl = conn.createStreamFile(CompDes, pics)
+                        localPath = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/news/des_" & id & "_" & i & ".jpg"
+                        saved = conn.createStreamFile(body, localPath)
 
-                        If SaveUrl = False Then
+                        If saved = False Then
                             Fun.die("保存图片错误！")
                         Else
                             ' Size in KB is the length divided by 1024, so 5120 gives 5.00.
-                            Fun.echo("图片(" & HttpUtility.HtmlEncode(pics) & ")下载成功,大小为<font color=red>" & FormatNumber(getend / 1024, 2) & "</font>KB <a target='_blank 'href='" & HttpUtility.HtmlAttributeEncode(pics) & "'>预览图片</a><br/>")
-                            des = Fun.replaceStr(des, StrImagesPatch, pics)
+                            Fun.echo("图片(" & HttpUtility.HtmlEncode(localPath) & ")下载成功,大小为<font color=red>" & FormatNumber(size / 1024, 2) & "</font>KB <a target='_blank 'href='" & HttpUtility.HtmlAttributeEncode(localPath) & "'>预览图片</a><br/>")
+                            des = Fun.replaceStr(des, imgUrl, localPath)
                         End If
                     End If
                 End If
@@ -53,33 +53,33 @@ Partial Public Class content
 	End Sub
     '批量删除
     Public Sub NewsDelAll(ByVal sel As String)
-        Dim Logstring As String, strsql As String, srMax As String
+        Dim Logstring As String, idList As String, srMax As String
         Dim srArr(,) As String, i As Integer, ids As String
         ids = Fun.getForm("pre_id", "post")
         ' With no posted pre_id, the single id from Template.Arr(1) is used.
         If (Fun.isNul(ids)) Then ids = Template.Arr(1)
-        strsql = Fun.replaceStr(ids, " ", "")
+        idList = Fun.replaceStr(ids, " ", "")
         ' Only digits and commas are kept, because the list is placed directly into IN(...).
-        strsql = Regex.Replace(strsql & "", "[^0-9,]", "")
+        idList = Regex.Replace(idList & "", "[^0-9,]", "")
 
         If (Template.newsRunMode = "static" Or Template.IsCacheSearch <> 0) Then
-            srArr = conn.db("select {pre}id,{pre}type,{pre}enname,{pre}datetime from {pre}news where {pre}id in(" & strsql & ")", "array")
+            srArr = conn.db("select {pre}id,{pre}type,{pre}enname,{pre}datetime from {pre}news where {pre}id in(" & idList & ")", "array")
             srMax = UBound(srArr, 2)
             For i = 0 To srMax
 
             Next
         End If
         If sel = "del" Then
-            Call conn.db("DELETE FROM {pre}news WHERE {pre}id in(" & strsql & ")", "execute")
-            Logstring = "数据→新闻回收站→删除（新闻ID为：" & strsql & "）"
+            Call conn.db("DELETE FROM {pre}news WHERE {pre}id in(" & idList & ")", "execute")
+            Logstring = "数据→新闻回收站→删除（新闻ID为：" & idList & "）"
         Else
-            Call conn.db("UPDATE {pre}news SET {pre}recycle=1 WHERE {pre}id in(" & strsql & ")", "execute")
+            Call conn.db("UPDATE {pre}news SET {pre}recycle=1 WHERE {pre}id in(" & idList & ")", "execute")
             ' An empty Template.Arr(1) means the ids came from the posted form, so the action is
             ' logged as bulk.
             If Template.Arr(1) = "" Then
-                Logstring = "数据→新闻管理→批量隐藏（新闻ID为：" & strsql & "）"
+                Logstring = "数据→新闻管理→批量隐藏（新闻ID为：" & idList & "）"
             Else
-                Logstring = "数据→新闻管理→隐藏（新闻ID为：" & strsql & "）"
+                Logstring = "数据→新闻管理→隐藏（新闻ID为：" & idList & "）"
             End If
         End If
         Call admin.InsertLog(1, Logstring)

@@ -5,28 +5,28 @@ Partial Class content
     ''' <summary>
     ''' Each img src in des is replaced and the result is written back to the article's des column.
     ''' </summary>
-    Sub MakeDesPicWater(ByVal des As String, ByVal id As String, ByVal pre_type As String)
-        Dim again As Boolean = False
+    Sub MakeDesPicWater(ByVal des As String, ByVal id As String, ByVal monthDir As String)
+        Dim made As Boolean = False
 
         Dim i As Integer = 1
         Dim sMatch, matches
-        Dim pic_localath As String, pic_water_localath As String, pic_bak_localath As String
+        Dim picPath As String, waterPath As String, bakPath As String
         matches = Regex.Matches(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>", RegexOptions.IgnoreCase)
         If matches.Count > 0 Then
             For Each sMatch In matches
-                pic_localath = sMatch.Groups(1).Value
-                ' For example, id 12 and i 2 give images/news/<pre_type>_water/12_2.png under the
+                picPath = sMatch.Groups(1).Value
+                ' For example, id 12 and i 2 give images/news/<monthDir>_water/12_2.png under the
                 ' default template.
-                pic_water_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_water/" & id & "_" & i & ".png"
-                pic_bak_localath = "/template/" & Template.defaultTemplate & "/images/news/" & pre_type & "_bak/" & id & "_" & i & ".jpg"
-                again = conn.AspJPEG(pic_localath, pic_water_localath, pic_bak_localath, "", "")
-                If again = False Then
-                    pic_water_localath = ""
+                waterPath = "/template/" & Template.defaultTemplate & "/images/news/" & monthDir & "_water/" & id & "_" & i & ".png"
+                bakPath = "/template/" & Template.defaultTemplate & "/images/news/" & monthDir & "_bak/" & id & "_" & i & ".jpg"
+                made = conn.AspJPEG(picPath, waterPath, bakPath, "", "")
+                If made = False Then
+                    waterPath = ""
                 End If
                 ' Images are numbered from 1 within each article, so each image gets its own file
                 ' name.
                 i = i + 1
-                des = Fun.replaceStr(des, pic_localath, pic_water_localath)
+                des = Fun.replaceStr(des, picPath, waterPath)
             Next
         End If
 
@@ -78,45 +78,45 @@ Partial Class content
     Sub ImportPhotoPic(ByVal id As String, ByVal des As String, ByVal pic As String, ByVal x As String, ByVal y As String)
         Dim i As Integer
         Dim path1 As String
-        Dim pic_2 As String()
-        Dim des_2 As String
-        Dim picdir As String()
-        Dim pic_Pic As String
-        Dim picHtml As String = ""
+        Dim groups As String()
+        Dim lastGroup As String
+        Dim items As String()
+        Dim lastItem As String
+        Dim padding As String = ""
         path1 = regexFind(des, "<img[\s\S]+?src=[""']?([^""']{4,}?)[""'][\S\s]*?[/]?>")
         ' The stored path is relative to the default template's images folder.
         path1 = Replace(path1, "/template/" & Template.defaultTemplate & "/images/", "")
-        pic_2 = Split(pic, "{taldebex:###}")
-        des_2 = UBound(pic_2)
+        groups = Split(pic, "{taldebex:###}")
+        lastGroup = UBound(groups)
         ' x arrives 1-based and is turned into a 0-based group index.
         x = CLng(x) - 1
-        If CLng(x) <= CLng(des_2) Then
-            picdir = Split(pic_2(x), "{taldebex:##}")
-            pic_Pic = UBound(picdir)
+        If CLng(x) <= CLng(lastGroup) Then
+            items = Split(groups(x), "{taldebex:##}")
+            lastItem = UBound(items)
             ' The pic value is split into groups by ###, items by ##, and each item ends with
             ' {taldebex:#}x.
-            If CLng(y) <= pic_Pic Then
-                picdir(y) = path1 + "{taldebex:#}x"
-                pic_2(x) = Join(picdir, "{taldebex:##}")
+            If CLng(y) <= lastItem Then
+                items(y) = path1 + "{taldebex:#}x"
+                groups(x) = Join(items, "{taldebex:##}")
             Else
                 ' Empty items fill the gap, so with one item and y of 3 the path lands at index 3.
-                For i = pic_Pic + 2 To y
-                    picHtml = picHtml + "{taldebex:##}{taldebex:#}x"
+                For i = lastItem + 2 To y
+                    padding = padding + "{taldebex:##}{taldebex:#}x"
                 Next
-                picHtml = picHtml + "{taldebex:##}" + path1 + "{taldebex:#}x"
-                pic_2(x) = pic_2(x) + picHtml
+                padding = padding + "{taldebex:##}" + path1 + "{taldebex:#}x"
+                groups(x) = groups(x) + padding
             End If
-            pic = Join(pic_2, "{taldebex:###}")
+            pic = Join(groups, "{taldebex:###}")
         Else
             ' Empty groups and items pad the value before the path is appended.
-            For i = des_2 + 1 To x
+            For i = lastGroup + 1 To x
                 pic = pic + "{taldebex:###}"
             Next
-            picHtml = pic
+            padding = pic
             For i = 2 To y
-                picHtml = picHtml + "{taldebex:##}{taldebex:#}x"
+                padding = padding + "{taldebex:##}{taldebex:#}x"
             Next
-            pic = picHtml + "{taldebex:##}" + path1 + "{taldebex:#}x"
+            pic = padding + "{taldebex:##}" + path1 + "{taldebex:#}x"
         End If
 
         conn.db("update {pre}news set {pre}pic='" + Replace(pic, "'", "''") + "' where {pre}id=" & CLng(id), "execute")
@@ -134,7 +134,7 @@ Partial Class content
         HttpContext.Current.Response.CacheControl = "no-cache"
         '防止提前结束
         HttpContext.Current.Server.ScriptTimeout = 99999
-        Dim receive As Boolean = False
+        Dim hasMore As Boolean = False
         Dim i As Integer
         Dim pages As String
         Dim rs
@@ -156,14 +156,14 @@ Partial Class content
                 downSingleDesPic(rs(2), rs(0))
                 rs.movenext()
                 ' Reaching the end inside a page stops the chain of requests.
-                If rs.eof Then receive = False : Exit For
-                receive = True
+                If rs.eof Then hasMore = False : Exit For
+                hasMore = True
             Next
         End If
 
         rs.close()
         rs = Nothing
-        If receive = True Then
+        If hasMore = True Then
             ' Downloaded articles leave the set and the rest move up: the same page is read again
             ' while a page shrinks the set, the next one once a page changes nothing.
             If conn.db("select count(*) from {pre}news where {pre}des like '%http://%'", "count") = setSize Then pages = pages + 1

@@ -1,10 +1,10 @@
 Partial Public Class content
     Sub NewsSave()
         '保存
-        Dim sql, bgcolor, picid, id, type, rodd As String
+        Dim sql, bgcolor, picid, id, vid, rodd As String
         Dim taodiao As Object
-        Dim k, chs, novelid As Integer
-        Dim yuedu, title, daxiao As String
+        Dim k, j, novelid As Integer
+        Dim type, title, addtime As String
         Dim action As String
         Dim pic As String = ""
         Dim keyword, isuppingyin, enname, hit, color, author, outline, des, note, [from], fromurl, commend, isupdatetime As String
@@ -14,9 +14,9 @@ Partial Public Class content
         If Not Fun.isNum(id) Then
             id = 0
         End If
-        type = Fun.getForm("pre_vid", "post")
-        If Not Fun.isNum(type) Then
-            type = 0
+        vid = Fun.getForm("pre_vid", "post")
+        If Not Fun.isNum(vid) Then
+            vid = 0
         End If
         title = Fun.replaceSpecial(Fun.getForm("pre_name", "post"))
         keyword = Replace(Replace(Fun.getForm("keyword", "post"), Chr(13), ""), Chr(10), "")
@@ -27,12 +27,12 @@ Partial Public Class content
             hit = 0
         End If
         color = Fun.getForm("pre_color", "post")
-        yuedu = Fun.getForm("pre_type", "post")
-        If Fun.isNul(yuedu) Then
+        type = Fun.getForm("pre_type", "post")
+        If Fun.isNul(type) Then
             Fun.die("请选择分类")
         End If
-        If Not Fun.isNum(yuedu) Then
-            yuedu = 0
+        If Not Fun.isNum(type) Then
+            type = 0
         End If
         Dim bgcolors() As String
         bgcolor = Fun.getForm("bgcolor", "post")
@@ -44,18 +44,18 @@ Partial Public Class content
             pici = Split(Fun.getForm("pic" & Trim(pics(k)), "post"), ",")
             W = Split(" " & Fun.getForm("W" & Trim(pics(k)), "post"), ",")
             H = Split(" " & Fun.getForm("H" & Trim(pics(k)), "post"), ",")
-            Dim dds As String = ""
-            For chs = 0 To UBound(pici)
-                dds = dds & Trim(pici(chs)) & "[taldebex:1]" & Trim(bgcolors(k)) & "[taldebex:1]" & Trim(W(chs)) & "[taldebex:1]" & Trim(H(chs)) & "[taldebex:2]"
+            Dim group As String = ""
+            For j = 0 To UBound(pici)
+                group = group & Trim(pici(j)) & "[taldebex:1]" & Trim(bgcolors(k)) & "[taldebex:1]" & Trim(W(j)) & "[taldebex:1]" & Trim(H(j)) & "[taldebex:2]"
             Next
-            pic = pic & dds & "[taldebex:3]"
+            pic = pic & group & "[taldebex:3]"
         Next
         author = Fun.getForm("pre_author", "post")
         outline = Fun.replaceStr(Fun.getForm("pre_outline", "post"), "'", "''")
         des = Fun.replaceSpecial(Fun.getForm("pre_content", "post"))
-        daxiao = Fun.getForm("pre_addtime", "post")
-        daxiao = Fun.replaceStr(daxiao, "&nbsp;", " ")
-        daxiao = IIf(Fun.isNul(daxiao), Now, daxiao)
+        addtime = Fun.getForm("pre_addtime", "post")
+        addtime = Fun.replaceStr(addtime, "&nbsp;", " ")
+        addtime = IIf(Fun.isNul(addtime), Now, addtime)
         note = "#" & Fun.replaceStr(Fun.getForm("pre_note", "post"), " ", "")
         If InStr(note, "8") > 0 Then showhide = showhide Or 128
         If InStr(note, "7") > 0 Then showhide = showhide Or 64
@@ -80,15 +80,15 @@ Partial Public Class content
         color = Replace(color, "'", "''")
         pic = Replace(pic, "'", "''")
         author = Replace(author, "'", "''")
-        daxiao = Replace(daxiao, "'", "''")
+        addtime = Replace(addtime, "'", "''")
         [from] = Replace([from], "'", "''")
         fromurl = Replace(fromurl, "'", "''")
         Select Case action
             Case "edit"
                 Dim sl As String
                 sl = "{pre}letter='" & Left(enname, 1) & "',{pre}keyword='" & keyword & "',{pre}hit=?,{pre}name='" & title & "',{pre}color='" & color & _
-                    "',{pre}type=" & yuedu & ",{pre}pic='" & pic & "',{pre}author='" & author & "',{pre}outline='" & outline & "',{pre}des='" & des & "',{pre}from='" & [from] & _
-                    "',{pre}enname='" & enname & "',{pre}commend=" & commend & ",{pre}note=" & note & ",{pre}fromUrl='" & fromurl & "',{pre}addtime='" & daxiao & "'"
+                    "',{pre}type=" & type & ",{pre}pic='" & pic & "',{pre}author='" & author & "',{pre}outline='" & outline & "',{pre}des='" & des & "',{pre}from='" & [from] & _
+                    "',{pre}enname='" & enname & "',{pre}commend=" & commend & ",{pre}note=" & note & ",{pre}fromUrl='" & fromurl & "',{pre}addtime='" & addtime & "'"
                 sql = "update {pre}news set " & sl & " where {pre}id=" & id
                 conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→新闻管理→编辑→确认保存（新闻ID为：" & id & "）")
@@ -100,16 +100,16 @@ Partial Public Class content
                     Left(enname, 1) & "','" & _
                     title & "','" & _
                     color & "'," & _
-                    yuedu & ",'" & _
+                    type & ",'" & _
                     pic & "','" & _
                     author & "','" & _
                     outline & "','" & _
                     des & "','" & _
-                    daxiao & "','" & _
+                    addtime & "','" & _
                     [from] & "',0,0,0,'" & _
                     enname & "','" & _
                     Now & "',0," & _
-                    commend & "," & type & "," & _
+                    commend & "," & vid & "," & _
                     note & ",0,'" & fromurl & "')"
                 conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→新闻添加")
