@@ -67,22 +67,22 @@ Partial Public Class content
 
     Sub BatchAddImages()
 
-        Dim fileTitle, Album, picArr, path, sAdd, startNum As String
+        Dim fileTitle, Album, width, height, imagesPath, startNum As String
         Dim i As Integer
-        Dim AlbumArr() As String, addArr() As String
-        Dim picPath, picPathTmp, picPathTmp2, fsoType, sourceFile, img As String
+        Dim AlbumArr() As String, fileInfo() As String
+        Dim picPath, picPathTmp, picPathTmp2, made, sourceFile, monthDir As String
 
         fileTitle = Template.Arr(4)
         Album = Template.Arr(1)
-        picArr = Template.Arr(2)
-        path = Template.Arr(3)
+        width = Template.Arr(2)
+        height = Template.Arr(3)
 
         startNum = 0
-        sAdd = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/"
+        imagesPath = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/"
         If HasParentSegment(Replace(Album, "*", "/")) Then
             Exit Sub
         End If
-        Album = Fun.replaceStr(sAdd + Album, "*", "/")
+        Album = Fun.replaceStr(imagesPath + Album, "*", "/")
 
         AlbumArr = New MainClass_Global.MainClass_Global().getFileList(Album)
 
@@ -91,20 +91,20 @@ Partial Public Class content
         picPath = ""
         If k >= 0 And InStr(AlbumArr(0), ",") > 0 Then
             For i = 0 To k
-                addArr = Split(AlbumArr(i), ",")
-                img = Fun.ReplaceTime(Replace(addArr(3), "&nbsp;", " "), "yyyymm")  '日期目录
-                sourceFile = addArr(4)  '源文件名
-                picPathTmp = sAdd & "photo/" & img & "_water/" & fileTitle & "_" & i + 1 + startNum & "_1.png"
+                fileInfo = Split(AlbumArr(i), ",")
+                monthDir = Fun.ReplaceTime(Replace(fileInfo(3), "&nbsp;", " "), "yyyymm")  '日期目录
+                sourceFile = fileInfo(4)  '源文件名
+                picPathTmp = imagesPath & "photo/" & monthDir & "_water/" & fileTitle & "_" & i + 1 + startNum & "_1.png"
 
-                picPathTmp2 = sAdd & "photo/" & img & "_bak/" & fileTitle & "_" & i + 1 + startNum & "_1.jpg"
+                picPathTmp2 = imagesPath & "photo/" & monthDir & "_bak/" & fileTitle & "_" & i + 1 + startNum & "_1.jpg"
 
-                fsoType = conn.AspJPEG(sourceFile, picPathTmp, picPathTmp2, picArr, path)
-                If Not CBool(fsoType) Then
+                made = conn.AspJPEG(sourceFile, picPathTmp, picPathTmp2, width, height)
+                If Not CBool(made) Then
                     picPathTmp = ""
                 End If
                 picPath = picPath & picPathTmp & "[taldebex:1][taldebex:1][taldebex:1][taldebex:2][taldebex:3]"
             Next
-            picPath = Fun.replaceStr(picPath, sAdd, "")
+            picPath = Fun.replaceStr(picPath, imagesPath, "")
 
 			conn.db("UPDATE {pre}photo SET {pre}pic='" & Replace(picPath, "'", "''") & "' WHERE {pre}id=" & Val(fileTitle), "execute")
         End If

@@ -43,7 +43,7 @@ Partial Public Class content
 		RS	= nothing
 	End Sub
 	Sub DownPhotoPic()
-		dim finished As Boolean	: finished	= false
+		dim hasMore As Boolean	: hasMore	= false
 		dim i As Integer
 		dim strSql As String		: strSql	= "select {pre}id,{pre}name,{pre}pic,{pre}datetime from {pre}photo where {pre}recycle=0 and {pre}pic like '%http://%' order by {pre}Addtime desc"
 		dim RS			: RS	= conn.db(strSql, "records3")
@@ -60,14 +60,14 @@ Partial Public Class content
 					Exit for
 				end if
 			next
-			finished = not RS.eof
+			hasMore = not RS.eof
 		end if
 		RS.close
 		RS		= nothing
 
-		' finished means rows follow this batch, so another request follows; the last batch reaches
+		' hasMore means rows follow this batch, so another request follows; the last batch reaches
 		' the success message.
-		if finished then
+		if hasMore then
 			conn.makeNextChannel("<br/>" & conn.getRunTime & "<br/>暂停0秒后继续下载", 0, "?" & Template.Arr(0) & ".html")
 		else
 			Fun.echo("恭喜，所有资源库图片已经成功下载到本地")

@@ -2,8 +2,8 @@ Partial Public Class content
 
     '保存图片数据
     Public Sub PhotoSave()
-        Dim act, sql, name, keyword, bgcolor, Protect, text, cop, ids, outline, PhotoFromurl, Addtime, From, isupdatetime, isuppingyin, enname, picturl, weizhi, dizhi, type1, commend, authorid, hit, id, vid, color, content, note As String
-        Dim ii(), info(), Arr(), pic(), ii2() As String
+        Dim act, sql, name, keyword, bgcolor, Protect, text, group, picid, outline, PhotoFromurl, Addtime, From, isupdatetime, isuppingyin, enname, picturl, widths, heights, type1, commend, author, hit, id, vid, color, content, note As String
+        Dim bgcolors(), W(), H(), pic(), picIds() As String
         Dim i, j As Integer
 
         act = Template.Arr(1)
@@ -29,26 +29,26 @@ Partial Public Class content
         If Not (Fun.isNum(type1)) Then type1 = 0
 
         bgcolor = Fun.getForm("bgcolor", "post")
-        ii = Split(" " & bgcolor, ",")
-        ids = Fun.getForm("picid", "post")
-        ii2 = Split(ids, ",")
+        bgcolors = Split(" " & bgcolor, ",")
+        picid = Fun.getForm("picid", "post")
+        picIds = Split(picid, ",")
         text = ""
-        For j = 0 To UBound(ii2)
-            picturl = Fun.getForm("pic" & Trim(ii2(j)), "post")
+        For j = 0 To UBound(picIds)
+            picturl = Fun.getForm("pic" & Trim(picIds(j)), "post")
             pic = Split(picturl, ",")
-            weizhi = Fun.getForm("W" & Trim(ii2(j)), "post")
-            info = Split(" " & weizhi, ",")
-            dizhi = Fun.getForm("H" & Trim(ii2(j)), "post")
-            Arr = Split(" " & dizhi, ",")
-            cop = ""
+            widths = Fun.getForm("W" & Trim(picIds(j)), "post")
+            W = Split(" " & widths, ",")
+            heights = Fun.getForm("H" & Trim(picIds(j)), "post")
+            H = Split(" " & heights, ",")
+            group = ""
             For i = 0 To UBound(pic)
-                cop = cop & Trim(pic(i)) & "[" & "taldebex:1" & "]" & Trim(ii(j)) & "[" & "taldebex:1" & "]" & Trim(info(i)) & "[" & "taldebex:1" & "]" & Trim(Arr(i)) & "[" & "taldebex:2" & "]"
+                group = group & Trim(pic(i)) & "[" & "taldebex:1" & "]" & Trim(bgcolors(j)) & "[" & "taldebex:1" & "]" & Trim(W(i)) & "[" & "taldebex:1" & "]" & Trim(H(i)) & "[" & "taldebex:2" & "]"
             Next
             '返回结果
-            text = text & cop & "[" & "taldebex:3" & "]"
+            text = text & group & "[" & "taldebex:3" & "]"
         Next
 
-        authorid = Fun.getForm("pre_author", "post")
+        author = Fun.getForm("pre_author", "post")
         outline = Fun.getForm("pre_outline", "post")
         content = Fun.replaceSpecial(Fun.getForm("pre_content", "post"))
         Addtime = Fun.getForm("pre_addtime", "post") : If Fun.isNul(Addtime) Then Addtime = Now()
@@ -73,7 +73,7 @@ Partial Public Class content
 
         Select Case act
             Case "edit"
-                sql = "{pre}letter='" & SqlText(Left(enname, 1)) & "',{pre}keyword='" & SqlText(keyword) & "',{pre}Hit=?,{pre}name='" & name & "',{pre}type=" & type1 & ",{pre}pic='" & SqlText(text) & "',{pre}author='" & SqlText(authorid) & "',{pre}des='" & content & "',{pre}from='" & SqlText(From) & "',{pre}enname='" & SqlText(enname) & "',{pre}commend=" & commend & ",{pre}Addtime='" & SqlText(Addtime) & "',{pre}fromUrl='" & SqlText(PhotoFromurl) & "'"
+                sql = "{pre}letter='" & SqlText(Left(enname, 1)) & "',{pre}keyword='" & SqlText(keyword) & "',{pre}Hit=?,{pre}name='" & name & "',{pre}type=" & type1 & ",{pre}pic='" & SqlText(text) & "',{pre}author='" & SqlText(author) & "',{pre}des='" & content & "',{pre}from='" & SqlText(From) & "',{pre}enname='" & SqlText(enname) & "',{pre}commend=" & commend & ",{pre}Addtime='" & SqlText(Addtime) & "',{pre}fromUrl='" & SqlText(PhotoFromurl) & "'"
                 sql = "update {pre}photo set " & sql & " where {pre}id=" & id
                 conn.db(sql, "execute", CDbl(hit))
 
@@ -81,7 +81,7 @@ Partial Public Class content
                 Fun.alertMsg("保存成功", Fun.getRefer())
 
             Case "add"
-                sql = "insert into {pre}photo({pre}keyword,{pre}hit,{pre}letter,{pre}name,{pre}type,{pre}pic,{pre}author,{pre}des,{pre}Addtime,{pre}from,{pre}enname,{pre}recycle,{pre}commend,{pre}fromUrl) values ('" & SqlText(keyword) & "',?,'" & SqlText(Left(enname, 1)) & "','" & name & "'," & type1 & ",'" & SqlText(text) & "','" & SqlText(authorid) & "','" & content & "','" & SqlText(Addtime) & "','" & SqlText(From) & "','" & SqlText(enname) & "',0," & commend & ",'" & SqlText(PhotoFromurl) & "')"
+                sql = "insert into {pre}photo({pre}keyword,{pre}hit,{pre}letter,{pre}name,{pre}type,{pre}pic,{pre}author,{pre}des,{pre}Addtime,{pre}from,{pre}enname,{pre}recycle,{pre}commend,{pre}fromUrl) values ('" & SqlText(keyword) & "',?,'" & SqlText(Left(enname, 1)) & "','" & name & "'," & type1 & ",'" & SqlText(text) & "','" & SqlText(author) & "','" & content & "','" & SqlText(Addtime) & "','" & SqlText(From) & "','" & SqlText(enname) & "',0," & commend & ",'" & SqlText(PhotoFromurl) & "')"
                 conn.db(sql, "execute", CDbl(hit))
                 admin.InsertLog(1, "数据→图片添加")
                 Fun.alertMsg("添加成功", Fun.getRefer())
