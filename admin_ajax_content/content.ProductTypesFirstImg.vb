@@ -53,68 +53,68 @@ Partial Public Class content
 	
 	'批量生成页面
 	Sub SetFirstImgSize()
-		Dim outleep As Boolean = False '强制跳出
-		Dim rs, Paths
-		Dim sql, sql2, theID, x, x2, xPaths As String
-		Dim Arr, Arr2 As String()
-		Dim count_img As Boolean
-		Dim inf As Integer
+		Dim finished As Boolean = False '强制跳出
+		Dim rs, waterDir
+		Dim sql, pic, monthDir, waterPath, bakPath, sourcePath As String
+		Dim groups, items As String()
+		Dim made As Boolean
+		Dim i As Integer
 		sql = "select {pre}id,{pre}pic,{pre}datetime from {pre}video where {pre}recycle=0 and {pre}pic not LIKE '%http://%' order by {pre}addtime desc"
 		rs = conn.db(sql, "records3")
 			rs.pagesize = 30
-			Dim okPages As String = Template.Arr(2)
-			If Fun.isNul(okPages) Then
-				okPages = 1
+			Dim page As String = Template.Arr(2)
+			If Fun.isNul(page) Then
+				page = 1
 			Else
-				okPages = CLng(okPages)
+				page = CLng(page)
 			End If
 			' A page past the end leaves the set at EOF, which ends the run.
-			rs.absolutepage = okPages
+			rs.absolutepage = page
 			If Not rs.eof Then
-				Fun.echo("正在开始生成当天数据,当前是第<font color='red'>" & okPages & "</font>页,共<font color='red'>" & rs.pagecount & "</font>页<br/>")
+				Fun.echo("正在开始生成当天数据,当前是第<font color='red'>" & page & "</font>页,共<font color='red'>" & rs.pagecount & "</font>页<br/>")
 				' Handles at most one page of 30 rows per request, so this bound must match
 				' pagesize.
-				For inf = 1 To 30
-						Arr = Split(rs(1), "{taldebex:###}")
-						Arr2 = Split(Arr(0), "{taldebex:##}")
-						If UBound(Arr2) > 0 AndAlso InStr(Arr2(1), "{taldebex:#}") <> 0 Then
-							theID = Fun.ReplaceTime(rs(2), "yyyymm")
-							xPaths = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/" & Split(Arr2(1), "{taldebex:#}")(0)
-							Paths = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & theID & "_water/"
-							x = Paths & rs(0) & "_1_1.png"
-							x2 = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & theID & "_bak/" & rs(0) & "_1_1.jpg"
-							count_img = conn.AspJPEG(xPaths, x, x2, Template.Arr(3), Template.Arr(4))
-							Fun.echo(inf & ":据数ID为:" & rs(0) & "<br/>")
+				For i = 1 To 30
+						groups = Split(rs(1), "{taldebex:###}")
+						items = Split(groups(0), "{taldebex:##}")
+						If UBound(items) > 0 AndAlso InStr(items(1), "{taldebex:#}") <> 0 Then
+							monthDir = Fun.ReplaceTime(rs(2), "yyyymm")
+							sourcePath = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/" & Split(items(1), "{taldebex:#}")(0)
+							waterDir = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & monthDir & "_water/"
+							waterPath = waterDir & rs(0) & "_1_1.png"
+							bakPath = "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/images/video/" & monthDir & "_bak/" & rs(0) & "_1_1.jpg"
+							made = conn.AspJPEG(sourcePath, waterPath, bakPath, Template.Arr(3), Template.Arr(4))
+							Fun.echo(i & ":据数ID为:" & rs(0) & "<br/>")
 							' With size values 200 and 150, row 42 gets
 							' "video/<yyyymm>_water/42_1_1.png{taldebex:#}200x150".
-							Arr2(1) = "video/" & theID & "_water/" & rs(0) & "_1_1.png{taldebex:#}" & Template.Arr(3) & "x" & Template.Arr(4)
+							items(1) = "video/" & monthDir & "_water/" & rs(0) & "_1_1.png{taldebex:#}" & Template.Arr(3) & "x" & Template.Arr(4)
 						Else
 							Fun.echo("据数已跳过ID为:" & rs(0) & "<br/>")
-							count_img = False
+							made = False
 						End If
-						If Not count_img And UBound(Arr2) > 0 Then
-							Arr2(1) = ""
+						If Not made And UBound(items) > 0 Then
+							items(1) = ""
 						End If
-						Arr(0) = Join(Arr2, "{taldebex:##}")
-						sql2 = Join(Arr, "{taldebex:###}")
-						rs(1) = sql2
+						groups(0) = Join(items, "{taldebex:##}")
+						pic = Join(groups, "{taldebex:###}")
+						rs(1) = pic
 						rs.update
 						rs.movenext
 						' Reaching the last row marks the run finished, so no next page is
 						' requested.
 						If rs.eof Then
-							outleep = True
+							finished = True
 							Exit For
 						End If
 				Next
 				Else
-					outleep = True
+					finished = True
 				End If
-				If outleep Then
+				If finished Then
 					Fun.echo("全部搞定")
 				Else
-					' Chains the next request at page okPages + 1 with the same size values.
-					conn.makeNextChannel("<br/>" & conn.getRunTime & "<br/>暂停0秒后继续下载", 0, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (okPages + 1) & "/" & Template.Arr(3) & "/" & Template.Arr(4) & ".html")
+					' Chains the next request at page + 1 with the same size values.
+					conn.makeNextChannel("<br/>" & conn.getRunTime & "<br/>暂停0秒后继续下载", 0, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (page + 1) & "/" & Template.Arr(3) & "/" & Template.Arr(4) & ".html")
 				End If
 		rs.close
 		rs = Nothing

@@ -142,7 +142,7 @@ Partial Public Class content
     End Function
 
     Function repairStr(ByVal vstr As String, ByVal formstr As String) As String 'formstr播放器ID
-        Dim unCount As String = 1
+        Dim episode As String = 1
         ' This turns Nothing into an empty string before Replace and Split.
         vstr = "" & vstr
         Dim playStr As String = ""
@@ -153,9 +153,9 @@ Partial Public Class content
             If Not Fun.isNul(vs(i)) Then
                 ' Each non-empty line gives one CRLF line, an episode. For "a" with id "flv":
                 ' "第1集$a$flv".
-                playStr = playStr & "第" & unCount & "集" & "$" & Trim(vs(i)) & "$" & formstr & Chr(13) & Chr(10)
+                playStr = playStr & "第" & episode & "集" & "$" & Trim(vs(i)) & "$" & formstr & Chr(13) & Chr(10)
                 ' Only non-empty lines advance the episode number.
-                unCount = unCount + 1
+                episode = episode + 1
             End If
         Next
         repairStr = playStr
@@ -163,21 +163,21 @@ Partial Public Class content
     '-------------------盗链转换结束-------------------
 
     Public Sub VideoSetType()
-        Dim vType, vData As String
-        vData = Fun.getForm("movetype", "post")
+        Dim ids, toType As String
+        toType = Fun.getForm("movetype", "post")
         ' Spaces are removed first so input like "1, 2" still passes the list pattern.
-        vType = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
-        If Fun.isNul(vType) Then
+        ids = Fun.replaceStr(Fun.getForm("pre_id", "post"), " ", "")
+        If Fun.isNul(ids) Then
             Fun.die("请选择需要移动分类的数据")
         End If
         ' Both values are put straight into the SQL text, so only a signed integer and a
         ' comma-separated list of signed integers are accepted. The "" & prefix keeps
         ' Regex.IsMatch from receiving Nothing.
-        If Not Regex.IsMatch("" & vData, "^-?\d+$") OrElse Not Regex.IsMatch("" & vType, "^-?\d+(,-?\d+)*$") Then
+        If Not Regex.IsMatch("" & toType, "^-?\d+$") OrElse Not Regex.IsMatch("" & ids, "^-?\d+(,-?\d+)*$") Then
             Fun.die("分类或数据ID格式不正确")
         End If
-        conn.db("update {pre}video set {pre}type=" & vData & " where {pre}id in(" & vType & ")", "execute")
-        admin.InsertLog(1, "数据→视频管理→批量移动（将视频ID为:[" & vType & "]的视频移动到分类ID为:[" & vData & "]下）")
+        conn.db("update {pre}video set {pre}type=" & toType & " where {pre}id in(" & ids & ")", "execute")
+        admin.InsertLog(1, "数据→视频管理→批量移动（将视频ID为:[" & ids & "]的视频移动到分类ID为:[" & toType & "]下）")
         Fun.alertMsg("", Fun.getRefer())
     End Sub
 
