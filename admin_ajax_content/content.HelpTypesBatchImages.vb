@@ -8,9 +8,7 @@ Partial Public Class content
         Dim log As String, selectId As String
 
         If Template.Arr(1) = "" Then
-            Dim postId
-            postId = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")
-            selectId = postId
+            selectId = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")
 
             log = "数据→帮助分类→帮助分类管理→批量取消隐藏（分类ID为：" & selectId & "）"
         Else
@@ -29,9 +27,7 @@ Partial Public Class content
         Dim log As String, selectId As String
 
         If Template.Arr(1) = "" Then
-            Dim postId
-            postId = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")
-            selectId = postId
+            selectId = Fun.replaceStr(Fun.getForm("pre_id", "post")," ","")
             log = "数据→帮助分类→帮助分类管理→批量隐藏（分类ID为：" & selectId & "）"
 
         Else

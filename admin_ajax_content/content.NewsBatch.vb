@@ -20,7 +20,7 @@ Partial Public Class content
                 imgUrl = imgMatch.Groups(1).Value
                 If InStr(imgUrl, "http://") > 0 Then
                     body = conn.getRemoteContent(imgUrl, "body")
-                    size = CStr(Len(body))
+                    size = Len(body)
                     ' Responses shorter than 2048 characters are reported as an invalid image
                     ' address and are not saved.
                     If size < 2048 Then

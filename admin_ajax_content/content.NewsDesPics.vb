@@ -123,9 +123,7 @@ Partial Class content
     End Sub
 
     Public Function regexFind(ByVal str As String, ByVal pattern As String) As String
-        Dim DataReturn As String = Regex.Match(str, pattern, RegexOptions.IgnoreCase).Groups(1).Value
-
-        Return DataReturn
+        Return Regex.Match(str, pattern, RegexOptions.IgnoreCase).Groups(1).Value
     End Function
 
     'Des内容图片的下载

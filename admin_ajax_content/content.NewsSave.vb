@@ -1,9 +1,8 @@
 Partial Public Class content
     Sub NewsSave()
         '保存
-        Dim sql, bgcolor, picid, id, vid, rodd As String
-        Dim taodiao As Object
-        Dim k, j, novelid As Integer
+        Dim sql, bgcolor, picid, id, vid As String
+        Dim k, j As Integer
         Dim type, title, addtime As String
         Dim action As String
         Dim pic As String = ""

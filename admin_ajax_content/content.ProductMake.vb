@@ -44,7 +44,7 @@ Partial Public Class content
         Dim Path As String
         ' With sitePath "shop/" and id 5 this is "/shop/product/article/5.html".
         Path = "/" & Template.sitePath & "product/article/" & id & ".html"
-        Template.requestArrey("product/article/" & CStr(id), 11)
+        Template.requestArrey("product/article/" & id, 11)
         Template.parseIndex("/" & Template.sitePath & "template/" & Template.defaultTemplate & "/" & Template.templateFileFolder & "/" & Template.ProductTemplatePath)
         Template.createTextFile(Template.Content, Path, "")
         Fun.echo("已生成内容页：<a href='" & Path & "' target=""_blank"">" & Path & "</a><br/>")

@@ -73,7 +73,6 @@ Partial Class content
         upidIndex = Fun.getTypeindex("{pre}upid")
         ennameIndex = Fun.getTypeindex("{pre}enname")
         str = ""
-        id  = CLng(id)
         Select Case by
             Case "news"    : arr = conn.getNewsTypeLists()
             Case "photo"   : arr = conn.getPhotoTypeLists()
