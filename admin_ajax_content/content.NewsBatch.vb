@@ -99,7 +99,7 @@ Partial Public Class content
         ' Hidden articles (recycle=1) are skipped, so no pages are generated for them.
         sql = "select {pre}id,{pre}des from {pre}news where {pre}recycle=0 and {pre}id in(" & ids & ")"
 		rs = conn.db(sql, "records1")
-        '内容页由生成模块(003)按本请求的模板设置生成
+        '内容页由生成模块按本请求的模板设置生成
         Dim maker As Object = New admin_ajax_make.make()
         maker.Template = Template
         While Not rs.eof
