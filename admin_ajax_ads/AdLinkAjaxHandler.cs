@@ -33,40 +33,39 @@ namespace admin_ajax_ads
             // Arr[0] names the action. The other handlers read the link id from Arr[1], and
             // LinkHide reads the current type from Arr[2].
             string action = Conversions.ToString(this.Template.Arr[0]);
-            string command = action;
-            if (Operators.CompareString(command, "AdsAddSave", false) == 0)
+            if (Operators.CompareString(action, "AdsAddSave", false) == 0)
             {
                 this.AdsAddSave();
             }
-            else if (Operators.CompareString(command, "LinkAdd", false) == 0)
+            else if (Operators.CompareString(action, "LinkAdd", false) == 0)
             {
                 this.LinkAdd();
             }
-            else if (Operators.CompareString(command, "LinkDel", false) == 0)
+            else if (Operators.CompareString(action, "LinkDel", false) == 0)
             {
                 this.LinkDel();
             }
-            else if (Operators.CompareString(command, "LinkDelAll", false) == 0)
+            else if (Operators.CompareString(action, "LinkDelAll", false) == 0)
             {
                 this.LinkDelAll();
             }
-            else if (Operators.CompareString(command, "LinkEditAll", false) == 0)
+            else if (Operators.CompareString(action, "LinkEditAll", false) == 0)
             {
                 this.LinkEditAll();
             }
-            else if (Operators.CompareString(command, "LinkHide", false) == 0)
+            else if (Operators.CompareString(action, "LinkHide", false) == 0)
             {
                 this.LinkHide();
             }
-            else if (Operators.CompareString(command, "LinkEditSave", false) == 0)
+            else if (Operators.CompareString(action, "LinkEditSave", false) == 0)
             {
                 this.LinkEditSave();
             }
-            else if (Operators.CompareString(command, "LinkMoveToNext", false) == 0)
+            else if (Operators.CompareString(action, "LinkMoveToNext", false) == 0)
             {
                 this.LinkMoveToNext();
             }
-            else if (Operators.CompareString(command, "LinkMoveToLast", false) == 0)
+            else if (Operators.CompareString(action, "LinkMoveToLast", false) == 0)
             {
                 this.LinkMoveToLast();
             }
@@ -81,8 +80,7 @@ namespace admin_ajax_ads
             // The database gets the HTML-encoded content, but the .js file below is written from
             // the raw content, so the script file keeps its literal markup.
             string encodedContent = Conversions.ToString(this.Fun.encodeHtml(content));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(enName)));
-            if (missing)
+            if (Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(enName))))
             {
                 this.Fun.die("出错了！");
             }
@@ -107,14 +105,12 @@ namespace admin_ajax_ads
             string type = Conversions.ToString(this.Fun.getForm("pre_type", "post"));
             string description = Conversions.ToString(this.Fun.getForm("pre_des", "post"));
             string picture = Conversions.ToString(this.Fun.getForm("pre_pic", "post"));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url)));
-            if (missing)
+            if (Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url))))
             {
                 this.Fun.die("网站名称或网站地址不能为空！");
             }
             string sort = Conversions.ToString(this.Fun.getForm("pre_sort", "post"));
-            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
-            if (sortEmpty)
+            if (Conversions.ToBoolean(this.Fun.isNul(sort)))
             {
                 // An empty sort places the new link after the current maximum: with a maximum of
                 // 12, the new sort is 13.
@@ -122,8 +118,7 @@ namespace admin_ajax_ads
             }
             // Any result that is not numeric, including whatever the max+1 above yields, falls
             // back to 1 instead of aborting.
-            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
-            if (sortInvalid)
+            if (Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort))))
             {
                 sort = Conversions.ToString(1);
             }
@@ -144,27 +139,23 @@ namespace admin_ajax_ads
             string type = Conversions.ToString(this.Fun.getForm("pre_type", "post"));
             string description = Conversions.ToString(this.Fun.getForm("pre_des", "post"));
             string picture = Conversions.ToString(this.Fun.getForm("pre_pic", "post"));
-            bool missing = Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url)));
-            if (missing)
+            if (Conversions.ToBoolean(Operators.OrObject(this.Fun.isNul(name), this.Fun.isNul(url))))
             {
                 this.Fun.die(missingMessage);
             }
             string sort = Conversions.ToString(this.Fun.getForm("pre_sort", "post"));
-            bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
-            if (sortEmpty)
+            if (Conversions.ToBoolean(this.Fun.isNul(sort)))
             {
                 sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "count"), 1));
             }
             // Unlike LinkAdd, a non-numeric sort here aborts the edit rather than defaulting to 1.
-            bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
-            if (sortInvalid)
+            if (Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort))))
             {
                 this.Fun.die(sortMessage);
             }
             string sql = "update {pre}link set {pre}type='" + SqlText(type) + "',{pre}name='" + SqlText(name) + "',{pre}pic='" + SqlText(picture) + "',{pre}url='" + SqlText(url) + "',{pre}des='" + SqlText(description) + "',{pre}sort=" + sort + " where {pre}id=";
             // Arr[1] goes through SqlIds, so a malformed id turns into "where id=0".
-            string updateSql = sql + SqlIds((object)this.Template.Arr[1]);
-            this.conn.db(updateSql, "execute");
+            this.conn.db(sql + SqlIds((object)this.Template.Arr[1]), "execute");
             this.admin.InsertLog("1", Conversions.ToString(Operators.ConcatenateObject(Operators.ConcatenateObject("广告→友情链接管理→编辑→编友情链接(链接ID为:", this.Template.Arr[1]), ")")));
             this.Fun.alertMsg("修改成功", this.Fun.getRefer());
         }
@@ -182,8 +173,7 @@ namespace admin_ajax_ads
             // Toggles the hidden marker on the type string. An empty type becomes "fonthide",
             // "fonthide" becomes "font", and "font" becomes "fonthide". Replace strips every
             // occurrence of "hide", not just a trailing one.
-            bool isEmpty = Operators.CompareString(type, "", false) == 0;
-            if (isEmpty)
+            if (Operators.CompareString(type, "", false) == 0)
             {
                 type = "fonthide";
             }
@@ -204,8 +194,7 @@ namespace admin_ajax_ads
 
         public bool delFile(string fileDir)
         {
-            bool result = false;
-            return result;
+            return false;
         }
 
         public void LinkMoveToNext()
@@ -214,8 +203,7 @@ namespace admin_ajax_ads
             // so it is expected to be numeric.
             string currentSort = Conversions.ToString(this.conn.db("select {pre}sort from {pre}link where {pre}id=" + SqlIds((object)this.Template.Arr[1]), "execute")[0]);
             string laterCount = Conversions.ToString(this.conn.db("select count(*) from {pre}link  where {pre}sort>" + currentSort, "execute")[0]);
-            bool hasLater = Conversions.ToDouble(laterCount) > 0.0;
-            if (hasLater)
+            if (Conversions.ToDouble(laterCount) > 0.0)
             {
                 // The row takes the sort of the nearest higher row, and that neighbour keeps its
                 // own value, so the two rows end up sharing a sort. For example, with current 3
@@ -235,8 +223,7 @@ namespace admin_ajax_ads
         {
             string currentSort = Conversions.ToString(this.conn.db("select {pre}sort from {pre}link where {pre}id=" + SqlIds((object)this.Template.Arr[1]), "execute")[0]);
             string earlierCount = Conversions.ToString(this.conn.db("select count(*) from {pre}link  where {pre}sort<" + currentSort, "execute")[0]);
-            bool hasEarlier = Conversions.ToDouble(earlierCount) > 0.0;
-            if (hasEarlier)
+            if (Conversions.ToDouble(earlierCount) > 0.0)
             {
                 // This is the mirror of LinkMoveToNext. The row takes the sort of the nearest
                 // lower row, for example 6 with previous 4 becomes 4.
@@ -271,34 +258,29 @@ namespace admin_ajax_ads
             // Each id selects its own form fields, pre_name<id>, pre_url<id> and pre_sort<id>, so
             // the posted field names must match the ids in pre_id.
             string[] idList = ids.Split(',');
-            string[] items = idList;
-            for (int i = 0; i < items.Length; i++)
+            for (int i = 0; i < idList.Length; i++)
             {
-                string id = items[i];
+                string id = idList[i];
                 string name = Conversions.ToString(this.Fun.getForm("pre_name" + id, "post"));
-                bool nameEmpty = Conversions.ToBoolean(this.Fun.isNul(name));
                 // A die() inside the loop stops the request part-way. Ids processed earlier have
                 // already been updated, and no log entry is written for them.
-                if (nameEmpty)
+                if (Conversions.ToBoolean(this.Fun.isNul(name)))
                 {
                     this.Fun.die(missingMessage);
                 }
                 string sort = Conversions.ToString(this.Fun.getForm("pre_sort" + id, "post"));
-                bool sortEmpty = Conversions.ToBoolean(this.Fun.isNul(sort));
-                if (sortEmpty)
+                if (Conversions.ToBoolean(this.Fun.isNul(sort)))
                 {
                     // An empty sort is recomputed from the table on every iteration, so a row
                     // updated earlier in this loop can raise the maximum for later rows.
                     sort = Conversions.ToString(Operators.AddObject(this.conn.db("select max({pre}sort) from {pre}link", "count"), 1));
                 }
                 string url = Conversions.ToString(this.Fun.getForm("pre_url" + id, "post"));
-                bool urlEmpty = Conversions.ToBoolean(this.Fun.isNul(url));
-                if (urlEmpty)
+                if (Conversions.ToBoolean(this.Fun.isNul(url)))
                 {
                     this.Fun.die(missingMessage);
                 }
-                bool sortInvalid = Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort)));
-                if (sortInvalid)
+                if (Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort))))
                 {
                     this.Fun.die(sortMessage);
                 }
