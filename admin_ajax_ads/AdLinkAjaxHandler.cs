@@ -120,7 +120,7 @@ namespace admin_ajax_ads
             // back to 1 instead of aborting.
             if (Conversions.ToBoolean(Operators.NotObject(this.Fun.isNum(sort))))
             {
-                sort = Conversions.ToString(1);
+                sort = "1";
             }
             string sql = "insert into {pre}link({pre}type,{pre}name,{pre}pic,{pre}url,{pre}des,{pre}sort)values ('" + SqlText(type) + "','" + SqlText(name) + "','" + SqlText(picture) + "','" + SqlText(url) + "','" + SqlText(description) + "'," + sort + ")";
             this.conn.db(sql, "execute");
