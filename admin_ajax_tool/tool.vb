@@ -9,7 +9,7 @@ Public Class tool
     Dim conn = New MainClass.MainClass_DB()
     Dim admin = New admin_fun.admin_Global()
     Dim MG = New MainClass_Global.MainClass_Global()
-    Dim i, j, ii As Integer, insertstr As String = "" 'CheckMM: 文件数, 文件夹数, 可疑点数, 可疑文件夹行
+    Dim fileCount, folderCount, suspectCount As Integer, insertstr As String = "" 'CheckMM: 文件数, 文件夹数, 可疑点数, 可疑文件夹行
 
     Sub New()
         Call init()
@@ -60,32 +60,32 @@ Public Class tool
     End Sub
 
     Sub doRandomset()
-        Dim RecordList() As String
+        Dim assignments() As String
 
-        Dim sSql As String, MaxID As String, MinID As String, fieldName As String, ts As String, randomType As String, randomMax As String, allcount As String, pagecount As String, hitNum As String, diggNum As String, treadNum As String, v As String, tablename As String
+        Dim sSql As String, MaxID As String, MinID As String, fieldName As String, pageNo As String, randomType As String, randomMax As String, allcount As String, pagecount As String, hitNum As String, diggNum As String, treadNum As String, whereStr As String, tablename As String
         Dim records1 As Object
         Dim a As Integer
 
-        Dim field() As String = New String() {}
+        Dim conditions() As String = New String() {}
         fieldName = Template.Arr(1)
-        ts = Fun.Str2Num(Template.Arr(2))
+        pageNo = Fun.Str2Num(Template.Arr(2))
         tablename = Template.Arr(3)
         MinID = Template.Arr(4)
         MaxID = Template.Arr(5)
         randomType = Template.Arr(6)
         randomMax = Template.Arr(7)
-        Dim Arr As String
+        Dim clause As String
         If MinID > 0 Then
-            Arr = "{pre}id>" & (MinID - 1)
-            Push(field, Arr)
+            clause = "{pre}id>" & (MinID - 1)
+            Push(conditions, clause)
         End If
         If MaxID > 0 Then
-            Arr = "{pre}id<" & (MaxID + 1)
-            Push(field, Arr)
+            clause = "{pre}id<" & (MaxID + 1)
+            Push(conditions, clause)
         End If
 
-        v = Join(field, " AND ")
-        sSql = "SELECT {pre}id,{pre}name,{pre}hit,{pre}digg,{pre}tread FROM {pre}" & tablename & IIf(v <> "", " WHERE " & v, "")
+        whereStr = Join(conditions, " AND ")
+        sSql = "SELECT {pre}id,{pre}name,{pre}hit,{pre}digg,{pre}tread FROM {pre}" & tablename & IIf(whereStr <> "", " WHERE " & whereStr, "")
         allcount = Template.Arr(8)
         pagecount = Template.Arr(9)
 
@@ -93,56 +93,56 @@ Public Class tool
         records1.PageSize = 1000
         If allcount = 0 Then allcount = records1.recordcount
         If pagecount = 0 Then pagecount = records1.pagecount
-        If ts = 0 Then ts = 1 Else ts = Int(ts)
-        If Not records1.EOF Then records1.absolutepage = ts
+        If pageNo = 0 Then pageNo = 1 Else pageNo = Int(pageNo)
+        If Not records1.EOF Then records1.absolutepage = pageNo
 
         If Not records1.EOF Then
-            conn.echo("<div class=""container"" id=""cpcontainer"">正在更新,当前是第<font color='red'>" & ts & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & allcount & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
+            conn.echo("<div class=""container"" id=""cpcontainer"">正在更新,当前是第<font color='red'>" & pageNo & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & allcount & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
             For a = 0 To records1.PageSize - 1
                 hitNum = records1(2)
                 diggNum = records1(3)
                 treadNum = records1(4)
-                ReDim Preserve RecordList(-1) '数组有溢出，重新初始化
+                ReDim Preserve assignments(-1) '数组有溢出，重新初始化
 
                 If fieldName = "commend" Or fieldName = "hit" Then
 
                     If randomType = "2" Then
-                        Arr = "{pre}" & fieldName & "=" & Int(Random() * randomMax)
-                        Push(RecordList, Arr)
+                        clause = "{pre}" & fieldName & "=" & Int(Random() * randomMax)
+                        Push(assignments, clause)
                     ElseIf randomType = "1" Then
-                        Arr = "{pre}" & fieldName & "={pre}" & fieldName & "+" & Int(Random() * randomMax)
-                        Push(RecordList, Arr)
+                        clause = "{pre}" & fieldName & "={pre}" & fieldName & "+" & Int(Random() * randomMax)
+                        Push(assignments, clause)
                     End If
                 Else
 
                     If randomType = "2" And Val(hitNum) > Val(diggNum) And fieldName = "digg" Then
                         diggNum = Min(Int(Random() * randomMax), hitNum)
-                        Arr = "{pre}digg=" & diggNum
-                        Push(RecordList, Arr)
+                        clause = "{pre}digg=" & diggNum
+                        Push(assignments, clause)
                     ElseIf randomType = "1" And Val(hitNum) > Val(diggNum) And fieldName = "digg" Then
                         diggNum = Min(diggNum + Int(Random() * randomMax), hitNum)
-                        Arr = "{pre}digg=" & diggNum
-                        Push(RecordList, Arr)
+                        clause = "{pre}digg=" & diggNum
+                        Push(assignments, clause)
                     End If
                     If randomType = "2" And (hitNum - diggNum) > treadNum And fieldName = "tread" Then
                         treadNum = Min(Int(Random() * randomMax), (hitNum - diggNum))
-                        Arr = "{pre}tread=" & treadNum
-                        Push(RecordList, Arr)
+                        clause = "{pre}tread=" & treadNum
+                        Push(assignments, clause)
                     ElseIf randomType = "1" And (hitNum - diggNum) > treadNum And fieldName = "tread" Then
                         treadNum = Min(treadNum + Int(Random() * randomMax), (hitNum - diggNum))
-                        Arr = "{pre}tread=" & treadNum
-                        Push(RecordList, Arr)
+                        clause = "{pre}tread=" & treadNum
+                        Push(assignments, clause)
                     End If
 
                 End If
-                If UBound(RecordList) > -1 Then conn.db("UPDATE {pre}" & tablename & " SET " & Join(RecordList, ",") & " WHERE {pre}id=" & records1(0), "execute")
+                If UBound(assignments) > -1 Then conn.db("UPDATE {pre}" & tablename & " SET " & Join(assignments, ",") & " WHERE {pre}id=" & records1(0), "execute")
 
                 conn.echo("成功更新 ID:" & records1(0) & vbTab & "<font color=red>" & records1(1) & "</font><br>")
 
                 records1.Movenext
                 If records1.EOF Then Exit For
             Next
-            conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停0秒后继续下载", 0, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (ts + 1) & "/" & Template.Arr(3) & "/" & Template.Arr(4) & "/" & Template.Arr(5) & "/" & Template.Arr(6) & "/" & Template.Arr(7) & "/" & allcount & "/" & pagecount & ".html")
+            conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停0秒后继续下载", 0, "?" & Template.Arr(0) & "/" & Template.Arr(1) & "/" & (pageNo + 1) & "/" & Template.Arr(3) & "/" & Template.Arr(4) & "/" & Template.Arr(5) & "/" & Template.Arr(6) & "/" & Template.Arr(7) & "/" & allcount & "/" & pagecount & ".html")
         Else
             conn.die("操作完成")
         End If
@@ -160,9 +160,9 @@ Public Class tool
         If delfilelist = "0" Then
             DimFileExt = DimFileExt & ",cdr,asa,cer"
         End If
-        Dim ParentPath As String, BeginTime As String, EndTime As String, strerr As String, RunTime As String
-        i = 0
-        j = 1
+        Dim ParentPath As String, BeginTime As String, EndTime As String, resultMsg As String, RunTime As String
+        fileCount = 0
+        folderCount = 1
         If HttpContext.Current.Request.Form("path") = "" Then conn.die("请输入要检测的路径!")
         BeginTime = DateAndTime.Timer
         If HttpContext.Current.Request.Form("path") = "\" Then
@@ -174,12 +174,12 @@ Public Class tool
         End If
 
         ShowAllFile(ParentPath, DimFileExt, delfilelist)
-        If ii = 0 Then
-            strerr = "<img src=/template/shop-belralin/config/images/img/succeed.gif align=absmiddle> " & "扫描完毕！恭喜您,您的系统很安全,没有发现木马,希望您能保持！"
+        If suspectCount = 0 Then
+            resultMsg = "<img src=/template/shop-belralin/config/images/img/succeed.gif align=absmiddle> " & "扫描完毕！恭喜您,您的系统很安全,没有发现木马,希望您能保持！"
         Else
-            strerr = "<img src=/template/shop-belralin/config/images/img/succeed.gif align=absmiddle> " & "扫描完毕！一共检查文件夹<font color=""#FF0000"">" & j & "</font>个，文件<font color=""#FF0000"">" & i & "</font>个，发现可疑点<font color=""#FF0000"">" & ii & "</font>个,删除危险文件<dont color=red></font>个"
+            resultMsg = "<img src=/template/shop-belralin/config/images/img/succeed.gif align=absmiddle> " & "扫描完毕！一共检查文件夹<font color=""#FF0000"">" & folderCount & "</font>个，文件<font color=""#FF0000"">" & fileCount & "</font>个，发现可疑点<font color=""#FF0000"">" & suspectCount & "</font>个,删除危险文件<dont color=red></font>个"
         End If
-        Fun.echo("<script>message.innerHTML='" & strerr & "';</script>")
+        Fun.echo("<script>message.innerHTML='" & resultMsg & "';</script>")
         If insertstr <> "" Then Fun.echo("<table>" & insertstr & "</table>")
         EndTime = DateAndTime.Timer
         RunTime = Int((EndTime - BeginTime) * 10000 + 0.5) / 10
@@ -209,16 +209,16 @@ Public Class tool
     Sub ShowAllFile(ByVal Path As String, ByVal DimFileExt As String, ByVal delfilelist As String)
         Dim FolderObject, Folder, File
         Dim TheFileExt As String
-        Dim iTmp
-        Dim sFolder As Object, SubFolder As Object
+        Dim ChildFolder
+        Dim FileList As Object, SubFolder As Object
         Dim TmpStr As String = ""
         FolderObject = CreateObject("Scripting.FileSystemObject")
         If Not FolderObject.FolderExists(Path) Then
             Exit Sub
         End If
         Folder = FolderObject.GetFolder(Path)
-        sFolder = Folder.files
-        For Each File In sFolder
+        FileList = Folder.files
+        For Each File In FileList
 
             TheFileExt = FolderObject.GetExtensionName(Path & "/" & File.name)
 
@@ -226,19 +226,19 @@ Public Class tool
                 Fun.echo("<script>msg.innerHTML='正在检测文件:" & Replace(Path & "/" & File.name, "\", "\\") & "';</script>")
                 If FoundInArr(LCase(TmpStr), LCase(File.name), ",") = False Then
                 End If
-                i = i + 1
+                fileCount = fileCount + 1
 
                 HttpContext.Current.Response.Flush()
             End If
         Next
         SubFolder = Folder.SubFolders
-        For Each iTmp In SubFolder
-            If InStr(LCase(iTmp.name), ".") <> 0 Then
-                ii = ii + 1
-                insertstr = insertstr & "<tr><td>" & Replace(Path & "/" & iTmp.name, HttpContext.Current.Server.MapPath("/") & "/", "", 1, 1, CompareMethod.Text) & "</td><td>不合法的文件夹名称</td><td colspan=2>危险文件夹，一般利用IIS的文件名执行漏洞,形式为 x.asp下的图片木马可能被执行</td><td><font color=red>请手工删除该文件夹</font></td></tr>"
+        For Each ChildFolder In SubFolder
+            If InStr(LCase(ChildFolder.name), ".") <> 0 Then
+                suspectCount = suspectCount + 1
+                insertstr = insertstr & "<tr><td>" & Replace(Path & "/" & ChildFolder.name, HttpContext.Current.Server.MapPath("/") & "/", "", 1, 1, CompareMethod.Text) & "</td><td>不合法的文件夹名称</td><td colspan=2>危险文件夹，一般利用IIS的文件名执行漏洞,形式为 x.asp下的图片木马可能被执行</td><td><font color=red>请手工删除该文件夹</font></td></tr>"
             End If
-            ShowAllFile(Path & "/" & iTmp.name, DimFileExt, delfilelist)
-            j = j + 1
+            ShowAllFile(Path & "/" & ChildFolder.name, DimFileExt, delfilelist)
+            folderCount = folderCount + 1
         Next
         FolderObject = Nothing
     End Sub
@@ -320,11 +320,11 @@ Public Class tool
     End Sub
 
     Sub TaskDoSave()
-        Dim Remark, TaskName, TaskURL, time, TaskID, limitnum, isenable, PicMod, naturemod, sql As String
+        Dim Remark, TaskName, TaskURL, time, TaskID, limitnum, isenable, starttype, week, sql As String
         TaskName = Replace(Fun.getForm("TaskName", "post"), "'", "''")
         TaskURL = Replace(Fun.getForm("TaskURL", "post"), "'", "''")
-        PicMod = Fun.ChkClng(Fun.getForm("starttype", "post"))
-        naturemod = Fun.ChkClng(Fun.getForm("week", "post"))
+        starttype = Fun.ChkClng(Fun.getForm("starttype", "post"))
+        week = Fun.ChkClng(Fun.getForm("week", "post"))
         time = Replace(Replace(Fun.getForm("time", "post"), " ", ""), "'", "''")
         isenable = Fun.ChkClng(Fun.getForm("Isenable", "post"))
         TaskID = Replace(Fun.getForm("TaskID", "post"), " ", "")
@@ -332,10 +332,10 @@ Public Class tool
         Remark = Replace(Fun.getForm("Remark", "post"), "'", "''")
 
         If Template.Arr(2) = "edit" Then
-            sql = "{pre}TaskName='" & TaskName & "',{pre}TaskURL='" & TaskURL & "',{pre}starttype=" & PicMod & ",{pre}week='" & naturemod & "',{pre}time='" & time & "',{pre}Isenable='" & isenable & "',{pre}limitnum='" & limitnum & "',{pre}Remark='" & Remark & "'"
+            sql = "{pre}TaskName='" & TaskName & "',{pre}TaskURL='" & TaskURL & "',{pre}starttype=" & starttype & ",{pre}week='" & week & "',{pre}time='" & time & "',{pre}Isenable='" & isenable & "',{pre}limitnum='" & limitnum & "',{pre}Remark='" & Remark & "'"
             sql = "update {pre}Task set " & sql & " where {pre}id=" & Fun.ChkClng(Template.Arr(1))
         Else
-            sql = "insert into {pre}Task({pre}TaskName,{pre}TaskURL,{pre}starttype,{pre}week,{pre}time,{pre}Isenable,{pre}limitnum,{pre}Remark)values('" & TaskName & "','" & TaskURL & "','" & PicMod & "','" & naturemod & "','" & time & "'," & isenable & ",'" & limitnum & "','" & Remark & "')"
+            sql = "insert into {pre}Task({pre}TaskName,{pre}TaskURL,{pre}starttype,{pre}week,{pre}time,{pre}Isenable,{pre}limitnum,{pre}Remark)values('" & TaskName & "','" & TaskURL & "','" & starttype & "','" & week & "','" & time & "'," & isenable & ",'" & limitnum & "','" & Remark & "')"
         End If
         conn.db(sql, "execute")
         Fun.alertMsg("恭喜,定时任务添加成功!", Fun.getRefer)
@@ -384,17 +384,17 @@ Public Class tool
     End Sub
 
     Sub ExecuteResult()
-        Dim sql As String, IsHas As String, allcount As Integer, i As Integer
+        Dim sql As String, isSelect As String, allcount As Integer, i As Integer
         Dim rs_art As Object, sc As String
 
         sql = HttpUtility.UrlDecode(CStr(Fun.getForm("sql", "post")))
         sql = Fun.replaceStr(sql, "{pre}", Template.getAttr("TABLE_PRE"))
         MG.InsertLog(1, "工具→SQL高级助手→ 执行SQL语句（SQL语句为：" & Fun.replaceStr(sql, "'", "''") & ")")
         If Not Fun.isNul(sql) Then
-            IsHas = (LCase(Left(Trim(sql), 6)) = "select")
+            isSelect = (LCase(Left(Trim(sql), 6)) = "select")
 
             Fun.echo("<table class=""tb"">")
-            If IsHas Then
+            If isSelect Then
                 rs_art = conn.db(sql, "")
                 Fun.echo("<tr class=""thead"">")
                 For i = 0 To rs_art.VisibleFieldCount - 1
@@ -527,26 +527,26 @@ Public Class tool
             If sTemp <> "" Then
                 txt = Split(sTemp, vbCrLf)
 
-                Dim Channel As String, l As String, limitnum As String, pageNo As String, pagecount As String, weekArr() As String, whereStr As String, key As String
+                Dim MinID As String, MaxID As String, allcount As String, pageNo As String, pagecount As String, conditions() As String, whereStr As String, key As String
 
-                Channel = Fun.Str2Num(Template.Arr(3))
-                l = Fun.Str2Num(Template.Arr(4))
+                MinID = Fun.Str2Num(Template.Arr(3))
+                MaxID = Fun.Str2Num(Template.Arr(4))
                 pageNo = CInt(Fun.Str2Num(Template.Arr(2)))
-                limitnum = Fun.Str2Num(Template.Arr(5))
+                allcount = Fun.Str2Num(Template.Arr(5))
                 pagecount = Fun.Str2Num(Template.Arr(1))
                 pageNo = IIf(pageNo < 1, 1, pageNo)
-                weekArr = New String() {}
-                If Channel > 0 Then Call Push(weekArr, "{pre}id>" & (Channel - 1))
-                If l > 0 Then Call Push(weekArr, "{pre}id<" & (l + 1))
-                whereStr = Trim(Join(weekArr, " AND "))
+                conditions = New String() {}
+                If MinID > 0 Then Call Push(conditions, "{pre}id>" & (MinID - 1))
+                If MaxID > 0 Then Call Push(conditions, "{pre}id<" & (MaxID + 1))
+                whereStr = Trim(Join(conditions, " AND "))
                 Dim rs As Object, oldWord As String
                 rs = conn.db("SELECT {pre}id,{pre}name,{pre}des FROM {pre}video" & IIf(whereStr <> "", " WHERE " & whereStr, ""), "records3")
                 rs.PageSize = 1000
-                limitnum = IIf(limitnum > 0, limitnum, rs.recordcount)
+                allcount = IIf(allcount > 0, allcount, rs.recordcount)
                 pagecount = IIf(pagecount > 0, pagecount, rs.pagecount)
                 If Not rs.EOF Then rs.absolutepage = pageNo
                 If Not rs.EOF Then
-                    Fun.echo("<div class=""container"" id=""cpcontainer"">正在替换,当前是第<font color='red'>" & pageNo & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & limitnum & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
+                    Fun.echo("<div class=""container"" id=""cpcontainer"">正在替换,当前是第<font color='red'>" & pageNo & "</font>页,共<font color='red'>" & pagecount & "</font>页,共<font color='red'>" & allcount & "</font>部数据" & "<hr style=""border:1px solid #DEEFFA""/>")
                     For a As Integer = 0 To rs.PageSize - 1
                         key = rs(2)
                         oldWord = key
@@ -568,7 +568,7 @@ Public Class tool
 
                         If rs.EOF Then Exit For
                     Next
-                    conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停3秒后继续替换", 3000, "?" & Template.Arr(0) & "/" & pagecount & "/" & (pageNo + 1) & "/" & Channel & "/" & l & "/" & limitnum & ".html")
+                    conn.makeNextChannel("<br/>" & conn.getRunTime() & "<br/>" & "暂停3秒后继续替换", 3000, "?" & Template.Arr(0) & "/" & pagecount & "/" & (pageNo + 1) & "/" & MinID & "/" & MaxID & "/" & allcount & ".html")
                 Else
                     Fun.die("操作完成")
                 End If
@@ -582,44 +582,44 @@ Public Class tool
     End Sub
 
     Sub SaveTextSegment()
-        Dim formStr As String, xmlcontent As String, totalnum As String, myTextsegments() As String, maxid As String
+        Dim formStr As String, xmlcontent As String, totalnum As String, myTextsegments() As String, itemIndex As String
         myTextsegments = MG.getTextsegments()
         totalnum = UBound(myTextsegments)
-        maxid = Fun.Str2Num(Template.Arr(1)) - 1
+        itemIndex = Fun.Str2Num(Template.Arr(1)) - 1
         formStr = Fun.getForm("newtxt", "post")
         If formStr = "" Then
             Fun.die("请输入内容")
-        ElseIf Val(maxid) > Val(totalnum) Then
+        ElseIf Val(itemIndex) > Val(totalnum) Then
             Fun.die("修改失败,无效ID")
-        ElseIf maxid > -1 Then
-            myTextsegments(maxid) = formStr
+        ElseIf itemIndex > -1 Then
+            myTextsegments(itemIndex) = formStr
         Else
             Call Push(myTextsegments, formStr)
         End If
         xmlcontent = "<?xml version=""1.0"" encoding=""gbk"" ?><root>%s</root>"
-        Dim articletmp As String
-        articletmp = ""
+        Dim itemsXml As String
+        itemsXml = ""
         For i As Integer = 0 To UBound(myTextsegments)
-            articletmp = articletmp + "<item><![CDATA[" & myTextsegments(i) & "]]></item>"
+            itemsXml = itemsXml + "<item><![CDATA[" & myTextsegments(i) & "]]></item>"
         Next
-        xmlcontent = Replace(xmlcontent, "%s", articletmp)
+        xmlcontent = Replace(xmlcontent, "%s", itemsXml)
         Template.createTextFile(xmlcontent, "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/textsegment.xml", "gbk")
         Fun.alertMsg("", Fun.getRefer)
     End Sub
 
     Sub DelTextSegment()
-        Dim maxid As String, xmlcontent As String, totalnum As Integer, myTextsegments() As String
+        Dim itemIndex As String, xmlcontent As String, totalnum As Integer, myTextsegments() As String
         myTextsegments = MG.getTextsegments()
         totalnum = UBound(myTextsegments)
-        maxid = Fun.Str2Num(Template.Arr(1)) - 1
-        If maxid <= totalnum And totalnum <> -1 And maxid <> -1 Then
+        itemIndex = Fun.Str2Num(Template.Arr(1)) - 1
+        If itemIndex <= totalnum And totalnum <> -1 And itemIndex <> -1 Then
             xmlcontent = "<?xml version=""1.0"" encoding=""gbk"" ?><root>%s</root>"
-            Dim articletmp As String
-            articletmp = ""
+            Dim itemsXml As String
+            itemsXml = ""
             For i As Integer = 0 To totalnum
-                If i <> maxid Then articletmp = articletmp + "<item><![CDATA[" & myTextsegments(i) & "]]></item>"
+                If i <> itemIndex Then itemsXml = itemsXml + "<item><![CDATA[" & myTextsegments(i) & "]]></item>"
             Next
-            xmlcontent = Replace(xmlcontent, "%s", articletmp)
+            xmlcontent = Replace(xmlcontent, "%s", itemsXml)
             Template.createTextFile(xmlcontent, "/" & Template.sitePath & "template/" & Template.defaultTemplate & "/config/textsegment.xml", "gbk")
         End If
         Fun.alertMsg("删除成功", Fun.getRefer)
