@@ -269,7 +269,7 @@ Public Class tool
         Dim l As Integer
         l = UBound(Arr) + 1
         ReDim Preserve Arr(l)
-        If IsNothing(Val) Then Arr(l) = Val Else Arr(l) = Val
+        Arr(l) = Val
     End Sub
 
     Public Function Random() As String
