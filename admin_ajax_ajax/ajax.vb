@@ -162,14 +162,14 @@ Public Class Ajax
     End Function
     '去除热度
     Public Sub cleartophit()
-        Dim dodo As String = Fun.getForm("do", "get")
-        If dodo = "dwm" Then
+        Dim mode As String = Fun.getForm("do", "get")
+        If mode = "dwm" Then
             conn.db("UPDATE {pre}video SET {pre}monthhit={pre}weekhit+{pre}dayhit,{pre}weekhit={pre}dayhit,{pre}dayhit=0", "execute")
             conn.db("UPDATE {pre}news SET {pre}monthhit={pre}weekhit+{pre}dayhit,{pre}weekhit={pre}dayhit,{pre}dayhit=0", "execute")
-        ElseIf dodo = "dw" Then
+        ElseIf mode = "dw" Then
             conn.db("UPDATE {pre}video SET {pre}monthhit={pre}monthhit+{pre}weekhit+{pre}dayhit,{pre}weekhit={pre}dayhit,{pre}dayhit=0", "execute")
             conn.db("UPDATE {pre}news SET {pre}monthhit={pre}monthhit+{pre}weekhit+{pre}dayhit,{pre}weekhit={pre}dayhit,{pre}dayhit=0", "execute")
-        ElseIf dodo = "d" Then
+        ElseIf mode = "d" Then
             conn.db("UPDATE {pre}video SET {pre}weekhit={pre}weekhit+{pre}dayhit,{pre}dayhit=0", "execute")
             conn.db("UPDATE {pre}news SET {pre}weekhit={pre}weekhit+{pre}dayhit,{pre}dayhit=0", "execute")
         End If
@@ -201,15 +201,15 @@ Public Class Ajax
     '后台提交专题简介
     Public Sub submitTopicDes()
         Dim pre_id As String = Fun.getForm("pre_id", "post")
-        Dim textes As String = Fun.encodeHtml(Fun.getForm("pre_des", "post"))
+        Dim des As String = Fun.encodeHtml(Fun.getForm("pre_des", "post"))
         On Error Resume Next
-        conn.db("update {pre}topic set {pre}des='" & Replace(textes, "'", "''") & "' where {pre}id=" & Val(pre_id), "execute")
+        conn.db("update {pre}topic set {pre}des='" & Replace(des, "'", "''") & "' where {pre}id=" & Val(pre_id), "execute")
     End Sub
     '获取专题简介
     Public Sub getTopicDes()
         Dim pre_id As String = Fun.getForm("pre_id", "get")
-        Dim getter As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(conn.db("select {pre}des from {pre}topic where {pre}id=" & Val(pre_id), "execute")(0)))
-        Fun.echo(getter)
+        Dim des As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(conn.db("select {pre}des from {pre}topic where {pre}id=" & Val(pre_id), "execute")(0)))
+        Fun.echo(des)
     End Sub
     '后台推荐_相册
     Public Sub commendPhoto()
@@ -247,12 +247,12 @@ Public Class Ajax
     End Sub
     Public Sub getSelfLabel()
         Dim id As String = Fun.getForm("id", "get")
-        Dim getter As String
+        Dim content As String
         On Error Resume Next
         Dim rs = conn.db("select top 1 {pre}content from {pre}selflabel where {pre}id=" & Val(id), "records1")
-        getter = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(rs(0)))
+        content = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(rs(0)))
         rs = Nothing
-        Fun.echo(getter)
+        Fun.echo(content)
     End Sub
     Public Sub checkUserExist()
         Dim username As String = Fun.getForm("username", "get")
@@ -269,18 +269,18 @@ Public Class Ajax
     Public Sub getAdInfo()
         On Error Resume Next
         Dim URL As String = Fun.getForm("path", "get")
-        Dim getter As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(Fun.LoadFile(URL)))
-        Fun.echo(getter)
+        Dim content As String = HttpContext.Current.Server.HtmlEncode(Fun.decodeHtml(Fun.LoadFile(URL)))
+        Fun.echo(content)
     End Sub
     Public Sub viewVideoTopic()
         Dim id As String = Fun.getForm("id", "get")
-        Dim N_name As String
+        Dim topicName As String
         On Error Resume Next
-        N_name = conn.db("select top 1 {pre}name from {pre}topic where {pre}id =" & Val(id), "execute")(0)
-        If Fun.computeStrLen(N_name) > 8 Then
-            N_name = Fun.getStrByLen(N_name, 14) & ".."
+        topicName = conn.db("select top 1 {pre}name from {pre}topic where {pre}id =" & Val(id), "execute")(0)
+        If Fun.computeStrLen(topicName) > 8 Then
+            topicName = Fun.getStrByLen(topicName, 14) & ".."
         End If
-        Fun.echo(N_name)
+        Fun.echo(topicName)
     End Sub
     Public Sub proxy()
         Dim fales As String = ""
