@@ -283,13 +283,12 @@ Public Class Ajax
         Fun.echo(topicName)
     End Sub
     Public Sub proxy()
-        Dim fales As String = ""
         On Error Resume Next
         If Err.Number > 0 Then
             Fun.echo("err")
             Exit Sub
         End If
-        Fun.echo(IIf(Fun.getForm("result", "get") = "false", "OK", fales))
+        Fun.echo(IIf(Fun.getForm("result", "get") = "false", "OK", ""))
     End Sub
 
 End Class
