@@ -126,11 +126,11 @@ Partial Public Class MainClass_Template
             dir = getCacheFile(dir)                                       '获取缓存目录
             If fun.isExistFile(dir) Then                                  '如果缓存文件是存在的
                  load(dir)                                                '载入
-                 Dim nowTime = fun.Str3Num(fun.GetDateTime())               '当前时间
+                 Dim nowTime = fun.Str2Num(fun.GetDateTime())               '当前时间
 
                  ' The build time is read from the cached page itself, between the CBTag and CETag
                  ' markers.
-                 Dim cachedTime = fun.Str3Num(fun.StrSlice(Content, CBTag, CETag)) '缓存时间
+                 Dim cachedTime = fun.Str2Num(fun.StrSlice(Content, CBTag, CETag)) '缓存时间
 
                      ' CacheSearchTime is in minutes and is scaled by 60 before being compared
                      ' with the age. At 30 the threshold is 1800, and reaching it or going past it
